@@ -1,0 +1,56 @@
+Partial Class frmSettings
+    Inherits OM.Plugin.frmBorder
+
+    Friend WithEvents pnlLinkserver As System.Windows.Forms.Panel
+    Friend WithEvents txtLinkserver As TortaTro.FlatTextBox
+    Friend WithEvents lblLinkserver4 As System.Windows.Forms.Label
+    Friend WithEvents lblLS2 As System.Windows.Forms.Label
+    Friend WithEvents stcSettings As TortaTro.SplitContainerEx
+    Friend WithEvents pctPhoto As System.Windows.Forms.PictureBox
+    Friend WithEvents lbldispPhoto As System.Windows.Forms.Label
+    Friend WithEvents lblClearPhoto As System.Windows.Forms.Label
+    Friend WithEvents lblChangePhoto As System.Windows.Forms.Label
+    Friend WithEvents ofdPhoto As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents lblCustomGroup As System.Windows.Forms.Label
+    Friend WithEvents PnlCustomGroup As System.Windows.Forms.Panel
+    Friend WithEvents PnlleftSettings As System.Windows.Forms.Panel
+    Friend WithEvents PnlBorder As System.Windows.Forms.Panel
+    Friend WithEvents lblCustomGroup1 As Label
+    Friend WithEvents lsvCustomGroup As ListView
+    Friend WithEvents lblCustomGroup2 As System.Windows.Forms.Label
+    Friend WithEvents lblAddCusGroup As Label
+    Friend WithEvents lblDelCusGroup As Label
+    Friend WithEvents lblEditCusGroup As Label
+    Friend WithEvents ColumnHeader1 As ColumnHeader
+    Friend WithEvents lblPresetMsg1 As Label
+    Friend WithEvents lblPresetTitle As Label
+    Friend WithEvents lblPresetDelete As Label
+    Friend WithEvents lblPresetAdd As Label
+    Friend WithEvents lblChatTitle As Label
+    Friend WithEvents lblDisplay3 As Label
+    Friend WithEvents lblDisplayTitle As Label
+    Friend WithEvents lblFilterTitle As Label
+    Friend WithEvents lblHideUserDelete As Label
+    Friend WithEvents lblHideUserAdd As Label
+    Friend WithEvents lblEscapeTitle As Label
+    Friend WithEvents lblEscapeDelete As Label
+    Friend WithEvents lblEscapeAdd As Label
+    Friend WithEvents lblGeneralTitle As Label
+    Friend WithEvents lblLSTitle As Label
+    Friend WithEvents dgvPremsg As DataGridView
+    Friend WithEvents lblHideGroupDelete As Label
+    Friend WithEvents lblHideGroupAdd As Label
+    Friend WithEvents lsvHideGroups As ListView
+    Friend WithEvents lblHide2 As Label
+    Friend WithEvents ColumnHeader4 As ColumnHeader
+    Friend WithEvents cboWindowView As OM.Common.FlatDropDown
+    Friend WithEvents chkBottom As CheckBox
+    Friend WithEvents cboChatHistory As OM.Common.FlatDropDown
+    Friend WithEvents lblChatHistory1 As Label
+    Friend WithEvents PnlCustomStatus As Panel
+    Friend WithEvents txtReplyMsg As FlatTextBox
+    Friend WithEvents lblCus3 As System.Windows.Forms.Label
+    Friend WithEvents cboChat As OM.Common.FlatDropDown
+    Friend WithEvents lblCus2 As System.Windows.Forms.Label
+    Friend WithEvents txtStatus As FlatTextBox
+End Class

@@ -1,0 +1,52 @@
+Partial Class frmSettings
+    Inherits OM.Plugin.frmBorder
+
+    Private WithEvents grbOutput As System.Windows.Forms.GroupBox
+    Private WithEvents label5 As System.Windows.Forms.Label
+    Private WithEvents Label8 As System.Windows.Forms.Label
+    Private WithEvents trboutputgain As System.Windows.Forms.TrackBar
+    Private WithEvents trbvolume As System.Windows.Forms.TrackBar
+    Private WithEvents lblUpdateinterval As System.Windows.Forms.Label
+    Private WithEvents chkcontrol As System.Windows.Forms.CheckBox
+    Friend WithEvents lblVDisplayname As System.Windows.Forms.Label
+    Friend WithEvents lblVGroup As System.Windows.Forms.Label
+    Friend WithEvents chkPath As System.Windows.Forms.CheckBox
+    Private WithEvents grbSound As System.Windows.Forms.GroupBox
+    Friend WithEvents lblMessageBrowse As System.Windows.Forms.Label
+    Friend WithEvents lblLogoutBrowse As System.Windows.Forms.Label
+    Friend WithEvents lblLoginBrowse As System.Windows.Forms.Label
+    Friend WithEvents lblMessagePlay As System.Windows.Forms.Label
+    Friend WithEvents lblLogoutPlay As System.Windows.Forms.Label
+    Friend WithEvents lblLoginPlay As System.Windows.Forms.Label
+    Friend WithEvents txtMessage As FlatTextBox
+    Friend WithEvents lblRestoreDefault As System.Windows.Forms.LinkLabel
+    Friend WithEvents txtLogout As FlatTextBox
+    Friend WithEvents txtLogin As FlatTextBox
+    Friend WithEvents chkMessage As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSLogout As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSlogin As System.Windows.Forms.CheckBox
+    Friend WithEvents chkRing As System.Windows.Forms.CheckBox
+    Friend WithEvents lblRingBrowse As System.Windows.Forms.Label
+    Friend WithEvents lblRingPlay As System.Windows.Forms.Label
+    Friend WithEvents txtRing As FlatTextBox
+    Friend WithEvents OFDSound As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents lblChangePassword As System.Windows.Forms.LinkLabel
+    Friend WithEvents PresetMessage As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents Shortcut2 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents Instant2 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn1 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn2 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn3 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Public WithEvents cbovcap As OM.Common.FlatDropDown
+    Public WithEvents cbovdev As OM.Common.FlatDropDown
+    Friend WithEvents chkSpellCheck As System.Windows.Forms.CheckBox
+    Friend WithEvents chkGenpopup As System.Windows.Forms.CheckBox
+    Friend WithEvents chkIdle As System.Windows.Forms.CheckBox
+    Friend WithEvents chkShowPhoto As System.Windows.Forms.CheckBox
+    Friend WithEvents lblWindowView As System.Windows.Forms.Label
+    Friend WithEvents chkClickChat As System.Windows.Forms.CheckBox
+    Friend WithEvents lblRefreshSound As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents chkOfflineUser As System.Windows.Forms.CheckBox
+    Friend WithEvents chkFavouriteUsers As System.Windows.Forms.CheckBox
+End Class

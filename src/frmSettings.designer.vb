@@ -1,0 +1,56 @@
+Partial Class frmSettings
+    Inherits OM.Plugin.frmBorder
+
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents pnlOther As System.Windows.Forms.Panel
+    Friend WithEvents lblOther As System.Windows.Forms.Label
+    Friend WithEvents pnldisp1 As System.Windows.Forms.Panel
+    Friend WithEvents lblFilter As System.Windows.Forms.Label
+    Friend WithEvents lblName As System.Windows.Forms.Label
+    Friend WithEvents lblDisplay As System.Windows.Forms.Label
+    Friend WithEvents pnlMsg1 As System.Windows.Forms.Panel
+    Friend WithEvents lblMessage As System.Windows.Forms.Label
+    Friend WithEvents pnlNetworkk As System.Windows.Forms.Panel
+    Friend WithEvents lblnetwork As System.Windows.Forms.Label
+    Friend WithEvents lblPremsg As System.Windows.Forms.Label
+    Friend WithEvents tmrIncrease As System.Windows.Forms.Timer
+    Friend WithEvents tmrDecrease As System.Windows.Forms.Timer
+    Friend WithEvents pnldisplayoptions As System.Windows.Forms.Panel
+    Friend WithEvents txtEmail As FlatTextBox
+    Friend WithEvents lblPhone As System.Windows.Forms.Label
+    Friend WithEvents lblEmail As System.Windows.Forms.Label
+    Friend WithEvents lblGroup As System.Windows.Forms.Label
+    Friend WithEvents lblDisplayname As System.Windows.Forms.Label
+    Friend WithEvents pnlHideUser As System.Windows.Forms.Panel
+    Friend WithEvents lsvHideuser As System.Windows.Forms.ListView
+    Friend WithEvents lblHide1 As System.Windows.Forms.Label
+    Friend WithEvents pnlPreset As System.Windows.Forms.Panel
+    Friend WithEvents lblPremsg3 As System.Windows.Forms.Label
+    Friend WithEvents lblPremsg2 As System.Windows.Forms.Label
+    Friend WithEvents lblPremsg1 As System.Windows.Forms.Label
+    Friend WithEvents cboPreSend As OM.Common.FlatDropDown
+    Friend WithEvents cboPreKeys As OM.Common.FlatDropDown
+    Friend WithEvents txtPremsg1 As FlatTextBox
+    Friend WithEvents lblEscmsg As System.Windows.Forms.Label
+    Friend WithEvents txtPhone As FlatTextBox
+    Friend WithEvents lblGeneral As System.Windows.Forms.Label
+    Friend WithEvents lblChat As System.Windows.Forms.Label
+    Friend WithEvents lblLinkserver As System.Windows.Forms.Label
+    Friend WithEvents pnlEscape As System.Windows.Forms.Panel
+    Friend WithEvents lsvEscape As System.Windows.Forms.ListView
+    Friend WithEvents txtEscape As FlatTextBox
+    Friend WithEvents lblEscape3 As System.Windows.Forms.Label
+    Friend WithEvents lblEscape2 As System.Windows.Forms.Label
+    Friend WithEvents pnlchat As System.Windows.Forms.Panel
+    Friend WithEvents chkChatidle As System.Windows.Forms.CheckBox
+    Friend WithEvents cboPopup As OM.Common.FlatDropDown
+    Friend WithEvents lblPopup As System.Windows.Forms.Label
+    Friend WithEvents chkAutocopy As System.Windows.Forms.CheckBox
+    Friend WithEvents pnlGeneral As System.Windows.Forms.Panel
+    Friend WithEvents lblIdlemin As System.Windows.Forms.Label
+    Friend WithEvents cboIdle As OM.Common.FlatDropDown
+    Friend WithEvents chkStartup As System.Windows.Forms.CheckBox
+    Friend WithEvents chkGenexit As System.Windows.Forms.CheckBox
+    Friend WithEvents lblLanguage As System.Windows.Forms.Label
+    Friend WithEvents cboLanguage As OM.Common.FlatDropDown
+End Class
