@@ -136,7 +136,7 @@ Partial Friend NotInheritable Class Actions
                         ElseIf If(m.IsFile, False) Then
                             ' A file row is skipped when the file is gone or the recipient is
                             ' unknown, and it is still deleted with the batch.
-                            If Not File.Exists(m.FilePath) OrElse u Is Nothing Then
+                            If Not IO.File.Exists(m.FilePath) OrElse u Is Nothing Then
                                 Continue For
                             End If
                             Dim chatform As ChatMaster

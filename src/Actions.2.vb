@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class Actions
 
             '/* Step 2:     Message General/Recieved Handler
             Select Case msg.Type
-                Case client.MessageType.groupchat
+                Case OM.Packet.protocol.client.MessageType.groupchat
                     '/* Step 3:     Dim Group Message Variables
                     gKey = CType(msg, XMPPMessage).From.Bare
                     '/* Step 4:     If Message is from Own So Skip
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class Actions
                     End Try
                     '/* Step 13:     //End Of Message GC
 
-                Case client.MessageType.chat
+                Case OM.Packet.protocol.client.MessageType.chat
                     '/* Step 8:     Message An Group Invite Acception
                     If msg.HasAttribute("gkey") Then
                         Try
@@ -364,7 +364,7 @@ Partial Friend NotInheritable Class Actions
 
             '/* Step 3:     Message General/Recieved Handler
             Select Case msg.Type
-                Case client.MessageType.groupchat 'group chat messages
+                Case OM.Packet.protocol.client.MessageType.groupchat 'group chat messages
 
                     '/* Step 4:     Message If Message Is From Own Skip
                     If CType(msg, XMPPMessage).From.Resource.Equals(ExClient.Client.Displayname) Then
@@ -415,7 +415,7 @@ Partial Friend NotInheritable Class Actions
                     End If
 
 
-                Case client.MessageType.chat
+                Case OM.Packet.protocol.client.MessageType.chat
                     '/* Step 11:     Message Group Invite
                     If msg.HasAttribute("D") Then
                         gKey = msg.GetAttribute("gkey")
@@ -425,7 +425,7 @@ Partial Friend NotInheritable Class Actions
                         If ICHAT_TABS.IsGroupChatFormExsits(gKey) = False Then
                             '/* Step 12:    Open Group If Not Existing
                             If msg.HasAttribute("chatroom") Then
-                                ChatRoom.CreateChatRoomForm(ExClient.Client, msg, False)
+                                TortaTro.ChatRoom.CreateChatRoomForm(ExClient.Client, msg, False)
                                 chatGroupForm = ICHAT_TABS.GetGroupChatForm(gKey)
                                 remotexargs = ICHAT_TABS.GetExtendsArg(gKey)
 

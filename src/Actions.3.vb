@@ -280,7 +280,7 @@ Partial Friend NotInheritable Class Actions
                             End If
                         Else
                             If ICHAT_TABS.IsChatFormExsits(fromBare) = False Then
-                                Dim u As OM.User.User = UserCollection.GetUser(CInt(UserID(sv._from)))
+                                Dim u As LUser = UserCollection.GetUser(CInt(UserID(sv._from)))
                                 ' The sender is not a known contact. The transfer is closed and
                                 ' the IQ is queued under the sender's JID.
                                 If u Is Nothing Then

@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class Actions
         End Try
     End Sub
 
-    Private Shared Function GetFromKey(ByVal msg As Message) As String
+    Private Shared Function GetFromKey(ByVal msg As OM.Packet.protocol.client.Message) As String
 
         Dim fKey As String = String.Empty
 
@@ -602,7 +602,7 @@ Partial Friend NotInheritable Class Actions
 
             Dim updatedDate As String = Modcommon.OMDB.GetSettingsValue("ReadMessageUpdatedDate", "", False)
 
-            Dim m As New Message
+            Dim m As New OM.Packet.protocol.client.Message
             m.Type = MessageType.chat
             m.From = ExClient.Client.MyJid
 
@@ -656,7 +656,7 @@ Partial Friend NotInheritable Class Actions
 
     End Sub
 
-    Private Shared Sub UpdateAcknowledgementMessages(m As Message)
+    Private Shared Sub UpdateAcknowledgementMessages(m As OM.Packet.protocol.client.Message)
 
         Try
 
@@ -667,7 +667,7 @@ Partial Friend NotInheritable Class Actions
         End Try
     End Sub
 
-    Public Shared Sub ProcessAcknowledgementMessage(m As Message)
+    Public Shared Sub ProcessAcknowledgementMessage(m As OM.Packet.protocol.client.Message)
 
 
         Try
@@ -734,7 +734,7 @@ Partial Friend NotInheritable Class Actions
 
     End Sub
 
-    Private Shared Sub UpdateReadMessages(m As Message)
+    Private Shared Sub UpdateReadMessages(m As OM.Packet.protocol.client.Message)
 
         Try
 

@@ -1,9 +1,9 @@
 Imports OM.Common
 Imports OM.Packet
-Partial Module Actions
+Partial Friend NotInheritable Class Actions
 
 #Region "SaveLog"
-	Public Function GetLogDetail(createdTime As DateTime,
+	Public Shared Function GetLogDetail(createdTime As DateTime,
 	 userId As Long,
 	 type As String,
 	 toName As String,
@@ -39,7 +39,7 @@ Partial Module Actions
 	''' <summary>
 	''' Function that saves a message into database
 	''' </summary>
-	Public Sub SaveLog(createdTime As DateTime,
+	Public Shared Sub SaveLog(createdTime As DateTime,
 	 userId As Long,
 	 type As String,
 	 toName As String,
@@ -81,7 +81,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Function SaveLog(createdTime As DateTime,
+	Public Shared Function SaveLog(createdTime As DateTime,
 	 displayName As String,
 	 gcKey As String,
 	 message As String,
@@ -129,7 +129,7 @@ Partial Module Actions
 		Return True
 	End Function
 
-	Public Sub EditFileLog(createdTime As DateTime,
+	Public Shared Sub EditFileLog(createdTime As DateTime,
 	 userId As Long,
 	 type As String,
 	 messageId As String)
@@ -150,7 +150,7 @@ Partial Module Actions
 	''' This overload edits only rows in the table for the current date, because the table name is
 	''' derived from Date.Now.
 	''' </summary>
-	Public Sub EditLog(userID As Long, messageId As String, message As String, Optional isUnread As Boolean = False, Optional ByVal isDelivered As Boolean = False, Optional ByVal isServerDelivered As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
+	Public Shared Sub EditLog(userID As Long, messageId As String, message As String, Optional isUnread As Boolean = False, Optional ByVal isDelivered As Boolean = False, Optional ByVal isServerDelivered As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
 		Try
 
 			EditLog(userID, messageId, message, Date.Now, isUnread, isDelivered, isServerDelivered, isAcknowledgement)
@@ -163,7 +163,7 @@ Partial Module Actions
 	''' The table name comes from messageDate, so this must be the message's own date for the row in
 	''' that date's table to be reached.
 	''' </summary>
-	Public Sub EditLog(userID As Long, messageId As String, message As String, messageDate As DateTime, Optional isUnread As Boolean = False, Optional ByVal isDelivered As Boolean = False, Optional ByVal isServerDelivered As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
+	Public Shared Sub EditLog(userID As Long, messageId As String, message As String, messageDate As DateTime, Optional isUnread As Boolean = False, Optional ByVal isDelivered As Boolean = False, Optional ByVal isServerDelivered As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
 		Try
 
 			Dim tableName = OMLOGDB.CTableName(messageDate)
@@ -179,7 +179,7 @@ Partial Module Actions
 	''' Uses the current date's table and passes False for both the unread and the acknowledgement
 	''' values.
 	''' </summary>
-	Public Sub EditGroupChatLog(ByVal userID As String, messageId As String, message As String)
+	Public Shared Sub EditGroupChatLog(ByVal userID As String, messageId As String, message As String)
 		Try
 
 			EditGroupChatLog(userID, messageId, message, Date.Now, False, False)
@@ -188,7 +188,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub EditGroupChatLog(ByVal userID As String, messageId As String, message As String, messageDate As DateTime, Optional isUnread As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
+	Public Shared Sub EditGroupChatLog(ByVal userID As String, messageId As String, message As String, messageDate As DateTime, Optional isUnread As Boolean = False, Optional ByVal isAcknowledgement As Boolean = False)
 		Try
 
 			Dim tableName = OMLOGDB.CTableName(messageDate)
@@ -197,12 +197,12 @@ Partial Module Actions
 			Func.LogData(ex)
 		End Try
 	End Sub
-	Private Function CheckChatMessageAlreadyExists(messageID As String, msg As String, messageDate As DateTime) As Boolean
+	Private Shared Function CheckChatMessageAlreadyExists(messageID As String, msg As String, messageDate As DateTime) As Boolean
 		Dim tableName = OMLOGDB.CTableName(messageDate)
 		Return OMLOGDB.CheckChatMessageAlreadyExists(tableName, messageID, msg)
 	End Function
 
-	Private Function CheckGroupchatMessageAlreadyExists(ByVal msg As protocol.client.Message) As Boolean
+	Private Shared Function CheckGroupchatMessageAlreadyExists(ByVal msg As protocol.client.Message) As Boolean
 		' From.Bare is the sender address without its resource part, and it serves as the group
 		' key.
 		Dim gKey As String = msg.From.Bare
@@ -219,12 +219,12 @@ Partial Module Actions
 		Return CheckGroupchatMessageAlreadyExists(gKey, messageID, body, messageDate)
 	End Function
 
-	Private Function CheckGroupchatMessageAlreadyExists(ByVal gKey As String, messageID As String, msg As String, messageDate As DateTime) As Boolean
+	Private Shared Function CheckGroupchatMessageAlreadyExists(ByVal gKey As String, messageID As String, msg As String, messageDate As DateTime) As Boolean
 		Dim tableName = OMLOGDB.CTableName(messageDate)
 		Return OMLOGDB.CheckGroupchatMessageAlreadyExists(tableName, gKey, messageID, msg, messageDate)
 	End Function
 
-	Public Sub DeleteLog(userID As Long, messageId As String, Optional isUnread As Boolean = False)
+	Public Shared Sub DeleteLog(userID As Long, messageId As String, Optional isUnread As Boolean = False)
 		Try
 			' Deleting a message means overwriting its text with an empty string in today's table.
 			' The file and the starred entry are removed afterwards. EditLog and
@@ -239,7 +239,7 @@ Partial Module Actions
 	End Sub
 
 
-	Private Sub DeleteFileOfMessage(userID As Long, groupChatKey As String, messageId As String)
+	Private Shared Sub DeleteFileOfMessage(userID As Long, groupChatKey As String, messageId As String)
 		Try
 			' The lookup always uses today's table. A file attached to a message stored under
 			' another date is not found, and its file is left on disk.
@@ -257,7 +257,7 @@ Partial Module Actions
 	End Sub
 
 
-	Public Sub DeleteGroupChatLog(userID As String, messageId As String, Optional isUnread As Boolean = False)
+	Public Shared Sub DeleteGroupChatLog(userID As String, messageId As String, Optional isUnread As Boolean = False)
 		Try
 			' A group chat delete also blanks the message text in today's table, as a single chat
 			' delete does.
@@ -272,7 +272,7 @@ Partial Module Actions
 	End Sub
 
 
-	Public Sub UpdateUnreadMessage(toUserID As Long, messageIDs As String(), Optional ByVal tableName As String = "", Optional ByVal isAcknowledgement As Boolean = False, Optional ByVal isAcknowledged As Boolean = False)
+	Public Shared Sub UpdateUnreadMessage(toUserID As Long, messageIDs As String(), Optional ByVal tableName As String = "", Optional ByVal isAcknowledgement As Boolean = False, Optional ByVal isAcknowledged As Boolean = False)
 		Try
 
 			' An empty tableName falls back to the table for the current date. The same rule
@@ -292,7 +292,7 @@ Partial Module Actions
 	''' <summary>
 	''' Function that updates the cell value of the unread cell 
 	''' </summary>
-	Public Sub UpdateAcknowledgementMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "", Optional ByVal isAcknowledge As Boolean = False, Optional ByVal isAcknowledged As Boolean = False, Optional ByVal needToSaveOfflineDB As Boolean = True, Optional ByVal isUnread As Boolean = True)
+	Public Shared Sub UpdateAcknowledgementMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "", Optional ByVal isAcknowledge As Boolean = False, Optional ByVal isAcknowledged As Boolean = False, Optional ByVal needToSaveOfflineDB As Boolean = True, Optional ByVal isUnread As Boolean = True)
 		Try
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
 			' The user lookup runs on every call, not only for acknowledgements, so an unknown
@@ -312,7 +312,7 @@ Partial Module Actions
 	''' <summary>
 	''' Function that updates the cell value of the unread cell 
 	''' </summary>
-	Public Sub UpdateGroupChatAcknowledgementMessage(groupKey As String, messageID As String, Optional ByVal tableName As String = "", Optional ByVal isAcknowledge As Boolean = False, Optional ByVal isAcknowledged As Boolean = False, Optional ByVal needToSaveOfflineDB As Boolean = True, Optional ByVal isUnread As Boolean = True, Optional ByVal isChatRoom As Boolean = False)
+	Public Shared Sub UpdateGroupChatAcknowledgementMessage(groupKey As String, messageID As String, Optional ByVal tableName As String = "", Optional ByVal isAcknowledge As Boolean = False, Optional ByVal isAcknowledged As Boolean = False, Optional ByVal needToSaveOfflineDB As Boolean = True, Optional ByVal isUnread As Boolean = True, Optional ByVal isChatRoom As Boolean = False)
 		Try
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
 			If isAcknowledge Then ICHAT_TABS.GetExtendsArg(groupKey)
@@ -331,7 +331,7 @@ Partial Module Actions
 	''' Function that updates the cell value of the unread cell 
 	''' </summary>
 	''' <param name="key"></param>
-	Public Sub UpdateGroupUnreadMessage(key As String, messageIDs As String(), Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateGroupUnreadMessage(key As String, messageIDs As String(), Optional ByVal tableName As String = "")
 		Try
 
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
@@ -341,7 +341,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub UpdateGroupAcknowledgedUsers(key As String, messageID As String, displayName As String, Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateGroupAcknowledgedUsers(key As String, messageID As String, displayName As String, Optional ByVal tableName As String = "")
 		Try
 
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
@@ -352,7 +352,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub UpdateSingleChatAcknowledgedUser(userID As Long, messageID As String, displayName As String, Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateSingleChatAcknowledgedUser(userID As Long, messageID As String, displayName As String, Optional ByVal tableName As String = "")
 		Try
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
 			OMLOGDB.UpdateSingleChatAcknowledgedUser(tableName, userID, messageID, displayName)
@@ -365,7 +365,7 @@ Partial Module Actions
 	''' Function that updates the cell value of the unread cell 
 	''' </summary>
 	''' <param name="toUserID"></param>
-	Public Sub UpdateUnreadMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateUnreadMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
 		Try
 
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
@@ -381,7 +381,7 @@ Partial Module Actions
 	''' </summary>
 	''' <param name="toUserID"></param>
 	''' <param name="messageID"></param>
-	Public Sub UpdateDeliveredMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateDeliveredMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
 		Try
 
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
@@ -393,7 +393,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub UpdateServerDeliveredMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
+	Public Shared Sub UpdateServerDeliveredMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "")
 		Try
 
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
@@ -403,7 +403,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub SaveOfflineMessage(createdTime As DateTime, FromID As Long, ToID As Long, ToName As String, FromName As String, messageId As String, Message As String, Optional ByVal format As String = "", Optional ByVal subject As String = "", Optional ByVal priority As String = "", Optional ByVal readusers As String = "", Optional ByVal isunread As Boolean = False, Optional ByVal isannouncement As Boolean = False, Optional ByVal ismail As Boolean = False, Optional ByVal isfile As Boolean = False, Optional ByVal filesattached As String = "", Optional ByVal filename As String = "", Optional ByVal filepath As String = "", Optional ByVal filesize As String = "", Optional ByVal filemode As String = "", Optional ByVal pluginid As Long = 0, Optional ByVal autoclose As String = "", Optional ByVal mtype As Boolean = True, Optional ByVal ccusers As String = "", Optional ByVal plugin As String = "", Optional ByVal serverkey As String = "", Optional ByVal ischatroom As Boolean = False, Optional ByVal sid As String = "", Optional ByVal isEdit As Boolean = False, Optional ByVal isRetryFile As Boolean = False, Optional ByVal replyId As String = "", Optional ByVal isAcknowledgement As Boolean = False, Optional ByVal isHtml As Boolean = False)
+	Public Shared Sub SaveOfflineMessage(createdTime As DateTime, FromID As Long, ToID As Long, ToName As String, FromName As String, messageId As String, Message As String, Optional ByVal format As String = "", Optional ByVal subject As String = "", Optional ByVal priority As String = "", Optional ByVal readusers As String = "", Optional ByVal isunread As Boolean = False, Optional ByVal isannouncement As Boolean = False, Optional ByVal ismail As Boolean = False, Optional ByVal isfile As Boolean = False, Optional ByVal filesattached As String = "", Optional ByVal filename As String = "", Optional ByVal filepath As String = "", Optional ByVal filesize As String = "", Optional ByVal filemode As String = "", Optional ByVal pluginid As Long = 0, Optional ByVal autoclose As String = "", Optional ByVal mtype As Boolean = True, Optional ByVal ccusers As String = "", Optional ByVal plugin As String = "", Optional ByVal serverkey As String = "", Optional ByVal ischatroom As Boolean = False, Optional ByVal sid As String = "", Optional ByVal isEdit As Boolean = False, Optional ByVal isRetryFile As Boolean = False, Optional ByVal replyId As String = "", Optional ByVal isAcknowledgement As Boolean = False, Optional ByVal isHtml As Boolean = False)
 		Try
 			' ToID is stored in the UserID field of the offline row, and FromID is kept
 			' separately.
@@ -413,7 +413,7 @@ Partial Module Actions
 		End Try
 	End Sub
 
-	Public Sub EditOfflineLog(userID As Long, messageId As String, message As String)
+	Public Shared Sub EditOfflineLog(userID As Long, messageId As String, message As String)
 		Try
 			OMLOGDB.UpdateOfflineMessage(userID, messageId, message)
 		Catch ex As Exception
@@ -427,7 +427,7 @@ Partial Module Actions
 	''' IsDebug is applied on every run. The remaining preferences are seeded only when the settings
 	''' table is still empty.
 	''' </summary>
-	Private Sub LoadDefaultAttributes()
+	Private Shared Sub LoadDefaultAttributes()
 		Try
 			Dim struct = ConfigHelper.ReadAll
 			If struct Is Nothing Then Exit Sub
@@ -504,4 +504,4 @@ Partial Module Actions
 	End Sub
 
 
-End Module
+End Class

@@ -234,7 +234,7 @@ Partial Friend NotInheritable Class Actions
             ' The saved server version is applied only before authentication and only when it is
             ' not empty.
             If Not ExClient.Client.Authenticated AndAlso Not String.IsNullOrEmpty(mOptions.ServerVersion) Then
-                SERVER_VERSION = mOptions.ServerVersion.ToVersion
+                SERVER_VERSION = ToVersion(mOptions.ServerVersion)
                 OMDB.SetServerVersion(SERVER_VERSION)
             End If
         Catch ex As Exception

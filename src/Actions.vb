@@ -551,7 +551,7 @@ Partial Friend NotInheritable Class Actions
                     If pres.SelectSingleElement(Of VcardUpdate) IsNot Nothing Then
                         Dim vUpdate As VcardUpdate = pres.SelectSingleElement(Of VcardUpdate)
                         If Not String.IsNullOrEmpty(vUpdate.Photo) Then
-                            Dim dtoPhoto As Photo = OMDB.GetPhoto(u.UserId)
+                            Dim dtoPhoto As OM.OMDB.DTO.Photo = OMDB.GetPhoto(u.UserId)
                             Dim currentPhotoKey As String = String.Empty
                             Dim oldPhoto As String = u.PhotoKey
                             If dtoPhoto IsNot Nothing Then

@@ -63,7 +63,7 @@ Public Class Advanced_Search
             ' never satisfies the trimmed, non-empty prefix or " word" match in TtextChanged, so
             ' it never shows in the dropdown.
             people.Add(New Person(" ", "A"))
-            Dim lgc = New List(Of ChatRoom)()
+            Dim lgc = New List(Of OM.OMDB.DTO.ChatRoom)()
 
             If _fviewlog.IsCentralLogTabSelected = False Then
                 lgc = OMDB.GetChatRooms()
@@ -86,7 +86,7 @@ Public Class Advanced_Search
                     people.Add(New Person(m.Name, m.Key, m.Rank))
                 End If
             Next
-            For Each c As ChatRoom In lgc
+            For Each c As OM.OMDB.DTO.ChatRoom In lgc
                 people.Add(New Person(c.GetRoomName, c.GetRoomKey))
             Next
 

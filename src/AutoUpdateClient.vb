@@ -165,7 +165,7 @@ Friend NotInheritable Class AutoUpdateClient
 
     Public Shared Sub SetAutoUpdateOnRestart()
         Try
-            UserSettings.SetUpdateClientOptions(New UpdateClientOptions With {.UpdateClient = "1"})
+            UserSettings.SetUpdateClientOptions(New OM.Common.DTO.UpdateClientOptions With {.UpdateClient = "1"})
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -6,7 +6,7 @@ Imports OM.User
 Partial Public Class BrowserChatTabs
     Implements IChatTabs
 
-    Public Function GetOverlayCSS() As String
+    Public Function GetOverlayCSS() As String Implements IChatTabs.GetOverlayCSS
         Dim strCSS As String
 
         Try
@@ -527,7 +527,7 @@ Partial Public Class BrowserChatTabs
                     Dim RoomImg As String = OMDB.GetChatRoomPhoto(xArg.Key)
                     ' When ProfileExists rejects the room photo name, the built-in hash image is
                     ' used instead.
-                    If LiveHelp.ProfileHelper.RoomProfileHelper.ProfileExists(RoomImg) Then
+                    If RoomProfileHelper.ProfileExists(RoomImg) Then
                         .Append(HtmlHelper.GetChatRoomImage(IO.Path.Combine(CHATROOM_PHOTO_SMALL_PATH, RoomImg), "pull-left my-user-photo", "draggable='false'", ""))
                     Else
                         .Append(HtmlHelper.EmbedImageToHtmlImage(My.Resources.c_hash, "c_hash.png", "", "pull-left my-user-photo", "draggable='false'"))
@@ -852,7 +852,7 @@ Partial Public Class BrowserChatTabs
 #End Region
 
 
-    Public Sub EnableDragOver(chatkey As String, e As System.Windows.Forms.DragEventArgs)
+    Public Sub EnableDragOver(chatkey As String, e As System.Windows.Forms.DragEventArgs) Implements IChatTabs.EnableDragOver
         Try
 
             ' In the popup window view this handler does nothing, so drag-over acceptance applies

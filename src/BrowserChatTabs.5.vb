@@ -15,7 +15,7 @@ Partial Public Class BrowserChatTabs
     ''' Works only in DEFAULTVIEW with at least one tab, and never for plugin tabs. Room keys
     ''' contain "conference.", which picks the group form lookup over the one-to-one lookup.
     ''' </summary>
-    Public Sub DisableActiveTabBrowserControls(ByVal isEnable As Boolean)
+    Public Sub DisableActiveTabBrowserControls(ByVal isEnable As Boolean) Implements IChatTabs.DisableActiveTabBrowserControls
         Dim chatForm As ChatMaster
         Try
             If DEFAULTVIEW Then
@@ -61,7 +61,7 @@ Partial Public Class BrowserChatTabs
     ''' <summary>
     ''' Acts only on the disabled-to-enabled change; FILEDRAG_PATH is cleared only then.
     ''' </summary>
-    Public Sub EnableDragDrop(ByVal chatkey As String)
+    Public Sub EnableDragDrop(ByVal chatkey As String) Implements IChatTabs.EnableDragDrop
         Try
             Dim chatForm As ChatMaster = GetActiveChatWindow(chatkey)
             If chatForm IsNot Nothing AndAlso Not chatForm.pnlReceive.Enabled Then
@@ -76,7 +76,7 @@ Partial Public Class BrowserChatTabs
     ''' <summary>
     ''' Does nothing when xArg or its RDV is Nothing; cMaster is not used.
     ''' </summary>
-    Public Sub VideodlgShow(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs)
+    Public Sub VideodlgShow(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.VideodlgShow
         Try
             If xArg IsNot Nothing AndAlso xArg.RDV IsNot Nothing Then
                 xArg.RDV.dlgv.detachwindow()
@@ -90,7 +90,7 @@ Partial Public Class BrowserChatTabs
     ''' All three panels take the same state. Outside DEFAULTVIEW, when CLOSE_INACTIVE_CHAT is
     ''' set, the auto-close timer starts on both enable and disable.
     ''' </summary>
-    Public Sub DisableDragControls(ByVal chatForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal isEnable As Boolean)
+    Public Sub DisableDragControls(ByVal chatForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal isEnable As Boolean) Implements IChatTabs.DisableDragControls
         Try
             chatForm.pnlReceive.Enabled = isEnable
             chatForm.SplitterEX1.Enabled = isEnable
@@ -105,7 +105,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Function GetBrowserDocumentText() As String
+    Public Function GetBrowserDocumentText() As String Implements IChatTabs.GetBrowserDocumentText
         Dim x As XElement = <html><![CDATA[ 
 <ul id='chattabs' class='nav nav-tabs' ondragenter='javascript:dragenternavtab(event)'  ondragleave='javascript:dragleavenavtab(event)' >
 </ul> 
@@ -161,7 +161,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Function
 
-    Public Sub AddChatTabButton(ByVal cMaster As ChatMaster, ByVal toU As User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False)
+    Public Sub AddChatTabButton(ByVal cMaster As ChatMaster, ByVal toU As OM.User.User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False) Implements IChatTabs.AddChatTabButton
     End Sub
 
     ''' <summary>
@@ -239,7 +239,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub AppendHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String)
+    Public Sub AppendHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String) Implements IChatTabs.AppendHtml
         Try
             ' A disposed browser is skipped without logging. Arguments go to the script as a
             ' String array.
@@ -250,7 +250,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub AppendGalleryHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String)
+    Public Sub AppendGalleryHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String) Implements IChatTabs.AppendGalleryHtml
         Try
             If cMaster.IsWebBrowserDisposed(True) = True Then Exit Sub
             cMaster.webChat.Document.InvokeScript("appendgalleryhtml", New String() {key, msg})
@@ -260,7 +260,7 @@ Partial Public Class BrowserChatTabs
     End Sub
 
 
-    Public Sub AppendGalleryHtmlEnd(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String)
+    Public Sub AppendGalleryHtmlEnd(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String) Implements IChatTabs.AppendGalleryHtmlEnd
         Try
             If cMaster.IsWebBrowserDisposed(True) = True Then Exit Sub
             cMaster.webChat.Document.InvokeScript("appendgalleryhtmlend", New String() {key, msg})
@@ -270,11 +270,11 @@ Partial Public Class BrowserChatTabs
     End Sub
 
 
-    Public Sub ShowHidePhoto(ByVal cMaster As ChatMaster)
+    Public Sub ShowHidePhoto(ByVal cMaster As ChatMaster) Implements IChatTabs.ShowHidePhoto
 
     End Sub
 
-    Public Sub ClearBody(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs)
+    Public Sub ClearBody(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.ClearBody
         Try
             If cMaster.IsWebBrowserDisposed(True) = True Then Exit Sub
             cMaster.webChat.Document.InvokeScript("clearbody", New String() {xArg.Key})
@@ -283,7 +283,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub GalleryClearBody(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs)
+    Public Sub GalleryClearBody(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.GalleryClearBody
         Try
             If cMaster.IsWebBrowserDisposed(True) = True Then Exit Sub
             cMaster.webChat.Document.InvokeScript("galleryclearbody", New String() {xArg.Key})
@@ -296,7 +296,7 @@ Partial Public Class BrowserChatTabs
     ''' Unlike the append and clear methods there is no disposal check here; any failure is only
     ''' logged.
     ''' </summary>
-    Public Sub InsertTopLoadingImage(ByVal cMaster As ChatMaster, ByVal key As String, ByVal img As String)
+    Public Sub InsertTopLoadingImage(ByVal cMaster As ChatMaster, ByVal key As String, ByVal img As String) Implements IChatTabs.InsertTopLoadingImage
         Try
             cMaster.webChat.Document.InvokeScript("addloadimageinwebtab", New String() {key, img})
         Catch ex As Exception
@@ -304,7 +304,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub InsertHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String)
+    Public Sub InsertHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String) Implements IChatTabs.InsertHtml
         Try
             cMaster.webChat.Document.InvokeScript("inserthtml", New String() {key, msg})
         Catch ex As Exception
@@ -312,7 +312,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub InsertGalleryHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String)
+    Public Sub InsertGalleryHtml(ByVal cMaster As ChatMaster, ByVal key As String, ByVal msg As String) Implements IChatTabs.InsertGalleryHtml
         Try
             cMaster.webChat.Document.InvokeScript("insertgalleryhtml", New String() {key, msg})
         Catch ex As Exception
@@ -325,7 +325,7 @@ Partial Public Class BrowserChatTabs
     ''' here. If the form was also created here, AddTab and LoadInitMessages are skipped. A
     ''' Nothing user fails on U.Key; the error is logged and Nothing is returned.
     ''' </summary>
-    Public Function OpenChatWindow(ByVal U As LUser, Optional ByVal isOpen As Boolean = True, Optional ByVal isBlink As Boolean = False) As ChatMaster
+    Public Function OpenChatWindow(ByVal U As LUser, Optional ByVal isOpen As Boolean = True, Optional ByVal isBlink As Boolean = False) As ChatMaster Implements IChatTabs.OpenChatWindow
         Try
 
             Dim bChat As BrowserChat = BrowserChatCollection.GetChat(U.Key)
@@ -403,7 +403,7 @@ Partial Public Class BrowserChatTabs
     ''' existing chat unless the caller passes False; a chat created here always sets it to
     ''' True.
     ''' </summary>
-    Public Function OpenChatWindow(ByVal U As LUser, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal isNewChat As Boolean = True, Optional ByVal isTryToChat As Boolean = False, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False) As ChatMaster
+    Public Function OpenChatWindow(ByVal U As LUser, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal isNewChat As Boolean = True, Optional ByVal isTryToChat As Boolean = False, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False) As ChatMaster Implements IChatTabs.OpenChatWindow
         Try
             If U Is Nothing Then
                 Return Nothing
@@ -499,7 +499,7 @@ Partial Public Class BrowserChatTabs
     ''' runs only after the tab and queued messages are handled. Sending is re-evaluated through
     ''' GroupChatDisableSend on every call.
     ''' </summary>
-    Public Function OpenChatRoom(ByVal cRoom As ChatRoom, Optional ByVal msg As OM.Packet.protocol.client.Message = Nothing, Optional ByVal isBlinkWindow As Boolean = False, Optional ByVal isOpen As Boolean = False) As ChatMaster
+    Public Function OpenChatRoom(ByVal cRoom As OM.OMDB.DTO.ChatRoom, Optional ByVal msg As OM.Packet.protocol.client.Message = Nothing, Optional ByVal isBlinkWindow As Boolean = False, Optional ByVal isOpen As Boolean = False) As ChatMaster Implements IChatTabs.OpenChatRoom
         Try
             Dim bChat As BrowserChat = BrowserChatCollection.GetChat(cRoom.GetRoomKey)
             Dim chatForm As ChatMaster
@@ -582,7 +582,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Function
 
-    Public Function OpenGroupChat(ByVal roomK As OM.Packet.Jid, ByVal toUserKey As OM.Packet.Jid, Optional ByVal isActiveTab As Boolean = True, Optional ByVal isRecentTab As Boolean = False, Optional ByVal isOpen As Boolean = False, Optional ByVal isNewChat As Boolean = False, Optional ByVal tabName As String = "", Optional ByVal isPluginGroupChat As Boolean = False, Optional ByVal chatHeader As String = "", Optional ByVal pluginName As String = "", Optional ByVal inviteUsers As String = "") As ChatMaster
+    Public Function OpenGroupChat(ByVal roomK As OM.Packet.Jid, ByVal toUserKey As OM.Packet.Jid, Optional ByVal isActiveTab As Boolean = True, Optional ByVal isRecentTab As Boolean = False, Optional ByVal isOpen As Boolean = False, Optional ByVal isNewChat As Boolean = False, Optional ByVal tabName As String = "", Optional ByVal isPluginGroupChat As Boolean = False, Optional ByVal chatHeader As String = "", Optional ByVal pluginName As String = "", Optional ByVal inviteUsers As String = "") As ChatMaster Implements IChatTabs.OpenGroupChat
         ' Always asks for presence and never blinks; the empty string fills the slot before
         ' inviteUsers.
         Return ExecuteOpenGroupChat(roomK, toUserKey, isActiveTab, isRecentTab, True, False, isOpen, isNewChat, tabName, isPluginGroupChat, chatHeader, pluginName, "", inviteUsers)

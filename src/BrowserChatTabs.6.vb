@@ -422,7 +422,7 @@ Partial Public Class BrowserChatTabs
         Return IBROWSER_WINDOW_VIEW.GetChatForm(cKey)
     End Function
 
-    Public Function GetGroupChatForm(ByVal cKey As String) As ChatMaster
+    Public Function GetGroupChatForm(ByVal cKey As String) As ChatMaster Implements IChatTabs.GetGroupChatForm
         Return IBROWSER_WINDOW_VIEW.GetGroupChatForm(cKey)
     End Function
 
@@ -504,7 +504,7 @@ Partial Public Class BrowserChatTabs
         ' VideoChatTag tell us who inviting for the VideoChat GC?G or Single S
         Try
 
-            Dim message As New Message
+            Dim message As New OM.Packet.protocol.client.Message
 
             ' When VoiceChatTag and VideoChatTag are both "G", only the voice invite (cmd 56) is
             ' sent.
@@ -726,7 +726,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub ProcessGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal m As Message)
+    Public Sub ProcessGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal m As OM.Packet.protocol.client.Message) Implements IChatTabs.ProcessGroupChatUsers
         Try
             ' The body is a ';'-separated list of names. For example, "alice;bob" becomes
             ' {"alice", "bob"}.

@@ -72,7 +72,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Function CreateTitle(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal count As Integer) As String
+    Public Function CreateTitle(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal count As Integer) As String Implements IChatTabs.CreateTitle
         Try
             Dim gUsers As String() = GetGroupChatUsers(cForm, xArg)
             Dim title As String = BrowserHelper.CreateTitle(gUsers, count)
@@ -252,7 +252,7 @@ Partial Public Class BrowserChatTabs
     End Function
 
     Public Function FindGroupUserIndex(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal name As String) _
-        As Integer
+        As Integer Implements IChatTabs.FindGroupUserIndex
 
         Try
             If xArg IsNot Nothing AndAlso cForm IsNot Nothing Then
@@ -267,7 +267,7 @@ Partial Public Class BrowserChatTabs
     End Function
 
     Public Function GetChatToolLocation(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal ctlW As Int16,
-                                        ByVal ctlH As Int16) As System.Drawing.Point
+                                        ByVal ctlH As Int16) As System.Drawing.Point Implements IChatTabs.GetChatToolLocation
         Dim toolLocation As Point = New Point
         Try
             ' Default placement keeps the tool 10 px inside the form's bottom-right corner.
@@ -362,7 +362,7 @@ Partial Public Class BrowserChatTabs
             usersCount = users.Count
             Dim userArr As ChatRoomUser
             For Each userArr In users
-                Dim U As User = UserCollection.GetUser(userArr.ServerUserID)
+                Dim U As OM.User.User = UserCollection.GetUser(userArr.ServerUserID)
                 ' A member with neither a loaded user nor a stored display name gets no list row.
                 ' Details are requested at once on newer servers, and the IDs are also gathered
                 ' for one batched vCard request. On older servers a per-user interval task is

@@ -65,7 +65,7 @@ Partial Public Class BrowserChatTabs
         Try
             Dim cform As ChatMaster = GetChatForm()
             If cform Is Nothing Then Return
-            cform.DoggleSpellCheck()
+            cform.RaiseDoggleSpellCheck()
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -557,7 +557,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub AddNewTab(fMain As frmMain, nTabPage As TabPage, fDetail As Plugin.Details, Optional isBlink As Boolean = False)
+    Public Sub AddNewTab(fMain As frmMain, nTabPage As TabPage, fDetail As Plugin.Details, Optional isBlink As Boolean = False) Implements IChatTabs.AddNewTab
         Try
             Dim cForm As ChatMaster = GetChatForm(fDetail.Key)
             Dim isChat As Boolean

@@ -113,7 +113,7 @@ Partial Public Class BrowserChatTabs
         IBROWSER_WINDOW_VIEW.EndOrangeTimer(cForm, xArg)
     End Sub
 
-    Public Sub ChangePluginTabTitle(ByVal key As String, ByVal title As String, ByVal newKey As String, ByVal frm As Details)
+    Public Sub ChangePluginTabTitle(ByVal key As String, ByVal title As String, ByVal newKey As String, ByVal frm As Details) Implements IChatTabs.ChangePluginTabTitle
         Try
             ' A renamed key updates the detail screen only for "NewNote", and the title is left
             ' unchanged. A matching key changes the title in its window, if one exists.
@@ -132,7 +132,7 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
-    Public Sub ChangeNetworkIcon(ByVal cForm As ChatMaster, ByVal u As OM.User.UserInfo)
+    Public Sub ChangeNetworkIcon(ByVal cForm As ChatMaster, ByVal u As OM.User.UserInfo) Implements IChatTabs.ChangeNetworkIcon
 
         Try
             ' Disposed forms are skipped, because their browser can no longer run script.

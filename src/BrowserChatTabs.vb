@@ -12,7 +12,7 @@ Partial Class BrowserChatTabs
         Init()
     End Sub
 
-    Public Sub Init()
+    Public Sub Init() Implements IChatTabs.Init
         ' DEFAULTVIEW is read on every call, so calling Init again replaces the view object.
         If DEFAULTVIEW Then
             IBROWSER_WINDOW_VIEW = New BrowserTabbedWindowView()

@@ -253,7 +253,7 @@ Public Class BrowserPopupWindowView
             Dim Alert As String
             Dim u As LUser = UserCollection.GetUser(ExClient.Client().UserId)
             Dim imgPath As String
-            GetGroupUserStatusImagePath(u, imgPath, Alert)
+            BrowserHelper.GetGroupUserStatusImagePath(u, imgPath, Alert)
             For Each key In Util.ChatForms.Keys
                 f = Util.ChatForms(key)
                 If f.ExtendsArgs.IsGroupChat OrElse f.ExtendsArgs.IsChatRoom Then

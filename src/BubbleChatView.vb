@@ -1584,7 +1584,7 @@ Public Class BubbleChatView
         Return String.Format("<div class='bubble-emotion {4}'><span id='b_{0}'  class='bullet {1}' style='{2}'>{3}</span></div>", messageID, bulletClass, bulletStyle, readImg, bubbleParentClass)
     End Function
 
-    Public Function GetAckBubbleBulletMessage(xArg As ExtendsChatArgs, Optional messageID As String = "", Optional ackImg As String = "", Optional dt As Date = #1/1/1900#, Optional className As String = "", Optional isGroupChat As Boolean = False, Optional displayName As String = "", Optional ackUsers As String = "") As Object Implements IChatView.GetAckBubbleBulletMessage
+    Public Function GetAckBubbleBulletMessage(xArg As ExtendsChatArgs, Optional messageID As String = "", Optional ackImg As String = "", Optional dt As Date = #1/1/1900#, Optional className As String = "", Optional isGroupChat As Boolean = False, Optional displayName As String = "", Optional ackUsers As String = "") As Object
         Return GetAckBubbleBulletMessage(xArg, messageID, ackImg, OMLOGDB.CTableName(dt), className, isGroupChat, displayName, ackUsers)
     End Function
 

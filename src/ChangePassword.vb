@@ -110,7 +110,7 @@ Public Class ChangePassword
     ''' </summary>
     Private Sub SendChangePassword()
         Dim iqPacket As New client.IQ
-        iqPacket.Type = client.IqType.[set]
+        iqPacket.Type = OM.Packet.protocol.client.IqType.[set]
         iqPacket.Id = GetUniqueAlphaNumericID()
         iqPacket.Query = New Element("query")
         iqPacket.Query.Namespace = "jabber:iq:register"

@@ -220,7 +220,7 @@ Public Class ChatLogHelper
             Dim unSeenLogs = _userLogs.Where(Function(m) Not messageIDs.Contains(m.MessageID)).ToList
             Dim userIDs = (From m In _userLogs Select m.UserID).Distinct.ToArray
 
-            For Each userID In userIDs
+            For Each userID As Long? In userIDs
 
                 If userID.HasValue Then
                     Dim chatForm As ChatMaster = Nothing

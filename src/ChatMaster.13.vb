@@ -118,7 +118,7 @@ Partial Public Class ChatMaster
             If Not String.IsNullOrEmpty(text) Then
 
                 Dim extendsarg = GetExtendsArg()
-                If extendsarg.GalleryView <> ChatGalleryView.None Then
+                If extendsarg.GalleryView <> GalleryType.None Then
                     gallery = True
                 End If
                 Dim str As String = webChat.Document.InvokeScript("findit", New String() _
@@ -167,7 +167,7 @@ Partial Public Class ChatMaster
             Dim gallery As Boolean = False
             If Not String.IsNullOrEmpty(text) Then
                 Dim extendsarg = GetExtendsArg()
-                If extendsarg.GalleryView <> ChatGalleryView.None Then
+                If extendsarg.GalleryView <> GalleryType.None Then
                     gallery = True
                 End If
                 Dim str As String = webChat.Document.InvokeScript("findit", New String() _

@@ -475,7 +475,7 @@ Partial Public Class ChatMaster
                 pnlSearch.Visible = True
                 ' In gallery view the log and starred labels are taken out of the panel. The
                 ' presence of lblViewLog alone decides whether both are added back.
-                If Not GetExtendsArg.GalleryView = xGalleryView.Invisible Then
+                If Not GetExtendsArg.GalleryView = GalleryType.None Then
                     pnlSearch.Controls.Remove(lblViewLog)
                     pnlSearch.Controls.Remove(lblStarredMsg)
                 Else

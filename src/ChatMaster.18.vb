@@ -238,7 +238,7 @@ Partial Public Class ChatMaster
         Try
             Try
                 If xArg.ToUser IsNot Nothing Then
-                    Dim user As User = UserCollection.GetUser(CInt(xArg.ToUser.UserId))
+                    Dim user As OM.User.User = UserCollection.GetUser(CInt(xArg.ToUser.UserId))
                     If user.UserStatus = UserStatus.Disabled OrElse user.UserStatus = UserStatus.Offline Then
                         useronline = False
                     End If

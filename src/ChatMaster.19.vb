@@ -297,8 +297,8 @@ Partial Public Class ChatMaster
         Try
             ' Only the first call-request alert is closed. The loop stops right after Close, so
             ' the dictionary is not enumerated further.
-            For Each key In ChatBottomForms.Keys
-                Dim frm As Notification = ChatBottomForms.Item(key)
+            For Each formKey In ChatBottomForms.Keys
+                Dim frm As Notification = ChatBottomForms.Item(formKey)
                 If frm._callrequest Then
                     frm.Close()
                     Exit For

@@ -546,7 +546,7 @@ Partial Public Class ChatMaster
                 Dim grpUsers = ICHAT_TABS.GetGroupChatUsers(Me, xArg)
                 If grpUsers Is Nothing Then Exit Sub
 
-                users = UserCollection.GetUsers.OrderBy(Function(us) us.Name).Where(Function(us) grpUsers.ContainsKey(us.UserId)).ToArray
+                users = UserCollection.GetUsers.OrderBy(Function(us) us.Name).Where(Function(us) grpUsers.Contains(us.Name)).ToArray
             Else
                 ' Single chats list every user except the current user, sorted by name.
                 users = UserCollection.GetUsers.OrderBy(Function(us) us.Name).Where(Function(us) us.Name <> ExClient.Client.Displayname).ToArray

@@ -552,7 +552,7 @@ Partial Public Class ChatMaster
             ' popup view is queued rather than run inline.
             If IE_VERSION >= 9 Then Exit Sub
 
-            If WINDOW_VIEW = WindowViewType.Tab Then
+            If WINDOW_VIEW = WindowViewType.Tabbed Then
                 Dim ie9Notification As New MessageNotification("For Tab View Internet Explorer 9+ is required. Switching to Pop-up View.", "", ALERTCOUNT, Nothing, Nothing, False, False, False, False, "", "", False, "", "", False)
                 ie9Notification.Notify(True)
 

@@ -74,14 +74,7 @@ Partial Public Class ChatMaster
 
 #Region "Caret"
 
-    <DllImport("user32.dll")> _
-    Private Shared Function CreateCaret(ByVal hWnd As IntPtr, ByVal hBitmap As IntPtr, ByVal nWidth As Integer, _
-           ByVal nHeight As Integer) As Boolean
-    End Function
 
-    <DllImport("user32.dll")> _
-    Private Shared Function ShowCaret(ByVal hWnd As IntPtr) As Boolean
-    End Function
 
     Public Sub CreateAndShowCaret()
         Try

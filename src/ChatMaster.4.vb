@@ -63,7 +63,7 @@ Partial Public Class ChatMaster
         End Try
     End Sub
 
-    Public Sub New(ByVal toU As User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False)
+    Public Sub New(ByVal toU As OM.User.User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False)
         Try
             ' This call is required by the designer.
             InitializeComponent()

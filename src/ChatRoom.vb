@@ -8,7 +8,6 @@ Imports OM.User
 Imports OM.Client
 Imports OM.OMDB.DTO
 Imports OM.ChatCommands
-Imports System.Text.RegularExpressions
 Imports TortaTro.Modcommon
 ''' <summary>
 ''' Shared helpers that keep rooms in the local database, the user grid and open room windows in
@@ -736,7 +735,7 @@ Public Class ChatRoom
                     readDate = String.Empty
                     If isAboveServer1_5_0 Then
                         '-Download ack message and Current date
-                        If rLog.ReadDate.Year > 1900 Then
+                        If rLog.ReadDate.GetValueOrDefault().Year > 1900 Then
                             readDate = StringHelper.UTCFormatDate(rLog.ReadDate)
                         Else
 

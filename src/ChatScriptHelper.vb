@@ -175,7 +175,7 @@ Public NotInheritable Class ChatScriptHelper
             End If
             If chatForm IsNot Nothing Then
                 If Not isGallery Then
-                    If CInt(historyType) = GalleryType.All Then
+                    If CInt(historyType) = ChatHistoryType.All Then
                         chatForm.AllLog(chatKey, CShort(monthCnt), firstMessageID)
 
                     Else
@@ -366,7 +366,7 @@ Public NotInheritable Class ChatScriptHelper
 
         Try
             If Not OMDB.GetNoteByMessageID(noteID).IsDeleted Then
-                Dim info As OM.Plugin.PluginInfo = frmMain.GetPluginInfo("OM.Notes.frmAddNote")
+                Dim info As PluginInfo = frmMain.GetPluginInfo("OM.Notes.frmAddNote")
                 frmMain.ShowDetailScreen(info, "", "", noteID)
             End If
         Catch ex As Exception
@@ -577,7 +577,7 @@ Public NotInheritable Class ChatScriptHelper
                 message = Pathing.ConvertUNCPath(message)
             End If
             Dim msg As New client.Message
-            msg.Type = client.MessageType.chat
+            msg.Type = OM.Packet.protocol.client.MessageType.chat
             msg.Id = OM.Common.Func.GetUniqueAlphaNumericID()
             msg.Body = message
             msg.To = New Jid(key)
@@ -665,21 +665,21 @@ Public NotInheritable Class ChatScriptHelper
     End Sub
     Public Sub OpenChatHistoryMenu(chatKey As String)
         Try
-            _chatMaster.ShowHistoryMenu(OM.User.ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey))
+            _chatMaster.ShowHistoryMenu(ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey))
         Catch ex As Exception
             Func.LogData(ex)
         End Try
     End Sub
     Public Sub ShowAddUserMenu(chatKey As String)
         Try
-            _chatMaster.ShowAddUserMenu(OM.User.ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey))
+            _chatMaster.ShowAddUserMenu(ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey))
         Catch ex As Exception
             Func.LogData(ex)
         End Try
     End Sub
     Public Sub ToggleGroupChatNotification(chatKey As String)
         Try
-            Dim g As ExtendsChatArgs = OM.User.ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
+            Dim g As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
             ICHAT_TABS.ChangeGroupChatNotification(_chatMaster, g, Not g.IsNotification, True)
         Catch ex As Exception
             Func.LogData(ex)
@@ -687,8 +687,8 @@ Public NotInheritable Class ChatScriptHelper
     End Sub
     Public Sub ExitGroupChat(chatKey As String)
         Try
-            Dim g As ExtendsChatArgs = OM.User.ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
-            OM.User.ICHAT_TABS.GroupChatExit(_chatMaster, g)
+            Dim g As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
+            ICHAT_TABS.GroupChatExit(_chatMaster, g)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -696,7 +696,7 @@ Public NotInheritable Class ChatScriptHelper
 
     Public Sub FocusAckMessage(chatKey As String)
         Try
-            Dim e As ExtendsChatArgs = OM.User.ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
+            Dim e As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(_chatMaster, chatKey)
             _chatMaster.FocusToAcknowledgementMessage(e)
         Catch ex As Exception
             Func.LogData(ex)
@@ -725,7 +725,7 @@ Public NotInheritable Class ChatScriptHelper
 
             Dim rChatRoom As OM.OMDB.DTO.ChatRoom = OMDB.GetChatRoom(chatkey)
             If rChatRoom IsNot Nothing Then
-                OM.User.ChatRoom.CreateChatRoomForm(ExClient.Client(), rChatRoom.ChatRoomID)
+                ChatRoom.CreateChatRoomForm(ExClient.Client(), rChatRoom.ChatRoomID)
                 Dim _chatMaster As ChatMaster = ICHAT_TABS.GetGroupChatForm(chatkey)
                 If _chatMaster IsNot Nothing Then
                     _chatMaster.FocusToMessage(messageID, chatkey, times)

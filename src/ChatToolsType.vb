@@ -13,4 +13,5 @@ Friend Enum ChatToolsType
     VIDEO_CHAT
     AUDIO_RECORD
     VIDEO_CONFERENCE
+    [DEFAULT]
 End Enum

@@ -1189,7 +1189,7 @@ Public Class DefaultChatView
             Dim numOfAck As Int16
 
             If Not String.IsNullOrEmpty(ackUsers) Then
-                For Each user In ackUsers.Split(";"c)
+                For Each user As String In ackUsers.Split(";"c)
                     If Not String.IsNullOrEmpty(user) Then
                         numOfAck += 1
                         Dim ackDetail = Split(user, "||")

@@ -289,7 +289,7 @@ Public Class DownloadOfflineFileHelper
     Private Shared Sub RequestViewLog()
         Try
             Dim msg As New client.Message()
-            msg.Type = client.MessageType.Chat
+            msg.Type = OM.Packet.protocol.client.MessageType.Chat
             msg.To = ExClient.Client().MyJid
             msg.SetAttribute("mt", 5)
             msg.SetAttribute("cmd", CommandType.ViewFilesLog)

@@ -239,7 +239,7 @@ Public Class ForwardMessage
                         ' Each member is stored as its department name when one is set, and
                         ' otherwise as its server user id.
                         tmp = (From cgu In fUsers
-                               Select IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName).ToString).ToList
+                               Select CStr(IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName))).ToList
                         count = tmp.Count
                     End If
 

@@ -12,7 +12,7 @@ Public Interface IChatTabs
     ''' All trailing flags are optional and default to False, so callers pass only the ones they
     ''' need.
     ''' </summary>
-    Sub AddChatTabButton(ByVal cMaster As ChatMaster, ByVal toU As User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False)
+    Sub AddChatTabButton(ByVal cMaster As ChatMaster, ByVal toU As OM.User.User, ByVal msg As OM.Packet.protocol.client.Message, Optional ByVal autoSend As Boolean = False, Optional ByVal Open As Boolean = False, Optional ByVal Notes As Boolean = False, Optional ByVal AlertOnStatus As Boolean = False, Optional ByVal isBlink As Boolean = False)
     Sub AddWebChatTab(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal isActive As Boolean)
     Function GetChatTabsJS() As String
     Function GetSplitPanelJS() As String
@@ -252,4 +252,6 @@ Public Interface IChatTabs
     ''' Returns the users as a String array.
     ''' </summary>
     Function GetGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As String()
+    Sub OpenPlugin(ByVal key As String, ByVal pluginFrm As OM.Plugin.Details, Optional ByVal isBlink As Boolean = False)
+    Function AddPlugin(ByVal key As String, ByVal pluginFrm As OM.Plugin.Details) As BrowserChat
 End Interface

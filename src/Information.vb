@@ -192,7 +192,7 @@ Public Class Information
 
     Private Sub lnkLog_LinkClicked(sender As System.Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLog.LinkClicked
         Try
-            Dim fullPath As String = KnownFolders.GetPath(KnownFolder.LocalAppData)
+            Dim fullPath As String = OM.Plugin.KnownFolders.GetPath(OM.Plugin.KnownFolder.LocalAppData)
             Dim logPath As String = Path.Combine(fullPath, PRODUCT_FOLDER_NAME, My.Application.Info.ProductName & ".log")
             Dim recentLogPath As String = Path.Combine(fullPath, PRODUCT_FOLDER_NAME, My.Application.Info.ProductName & "Recent.log")
             ' With no log file, a message is shown and nothing is written or opened.

@@ -247,7 +247,7 @@ Public Class MessageAcknowledgement
       ' A sender with no server part is replaced by the known user's JKey. An unknown user keeps
       ' the original address.
       If msg.From.Server Is Nothing Then
-        Dim user As User = UserCollection.GetUser(Modcommon.UserID(msg.From))
+        Dim user As OM.User.User = UserCollection.GetUser(Modcommon.UserID(msg.From))
         If user IsNot Nothing Then
           [to] = user.JKey
         End If
@@ -308,7 +308,7 @@ Public Class MessageAcknowledgement
 
       Dim [to] As Jid = msg.From
       If msg.From.Server Is Nothing Then
-        Dim user As User = UserCollection.GetUser(Modcommon.UserID(msg.From))
+        Dim user As OM.User.User = UserCollection.GetUser(Modcommon.UserID(msg.From))
         If user IsNot Nothing Then
           [to] = user.JKey
         End If

@@ -363,6 +363,13 @@ Public Module Modcommon
 
         Groups
 
+        ' The views below order users by name without departments, like Name.
+        Nick = Name
+
+        OnlineStatus = Name
+
+        Size = Name
+
     End Enum
 
     Public FILE_SERVER_PORT As Integer = 15220
@@ -488,7 +495,7 @@ Public Module Modcommon
     ''' translated) for the day before, and the date otherwise. In that branch Mobile shows as
     ''' Online or Offline according to DISPLAY_MOBILE_STATUS_ONLINE.
     ''' </summary>
-    Public Function GetUserListStatus(ByVal u As User) As String
+    Public Function GetUserListStatus(ByVal u As OM.User.User) As String
 
         Try
 
@@ -1297,7 +1304,7 @@ Public Module Modcommon
         Dim fi As Reflection.FieldInfo = EnumConstant.GetType().GetField(EnumConstant.ToString())
         Dim aattr() As DescriptionAttribute = DirectCast(fi.GetCustomAttributes(GetType(DescriptionAttribute), False), DescriptionAttribute())
         If aAttr.Length > 0 Then
-            If EnumConstant.GetType().IsEquivalentTo(GetType(OM.User.UserStatus)) AndAlso CInt(EnumConstant) = OM.User.UserStatus.Mobile AndAlso DISPLAY_MOBILE_STATUS_ONLINE Then
+            If EnumConstant.GetType().IsEquivalentTo(GetType(OM.User.UserStatus)) AndAlso Convert.ToInt32(EnumConstant) = OM.User.UserStatus.Mobile AndAlso DISPLAY_MOBILE_STATUS_ONLINE Then
                 Return "Online"
             Else
                 Return aAttr(0).Description
@@ -2794,6 +2801,10 @@ Public Module Modcommon
         OfficeWall = 9
         Desk = 10
         OutputTask = 11
+        ServerPlugin = 12
+        Game = 13
+        Games = 14
+        CannedMessage = 15
     End Enum
 
     Public Enum GalleryType

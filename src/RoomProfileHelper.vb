@@ -139,11 +139,11 @@ Public Class RoomProfileHelper
     Private Shared Sub ProcessFiles(ByVal allFiles() As FileInfo)
         Try
 
-            Dim rooms As List(Of ChatRoom) = OMDB.GetChatRooms(GetRooms.ToArray)
+            Dim rooms As List(Of OM.OMDB.DTO.ChatRoom) = OMDB.GetChatRooms(GetRooms.ToArray)
             Dim tmp() As String
-            Dim room As ChatRoom
+            Dim room As OM.OMDB.DTO.ChatRoom
             Dim photoKey As String
-            Dim updatedRooms As New List(Of ChatRoom)
+            Dim updatedRooms As New List(Of OM.OMDB.DTO.ChatRoom)
             For Each f As FileInfo In allFiles
                 tmp = Split(IO.Path.GetFileName(f.Name), "@D@")
                 room = rooms.Where(Function(p) p.ChatRoomKey = tmp(0) OrElse p.NewChatRoomKey = tmp(0)).FirstOrDefault
@@ -160,7 +160,7 @@ Public Class RoomProfileHelper
                 Catch
                 End Try
 
-                updatedRooms.Add(New ChatRoom With {.ChatRoomKey = tmp(0), .PhotoKey = photoKey})
+                updatedRooms.Add(New OM.OMDB.DTO.ChatRoom With {.ChatRoomKey = tmp(0), .PhotoKey = photoKey})
 
                 Dim smallphoto As Image = SaveRoomSmallPhoto(photoKey)
                 Call RaiseSetRoomPhoto(tmp(0), smallphoto, smallphotopath)

@@ -174,7 +174,7 @@ NotInheritable Class SystemCommands
                         'check if the chat form is already exist for the user
                         Dim broadcastWin As ChatMaster = Nothing
                         If ICHAT_TABS.IsChatFormExsits(user.Key) = False Then
-                            broadcastWin = ICHAT_TABS.OpenChatWindow(user, Nothing, True)
+                            broadcastWin = ICHAT_TABS.OpenChatWindow(user, CType(Nothing, OM.Packet.protocol.client.Message), True)
                         Else
                             broadcastWin = ICHAT_TABS.GetChatForm(user.Key)
                         End If

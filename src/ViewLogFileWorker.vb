@@ -57,7 +57,7 @@ Friend NotInheritable Class ViewLogFileWorker
                 Me._isAudioFile = ImageHandler.IsAudioFile(Me._filechat.FileName)
             End If
 
-            If (_filechat.FType = FileType.SendFileMsg) Then
+            If (_filechat.FType = FileType.Send) Then
                 rsend = "S"
                 UserID(_filechat._to)
                 If (Not isPendingFile) Then
@@ -195,9 +195,9 @@ Friend NotInheritable Class ViewLogFileWorker
                 _fchat.Invoke(d)
             Else
                 Dim sb As New StringBuilder()
-                Dim arg As ChatSessionTabPageExtends = ICHAT_TABS.GetExtendsArg(ChatKey)
+                Dim arg As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(ChatKey)
 
-                If _filechat.FType = FileType.SendFileMsg Then ' send
+                If _filechat.FType = FileType.Send Then ' send
                     UserID(_filechat._to)
 
                     If _filechat.TimeOut Then

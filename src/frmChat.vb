@@ -145,13 +145,6 @@ Public Class frmChat
             Func.LogData(ex)
         End Try
     End Sub
-    Private Sub frmChat_Initiate() Handles Me.Initiate
-        Try
-            MasterInitiate()
-        Catch
-
-        End Try
-    End Sub
     Public Sub ChangeChatLanguage()
         Try
             MyBase.ChangeChatLanguage()

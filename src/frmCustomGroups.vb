@@ -1136,7 +1136,7 @@ Public Class frmCustomGroups
                 Dim ext As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(m, _chattkey)
 
                 For Each row As DataGridViewRow In dgvGroupusers.Rows
-                    Dim u As User = UserCollection.GetUser(DirectCast(dgvGroupusers.Item(0, row.Index), GroupsTextAndImageCell).UserId)
+                    Dim u As LUser = UserCollection.GetUser(DirectCast(dgvGroupusers.Item(0, row.Index), GroupsTextAndImageCell).UserId)
                     If ICHAT_TABS.FindGroupUserIndex(m, ext, u.Name) < 0 Then
                         ExtendsGroupChat.InviteUser(m, ext, UserCollection.GetUser(DirectCast(dgvGroupusers.Item(0, row.Index), GroupsTextAndImageCell).UserId).JKey, False)
                     End If

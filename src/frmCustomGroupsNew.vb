@@ -725,7 +725,7 @@ Public Class frmCustomGroupsNew
                 Dim l As List(Of SearchUser) = SearchUserBox.SelectedUsers.ToList()
                 If l IsNot Nothing Then
                     For Each s As SearchUser In l
-                        Dim chatUser As User = UserCollection.GetUser(CInt(UserID(s.UserKey)))
+                        Dim chatUser As OM.User.User = UserCollection.GetUser(CInt(UserID(s.UserKey)))
                         If chatUser IsNot Nothing AndAlso ICHAT_TABS.FindGroupUserIndex(ChatTABS, Arg, chatUser.Name) < 0 Then
                             ExtendsGroupChat.InviteUser(ChatTABS, Arg, chatUser.JKey, False)
                         End If

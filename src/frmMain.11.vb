@@ -4,7 +4,7 @@ Imports OM.ChatCommands
 Imports System.Drawing.Drawing2D
 Imports OM.Packet
 Imports OM.Client
-Imports TortaTro.ServerPluginService
+Imports TortaTro.ServerPluginServices
 Imports System.IO
 Imports OM.File
 

@@ -226,7 +226,7 @@ PassToClickHandler:
             ' This fixed list must match the names used in AddServerPluginIcon. Each entry also
             ' removes its "Sep" sibling.
             Dim x As String() = {"OutputWall", "OutputDesk", "Task"}
-            For Each plugin In x
+            For Each plugin As String In x
                 ServerPluginServices.RemoveServerPlugin(plugin)
                 RemoveServerPluginControls(plugin)
             Next
@@ -446,7 +446,7 @@ PassToClickHandler:
         Try
             ' The profile opens only when the current user is present in UserCollection.
             Dim currentUser As LUser = UserCollection.GetUser(ExClient.Client().UserId)
-            If currentUser IsNot Nothing Then OM.Plugin.User.Actions.OpenUserProperties(currentUser)
+            If currentUser IsNot Nothing Then Actions.OpenUserProperties(currentUser)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -610,7 +610,7 @@ PassToClickHandler:
         Try
             Dim currentUser As LUser = UserCollection.GetUser(ExClient.Client().UserId)
             If currentUser Is Nothing Then Exit Sub
-            OM.Plugin.User.Actions.OpenUserProperties(currentUser)
+            Actions.OpenUserProperties(currentUser)
         Catch ex As Exception
             Func.LogData(ex)
         End Try

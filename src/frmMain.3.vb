@@ -25,7 +25,6 @@ Partial Public Class frmMain
 
 #Region "Variable"
 
-    Public Property _activePluginName As String
 
 #End Region
 
@@ -692,7 +691,7 @@ Partial Public Class frmMain
 
             End If
 
-            OM.Plugin.Func.FlushMemory()
+            FlushMemory()
 
         Catch ex As Exception
             Func.LogData("PictureBox_Click", ex)

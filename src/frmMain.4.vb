@@ -25,7 +25,6 @@ Partial Public Class frmMain : Inherits frmResize : Implements IPluginHost
 
 
 #Region "Variables"
-    Public Property _activePluginName As String
 #End Region
 
 #Region "Controls"
@@ -262,7 +261,7 @@ Partial Public Class frmMain : Inherits frmResize : Implements IPluginHost
             Select Case name
                 Case "User"
                     _searchPluginName = String.Empty
-                    LoadForms(FrmType.User, True, rightside)
+                    LoadForms(FrmType.Users, True, rightside)
                 Case "OutputWall"
                     ShowServerPlugin(item)
                     ShowMainWindow()

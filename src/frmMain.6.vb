@@ -35,7 +35,6 @@ Partial Public Class frmMain
     Inherits frmResize
     Implements IPluginHost
 
-    Public Property _activePluginName As String
 
     Public Sub AddAnnouncementToRecentGrid(ByVal msgid As String)
         Try
@@ -491,7 +490,7 @@ Partial Public Class frmMain
         ' without asking the user.
         Dim eventSearchedCriteria As New MethodInvoker(Sub()
                                                            Try
-                                                               ICHAT_TABS.ClosePluginTabWithoutDialog(key)
+                                                               ICHAT_TABS.CloseTab(key)
                                                            Catch ex As Exception
 
                                                            End Try

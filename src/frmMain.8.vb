@@ -17,7 +17,6 @@ Imports NAudio.Wave
 Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
 Imports System.Net.NetworkInformation
 Imports Microsoft.Win32
 Imports NHunspellExtender

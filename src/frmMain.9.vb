@@ -42,7 +42,7 @@ Partial Public Class frmMain
 
             Dim groupObj As UserGroup
 
-            For Each userobj As User In GetUsers
+            For Each userobj As OM.User.User In GetUsers
                 ' Only users who are not already offline change state, so repeated reloads do not
                 ' raise the sign-off and status events twice.
                 If userobj.UserStatus <> OM.User.UserStatus.Offline Then
@@ -389,7 +389,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub OnRosterItem(ByVal sender As Object, ByVal item As iq.RosterItem)
+    Private Sub OnRosterItem(ByVal sender As Object, ByVal item As OM.Packet.protocol.iq.RosterItem)
         Try
             BeginInvoke(Sub()
                         End Sub)
@@ -497,7 +497,7 @@ Partial Public Class frmMain
                     lblImgstatus.Visible = True
                     ChangeMainForm(frmUsers, rightside)
                     If focusGrid Then frmUsers.FocusUserGrid("")
-                Case FrmType.InfoForm
+                Case FrmType.Information
                     ' Information fills the main panel when the right pane is collapsed. Otherwise
                     ' it goes to the right pane, where ChangeRightForm already shows an
                     ' "Information" title, so its own title is hidden.
@@ -510,7 +510,7 @@ Partial Public Class frmMain
                     End If
                 Case FrmType.ServerPlugin
                     OpenServerPlugin(frm, True)
-                Case FrmType.Loading
+                Case FrmType.LoadingScreen
                     ChangeMainForm(New LoadingScreen)
                 Case FrmType.Login
                     ResetToDefault()

@@ -59,9 +59,9 @@ Partial Public Class frmMain
     Friend WithEvents mnuSignoutStatus As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents pnlSearchContainer As System.Windows.Forms.Panel
     Friend WithEvents lblArrow As LabelEx
-    Friend WithEvents lblTopRest As OM.Common.Controls.DragLabel
+    Friend WithEvents lblTopRest As DragLabel
     Friend WithEvents lblPersonalMsgBottom As System.Windows.Forms.Label
-    Friend WithEvents lblTopSep As OM.Common.Controls.DragLabel
+    Friend WithEvents lblTopSep As DragLabel
     Friend WithEvents mnuMyProfile As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPluginsDock As System.Windows.Forms.ContextMenuStrip
     Friend WithEvents mnuDockRight As System.Windows.Forms.ToolStripMenuItem

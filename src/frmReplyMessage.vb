@@ -107,7 +107,7 @@ Public Class frmReplyMessage
 
             If (isprivatereply) Then
                 If isChatRoom Then
-                    Dim chatRoomInfo As ChatRoom = OMDB.GetChatRoom(key)
+                    Dim chatRoomInfo As OM.OMDB.DTO.ChatRoom = OMDB.GetChatRoom(key)
                     If chatRoomInfo IsNot Nothing Then
                         fromName = displayname + " . " + chatRoomInfo.NewChatRoomName
                     End If
@@ -133,7 +133,7 @@ Public Class frmReplyMessage
                 End If
             Else
                 If isChatRoom Then
-                    Dim chatRoomInfo As ChatRoom = OMDB.GetChatRoom(key)
+                    Dim chatRoomInfo As OM.OMDB.DTO.ChatRoom = OMDB.GetChatRoom(key)
                     If chatRoomInfo IsNot Nothing Then
                         fromName = chatRoomInfo.NewChatRoomName
                         If Not RoomProfileHelper.ProfileExists(chatRoomInfo.PhotoKey) Then
@@ -274,7 +274,7 @@ Public Class frmReplyMessage
                 ActivateChatWindow(chatform, exarg)
             Else
                 If _isChatRoom AndAlso Not _isReplyPrivate Then
-                    Dim chatRoomInfo As ChatRoom = OMDB.GetChatRoom(barejid)
+                    Dim chatRoomInfo As OM.OMDB.DTO.ChatRoom = OMDB.GetChatRoom(barejid)
                     chatform = ICHAT_TABS.OpenChatRoom(chatRoomInfo)
                 ElseIf _isGroupChat AndAlso Not _isReplyPrivate Then
                     chatform = ICHAT_TABS.OpenGroupChat(_key, True, True)

@@ -453,7 +453,7 @@ Partial Public Class frmSettings
 
             ' At default DPI the form is 600 pixels high. Otherwise the height is scaled and the
             ' photo box is fixed at 120x120.
-            If CURRENT_DPI = DPIStatus.Default Then
+            If CURRENT_DPI = DPIType.DPI_96 Then
                 Me.Height = 600
             Else
                 Me.Height = DPIHelper.GetDPIHeight(600)

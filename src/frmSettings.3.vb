@@ -381,7 +381,7 @@ Partial Public Class frmSettings
         lsvEscape.SuspendLayout()
         Try
             lsvEscape.Items.Clear()
-            Dim escapeMsgs As List(Of OMDB.DTO.EscapeMessage) = OM.User.Actions.GetEscapeMessages()
+            Dim escapeMsgs As List(Of OMDB.DTO.EscapeMessage) = Actions.GetEscapeMessages()
             ' A null list leaves the list view empty; layout still resumes in Finally.
             If escapeMsgs Is Nothing Then Return
             Dim lsv As ListViewItem

@@ -76,7 +76,7 @@ Partial Public Class frmSettings
                         ' 42 at 2:05:09 PM ends in "42" followed by the date digits and "020509".
                         ' Two saves on the same date exactly 12 hours apart get the same name.
                         ' Invariant culture keeps the digits the same in every UI language.
-                        Dim name As String = $"U{ExClient.Client.UserId}{Now.ToString("MMddhhmmss", Globalization.CultureInfo.InvariantCulture)}"
+                        Dim name As String = $"U{ExClient.Client.UserId}{Now.ToString("MMddhhmmss", System.Globalization.CultureInfo.InvariantCulture)}"
                         Dim bigProfilePath = IO.Path.Combine(Modcommon.PROFILE_PATH, name)
                         photoImage.Save(bigProfilePath)
                         ' Servers above 1.8.1 get the photo as a file transfer; older servers get

@@ -45,7 +45,7 @@ Partial Public Class frmSettings
             If Reply = DialogResult.Yes Then
                 ' The request sends the raw id text, not the parsed roomId. The row is removed
                 ' from the list right after the request; the code does not wait for a reply.
-                OM.ChatCommands.ChatRoom.RequestDeleteChatRoom(SelectedRoom.SubItems(1).Text)
+                ChatRoom.RequestDeleteChatRoom(SelectedRoom.SubItems(1).Text)
                 lsvChatRooms.Items.Remove(SelectedRoom)
             End If
 

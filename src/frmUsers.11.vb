@@ -689,7 +689,7 @@ Partial Public Class frmUsers
             If olist Is Nothing OrElse olist.Count = 0 Then
                 Return
             End If
-            For Each U As User In olist
+            For Each U As OM.User.User In olist
                 AddUsersToGrid(U, True, True)
             Next
             AddChatRooms()

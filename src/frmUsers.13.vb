@@ -125,7 +125,7 @@ Partial Public Class frmUsers
                                 ' An existing window takes the flag from IsSecureChat and is then
                                 ' made active.
                                 If Not ICHAT_TABS.IsChatFormExsits(lu.Key) Then 'CREATE NEW 
-                                    ChatForm = ICHAT_TABS.OpenChatWindow(lu, Nothing, True)
+                                    ChatForm = ICHAT_TABS.OpenChatWindow(lu, CType(Nothing, OM.Packet.protocol.client.Message), True)
 
                                     Dim ExtendsChatArg As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(ChatForm, lu.Key)
 

@@ -197,7 +197,7 @@ Partial Public Class frmUsers
     Public Sub RemoveUserFromHideDataTable(ByVal userkey As String, ByVal celltype As String)
         Try
 
-            Dim rows = From u In Hideuserstable Where CBool(u("cellgrid") Like String.Format("*;;{0};;*", userkey))
+            Dim rows = From u In Hideuserstable Where CBool(u("cellgrid") Like String.Format("*{1}{0}{1}*", userkey, TXTSEPARATOR))
 
             If rows.Count() > 0 Then
                 Hideuserstable.Rows.Remove(rows.FirstOrDefault())
@@ -220,7 +220,7 @@ Partial Public Class frmUsers
         Try
             dgvUsers.SuspendLayout()
 
-            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*;;{0};;*", userkey))
+            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*{1}{0}{1}*", userkey, TXTSEPARATOR))
 
             If rows.Count() > 0 Then
                 userstable.Rows.Remove(rows.FirstOrDefault())
@@ -248,7 +248,7 @@ Partial Public Class frmUsers
             ' This pattern has no leading ";;", so it matches any cellgrid where the key is
             ' followed by ";;", including one where the key is the tail of a longer field. Only
             ' the first match is removed.
-            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*{0};;*", userkey))
+            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*{0}{1}*", userkey, TXTSEPARATOR))
 
             If rows.Count() > 0 Then
                 userstable.Rows.Remove(rows.FirstOrDefault())
@@ -294,7 +294,7 @@ Partial Public Class frmUsers
             End If
             ' The key must appear between ";;" delimiters in cellgrid. Because it sits inside a
             ' Like pattern, characters such as *, ?, # and [ in a key act as pattern characters.
-            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*;;{0};;*", key))
+            Dim rows = From u In userstable Where CBool(u("cellgrid") Like String.Format("*{1}{0}{1}*", key, TXTSEPARATOR))
             Dim result As String
             If rows.Count() = 0 Then
                 If celltype.Equals("G") OrElse celltype.Equals("O") OrElse celltype.Equals("C") OrElse celltype.Equals("CG") Then

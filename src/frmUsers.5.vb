@@ -1,7 +1,6 @@
 #Region "Imports"
 Imports System.ComponentModel
 Imports System.Data.SqlClient
-Imports System.Text.RegularExpressions
 Imports System.Web
 Imports Microsoft.VisualBasic.Devices
 Imports Newtonsoft.Json.Linq
@@ -40,8 +39,6 @@ Partial Public Class frmUsers
 
             If guser Is Nothing Then
                 Return
-            End If
-            If guser.Status Then
             End If
             Dim originalImg As Image = GetUserPhoto(guser.UserId, guser.UserStatus, True, False, True)
             If UserHelper.IsOnlineUser(guser.UserStatus) Then
@@ -180,8 +177,6 @@ Partial Public Class frmUsers
 
             If guser Is Nothing Then
                 Return
-            End If
-            If guser.Status Then
             End If
             Dim originalImg As Image = GetUserPhoto(guser.UserId, guser.UserStatus, True, False, True)
 
@@ -360,7 +355,7 @@ Partial Public Class frmUsers
             ' than a stale value.
             GroupCollection.GetGroup("Online Users").UsersCount = 0
             If allUsers Is Nothing OrElse allUsers.Count = 0 Then Exit Sub
-            For Each usr As User In allUsers
+            For Each usr As OM.User.User In allUsers
                 If usr.UserStatus <> OM.User.UserStatus.Offline Then
                     ' Hidden users are never counted as online.
                     If Actions.CheckHideUser(usr.UserId, usr.Groupname) = False Then
@@ -375,7 +370,7 @@ Partial Public Class frmUsers
             LogData(ex)
         End Try
     End Sub
-    Private Sub ChangeAllUsersCount(Increase As Boolean, ruser As User)
+    Private Sub ChangeAllUsersCount(Increase As Boolean, ruser As OM.User.User)
         Try
             ' The running online count is only kept while favourites or recent users are shown.
             ' This adjusts it by one instead of recounting.

@@ -5,7 +5,6 @@ Imports System.ComponentModel
 Imports System.Net.Http
 Imports OM.Common
 Imports OM.User.LUser
-Imports System.Text.RegularExpressions
 Imports TortaTro.LiveChatForm
 Imports OM.Packet
 Imports TortaTro.Win32Helper

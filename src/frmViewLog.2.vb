@@ -27,11 +27,11 @@ Partial Public Class frmViewLog
         Get
             Try
                 Dim lngUserID As Long = ExClient.Client.UserId
-                ' On the central log tab with a user picked (UserID(UserKey) > 0), the log belongs
+                ' On the central log tab with a user picked (Modcommon.UserID(UserKey) > 0), the log belongs
                 ' to that user. Otherwise it is the signed-in client's own log. If an exception is
                 ' raised, the property returns Nothing.
-                If _isCentralLogTabSelected AndAlso UserID(UserKey) > 0 Then
-                    lngUserID = UserID(UserKey)
+                If _isCentralLogTabSelected AndAlso Modcommon.UserID(UserKey) > 0 Then
+                    lngUserID = Modcommon.UserID(UserKey)
                 End If
                 Return lngUserID
             Catch ex As Exception
@@ -48,8 +48,8 @@ Partial Public Class frmViewLog
 
                 ' This is the same rule as LogUserID. If the picked user is not in UserCollection,
                 ' the signed-in client's display name is kept.
-                If _isCentralLogTabSelected AndAlso UserID(UserKey) > 0 Then
-                    Dim tUser As LUser = UserCollection.GetUser(UserID(UserKey))
+                If _isCentralLogTabSelected AndAlso Modcommon.UserID(UserKey) > 0 Then
+                    Dim tUser As LUser = UserCollection.GetUser(Modcommon.UserID(UserKey))
                     If tUser IsNot Nothing Then
                         strDisplayName = tUser.Name
                     End If

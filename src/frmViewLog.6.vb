@@ -31,7 +31,7 @@ Partial Public Class frmViewLog
                 If UserKey.ToString().Contains("conference") Then
                     _roomkey = UserKey
                 Else
-                    _suid = UserID(UserKey)
+                    _suid = Modcommon.UserID(UserKey)
                 End If
             End If
 

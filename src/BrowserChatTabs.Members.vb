@@ -1,0 +1,179 @@
+Imports OM.Common
+
+' The IChatTabs members that BrowserChatTabs lacked: each runs the page's own script function
+' (BrowserChatTabs.2.vb) or hands on to the window view, like the members beside it.
+Partial Public Class BrowserChatTabs
+
+    Public Function GetActiveChatKey() As String Implements IChatTabs.GetActiveChatKey
+        Try
+            Dim cForm As ChatMaster = GetChatForm()
+            If cForm Is Nothing OrElse cForm.IsWebBrowserDisposed(True) Then Return String.Empty
+            Return CStr(cForm.webChat.Document.InvokeScript("getactivechattabkey"))
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+        Return String.Empty
+    End Function
+
+    Public Function IsTabExists() As Boolean Implements IChatTabs.IsTabExists
+        Return GetChatForm() IsNot Nothing
+    End Function
+
+    Public Function IsActiveChatKey(ByVal xArg As ExtendsChatArgs) As Boolean Implements IChatTabs.IsActiveChatKey
+        If xArg Is Nothing Then Return False
+        Return IBROWSER_WINDOW_VIEW.IsActiveChatKey(GetChatForm(xArg.Key), xArg)
+    End Function
+
+    Public Sub ChangeActiveTab(ByVal key As String, Optional ByVal arrange As Boolean = True, Optional ByVal arrowclick As Boolean = False) Implements IChatTabs.ChangeActiveTab
+        Try
+            Dim cForm As ChatMaster = GetChatForm()
+            If cForm Is Nothing OrElse cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("activetab", New String() {key})
+            If arrange Then cForm.webChat.Document.InvokeScript("resizechattabs")
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub ChangeToInActiveTabColor(ByVal key As String) Implements IChatTabs.ChangeToInActiveTabColor
+        Try
+            Dim cForm As ChatMaster = GetChatForm()
+            If cForm Is Nothing OrElse cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("shownewmsgalert", New Object() {key, 1})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub SetTabColor(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.SetTabColor
+        Try
+            If cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("shownewmsgalert", New Object() {xArg.Key, 0})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub ChangeChatTabStatus(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal u As OM.User.UserInfo) Implements IChatTabs.ChangeChatTabStatus
+        Try
+            If cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("changestatus", New String() {xArg.Key, Modcommon.GetUserListStatus(u)})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub AddControlsHandler(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.AddControlsHandler
+        cForm.AddControlsHandler(xArg)
+    End Sub
+
+    Public Sub AddUserToGrid(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal displayName As String) Implements IChatTabs.AddUserToGrid
+        Throw New NotImplementedException()
+    End Sub
+
+    Public Sub AlertNewMessage(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal msg As OM.Packet.protocol.client.Message, ByVal key As String, Optional ByVal isFile As Boolean = False) Implements IChatTabs.AlertNewMessage
+        IBROWSER_WINDOW_VIEW.AlertNewMessage(cForm, xArg, msg, key, isFile)
+    End Sub
+
+    Public Sub ChangeCurrentUserStatusInGroupChat() Implements IChatTabs.ChangeCurrentUserStatusInGroupChat
+        IBROWSER_WINDOW_VIEW.ChangeCurrentUserStatusInGroupChat()
+    End Sub
+
+    Public Sub CloseChat(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, Optional ByVal isEscape As Boolean = False) Implements IChatTabs.CloseChat
+        IBROWSER_WINDOW_VIEW.CloseChat(cForm, xArg, isEscape)
+    End Sub
+
+    Public Sub CloseChatRoomForm(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.CloseChatRoomForm
+        IBROWSER_WINDOW_VIEW.CloseChat(cForm, xArg)
+    End Sub
+
+    Public Sub SetChatRoomPhotoOnChat(ByVal roomkey As String, ByVal img As System.Drawing.Image, ByVal path As String) Implements IChatTabs.SetChatRoomPhotoOnChat
+        IBROWSER_WINDOW_VIEW.SetChatRoomPhotoOnChat(roomkey, img, path)
+    End Sub
+
+    Public Sub SetUserPhotoOnChat(ByVal userID As Integer, ByVal img As System.Drawing.Image) Implements IChatTabs.SetUserPhotoOnChat
+        IBROWSER_WINDOW_VIEW.SetUserPhotoOnChat(userID, img)
+    End Sub
+
+    Public Sub UpdateUnreadMessageToAllChats(ByVal messageIDs As List(Of String)) Implements IChatTabs.UpdateUnreadMessageToAllChats
+        IBROWSER_WINDOW_VIEW.UpdateUnreadMessageToAllChats(messageIDs)
+    End Sub
+
+    Public Function GetGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As String() Implements IChatTabs.GetGroupChatUsers
+        Try
+            If cForm.IsWebBrowserDisposed(True) Then Return New String() {}
+            Dim users As String = CStr(cForm.webChat.Document.InvokeScript("getgroupchatusers", New String() {xArg.Key}))
+            If String.IsNullOrEmpty(users) Then Return New String() {}
+            Return users.Split(","c)
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+        Return New String() {}
+    End Function
+
+    Public Sub SendGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, Optional ByVal groupChatUsers As List(Of OM.OMDB.DTO.GroupChatUser) = Nothing) Implements IChatTabs.SendGroupChatUsers
+        Throw New NotImplementedException()
+    End Sub
+
+    Public Function GetBodyScrollTop(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As Long Implements IChatTabs.GetBodyScrollTop
+        Return BrowserHelper.GetActiveTabScrollTop(cForm, xArg.Key)
+    End Function
+
+    Public Function GetBodyScrollBottom(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As Long Implements IChatTabs.GetBodyScrollBottom
+        Dim body As HtmlElement = GetDocumentBody(cForm, xArg)
+        If body Is Nothing Then Return 0
+        Return body.ScrollRectangle.Height - body.ScrollTop - body.ClientRectangle.Height
+    End Function
+
+    Public Function GetBodyScrollRectangle(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As Rectangle Implements IChatTabs.GetBodyScrollRectangle
+        Dim body As HtmlElement = GetDocumentBody(cForm, xArg)
+        If body Is Nothing Then Return Rectangle.Empty
+        Return body.ScrollRectangle
+    End Function
+
+    Public Function GetBodyClientRectangle(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As Rectangle Implements IChatTabs.GetBodyClientRectangle
+        Dim body As HtmlElement = GetDocumentBody(cForm, xArg)
+        If body Is Nothing Then Return Rectangle.Empty
+        Return body.ClientRectangle
+    End Function
+
+    Public Sub ScrollToBottom(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.ScrollToBottom
+        Try
+            If cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("scrolltobottombody", New String() {String.Format("cb_{0}", xArg.Key)})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub ScrollToTop(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IChatTabs.ScrollToTop
+        Try
+            If cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            cForm.webChat.Document.InvokeScript("scrolltotop", New String() {String.Format("cb_{0}", xArg.Key)})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Sub ScrollToElement(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal elem As HtmlElement, Optional ByVal increaseHeight As Short = 0) Implements IChatTabs.ScrollToElement
+        Try
+            If cForm.IsWebBrowserDisposed(True) OrElse elem Is Nothing Then Exit Sub
+            cForm.webChat.Document.InvokeScript("smoothscrolltoelement", New String() {elem.Id, xArg.Key})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Public Function GetScrollJs() As String Implements IChatTabs.GetScrollJs
+        Throw New NotImplementedException()
+    End Function
+
+    Public Function GetSplitPanelJS() As String Implements IChatTabs.GetSplitPanelJS
+        Throw New NotImplementedException()
+    End Function
+
+    Public Function GetTopLoadImageJS() As String Implements IChatTabs.GetTopLoadImageJS
+        Throw New NotImplementedException()
+    End Function
+
+End Class

@@ -1,0 +1,3 @@
+' Per-session host object that frmMain creates at start; it keeps no state of its own yet.
+Public Class UserHost
+End Class
