@@ -669,7 +669,7 @@ Partial Public Class BrowserChatTabs
             SetTotalUserCountInGroup(cForm, xArg)
             ' This schedules the send-disable check after a removal, as is also done after users
             ' are added.
-            ToDoIntervalTask.Add(String.Format("GCDisableSend_", xArg.Key), AddressOf ToDoGroupChatDisableSend, 1, New String() {xArg.Key})
+            ToDoIntervalTask.Add(String.Format("GCDisableSend_{0}", xArg.Key), AddressOf ToDoGroupChatDisableSend, 1, New String() {xArg.Key})
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -720,7 +720,7 @@ Partial Public Class BrowserChatTabs
             Next
             OMLOGDB.AddGroupChatUser(dbGroupChatUsers)
             SetTotalUserCountInGroup(cForm, xArg)
-            ToDoIntervalTask.Add(String.Format("GCDisableSend_", xArg.Key), AddressOf ToDoGroupChatDisableSend, 1, New String() {xArg.Key})
+            ToDoIntervalTask.Add(String.Format("GCDisableSend_{0}", xArg.Key), AddressOf ToDoGroupChatDisableSend, 1, New String() {xArg.Key})
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -111,8 +111,22 @@ Partial Public Class BrowserChatTabs
         Return New String() {}
     End Function
 
+    ''' <summary>The server asked for the members of an open group chat: "name||user key" entries, comma-joined, of the
+    ''' given users, else the page's member list, else the members kept in the log database.</summary>
     Public Sub SendGroupChatUsers(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, Optional ByVal groupChatUsers As List(Of OM.OMDB.DTO.GroupChatUser) = Nothing) Implements IChatTabs.SendGroupChatUsers
-        Throw New NotImplementedException()
+        Try
+            If xArg Is Nothing Then Exit Sub
+            If groupChatUsers Is Nothing AndAlso GetGroupChatUsers(cForm, xArg).Length = 0 Then groupChatUsers = OMLOGDB.GetGroupChatUsers(xArg.Key)
+            Dim names As IEnumerable(Of String) = If(groupChatUsers IsNot Nothing, groupChatUsers.Select(Function(g) g.DisplayName), GetGroupChatUsers(cForm, xArg))
+            Dim entries As New List(Of String)
+            For Each name As String In names
+                Dim u As OM.User.LUser = OM.User.UserCollection.GetUserByName(name)
+                If u IsNot Nothing Then entries.Add(String.Format("{0}||{1}", name, u.JKey.Bare))
+            Next
+            If entries.Count > 0 Then Actions.SendGroupChatUsersToServer(New OM.Packet.Jid(xArg.Key), String.Join(",", entries))
+        Catch ex As Exception
+            LogData(ex)
+        End Try
     End Sub
 
     Public Function GetBodyScrollTop(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) As Long Implements IChatTabs.GetBodyScrollTop
@@ -168,8 +182,37 @@ Partial Public Class BrowserChatTabs
         Throw New NotImplementedException()
     End Function
 
+    ''' <summary>splitterinit(splitter, first, second, min1, min2, onmove, orientation, mode): dragging the splitter
+    ''' moves the border between the two panes ('vertical': heights); mode 'fixed' sizes them in pixels, else in
+    ''' percent of their parent.</summary>
     Public Function GetSplitPanelJS() As String Implements IChatTabs.GetSplitPanelJS
-        Throw New NotImplementedException()
+        Dim r = <js><![CDATA[
+function splitterinit(splitter, first, second, min1, min2, onmove, orientation, mode) {
+  if (!splitter || !first || !second) return;
+  var vertical = orientation == 'vertical';
+  min1 = min1 || 40; min2 = min2 || 40;
+  splitter.onmousedown = function (e) {
+    e = e || window.event;
+    var start = vertical ? e.clientY : e.clientX;
+    var s1 = vertical ? first.offsetHeight : first.offsetWidth;
+    var s2 = vertical ? second.offsetHeight : second.offsetWidth;
+    var whole = vertical ? first.parentNode.offsetHeight : first.parentNode.offsetWidth;
+    document.onmousemove = function (ev) {
+      ev = ev || window.event;
+      var d = (vertical ? ev.clientY : ev.clientX) - start;
+      if (s1 + d < min1 || s2 - d < min2) return false;
+      var a = mode == 'fixed' ? (s1 + d) + 'px' : (100 * (s1 + d) / whole) + '%';
+      var b = mode == 'fixed' ? (s2 - d) + 'px' : (100 * (s2 - d) / whole) + '%';
+      if (vertical) { first.style.height = a; second.style.height = b; } else { first.style.width = a; second.style.width = b; }
+      if (onmove) onmove(s1 + d, s2 - d);
+      return false;
+    };
+    document.onmouseup = function () { document.onmousemove = null; document.onmouseup = null; };
+    return false;
+  };
+}
+]]></js>
+        Return r.Value
     End Function
 
     Public Function GetTopLoadImageJS() As String Implements IChatTabs.GetTopLoadImageJS

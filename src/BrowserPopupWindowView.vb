@@ -270,7 +270,7 @@ Public Class BrowserPopupWindowView
         Try
             For Each key As String In Util.ChatForms.Keys
                 Dim f As ChatMaster = ICHAT_TABS.GetChatForm(key)
-                f.UpdateUnreadMessage(f.ExtendsArgs, messageIDs)
+                f.UpdateUnreadMessage(f.GetExtendsArg(), messageIDs)
             Next
         Catch ex As Exception
             Func.LogData(ex)

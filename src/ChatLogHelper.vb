@@ -640,4 +640,38 @@ Public Class ChatLogHelper
             LogData(ex)
         End Try
     End Function
+
+    ''' <summary>
+    ''' Routes the server's answers to a mt=15 log request. A message with a body is a log entry: chat room entries go to
+    ''' the chat room queue, entries of a pending earlier-messages request ("rqid") to the plain queue, sign-in sync entries
+    ''' to the checked queue. Without a body, "lcnt" gives the number of entries that follow (0 ends the sync at once) and
+    ''' the message whose id is a pending request closes that request.
+    ''' </summary>
+    Public Shared Sub ProcessSyncMessage(msg As Message)
+        Try
+            Dim isRoom As Boolean = msg.HasAttribute("chatroom")
+            If msg.Body IsNot Nothing Then
+                If ToDoTask.IsNewMessageTask(msg.GetAttribute("rqid")) Then
+                    AddQueue(msg)
+                ElseIf isRoom Then
+                    NewMessageChatroomHelper.AddQueueAndCheck(msg)
+                Else
+                    AddQueueAndCheck(msg)
+                End If
+            ElseIf msg.HasAttribute("lcnt") Then
+                Dim cnt As Short = CShort(msg.GetAttributeInt("lcnt"))
+                If isRoom Then
+                    NewMessageChatroomHelper.SetTotalLogCount(cnt)
+                    If cnt = 0 Then NewMessageChatroomHelper.TreadProcessQueue()
+                Else
+                    SetTotalLogCount(cnt)
+                    If cnt = 0 Then TreadProcessQueue()
+                End If
+            ElseIf ToDoTask.IsNewMessageTask(msg.Id) Then
+                ProcessPreviousMessageQueue(msg)
+            End If
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
 End Class

@@ -691,9 +691,9 @@ Partial Public Class ChatMaster
             ' A message is sent only when keyenter differs from ALLOW_ENTER. For example, with
             ' ALLOW_ENTER True, keyenter False sends and keyenter True takes the newline branch.
             If ALLOW_ENTER AndAlso Not keyenter = False Then
-                txtSend.Text.Insert(txtSend.SelectionStart, Chr(13))
+                txtSend.SelectedText = Chr(13)
             ElseIf Not ALLOW_ENTER AndAlso Not keyenter = True Then
-                txtSend.Text.Insert(txtSend.SelectionStart, Chr(13))
+                txtSend.SelectedText = Chr(13)
             Else
                 SendChatMessage(xArg)
             End If

@@ -756,6 +756,8 @@ Partial Public Class ChatMaster
             AddHandler UserServices.OnStatusChange, AddressOf OnUserStatusChange
             AddHandler UserServices.OnSignOff, AddressOf OnUserSignOff
             AddHandler UserServices.OnNetworkIDChange, AddressOf OnNetworkIDChange
+            AddHandler NotificationMessage, AddressOf OnNotificationMessage
+            If xArg IsNot Nothing AndAlso xArg.ToUser IsNot Nothing Then AddHandler xArg.ToUser.OnLastStatus, AddressOf LastStatus
 
             AddHandler Common.Template.OnThemeChange, AddressOf OnThemeChange
 

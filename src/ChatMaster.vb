@@ -159,7 +159,7 @@ Partial Public Class ChatMaster
     ''' This wraps the browser's COM document, so it only refers to the page that was loaded when it
     ''' was assigned and has to be refreshed after each navigation.
     ''' </summary>
-    Private _htmlDocument As mshtml.IHTMLDocument2 'Html Document for WebBrowser
+    Private _htmlDoc As mshtml.IHTMLDocument2 'Html Document for WebBrowser
 #End Region
 
 #Region "Private Variables"

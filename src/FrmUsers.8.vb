@@ -64,7 +64,7 @@ Partial Public Class frmUsers
                         HideGroupHelper.AddGroup(groupInfo.CustomGroupName)
                         ' Custom groups are matched on the customgroupname column, not on the
                         ' group name inside cellgrid.
-                        Dim row1 As DataRow() = (From r As DataRow In userstable.AsEnumerable Where r("customgroupname") = groupInfo.CustomGroupName And (r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "CU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "OU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "U" & TXTSEPARATOR))).ToArray
+                        Dim row1 As DataRow() = (From r As DataRow In userstable.AsEnumerable Where CellField(r, "customgroupname") = groupInfo.CustomGroupName And (r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "CU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "OU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "U" & TXTSEPARATOR))).ToArray
                         If row1.Length > 0 Then
                             row1.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
                             row1.ToList().ForEach(Sub(r) r.Delete())
@@ -163,7 +163,7 @@ Partial Public Class frmUsers
                 If GroupInfoList.Count > 0 Then
                     For Each groupInfo As CustomGroup In GroupInfoList
                         HideGroupHelper.RemoveGroup(groupInfo.CustomGroupName)
-                        Dim row1 As DataRow() = (From r As DataRow In Hideuserstable.AsEnumerable Where r("customgroupname") = groupInfo.CustomGroupName And (r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "U" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "OU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "CU" & TXTSEPARATOR))).ToArray
+                        Dim row1 As DataRow() = (From r As DataRow In Hideuserstable.AsEnumerable Where CellField(r, "customgroupname") = groupInfo.CustomGroupName And (r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "U" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "OU" & TXTSEPARATOR) OrElse r.Field(Of String)("cellgrid").Contains(TXTSEPARATOR & "CU" & TXTSEPARATOR))).ToArray
                         If row1.Length > 0 Then
                             row1.CopyToDataTable(userstable, LoadOption.Upsert)
                             row1.ToList().ForEach(Sub(r) r.Delete())

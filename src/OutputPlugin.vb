@@ -54,7 +54,10 @@ Public Class OutputPlugin
     Public Sub ClearCache()
         ' A null handle with INTERNET_OPTION_END_BROWSER_SESSION ends the WinINet session for the
         ' process, so session-only data is dropped before the next navigation.
-        InternetSetOption(IntPtr.Zero, INTERNET_OPTION_END_BROWSER_SESSION, IntPtr.Zero, 0)
+        Try
+            InternetSetOption(IntPtr.Zero, INTERNET_OPTION_END_BROWSER_SESSION, IntPtr.Zero, 0)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
     End Sub
 
     Public Sub RefreshUrl()

@@ -131,8 +131,8 @@ Public Class VoipNotification
         Return result
     End Function
     ''' <summary>
-    ''' Needs the page loaded with a showvoipnotification function. The nine arguments are
-    ''' positional and must match its parameter order.
+    ''' Needs the page loaded with a showvoipnotification function (without a page the plain popup
+    ''' is shown). The nine arguments are positional and must match its parameter order.
     ''' </summary>
     Public Sub ShowVoipNotification(ByVal key As String, ByVal name As String, ByVal channel As String, ByVal isVoice As Boolean)
         Try
@@ -151,6 +151,7 @@ Public Class VoipNotification
                 groupTitle = GetGroupTitle(xArg)
                 groupPhotoPath = GetGroupPhotoPath(xArg, True)
             End If
+            If webNotification.Document Is Nothing Then ShowPlainNotification(key, name, channel, isVoice, msg) : Exit Sub
             ' The array is String(), so imageType goes as "1" and the CBit result is converted to
             ' text.
             webNotification.Document.InvokeScript("showvoipnotification", New String() {name, path, msg, CBit(isVoice), key, channel, imageType, groupTitle, groupPhotoPath})
@@ -164,7 +165,7 @@ Public Class VoipNotification
     ''' </summary>
     Public Sub HideVoipNotification()
         Try
-            webNotification.Document.InvokeScript("hidevoipnotification")
+            If webNotification.Document IsNot Nothing Then webNotification.Document.InvokeScript("hidevoipnotification")
             Close()
             Dispose()
         Catch ex As Exception

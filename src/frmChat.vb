@@ -47,8 +47,8 @@ Public Class frmChat
         End Try
     End Sub
     ''' <summary>
-    ''' Unlike the one-to-one constructor, this never calls ChatInit, so the room window is not
-    ''' added to Util.ChatForms, and failures here reach the caller.
+    ''' Like the other constructors, this registers the window through ChatInit once its key is
+    ''' set; failures here reach the caller.
     ''' </summary>
     Public Sub New(roomKey As OM.Packet.Jid, chatRoomID As Long, roomTitle As String, Optional msg As OM.Packet.protocol.client.Message = Nothing, Optional ByVal isBlinkWindow As Boolean = False, _
                    Optional isOpen As Boolean = False)
@@ -61,6 +61,7 @@ Public Class frmChat
 
         Me.chatRoomID1 = chatRoomID
         Me.Key = roomKey.Bare
+        ChatInit()
         ' The room address gets this user's display name as its resource part, so messages are
         ' sent as this member of the room.
         Me._sendKey = New Jid(String.Format("{0}/{1}", roomKey.Bare, ExClient.Client.Displayname))
@@ -94,6 +95,7 @@ Public Class frmChat
             OM.Common.Moddoublebuffer.DoubleBufferedToAllControls(Me)
 
             _sendKey = New [Jid](String.Format("{0}/{1}", roomK.Bare, ExClient.Client.Displayname))
+            ChatInit()
             Me.Text = "Group Chat"
             ExtendsArgs.IsRecentTab = isRecentTab
             ExtendsArgs.MessageType = OM.Packet.protocol.client.MessageType.GroupChat

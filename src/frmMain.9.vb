@@ -92,6 +92,7 @@ Partial Public Class frmMain
             BeginInvoke(Sub()
                             Select Case e.Name
                                 Case "not-authorized"
+                                    EnableLoginControls(If(String.IsNullOrEmpty(e.Value), ChangeLanguageForText("Invalid user name or password"), e.Value), True)
                             End Select
                         End Sub)
         Catch ex As Exception
@@ -384,6 +385,7 @@ Partial Public Class frmMain
     Private Sub OnRoster(ByVal sender As Object, ByVal rosters As client.IQ)
         Try
             BeginInvoke(Sub()
+                            Actions.ProcessRoster(_xClient, rosters)
                         End Sub)
         Catch
         End Try
@@ -392,6 +394,7 @@ Partial Public Class frmMain
     Private Sub OnRosterItem(ByVal sender As Object, ByVal item As OM.Packet.protocol.iq.RosterItem)
         Try
             BeginInvoke(Sub()
+                            Actions.ProcessRoster(_xClient, item)
                         End Sub)
         Catch
         End Try
@@ -403,6 +406,7 @@ Partial Public Class frmMain
     Friend Sub OnPresence(ByVal sender As Object, ByVal pres As client.Presence)
         Try
             BeginInvoke(Sub()
+                            Actions.ProcessPresence(_xClient, pres)
                         End Sub)
         Catch
         End Try
@@ -410,6 +414,7 @@ Partial Public Class frmMain
     Friend Sub OnMessage(ByVal sender As Object, ByVal msg As client.Message)
         Try
             BeginInvoke(Sub()
+                            Actions.ProcessMessage(_xClient, msg)
                         End Sub)
         Catch ex As Exception
             OM.Common.Func.LogData(ex)
@@ -418,7 +423,7 @@ Partial Public Class frmMain
     Friend Sub OnIq(ByVal sender As Object, ByVal iq As client.IQ)
         Try
             BeginInvoke(Sub()
-
+                            Actions.ProcessIQ(_xClient, iq)
                         End Sub)
         Catch
         End Try

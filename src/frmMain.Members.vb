@@ -10,14 +10,19 @@ Partial Public Class frmMain
     End Enum
 
 #Region "Search"
+    ' True while the user list's empty label stands for a search that matched nothing.
+    Private _searchEmptyShown As Boolean
+
     ''' <summary>Opens the search box with the given text and, on the user list, filters the users by it.</summary>
     Public Sub ShowSearch(ByVal searchText As String)
         Try
+            ' The text is set while the box counts as closed, so TextChanged does not filter twice.
+            _hidesearch = True
+            txtSearch.Text = If(searchText, String.Empty)
             _hidesearch = False
             lblSearch.Visible = False
             txtSearch.Visible = True
             lblCloseSearch.Visible = True
-            txtSearch.Text = If(searchText, String.Empty)
             txtSearch.Focus()
             MoveCursorToEnd()
             SetSearchBGColor()
@@ -42,6 +47,10 @@ Partial Public Class frmMain
             If Not keepSearchPlugin Then _searchPluginName = String.Empty
             SetSearchBGColor()
             Dim users As frmUsers = TryCast(CURRENTMAIN_FORM, frmUsers)
+            If users IsNot Nothing AndAlso _searchEmptyShown Then
+                _searchEmptyShown = False
+                users.lblNouser.Visible = False
+            End If
             ' HideFilterUsers hides the grid before it calls back here, so the callback ends at this test.
             If hideFilter AndAlso users IsNot Nothing AndAlso users.dgvFilterUsers.Visible Then users.HideFilterUsers()
             If focusList Then
@@ -56,24 +65,58 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    ''' <summary>Fills the filter grid of the user list with the users whose name starts with the text (case ignored).</summary>
+    ''' <summary>True when the text is a part of the name, case ignored (the search rule for users, groups and rooms).</summary>
+    Public Shared Function MatchesSearch(ByVal name As String, ByVal searchText As String) As Boolean
+        Return Not String.IsNullOrEmpty(name) AndAlso Not String.IsNullOrWhiteSpace(searchText) AndAlso
+            name.IndexOf(searchText.Trim, StringComparison.CurrentCultureIgnoreCase) >= 0
+    End Function
+
+    ''' <summary>
+    ''' Fills the filter grid of the user list with the users, departments, chat rooms and own groups whose name
+    ''' holds the text; with no match the list shows its empty label. An empty text closes the filter grid.
+    ''' </summary>
     Public Sub FilterUsersByName(ByVal searchText As String)
         Try
             Dim users As frmUsers = My.Forms.frmUsers
+            If _searchEmptyShown Then
+                _searchEmptyShown = False
+                users.lblNouser.Visible = False
+            End If
             If String.IsNullOrEmpty(searchText) Then
                 users.HideFilterGrid()
                 Exit Sub
             End If
             users.ShowFilterUsers()
-            Dim found = From u In UserCollection.GetUsers()
-                        Where u IsNot Nothing AndAlso u.Name IsNot Nothing AndAlso u.Name.StartsWith(searchText, StringComparison.CurrentCultureIgnoreCase)
-                        Order By u.Name
-                        Select u
-            For Each u As UserInfo In found
+            For Each header As String In {ConstGroupChatRooms, ConstGroupGroups}
+                users.AddUserGroup(header & "F")
+                GroupCollection.GetGroup(header & "F").UsersListCount = 0
+            Next
+            Dim all As UserInfo() = UserCollection.GetUsers()
+            For Each u As UserInfo In all.Where(Function(x) x IsNot Nothing AndAlso MatchesSearch(x.Name, searchText)).OrderBy(Function(x) x.Name)
                 If Actions.CheckHideUser(CInt(u.UserId), u.Groupname) Then Continue For
                 Dim lu As LUser = UserCollection.GetUser(u.UserId)
                 If lu IsNot Nothing Then users.AddFilterUsersToGrid(lu)
             Next
+            For Each dept As String In all.Where(Function(x) x IsNot Nothing).Select(Function(x) x.Groupname).Distinct().Where(Function(g) MatchesSearch(g, searchText))
+                users.AddFilterDepartmentsToGrid(dept)
+            Next
+            If OMDB IsNot Nothing Then
+                For Each room As OM.OMDB.DTO.ChatRoom In OMDB.GetChatRooms().Where(Function(r) Not (r.IsRemoteServer AndAlso Not r.IsActive) AndAlso MatchesSearch(r.GetRoomName, searchText))
+                    Dim members As List(Of OM.OMDB.DTO.ChatRoomUser) = OMDB.GetChatRoomUsers(room.ChatRoomID)
+                    Dim own As OM.OMDB.DTO.ChatRoomUser = members.FirstOrDefault(Function(m) m.ServerUserID = _xClient.UserId)
+                    users.AddFilterChatRoomsToGrid(room.GetRoomKey, room.GetRoomName, room.ChatRoomID, If(own Is Nothing, String.Empty, own.Role), CStr(members.Count),
+                                                   room.ChatRoomNotification.GetValueOrDefault(True), room.LeaveRoom.GetValueOrDefault(False), room.PhotoKey)
+                Next
+                For Each grp As OM.OMDB.DTO.CustomGroup In OMDB.GetCustomGroups().Where(Function(g) MatchesSearch(g.CustomGroupName, searchText))
+                    users.AddFilterCustomGroupsToGrid(CStr(grp.CustomGroupID), grp.CustomGroupName, CStr(OMDB.GetCustomGroupUsers(grp.CustomGroupID).Count))
+                Next
+            End If
+            If users.dgvFilterUsers.Rows.Count = 0 Then
+                _searchEmptyShown = True
+                users.lblNouser.Text = ChangeLanguageForText("No match found")
+                users.lblNouser.Visible = True
+                users.lblNouser.BringToFront()
+            End If
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -207,26 +250,31 @@ Partial Public Class frmMain
 #End Region
 
 #Region "Status and personal message"
+    ' Tag of the status item chosen last: Lunch and Meeting share their status with Stepped out and Busy.
+    Private _statusMenuTag As String
+
     ''' <summary>Ticks the status menu items (main and tray menu) that match the signed-in user's status.</summary>
     Private Sub SelectMenuStatus()
         Try
             DeSelectMenuStatus()
             Dim u As LUser = UserCollection.GetUser(_xClient.UserId)
             If u Is Nothing Then Exit Sub
+            Dim items As ToolStripMenuItem() = Nothing
             Select Case u.UserStatus
                 Case OM.User.UserStatus.Online, OM.User.UserStatus.Mobile, OM.User.UserStatus.OnlyMobile, OM.User.UserStatus.MobileActive
-                    mnuOnline.Checked = True
-                    mnuOnlineT.Checked = True
+                    items = {mnuOnline, mnuOnlineT}
                 Case OM.User.UserStatus.Away
-                    mnuIdle.Checked = True
-                    mnuIdleT.Checked = True
+                    items = {mnuIdle, mnuIdleT}
                 Case OM.User.UserStatus.NotHere
-                    mnuSteppedOut.Checked = True
-                    mnuSteppedOutT.Checked = True
+                    items = If(_statusMenuTag = "lunch", {mnuLunch, mnuLunchT}, {mnuSteppedOut, mnuSteppedOutT})
                 Case OM.User.UserStatus.Busy, OM.User.UserStatus.NonDisturb
-                    mnuBusy.Checked = True
-                    mnuBusyT.Checked = True
+                    items = If(_statusMenuTag = "meet", {mnuMeeting, mnuMeetingT}, {mnuBusy, mnuBusyT})
             End Select
+            If items IsNot Nothing Then
+                For Each item As ToolStripMenuItem In items
+                    item.Checked = True
+                Next
+            End If
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -248,6 +296,7 @@ Partial Public Class frmMain
     Private Sub HidePersonalMsg()
         Try
             txtPersonalmsg.Visible = False
+            lblPersonalMsgBottom.Visible = False
             lblPersonalmsg.Visible = lblUsername.Visible
         Catch ex As Exception
             LogData(ex)
@@ -283,6 +332,255 @@ Partial Public Class frmMain
     ''' <summary>"/remind" chat command: sets a reminder for the user at the time given in the text.</summary>
     Public Sub AddReminderinchat(ByVal username As String, ByVal message As String, ByVal buzzRequest As String, ByVal chatKey As String)
         Throw New NotImplementedException("Reminders from the chat command are not available yet.")
+    End Sub
+#End Region
+
+#Region "Window and tray events"
+    ' The window is shown on its screen: its maximum size becomes that screen's working area.
+    Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        SetMaxSize()
+    End Sub
+
+    Private Sub lblMin_Click(sender As Object, e As EventArgs) Handles lblMin.Click
+        WindowState = FormWindowState.Minimized
+    End Sub
+
+    ' Maximizes within the working area of the window's screen, or restores; frmMain_Resize keeps lblMax.Tag.
+    Private Sub lblMax_Click(sender As Object, e As EventArgs) Handles lblMax.Click
+        Try
+            If WindowState = FormWindowState.Maximized Then
+                WindowState = FormWindowState.Normal
+            Else
+                SetMaxSize()
+                WindowState = FormWindowState.Maximized
+            End If
+            ChangeResizeImage()
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' The title labels (DragLabel) maximize or restore the form right after this event; where frmResize keeps
+    ' the window state itself (Mono), that state is toggled here.
+    Private Sub lblTopRest_DoubleClick(sender As Object, e As EventArgs) Handles lblTopRest.DoubleClick, lblCmpname.DoubleClick
+        If _ownState Then lblMax_Click(sender, e) Else SetMaxSize()
+    End Sub
+
+    ' Closing with the button only hides the window to the tray (FormClosing cancels a user close).
+    Private Sub lblClose_Click(sender As Object, e As EventArgs) Handles lblClose.Click
+        MAIN_CLOSE = True
+        Close()
+    End Sub
+
+    ' Hover: the light glyph on the highlight colour (red for close); leave: the theme's own image and colour.
+    Private Sub CaptionButton_MouseEnter(sender As Object, e As EventArgs) Handles lblMin.MouseEnter, lblMax.MouseEnter, lblClose.MouseEnter
+        Try
+            Dim lbl As Label = DirectCast(sender, Label)
+            If lbl Is lblClose Then
+                lbl.Image = My.Resources.close2
+                lbl.BackColor = ALERT_COLOR
+            Else
+                lbl.Image = If(lbl Is lblMin, My.Resources.min2, If(WindowState = FormWindowState.Maximized, My.Resources.restore2, My.Resources.max2))
+                lbl.BackColor = ACTIVE_BG_COLOR
+            End If
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    Private Sub CaptionButton_MouseLeave(sender As Object, e As EventArgs) Handles lblMin.MouseLeave, lblMax.MouseLeave, lblClose.MouseLeave
+        Try
+            lblMin.Image = If(IS_DARK_THEME, My.Resources.min2, My.Resources.min3)
+            lblClose.Image = If(IS_DARK_THEME, My.Resources.close2, My.Resources.close3)
+            ChangeResizeImage()
+            ChangeCloseMinMaxBg()
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' A left click or a double click on the tray icon, or its Open item, brings the window back.
+    Private Sub NotifyIcon1_MouseClick(sender As Object, e As EventArgs) Handles NotifyIcon1.MouseClick, NotifyIcon1.MouseDoubleClick, mnuOpen.Click
+        Dim me1 As MouseEventArgs = TryCast(e, MouseEventArgs)
+        If me1 IsNot Nothing AndAlso me1.Button <> MouseButtons.Left Then Exit Sub
+        ShowMainWindow()
+    End Sub
+
+    Private Sub stcMain_SplitterMoving(sender As Object, e As SplitterCancelEventArgs) Handles stcMain.SplitterMoving
+        _isSplitterMoving = True
+    End Sub
+
+    ' Only a drag by the user (SplitterMoving came first) saves the width of the list.
+    Private Sub stcMain_SplitterMoved(sender As Object, e As SplitterEventArgs) Handles stcMain.SplitterMoved
+        Try
+            If Visible AndAlso _isSplitterMoving Then
+                SaveSplitterDistance()
+                AdjustCompanyNameSize(False)
+            End If
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+        _isSplitterMoving = False
+    End Sub
+
+    Private Sub lblArrow_Click(sender As Object, e As EventArgs) Handles lblArrow.Click
+        ShowToolsBox(Not pnlTools.Visible)
+    End Sub
+
+    ' The status strip has a separator line along its top.
+    Private Sub pnlStatus_Paint(sender As Object, e As PaintEventArgs) Handles pnlStatus.Paint
+        Using pen As New Pen(LINE_SEP_COLOR)
+            e.Graphics.DrawLine(pen, 0, 0, pnlStatus.Width, 0)
+        End Using
+    End Sub
+#End Region
+
+#Region "Status and personal message events"
+    ' The status label or its arrow opens the status menu above the status strip.
+    Private Sub lblStatus_Click(sender As Object, e As EventArgs) Handles lblStatus.Click, lblImgstatus.Click
+        Try
+            SelectMenuStatus()
+            mnuStatus.Show(pnlStatus, New Point(0, 0), ToolStripDropDownDirection.AboveRight)
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ''' <summary>Show value that a status menu item's Tag stands for: none is Online, lunch counts as stepped out (xa), a meeting as busy (dnd).</summary>
+    Public Shared Function StatusFromMenuTag(ByVal tag As String) As OM.Packet.protocol.client.ShowType
+        Select Case If(tag, String.Empty).Trim.ToLowerInvariant
+            Case "away" : Return OM.Packet.protocol.client.ShowType.away
+            Case "xa", "lunch" : Return OM.Packet.protocol.client.ShowType.xa
+            Case "dnd", "meet" : Return OM.Packet.protocol.client.ShowType.dnd
+            Case Else : Return OM.Packet.protocol.client.ShowType.Online
+        End Select
+    End Function
+
+    ' A status item of the status menu or of the tray's My Status menu: the status is sent and shown.
+    Private Sub StatusMenuItem_Click(sender As Object, e As EventArgs) Handles mnuOnline.Click, mnuIdle.Click, mnuSteppedOut.Click, mnuLunch.Click, mnuMeeting.Click, mnuBusy.Click,
+                                                                         mnuOnlineT.Click, mnuIdleT.Click, mnuSteppedOutT.Click, mnuLunchT.Click, mnuMeetingT.Click, mnuBusyT.Click
+        Try
+            If _xClient Is Nothing Then Exit Sub
+            _statusMenuTag = CStr(DirectCast(sender, ToolStripItem).Tag)
+            _xClient.UserStatus = StatusFromMenuTag(_statusMenuTag)
+            Dim u As LUser = UserCollection.GetUser(_xClient.UserId)
+            If u IsNot Nothing Then
+                Dim oldStatus As OM.User.UserStatus = u.UserStatus
+                u.Status = _xClient.UserStatus.ToString()
+                _xClient.Status = u.Status
+                frmUsers.ChangePersonalMessageAndStatus(u, oldStatus)
+            End If
+            Actions.SendPresence()
+            ChangeStatus()
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' A click on the personal message opens it for editing.
+    Private Sub lblPersonalmsg_Click(sender As Object, e As EventArgs) Handles lblPersonalmsg.Click
+        Try
+            If _xClient Is Nothing Then Exit Sub
+            txtPersonalmsg.Text = If(CStr(txtPersonalmsg.Tag), _xClient.PersonalMessage)
+            lblPersonalmsg.Visible = False
+            txtPersonalmsg.Visible = True
+            txtPersonalmsg.BringToFront()
+            lblPersonalMsgBottom.Visible = True
+            txtPersonalmsg.Focus()
+            txtPersonalmsg.SelectAll()
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' Hovering the personal message underlines it and shows the whole text as a tip.
+    Private Sub lblPersonalmsg_MouseMove(sender As Object, e As MouseEventArgs) Handles lblPersonalmsg.MouseMove
+        If Not lblPersonalMsgBottom.Visible Then
+            lblPersonalMsgBottom.Visible = True
+            ToolTip1.SetToolTip(lblPersonalmsg, lblPersonalmsg.Text.Replace("&&", "&"))
+        End If
+    End Sub
+
+    Private Sub lblPersonalmsg_MouseLeave(sender As Object, e As EventArgs) Handles lblPersonalmsg.MouseLeave, pnltxtPersonalMsg.MouseLeave
+        If Not txtPersonalmsg.Visible Then lblPersonalMsgBottom.Visible = False
+    End Sub
+
+    ' Enter sends the typed message, Escape keeps the old one.
+    Private Sub txtPersonalmsg_KeyDown(sender As Object, e As KeyEventArgs) Handles txtPersonalmsg.KeyDown
+        Try
+            Select Case e.KeyCode
+                Case Keys.Enter
+                    e.SuppressKeyPress = True
+                    ChangePersonalMessage(txtPersonalmsg.Text.Trim)
+                Case Keys.Escape
+                    e.SuppressKeyPress = True
+                    txtPersonalmsg.Text = CStr(txtPersonalmsg.Tag)
+                    HidePersonalMsg()
+            End Select
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' Leaving the box ends editing without sending; the box keeps the message last sent.
+    Private Sub txtPersonalmsg_LostFocus(sender As Object, e As EventArgs) Handles txtPersonalmsg.LostFocus
+        If Not txtPersonalmsg.Visible Then Exit Sub
+        txtPersonalmsg.Text = CStr(txtPersonalmsg.Tag)
+        HidePersonalMsg()
+    End Sub
+#End Region
+
+#Region "Search events"
+    Private Sub lblSearch_MouseClick(sender As Object, e As MouseEventArgs) Handles lblSearch.MouseClick
+        ShowSearch(String.Empty)
+    End Sub
+
+    Private Sub lblCloseSearch_Click(sender As Object, e As EventArgs) Handles lblCloseSearch.Click
+        HideSearch(True, True)
+    End Sub
+
+    Private Sub txtSearch_GotFocus(sender As Object, e As EventArgs) Handles txtSearch.GotFocus
+        SetSearchBGColor()
+    End Sub
+
+    ' An empty box that loses the focus closes again; a typed search stays open.
+    Private Sub txtSearch_LostFocus(sender As Object, e As EventArgs) Handles txtSearch.LostFocus
+        SetSearchBGColor()
+        If txtSearch.Visible AndAlso txtSearch.Text.Trim.Length = 0 Then HideSearch(False, True)
+    End Sub
+
+    Private Sub txtSearch_TextChanged(sender As Object, e As EventArgs) Handles txtSearch.TextChanged
+        Try
+            If _hidesearch Then Exit Sub
+            ChecktextboxRTL(txtSearch)
+            If IsUserForm() Then FilterUsersByName(txtSearch.Text.Trim)
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' Escape ends the search; Down or Enter go on into the results.
+    Private Sub txtSearch_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSearch.KeyDown
+        Try
+            Select Case e.KeyCode
+                Case Keys.Escape
+                    e.SuppressKeyPress = True
+                    HideSearch(True, True)
+                Case Keys.Down, Keys.Enter
+                    Dim users As frmUsers = TryCast(CURRENTMAIN_FORM, frmUsers)
+                    If users IsNot Nothing AndAlso users.dgvFilterUsers.Visible AndAlso users.dgvFilterUsers.Rows.Count > 0 Then
+                        e.SuppressKeyPress = True
+                        users.dgvFilterUsers.Focus()
+                    End If
+            End Select
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ' Enter and Escape are keys, not text: no beep and no character.
+    Private Sub txtSearch_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txtSearch.KeyPress
+        If e.KeyChar = ChrW(Keys.Enter) OrElse e.KeyChar = ChrW(Keys.Escape) Then e.Handled = True
     End Sub
 #End Region
 

@@ -294,6 +294,7 @@ Partial Public Class frmSettings
             AddHandler cboIdle.CBox.SelectionChangeCommitted, AddressOf cboIdle_SelectionChangeCommitted
             AddHandler cbochatclose.CBox.SelectionChangeCommitted, AddressOf cboChatClose_SelectionChangeCommitted
             AddHandler txtLinkserver.TBox.TextChanged, AddressOf Me.txtLinkserver_TextChanged
+            AddHandler txtReceivedFolderPath.TBox.TextChanged, AddressOf Me.txtReceivedFolderPath_TextChanged
             AddHandler txtEmail.TBox.TextChanged, AddressOf Me.txtemail_TextChanged
             AddHandler txtPhone.TBox.TextChanged, AddressOf Me.txtphone_TextChanged
             AddHandler txtEmail.TBox.LostFocus, AddressOf Me.txtEmail_LostFocus
@@ -303,6 +304,7 @@ Partial Public Class frmSettings
             AddHandler txtRing.TBox.TextChanged, AddressOf Me.SoundFiles_TextChanged
             AddHandler txtBuzz.TBox.TextChanged, AddressOf Me.SoundFiles_TextChanged
             AddHandler txtEscape.TBox.TextChanged, AddressOf txtescape_TextChanged
+            AddHandler txtEscape.TBox.KeyPress, AddressOf txtEscape_KeyPress
             AddHandler txtPremsg1.TBox.TextChanged, AddressOf txtPremsg1_TextChanged
             AddHandler txtStatus.TBox.TextChanged, AddressOf txtStatus_TextChanged
             AddHandler txtReplyMsg.TBox.TextChanged, AddressOf txtReplyMsg_TextChanged

@@ -350,7 +350,7 @@ Partial Public Class frmSettings
         End If
     End Sub
 
-    Private Sub txtEscape_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtEscape.KeyPress
+    Private Sub txtEscape_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         ' Enter (13) adds the typed message. Escape (27) is marked handled and does nothing here.
         If e.KeyChar = Convert.ToChar(13) Then
             AddEscapeMesssage()
@@ -358,16 +358,6 @@ Partial Public Class frmSettings
         ElseIf e.KeyChar = Convert.ToChar(27) Then
             e.Handled = True
         End If
-    End Sub
-
-    Private Sub lblLogView_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim frm = frmViewLog
-        frm.Show()
-        ' A minimized log window is restored before it is brought to the front.
-        If frm.WindowState = FormWindowState.Minimized Then
-            frm.WindowState = FormWindowState.Normal
-        End If
-        frm.BringToFront()
     End Sub
 
     Private Sub cboWindowView_SelectionChangeCommitted(sender As Object, e As EventArgs)

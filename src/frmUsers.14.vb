@@ -93,7 +93,7 @@ Partial Public Class frmUsers
         End Try
     End Sub
 
-    Private Sub dgvUsers_CellMouseLeave(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles dgvUsers.CellMouseLeave, dgvFilterUsers.CellMouseEnter
+    Private Sub dgvUsers_CellMouseLeave(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles dgvUsers.CellMouseLeave, dgvFilterUsers.CellMouseLeave
         Try
             HideToolTip(sender)
 

@@ -589,7 +589,7 @@ Partial Public Class frmUsers
             Dim dataTable = userstable.DefaultView
 
             Dim c As New CDataGridViewRecentComparer(userstable)
-            dataTable = userstable.AsEnumerable().OrderBy(Function(row) row.Field(Of String)("cellgrid"), c).AsDataView()
+            dataTable = SortedTable(userstable, c).DefaultView
 
             userstable = dataTable.ToTable
         Catch ex As Exception
@@ -608,7 +608,7 @@ Partial Public Class frmUsers
             Dim dataTable = userstable.DefaultView
 
             Dim c As New CDataGridViewRecentOpenedChatComparer(userstable)
-            dataTable = userstable.AsEnumerable().OrderBy(Function(row) row.Field(Of String)("cellgrid"), c).AsDataView()
+            dataTable = SortedTable(userstable, c).DefaultView
 
             userstable = dataTable.ToTable
         Catch ex As Exception
@@ -642,7 +642,7 @@ Partial Public Class frmUsers
             Dim c As New CDataGridViewComparer(False)
             ' OrderBy is a stable sort, so rows the comparer treats as equal keep their current
             ' order.
-            dataTable = userstable.AsEnumerable().OrderBy(Function(row) row.Field(Of String)("cellgrid"), c).AsDataView()
+            dataTable = SortedTable(userstable, c).DefaultView
 
             ' ToTable builds a new DataTable, so the grid stays bound to the old one until
             ' ModifyGridRowCount rebinds it, and any reference to the old userstable goes stale.

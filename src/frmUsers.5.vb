@@ -430,7 +430,7 @@ Partial Public Class frmUsers
     End Sub
     Public Function GetGroupUsersCountinTable(ByVal group As String, celltype As String) As Integer
         Try
-            Dim res As Integer = (From r As DataRow In userstable Where r.Field(Of String)("type") = celltype AndAlso r.Field(Of String)("groupName") = group).ToList.Count
+            Dim res As Integer = (From r As DataRow In userstable Where CellField(r, "type") = celltype AndAlso CellField(r, "groupName") = group).ToList.Count
             Return res
         Catch ex As Exception
             LogData(ex)
@@ -444,20 +444,20 @@ Partial Public Class frmUsers
     ''' </summary>
     Public Function CheckUserOfflineInTable(ByVal key As String, celltype As String) As Boolean
         Try
-            Dim res = (From r As DataRow In userstable Where r.Field(Of String)("type") = celltype AndAlso r.Field(Of String)("cellKey") = key)
+            Dim res = (From r As DataRow In userstable Where CellField(r, "type") = celltype AndAlso CellField(r, "cellKey") = key)
             If res.Count > 0 Then Return True
 
-            Dim temp = (From r As DataRow In Hideuserstable Where r.Field(Of String)("type") = celltype AndAlso r.Field(Of String)("cellKey") = key)
+            Dim temp = (From r As DataRow In Hideuserstable Where CellField(r, "type") = celltype AndAlso CellField(r, "cellKey") = key)
             If temp.Count > 0 Then Return True
             ' Second pass: every "a" in the key is replaced by a space, and both tables are
             ' searched again with that form.
             key = key.Replace("a", " ")
 
-            res = (From r As DataRow In userstable Where r.Field(Of String)("type") = celltype AndAlso r.Field(Of String)("cellKey") = key)
+            res = (From r As DataRow In userstable Where CellField(r, "type") = celltype AndAlso CellField(r, "cellKey") = key)
             If res.Count > 0 Then Return True
 
 
-            temp = (From r As DataRow In Hideuserstable Where r.Field(Of String)("type") = celltype AndAlso r.Field(Of String)("cellKey") = key)
+            temp = (From r As DataRow In Hideuserstable Where CellField(r, "type") = celltype AndAlso CellField(r, "cellKey") = key)
             If temp.Count > 0 Then Return True
             Return False
         Catch ex As Exception

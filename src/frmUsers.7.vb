@@ -101,7 +101,7 @@ Partial Public Class frmUsers
 
             If groupname.Equals("Offline Users") Then
                 ' Only "Favorites" is trimmed. Every other group name must match exactly.
-                Dim QueryR = From r In Hideuserstable Where r.Field(Of String)("UserStatus") = groupname Select r
+                Dim QueryR = From r In Hideuserstable Where CellField(r, "UserStatus") = groupname Select r
 
                 ' ToArray fixes the set of rows before any of them are deleted, so the query never
                 ' runs over a table that is changing.
@@ -117,7 +117,7 @@ Partial Public Class frmUsers
             ElseIf groupname.Trim().Equals("Favorites") Then
                 ' Convert.ToInt32 turns a null status into 0. A non-numeric status throws, and the
                 ' outer handler logs it.
-                Dim QueryR = From r In Hideuserstable Where Convert.ToInt32(r.Field(Of String)("OnlineStatus")) >= 500 Select r
+                Dim QueryR = From r In Hideuserstable Where Convert.ToInt32(CellField(r, "OnlineStatus")) >= 500 Select r
 
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
@@ -127,7 +127,7 @@ Partial Public Class frmUsers
                 End If
 
             ElseIf groupname.Equals("Chat Rooms") Then
-                Dim QueryR = From r In Hideuserstable Where Convert.ToInt64(r.Field(Of String)("UserType")) >= 5 Select r
+                Dim QueryR = From r In Hideuserstable Where Convert.ToInt64(CellField(r, "UserType")) >= 5 Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     Rows.CopyToDataTable(userstable, LoadOption.Upsert)
@@ -135,9 +135,8 @@ Partial Public Class frmUsers
                     rowlist.ForEach(Sub(r) r.Delete())
                 End If
             ElseIf SHOW_FAVOURITE_USERS AndAlso Not RECENT_TAB_SELECTED AndAlso Not ALL_USERS_TAB_SELECTED Then
-                ' When favourites are shown, every non-favourite row below 500 is treated as one
-                ' group, whatever name is passed.
-                Dim QueryR = From r In Hideuserstable Where Convert.ToInt64(r.Field(Of String)("OnlineStatus")) < 500 Select r
+                ' When favourites are shown, the group is the custom group that the rows are listed under.
+                Dim QueryR = From r In Hideuserstable Where CellField(r, "customgroupname") = groupname Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     Rows.CopyToDataTable(userstable, LoadOption.Upsert)
@@ -149,10 +148,10 @@ Partial Public Class frmUsers
                 If OFFLINEUSER_SEPARATEGROUP Then
                     ' Only rows below 100 with this status move. Rows at 100 or above stay where
                     ' they are.
-                    Dim QueryR = From r In Hideuserstable Where Convert.ToInt64(r.Field(Of String)("OnlineStatus")) < 100 AndAlso r.Field(Of String)("UserStatus") = groupname Select r
+                    Dim QueryR = From r In Hideuserstable Where Convert.ToInt64(CellField(r, "OnlineStatus")) < 100 AndAlso CellField(r, "UserStatus") = groupname Select r
                     Rows = QueryR.ToArray()
                 Else
-                    Dim QueryR = From r In Hideuserstable Where r.Field(Of String)("UserStatus").Equals(groupname) Select r
+                    Dim QueryR = From r In Hideuserstable Where CellField(r, "UserStatus").Equals(groupname) Select r
                     Rows = QueryR.ToArray()
                 End If
                 If Rows.Length > 0 Then
@@ -208,7 +207,7 @@ Partial Public Class frmUsers
             End If
 
             If groupname.Equals("Offline Users") Then
-                Dim QueryR = From r In userstable Where r.Field(Of String)("UserStatus") = groupname Select r
+                Dim QueryR = From r In userstable Where CellField(r, "UserStatus") = groupname Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     ' PreserveChanges keeps the current values of a row already in the hidden
@@ -218,7 +217,7 @@ Partial Public Class frmUsers
                     rowlist.ForEach(Sub(r) r.Delete())
                 End If
             ElseIf groupname.Trim().Equals("Favorites") Then
-                Dim QueryR = From r In userstable Where Convert.ToInt64(r.Field(Of String)("OnlineStatus")) >= 500 Select r
+                Dim QueryR = From r In userstable Where Convert.ToInt64(CellField(r, "OnlineStatus")) >= 500 Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     Rows.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
@@ -226,7 +225,7 @@ Partial Public Class frmUsers
                     rowlist.ForEach(Sub(r) r.Delete())
                 End If
             ElseIf groupname.Equals("Chat Rooms") Then
-                Dim QueryR = From r In userstable Where Convert.ToInt64(r.Field(Of String)("UserType")) >= 5 Select r
+                Dim QueryR = From r In userstable Where Convert.ToInt64(CellField(r, "UserType")) >= 5 Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     Rows.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
@@ -234,7 +233,7 @@ Partial Public Class frmUsers
                     rowlist.ForEach(Sub(r) r.Delete())
                 End If
             ElseIf SHOW_FAVOURITE_USERS AndAlso Not RECENT_TAB_SELECTED AndAlso Not ALL_USERS_TAB_SELECTED Then
-                Dim QueryR = From r In userstable Where Convert.ToInt64(r.Field(Of String)("OnlineStatus")) < 500 Select r
+                Dim QueryR = From r In userstable Where CellField(r, "customgroupname") = groupname Select r
                 Dim Rows As DataRow() = QueryR.ToArray()
                 If Rows.Length > 0 Then
                     Rows.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
@@ -244,10 +243,10 @@ Partial Public Class frmUsers
             Else
                 Dim Rows As DataRow()
                 If OFFLINEUSER_SEPARATEGROUP Then
-                    Dim QueryR = From r In userstable Where Convert.ToInt64(r.Field(Of String)("OnlineStatus")) < 100 AndAlso r.Field(Of String)("UserStatus") = groupname Select r
+                    Dim QueryR = From r In userstable Where Convert.ToInt64(CellField(r, "OnlineStatus")) < 100 AndAlso CellField(r, "UserStatus") = groupname Select r
                     Rows = QueryR.ToArray()
                 Else
-                    Dim QueryR = From r In userstable Where r.Field(Of String)("UserStatus").Equals(groupname) Select r
+                    Dim QueryR = From r In userstable Where CellField(r, "UserStatus").Equals(groupname) Select r
                     Rows = QueryR.ToArray()
 
                 End If

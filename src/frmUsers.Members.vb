@@ -115,6 +115,39 @@ Partial Public Class frmUsers
         Return removed
     End Function
 
+    ''' <summary>
+    ''' A field of a row of userstable, read from its packed "cellgrid" (see JoinValuesOfDataTable):
+    ''' type, cellKey, groupName, customgroupname; UserStatus is the group a member row is listed under;
+    ''' OnlineStatus is 0 online / 100 offline, plus 500 in the Favorites group; UserType is 5 for a
+    ''' chat room, 1 for other member rows. Header rows (G, O, C, CG) have an empty group, status -1, type 0.
+    ''' </summary>
+    Public Function CellField(ByVal row As DataRow, ByVal name As String) As String
+        Dim f() As String = Split(CStr(row("cellgrid")), TXTSEPARATOR)
+        Dim field As Func(Of Integer, String) = Function(i) If(i < f.Length, f(i), String.Empty)
+        Dim header As Boolean = {"G", "O", "C", "CG"}.Contains(field(1))
+        Select Case name
+            Case "type" : Return field(1)
+            Case "cellKey" : Return field(3)
+            Case "groupName" : Return field(4)
+            Case "customgroupname" : Return If(header, String.Empty, field(6))
+            Case "UserStatus" : Return If(header, String.Empty, field(4))
+            Case "OnlineStatus"
+                If header Then Return "-1"
+                Return CStr(If(field(1) = "OU", 100, 0) + If(field(6).Trim() = "Favorites", 500, 0))
+            Case "UserType" : Return If(header, "0", If(field(1) = "CU", "5", "1"))
+        End Select
+        Throw New ArgumentException("No such field of the user table: " & name)
+    End Function
+
+    ' The rows in the comparer's order of their packed strings, as a new table of the same columns.
+    Private Shared Function SortedTable(ByVal table As DataTable, ByVal comparer As IComparer(Of String)) As DataTable
+        Dim sorted As DataTable = table.Clone()
+        For Each r As DataRow In table.AsEnumerable().OrderBy(Function(row) row.Field(Of String)("cellgrid"), comparer).ToArray()
+            sorted.ImportRow(r)
+        Next
+        Return sorted
+    End Function
+
     ' Same as the two-argument form for an online user, such as the signed-in user's own row.
     Private Function IncreaseGroupCount(ByVal group As String) As Boolean
         Return IncreaseGroupCount(group, True)
@@ -456,7 +489,7 @@ Partial Public Class frmUsers
     End Sub
 
     ''' <summary>
-    ''' Saves the display options with the given window view ("Popup"/"Tabbed") and compact view
+    ''' Saves the display options with the given window view ("Popup"/"Tabbed"/"Tiles") and compact view
     ''' ("True"/"False"); an empty value leaves that option as it is. The chosen tab is saved too.
     ''' </summary>
     Public Sub SaveDisplayOptions(ByVal windowView As String, ByVal compactView As String)
@@ -468,7 +501,7 @@ Partial Public Class frmUsers
                     WINDOW_VIEW = WindowViewType.Popup
                     If DEFAULTVIEW Then frmMain.ChangeDefaultView()
                 Else
-                    WINDOW_VIEW = WindowViewType.Tabbed
+                    WINDOW_VIEW = If(windowView.Equals(WindowViewType.Tiles.ToString(), StringComparison.OrdinalIgnoreCase), WindowViewType.Tiles, WindowViewType.Tabbed)
                     If Not DEFAULTVIEW Then frmMain.ChangeDefaultView()
                 End If
                 CheckedWindowview(WINDOW_VIEW.ToString())

@@ -343,7 +343,7 @@ Partial Public Class frmViewLog
     Private Sub txtSearchLog_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles txtSearchLog.TextChanged
         ' The match count is cleared only once the box no longer holds stext.
-        If stext.Equals(txtSearchLog.Text) = False Then
+        If String.Equals(stext, txtSearchLog.Text) = False Then
             lblSearchCount.Text = String.Empty
         End If
     End Sub

@@ -62,7 +62,7 @@ Partial Public Class frmViewLog
     '=======================================================================
     ' PUBLIC CALLED VARIABLES FOR FORM EVENTS 
     '=======================================================================
-    Public ChatScript As ChatScriptHelper
+    Public ChatScript As New ChatScriptHelper(Me)
 
     '=======================================================================
     ' PRIVATE USER VARIABLES

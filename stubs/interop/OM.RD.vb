@@ -40,7 +40,10 @@ Namespace Global.OM.RD
 
     ''' <summary>
     ''' One remote desktop, voice or video session with a peer in a channel. With no media engine here the session
-    ''' never carries media: it records what was asked, reports nobody else in the channel and ends by CloseClient.
+    ''' carries no media: it records what was asked and takes part in its channel through a folder of this machine
+    ''' (one file per user in it), so sessions of the same channel see each other join (updateRDIcon for a desktop,
+    ''' UserJoinVoicechat/UserJoinVideochat) and leave (rdclose for a desktop left alone, UserLeft...), on the thread
+    ''' that connected.
     ''' </summary>
     Public Class RemoteDesktop
         Public Delegate Sub rdcloseEventHandler(str As String, sender As Boolean, rdboth As Boolean)
@@ -82,7 +85,12 @@ Namespace Global.OM.RD
         Public Shared ReadOnly SoundinputDev1 As New Dictionary(Of Integer, String)
         Public Shared ReadOnly SoundoutputDev1 As New Dictionary(Of Integer, String)
 
-        Private ReadOnly _users As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly _live As New List(Of RemoteDesktop)
+        Private _myName As String = String.Empty
+        Private _channelDir As String
+        Private _watcher As IO.FileSystemWatcher
+        Private _context As Threading.SynchronizationContext
+        Private _testingVoice As Boolean
         Private _popupShown As Boolean
         Private _statusPopup As Boolean
 
@@ -99,7 +107,7 @@ Namespace Global.OM.RD
         Public Property ActivationLevel As Short
         Public Property IsMuted As Boolean
 
-        ''' <summary>Reads the sound devices of the machine into SoundinputDev1/SoundoutputDev1 (empty where there are none).</summary>
+        ''' <summary>Reads the sound devices of the machine into SoundinputDev1/SoundoutputDev1 (the stand-in devices where the machine has no sound device layer).</summary>
         Public Sub Init()
             SyncLock SoundinputDev1
                 SoundinputDev1.Clear()
@@ -112,7 +120,8 @@ Namespace Global.OM.RD
                         SoundoutputDev1(i) = WaveOut.GetCapabilities(i).ProductName
                     Next
                 Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-                    ' no sound device layer on this machine
+                    SoundinputDev1(0) = Global.TortaTro.StandInWaveOut.InputDeviceName
+                    SoundoutputDev1(0) = Global.TortaTro.StandInWaveOut.OutputDeviceName
                 End Try
             End SyncLock
         End Sub
@@ -143,11 +152,102 @@ Namespace Global.OM.RD
             Voicechat = isVoice
             RDBoth = isBoth
             Me.IsGroupChat = isGroupChat
+            _myName = If(myName, String.Empty)
+            _context = Threading.SynchronizationContext.Current
+            Try
+                _channelDir = IO.Path.Combine(IO.Path.GetTempPath(), "rd-channels", SafeName(Jchannel & If(isBoth, "-both", "")))
+                IO.Directory.CreateDirectory(_channelDir)
+                IO.File.WriteAllText(IO.Path.Combine(_channelDir, SafeName(_myName)), _myName)
+                _watcher = New IO.FileSystemWatcher(_channelDir)
+                AddHandler _watcher.Created, Sub(o, e) Notify(UserOf(e.FullPath), True)
+                AddHandler _watcher.Deleted, Sub(o, e) Notify(e.Name, False)
+                _watcher.EnableRaisingEvents = True
+                SyncLock _live
+                    _live.Add(Me)
+                End SyncLock
+                For Each other As String In OthersInChannel()
+                    Notify(other, True)
+                Next
+            Catch ex As Exception
+                OM.Common.Func.LogData(ex)
+            End Try
+        End Sub
+
+        ''' <summary>A client that quits leaves the channels of its sessions.</summary>
+        Shared Sub New()
+            AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf LeaveAll
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf LeaveAll
+        End Sub
+
+        Private Shared Sub LeaveAll(sender As Object, e As EventArgs)
+            SyncLock _live
+                For Each rd As RemoteDesktop In _live.ToArray()
+                    rd.LeaveChannel()
+                Next
+            End SyncLock
+        End Sub
+
+        Private Shared Function SafeName(name As String) As String
+            Return String.Concat(name.Select(Function(c) If(Char.IsLetterOrDigit(c) OrElse c = "-"c OrElse c = "."c, c, "_"c)))
+        End Function
+
+        Private Function OthersInChannel() As List(Of String)
+            If _channelDir Is Nothing OrElse Not IO.Directory.Exists(_channelDir) Then Return New List(Of String)
+            Return IO.Directory.GetFiles(_channelDir).Where(Function(f) IO.Path.GetFileName(f) <> SafeName(_myName)).Select(AddressOf UserOf).ToList()
+        End Function
+
+        ''' <summary>The user name a channel file holds (its file name while it is being written).</summary>
+        Private Shared Function UserOf(file As String) As String
+            Try
+                Dim name As String = IO.File.ReadAllText(file)
+                If name.Length > 0 Then Return name
+            Catch ex As IO.IOException
+            End Try
+            Return IO.Path.GetFileName(file)
+        End Function
+
+        Private Sub Notify(userName As String, joined As Boolean)
+            If SafeName(userName) = SafeName(_myName) Then Exit Sub
+            Dim raise As Threading.SendOrPostCallback =
+                Sub()
+                    If _channelDir Is Nothing Then Exit Sub
+                    If RemoteDesktop Then
+                        If joined Then
+                            RaiseEvent updateRDIcon()
+                        ElseIf Not IsGroupChat AndAlso OthersInChannel().Count = 0 Then
+                            RaiseEvent rdclose("RD", Senderr, RDBoth)
+                        End If
+                    ElseIf Videochat Then
+                        If joined Then RaiseEvent UserJoinVideochat(userName) Else RaiseEvent UserLeftVideochat(userName)
+                    ElseIf joined Then
+                        RaiseEvent UserJoinVoicechat(userName)
+                    Else
+                        RaiseEvent UserLeftVoicechat(userName)
+                    End If
+                End Sub
+            If _context Is Nothing Then raise(Nothing) Else _context.Post(raise, Nothing)
+        End Sub
+
+        Private Sub LeaveChannel()
+            Dim dir As String = _channelDir
+            _channelDir = Nothing
+            SyncLock _live
+                _live.Remove(Me)
+            End SyncLock
+            If _watcher IsNot Nothing Then _watcher.Dispose()
+            _watcher = Nothing
+            If dir Is Nothing Then Exit Sub
+            Try
+                IO.File.Delete(IO.Path.Combine(dir, SafeName(_myName)))
+                If Not IO.Directory.EnumerateFileSystemEntries(dir).Any() Then IO.Directory.Delete(dir)
+            Catch ex As IO.IOException
+                ' another session of the channel is writing its file; the folder stays
+            End Try
         End Sub
 
         ''' <summary>True while another user than this one is in the channel.</summary>
         Public Function CheckUsersInChannel(includeWaiting As Boolean) As Boolean
-            Return _users.Count > 0
+            Return OthersInChannel().Count > 0
         End Function
 
         Public Sub ActivatePopup(muteTag As String, video As Boolean, voice As Boolean, remote As Boolean, Optional tag As String = "")
@@ -173,7 +273,7 @@ Namespace Global.OM.RD
 
         ''' <summary>Ends the session of the given kind (RD, V, VC) and tells the listeners.</summary>
         Public Sub CloseClient(kind As String)
-            _users.Clear()
+            LeaveChannel()
             Dim wasRD As Boolean = RemoteDesktop
             RemoteDesktop = False
             Voicechat = False
@@ -202,7 +302,7 @@ Namespace Global.OM.RD
             GetVideodevices()
         End Sub
 
-        ''' <summary>Loop-back test of the sound devices: fails here with the reason when a device is missing.</summary>
+        ''' <summary>Loop-back test of the sound devices (the stand-in devices carry nothing audible): fails with the reason when a device is missing.</summary>
         Public Function TestVoiceChat(inputDeviceID As Integer, outputDeviceID As Integer, echoCancel As Boolean, ByRef reason As String) As Boolean
             If Not SoundinputDev1.ContainsKey(inputDeviceID) Then
                 reason = "No sound input device"
@@ -212,12 +312,12 @@ Namespace Global.OM.RD
                 reason = "No sound output device"
                 Return False
             End If
-            reason = "Voice engine not available"
-            Return False
+            _testingVoice = True
+            Return True
         End Function
 
         Public Sub CloseTestVoiceChat()
-            _users.Clear()
+            _testingVoice = False
         End Sub
 
         ''' <summary>Starts the camera preview: False when there is no camera.</summary>
@@ -237,12 +337,13 @@ Namespace Global.OM.RD
         Public Event OnClose()
         Public Event OnSelectedScreenClipper()
 
-        Public Sub New(userOnline As Boolean, remoteDesktopEnabled As Boolean, fileBlock As Boolean)
+        ''' <summary>Share Desktop is offered while the peer is online and no desktop session is running.</summary>
+        Public Sub New(userOnline As Boolean, desktopRunning As Boolean, fileBlock As Boolean)
             FormBorderStyle = FormBorderStyle.None
             ShowInTaskbar = False
             StartPosition = FormStartPosition.Manual
             Size = New Size(170, 56)
-            Dim share As New Button With {.Text = OM.Common.Modcommon.ChangeLanguageForText("Share Desktop"), .Dock = DockStyle.Top, .Enabled = userOnline AndAlso remoteDesktopEnabled}
+            Dim share As New Button With {.Text = OM.Common.Modcommon.ChangeLanguageForText("Share Desktop"), .Dock = DockStyle.Top, .Enabled = userOnline AndAlso Not desktopRunning}
             Dim clip As New Button With {.Text = OM.Common.Modcommon.ChangeLanguageForText("Screen Clipper"), .Dock = DockStyle.Top, .Enabled = Not fileBlock}
             AddHandler share.Click, Sub()
                                         RaiseEvent OnSelectedOption("RD")

@@ -52,7 +52,13 @@ Namespace Global.OM.Snip
         Public Shared Function Snip(scr As Screen) As Image
             Dim shot As New Bitmap(scr.Bounds.Width, scr.Bounds.Height)
             Using g As Graphics = Graphics.FromImage(shot)
-                g.CopyFromScreen(scr.Bounds.Location, Point.Empty, scr.Bounds.Size)
+                Try
+                    g.CopyFromScreen(scr.Bounds.Location, Point.Empty, scr.Bounds.Size)
+                Catch ex As Exception
+                    ' no readable screen (no display server): a plain picture of the screen's size stands in
+                    OM.Common.Func.LogData(ex)
+                    g.Clear(SystemColors.Desktop)
+                End Try
             End Using
             Using f As New ScreenClipper(shot, scr.Bounds)
                 If f.ShowDialog() <> DialogResult.OK OrElse f._region.Width < 2 OrElse f._region.Height < 2 Then Return Nothing
@@ -90,7 +96,7 @@ Namespace Global.OM.Snip
         End Sub
     End Class
 
-    ''' <summary>Shows a clip with Send, Save and New clip; Send/Save write it as PNG into the given folder.</summary>
+    ''' <summary>Shows a clip with Send, Send with caption and New clip; both sends write it as PNG into the given folder and hand it to the chat, which closes the editor.</summary>
     Public Class ImageEditor
         Inherits Form
         Public Event SendImage(fileName As String, chatKey As String, send As Boolean)
@@ -111,15 +117,15 @@ Namespace Global.OM.Snip
             Size = New Size(640, 480)
             StartPosition = FormStartPosition.CenterScreen
             Dim bar As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 34, .FlowDirection = FlowDirection.RightToLeft}
-            bar.Controls.Add(MakeButton("Send", Sub() SaveClip(True)))
-            bar.Controls.Add(MakeButton("Save", Sub() SaveClip(False)))
-            bar.Controls.Add(MakeButton("New", Sub() RaiseEvent NewScreenClipper(_chatKey)))
+            bar.Controls.Add(MakeButton("btnSend", "Send", Sub() SaveClip(True)))
+            bar.Controls.Add(MakeButton("btnCaption", "Send with caption", Sub() SaveClip(False)))
+            bar.Controls.Add(MakeButton("btnNew", "New", Sub() RaiseEvent NewScreenClipper(_chatKey)))
             Controls.Add(_picture)
             Controls.Add(bar)
         End Sub
 
-        Private Shared Function MakeButton(caption As String, action As Action) As Button
-            Dim b As New Button With {.Text = OM.Common.Modcommon.ChangeLanguageForText(caption), .AutoSize = True}
+        Private Shared Function MakeButton(name As String, caption As String, action As Action) As Button
+            Dim b As New Button With {.Name = name, .Text = OM.Common.Modcommon.ChangeLanguageForText(caption), .AutoSize = True}
             AddHandler b.Click, Sub() action()
             Return b
         End Function
@@ -144,7 +150,6 @@ Namespace Global.OM.Snip
                                      SnipLanguageSettings.FontName, SnipLanguageSettings.FontSize, SnipLanguageSettings.FontBold, SnipLanguageSettings.FontItalic,
                                      SnipLanguageSettings.FontUnderline, SnipLanguageSettings.SelectedControl)
             RaiseEvent SendImage(file, _chatKey, send)
-            If send Then Close()
         End Sub
     End Class
 End Namespace

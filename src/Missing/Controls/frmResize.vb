@@ -1,5 +1,8 @@
 ' Borderless form base: resizable by dragging its edges (the padding strip around the docked content), and
 ' raising OnActivated/OnDeactivated, FormResize (after an edge resize) and ChangeRestoreImage (maximized <-> normal).
+' Under Mono the form's own WindowState is a cache that the window manager's changes never reach (and with no
+' window manager nothing maximizes), so there this form keeps its state itself: maximized is the working area
+' of its screen, and minimizing is asked of the window manager.
 Public Class frmResize
     Inherits Form
 
@@ -13,6 +16,10 @@ Public Class frmResize
     Private _resizeStart As Point
     Private _startBounds As Rectangle
     Private _lastState As FormWindowState = FormWindowState.Normal
+    Protected Shared ReadOnly _ownState As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+    Private _state As FormWindowState = FormWindowState.Normal
+    Private _stateBeforeMin As FormWindowState = FormWindowState.Normal
+    Private _normalBounds As Rectangle
 
     Public Sub New()
         FormBorderStyle = FormBorderStyle.None
@@ -20,7 +27,38 @@ Public Class frmResize
         SetStyle(ControlStyles.ResizeRedraw, True)
     End Sub
 
+    Public Shadows Property WindowState As FormWindowState
+        Get
+            Return If(_ownState, _state, MyBase.WindowState)
+        End Get
+        Set(value As FormWindowState)
+            If Not _ownState Then
+                MyBase.WindowState = value
+                Exit Property
+            End If
+            Dim was As FormWindowState = _state
+            If value = was Then Exit Property
+            _state = value
+            Select Case value
+                Case FormWindowState.Minimized
+                    _stateBeforeMin = was
+                    MyBase.WindowState = FormWindowState.Minimized
+                    OnResize(EventArgs.Empty)
+                Case Else
+                    If was = FormWindowState.Minimized AndAlso IsHandleCreated Then Activate()
+                    If value = FormWindowState.Maximized Then
+                        If was = FormWindowState.Normal Then _normalBounds = Bounds
+                        Bounds = Screen.FromControl(Me).WorkingArea
+                    ElseIf was = FormWindowState.Maximized OrElse _stateBeforeMin = FormWindowState.Maximized Then
+                        If Not _normalBounds.IsEmpty Then Bounds = _normalBounds
+                    End If
+            End Select
+        End Set
+    End Property
+
     Private Sub frmResize_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+        ' Brought back by the window manager (task bar): the state from before minimizing holds again.
+        If _ownState AndAlso _state = FormWindowState.Minimized Then _state = _stateBeforeMin
         RaiseEvent OnActivated(Me, e)
     End Sub
 

@@ -131,10 +131,15 @@ End Class
 Public NotInheritable Class StarredMessagesHelper
     Private Shared ReadOnly _messages As New HashSet(Of String)
 
-    ''' <summary>Starts the session's list (empty until stars are loaded from the log database).</summary>
+    ''' <summary>Starts the session's list with the stars kept in the log database.</summary>
     Public Shared Sub Init()
         SyncLock _messages
             _messages.Clear()
+            Try
+                _messages.UnionWith(Modcommon.OMLOGDB.GetStarredMessageIDs())
+            Catch ex As Exception
+                Func.LogData(ex)
+            End Try
         End SyncLock
     End Sub
 
@@ -145,15 +150,23 @@ Public NotInheritable Class StarredMessagesHelper
     End Function
 
     Public Shared Function GetStarredMessage(messageID As String) As LimitedStarredMessages
-        Throw New NotImplementedException("Starred messages are not stored yet.")
+        Return Modcommon.OMLOGDB.GetStarredMessage(messageID)
     End Function
 
+    ''' <summary>Keeps the star in the log database and the session's list (the page and the server are not told here).</summary>
     Public Shared Sub AddMessage(tableName As String, userID As Long, groupChatKey As String, messageID As String, displayName As String, isViewLog As Boolean, browser As WebBrowser)
-        Throw New NotImplementedException("Starring a message is not available yet.")
+        Modcommon.OMLOGDB.AddStarredMessage(tableName, userID, groupChatKey, messageID, displayName)
+        SyncLock _messages
+            _messages.Add(messageID)
+        End SyncLock
     End Sub
 
+    ''' <summary>Drops the star from the log database and the session's list (the page and the server are not told here).</summary>
     Public Shared Sub DeleteMessage(userID As Long, groupChatKey As String, messageID As String, isViewLog As Boolean, browser As WebBrowser)
-        Throw New NotImplementedException("Starring a message is not available yet.")
+        Modcommon.OMLOGDB.DeleteStarredMessage(messageID)
+        SyncLock _messages
+            _messages.Remove(messageID)
+        End SyncLock
     End Sub
 
     Public Shared Sub SendDeleteStarredMessage(messageID As String, userID As Long, groupChatKey As String, readDate As Object)

@@ -93,7 +93,12 @@ Public NotInheritable Class CustomGroupHelper
     End Sub
 End Class
 
-''' <summary>Logs downloaded from the server (history download) and the escaping of server data fields.</summary>
+''' <summary>
+''' Logs downloaded from the server (history download, central log) and the escaping of server data fields. The server sends
+''' logs as CSV (UTF-8): a header line of log field names (MessageID, CreatedTime in UTC as yyyy-MM-ddTHH:mm:ssZ, UserID, Type,
+''' FromName, ToName, Message, IsFile, FileName, GroupChatKey, IsGroupChat, IsChatRoom, IsUnread, ... as in the log table; others
+''' are ignored), then one row per message; a field holding a comma, quote or line break is quoted, a quote doubled; flags 1/0.
+''' </summary>
 Public NotInheritable Class DownloadLogsHelper
     ''' <summary>Reverses the escaping of the record (^ as &gt;K&gt;) and field (| as &gt;P&gt;) separators.</summary>
     Public Shared Function ReadReplaceData(value As String) As String
@@ -102,14 +107,121 @@ Public NotInheritable Class DownloadLogsHelper
     End Function
 
     Public Shared Sub ShowDownloadLogsForm()
-        Dim f As New DownloadLogs()
+        Dim f As DownloadLogs = OpenForm()
+        If f Is Nothing Then f = New DownloadLogs()
         f.Show()
         f.BringToFront()
     End Sub
 
-    Public Shared Sub ProcessDownloadLogs(filePath As String)
-        Throw New NotImplementedException("Importing downloaded history is not available yet.")
+    Friend Shared Function OpenForm() As DownloadLogs
+        Return Application.OpenForms.OfType(Of DownloadLogs)().FirstOrDefault()
+    End Function
+
+    ''' <summary>The server's answer that it holds no history for the request.</summary>
+    Public Shared Sub ProcessNoLogs()
+        OpenForm()?.ChangeProgressTitle(DownloadLogStatusEnum.NoLogs)
     End Sub
+
+    ''' <summary>Imports a downloaded history file (a zip of CSV files, or one CSV) into the log database, skipping messages already there.</summary>
+    Public Shared Sub ProcessDownloadLogs(filePath As String)
+        Dim f As DownloadLogs = OpenForm()
+        Try
+            f?.ChangeProgressTitle(DownloadLogStatusEnum.StartProcessFile)
+            Dim texts As New List(Of String)
+            If IO.Path.GetExtension(filePath).Equals(".csv", StringComparison.OrdinalIgnoreCase) Then
+                texts.Add(IO.File.ReadAllText(filePath, Text.Encoding.UTF8))
+            Else
+                Using zip As New ICSharpCode.SharpZipLib.Zip.ZipFile(filePath)
+                    For Each entry As ICSharpCode.SharpZipLib.Zip.ZipEntry In zip
+                        If Not entry.IsFile OrElse Not entry.Name.EndsWith(".csv", StringComparison.OrdinalIgnoreCase) Then Continue For
+                        Using r As New IO.StreamReader(zip.GetInputStream(entry), Text.Encoding.UTF8)
+                            texts.Add(r.ReadToEnd())
+                        End Using
+                    Next
+                End Using
+            End If
+            Dim logs As New List(Of OM.OMDB.DTO.UserLog)
+            For Each l As OM.OMDB.DTO.UserLog In texts.SelectMany(Function(t) ReadCsvLogs(Of OM.OMDB.DTO.UserLog)(t))
+                Dim tbl As String = OMLOGDB.CTableName(CDate(l.CreatedTime))
+                Dim exists As Boolean = If(l.IsGroupChat.GetValueOrDefault(), OMLOGDB.CheckGroupChatFileLogTable(tbl, l.GroupChatKey, l.MessageID, CDate(l.CreatedTime)),
+                                           OMLOGDB.CheckLogExists(tbl, l.UserID.GetValueOrDefault(), l.MessageID, CDate(l.CreatedTime)))
+                If Not exists AndAlso Not logs.Any(Function(x) x.MessageID = l.MessageID AndAlso x.UserID = l.UserID AndAlso x.GroupChatKey = l.GroupChatKey) Then logs.Add(l)
+            Next
+            If logs.Count > 0 Then OMLOGDB.InsertUserLogTable(logs)
+            f?.ChangeProgressTitle(DownloadLogStatusEnum.FinishedProcessFile)
+        Catch ex As Exception
+            Func.LogData(ex)
+        End Try
+    End Sub
+
+    ''' <summary>The rows of a history CSV (see the class summary) as logs; CreatedTime becomes local time.</summary>
+    Public Shared Function ReadCsvLogs(Of T As {OM.OMDB.DTO.UserLog, New})(text As String) As List(Of T)
+        Dim result As New List(Of T)
+        Dim rows As List(Of List(Of String)) = ParseCsv(text)
+        If rows.Count = 0 Then Return result
+        Dim props As List(Of Reflection.PropertyInfo) = rows(0).Select(Function(h) GetType(T).GetProperty(h.Trim(), Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase)).ToList()
+        For Each row As List(Of String) In rows.Skip(1)
+            If row.Count = 1 AndAlso row(0) = "" Then Continue For
+            Dim log As New T
+            For i As Integer = 0 To Math.Min(row.Count, props.Count) - 1
+                Dim p As Reflection.PropertyInfo = props(i)
+                If p Is Nothing OrElse Not p.CanWrite OrElse row(i) = "" Then Continue For
+                Dim target As Type = If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)
+                Dim v As String = row(i)
+                If p.Name = "CreatedTime" Then
+                    p.SetValue(log, StringHelper.FormatDate(StringHelper.UTCFormatDate(v).ToLocalTime()))
+                ElseIf target Is GetType(Boolean) Then
+                    p.SetValue(log, v = "1" OrElse v.Equals("true", StringComparison.OrdinalIgnoreCase))
+                ElseIf target Is GetType(String) Then
+                    p.SetValue(log, v)
+                Else
+                    p.SetValue(log, Convert.ChangeType(v, target, Globalization.CultureInfo.InvariantCulture))
+                End If
+            Next
+            If log.CreatedTime IsNot Nothing Then result.Add(log)
+        Next
+        Return result
+    End Function
+
+    Private Shared Function ParseCsv(text As String) As List(Of List(Of String))
+        Dim rows As New List(Of List(Of String))
+        Dim row As New List(Of String)
+        Dim field As New Text.StringBuilder
+        Dim quoted As Boolean
+        Dim i As Integer = 0
+        While i < text.Length
+            Dim c As Char = text(i)
+            If quoted Then
+                If c <> """"c Then
+                    field.Append(c)
+                ElseIf i + 1 < text.Length AndAlso text(i + 1) = """"c Then
+                    field.Append(c)
+                    i += 1
+                Else
+                    quoted = False
+                End If
+            ElseIf c = """"c Then
+                quoted = True
+            ElseIf c = ","c Then
+                row.Add(field.ToString())
+                field.Clear()
+            ElseIf c = vbCr OrElse c = vbLf Then
+                If c = vbCr AndAlso i + 1 < text.Length AndAlso text(i + 1) = vbLf Then i += 1
+                row.Add(field.ToString())
+                field.Clear()
+                rows.Add(row)
+                row = New List(Of String)
+            Else
+                field.Append(c)
+            End If
+            i += 1
+        End While
+        If field.Length > 0 OrElse row.Count > 0 Then
+            row.Add(field.ToString())
+            rows.Add(row)
+        End If
+        Return rows
+    End Function
 End Class
 
 ''' <summary>Small pop-ups "X logged in/off" at the bottom right of the screen, shown for a few seconds.</summary>
@@ -158,7 +270,20 @@ End Class
 Public NotInheritable Class AckActions
     ''' <summary>Fills AckUnreadMessageCollection with the messages of the log database that still wait for an acknowledgement.</summary>
     Public Shared Sub LoadAcknowledgementMessages()
-        Throw New NotImplementedException("Loading pending acknowledgements from the log database is not available yet.")
+        Try
+            AckUnreadMessageCollection.Init()
+            For Each p As OM.OMDB.DTO.PendingAckLog In Modcommon.OMLOGDB.GetPendingAcknowledgements()
+                Dim key As String = p.GroupChatKey
+                If String.IsNullOrEmpty(key) Then
+                    Dim u As LUser = UserCollection.GetUser(p.UserID)
+                    If u Is Nothing Then Continue For
+                    key = u.Key
+                End If
+                AckUnreadMessageCollection.Add(key, p.MessageID, p.TableName, False)
+            Next
+        Catch ex As Exception
+            Func.LogData(ex)
+        End Try
     End Sub
 End Class
 

@@ -1,4 +1,5 @@
-' Sound playing: IPlaySound, played on the default output device (DefaultDeviceSound) or on a named device (CustomDeviceSound).
+' Sound playing: IPlaySound reads a .wav file with NAudio and plays it on the default output device (DefaultDeviceSound)
+' or on a named one (CustomDeviceSound); where the machine has no sound device layer the stand-in device takes it.
 Imports NAudio.Wave
 Imports OM.Common
 
@@ -10,59 +11,24 @@ Public Interface IPlaySound
     Sub ClearSound()
 End Interface
 
-Public Class DefaultDeviceSound
+''' <summary>Plays one file at a time; a new file or ClearSound stops the one playing, and the end of the file frees the device.</summary>
+Public MustInherit Class WaveFileSound
     Implements IPlaySound
-    Private _player As System.Media.SoundPlayer
+    Private _output As IWavePlayer
+    Private _reader As WaveFileReader
 
     Public Property IsTemp As Boolean Implements IPlaySound.IsTemp
 
-    Public Sub PlaySound(fileName As String) Implements IPlaySound.PlaySound
-        Try
-            If Not IO.File.Exists(fileName) Then Exit Sub
-            ClearSound()
-            _player = New System.Media.SoundPlayer(fileName)
-            If IsTemp Then
-                _player.PlaySync()
-                ClearSound()
-            Else
-                _player.Play()
-            End If
-        Catch ex As Exception
-            Func.LogData(ex)
-        End Try
-    End Sub
-
-    Public Sub PlaySound(deviceName As String, fileName As String) Implements IPlaySound.PlaySound
-        PlaySound(fileName)
-    End Sub
-
-    Public Sub ClearSound() Implements IPlaySound.ClearSound
-        If _player IsNot Nothing Then
-            _player.Stop()
-            _player.Dispose()
-            _player = Nothing
-        End If
-    End Sub
-End Class
-
-Public Class CustomDeviceSound
-    Implements IPlaySound
-    Private _output As WaveOutEvent
-    Private _reader As AudioFileReader
-
-    Public Property IsTemp As Boolean Implements IPlaySound.IsTemp
-
-    Public Sub PlaySound(fileName As String) Implements IPlaySound.PlaySound
-        PlaySound(MESSAGE_SOUND_DEVICE, fileName)
-    End Sub
+    Public MustOverride Sub PlaySound(fileName As String) Implements IPlaySound.PlaySound
 
     Public Sub PlaySound(deviceName As String, fileName As String) Implements IPlaySound.PlaySound
         Try
             If Not IO.File.Exists(fileName) Then Exit Sub
             ClearSound()
-            _reader = New AudioFileReader(fileName)
-            _output = New WaveOutEvent With {.DeviceNumber = FindDevice(deviceName)}
-            AddHandler _output.PlaybackStopped, Sub() If IsTemp Then ClearSound()
+            _reader = New WaveFileReader(fileName)
+            _output = OpenDevice(deviceName)
+            Dim output As IWavePlayer = _output
+            AddHandler output.PlaybackStopped, Sub() If output Is _output Then ClearSound()
             _output.Init(_reader)
             _output.Play()
         Catch ex As Exception
@@ -71,22 +37,25 @@ Public Class CustomDeviceSound
         End Try
     End Sub
 
-    ''' <summary>Number of the output device whose name starts with deviceName; -1 (the default device) when none does.</summary>
-    Private Shared Function FindDevice(deviceName As String) As Integer
-        If String.IsNullOrEmpty(deviceName) Then Return -1
-        For i As Integer = 0 To WaveOut.DeviceCount - 1
-            Dim name As String = WaveOut.GetCapabilities(i).ProductName
-            If deviceName.StartsWith(name, StringComparison.OrdinalIgnoreCase) OrElse name.StartsWith(deviceName, StringComparison.OrdinalIgnoreCase) Then Return i
-        Next
-        Return -1
+    ''' <summary>The output device whose name starts with deviceName (the default device when none does or the name is empty).</summary>
+    Private Shared Function OpenDevice(deviceName As String) As IWavePlayer
+        Try
+            Dim number As Integer = -1
+            For i As Integer = 0 To WaveOut.DeviceCount - 1
+                Dim name As String = WaveOut.GetCapabilities(i).ProductName
+                If Not String.IsNullOrEmpty(deviceName) AndAlso (deviceName.StartsWith(name, StringComparison.OrdinalIgnoreCase) OrElse name.StartsWith(deviceName, StringComparison.OrdinalIgnoreCase)) Then number = i
+            Next
+            Return New WaveOutEvent With {.DeviceNumber = number}
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Return New StandInWaveOut()
+        End Try
     End Function
 
     Public Sub ClearSound() Implements IPlaySound.ClearSound
         Try
-            If _output IsNot Nothing Then
-                _output.Dispose()
-                _output = Nothing
-            End If
+            Dim output As IWavePlayer = _output
+            _output = Nothing
+            If output IsNot Nothing Then output.Dispose()
             If _reader IsNot Nothing Then
                 _reader.Dispose()
                 _reader = Nothing
@@ -94,5 +63,21 @@ Public Class CustomDeviceSound
         Catch ex As Exception
             Func.LogData(ex)
         End Try
+    End Sub
+End Class
+
+Public Class DefaultDeviceSound
+    Inherits WaveFileSound
+
+    Public Overrides Sub PlaySound(fileName As String)
+        PlaySound(String.Empty, fileName)
+    End Sub
+End Class
+
+Public Class CustomDeviceSound
+    Inherits WaveFileSound
+
+    Public Overrides Sub PlaySound(fileName As String)
+        PlaySound(MESSAGE_SOUND_DEVICE, fileName)
     End Sub
 End Class

@@ -81,11 +81,11 @@ Public NotInheritable Class RegistryHelper
         End Using
     End Sub
 
-    Public Shared Function GetValue(section As String, name As String, Optional defaultValue As Object = Nothing) As Object
+    Public Shared Function GetValue(section As String, name As String, Optional defaultValue As Object = "") As Object
         Return ReadValue(SectionPath(section), name, defaultValue)
     End Function
 
-    Public Shared Function GetValue(section As RegistryEnum, name As String, Optional defaultValue As Object = Nothing) As Object
+    Public Shared Function GetValue(section As RegistryEnum, name As String, Optional defaultValue As Object = "") As Object
         Return ReadValue(SectionPath(section), name, defaultValue)
     End Function
 

@@ -7,4 +7,5 @@ Public Class ServerPluginDetails
     Public Property ClientSecret As String
     Public Property MoreDetails As String
     Public Property IsAppearOffline As Boolean
+    Public Property Token As String
 End Class

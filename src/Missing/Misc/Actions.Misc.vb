@@ -5,6 +5,8 @@ Imports System.Text
 Imports OM.Client
 Imports OM.Packet
 Imports OM.Packet.protocol.client
+Imports OM.Common
+Imports OM.User
 
 Partial Friend NotInheritable Class Actions
 
@@ -36,10 +38,64 @@ Partial Friend NotInheritable Class Actions
         Return baseName.Substring(TRIM_FILE_NAME_LENGTH)
     End Function
 
-    ''' <summary>Dispatches an incoming message to its handler by type and its mt/cmd attributes.</summary>
+    ''' <summary>Dispatches an incoming message to its handler: replies awaited by id, plugin messages, then by mt/cmd, then by type.</summary>
     Public Shared Sub ProcessMessage(xClient As XMPPClient, msg As Message)
-        ' The routing table of the mt/cmd codes belongs to the message protocol work.
-        Throw New NotImplementedException()
+        Try
+            If msg Is Nothing Then Return
+            Dim id = msg.Id
+            If Not String.IsNullOrEmpty(id) AndAlso ToDoDelegateArgTask.CheckTaskExists(id) Then
+                ToDoDelegateArgTask.DoTask(id, msg)
+                Return
+            End If
+            If msg.HasAttribute("pluginid") Then
+                MessageGrabber.OnElement(msg)
+                Return
+            End If
+            Select Case msg.GetAttribute("mt")
+                Case "2"
+                    ' Call control: remote desktop (54, desktop share request 3), voice and video (55, 56, requests 1 and 2).
+                    Select Case msg.GetAttributeInt("cmd")
+                        Case 54, Commands.CAD.desktopshare : RemoteDesktop(msg)
+                        Case Else : Voicechat(msg)
+                    End Select
+                    Return
+                Case "5"
+                    Select Case msg.GetAttributeInt("cmd")
+                        Case 41, 52, 53 : AutoUpdateClient.CheckLatestVersion(msg)
+                        Case 66 : ProcessDownloadFileRequest(msg)
+                        Case 67 : ProcessDownloadFileResponse(msg)
+                        Case 69 : ProcessTempGroupChat(msg)
+                        Case 70 : ResponseOTRUsers(msg)
+                        Case 71 : ProcessOTRUsers(msg)
+                        Case 74 : UpdateReadMessages(msg)
+                        Case 80 : AddGroupChatUsers(msg)
+                        Case 82 : If String.IsNullOrEmpty(msg.Body) Then SendGroupChatHistory(msg) Else ChatLogHelper.AddQueueAndCheck(msg)
+                        Case 101 : If msg.HasAttribute("esid") Then RequestDeviceInfo(msg) Else ResponseDeviceInfo(msg)
+                        Case 108 : ProcessActiveVoiceChat(msg)
+                        Case 122 : ProcessVoiceCodecSettings(msg)
+                        Case Else : LogData(String.Format("ProcessMessage: no handler for cmd {0}", msg.GetAttribute("cmd")))
+                    End Select
+                    Return
+            End Select
+            If msg.HasAttribute("bulk") Then
+                ProcessUserPresence(msg)
+                Return
+            End If
+            If msg.From Is Nothing OrElse msg.Body Is Nothing Then Return
+            Select Case msg.Type
+                Case MessageType.chat, MessageType.normal
+                    Dim u = UserCollection.GetUser(UserID(msg.From))
+                    If u IsNot Nothing Then ICHAT_TABS.OpenChatWindow(u, msg, , , , , , , True)
+                Case MessageType.groupchat
+                    If msg.HasAttribute("chatroom") Then
+                        NewMessageChatroomHelper.AddQueueAndCheck(msg)
+                    Else
+                        ICHAT_TABS.OpenGroupChat(msg.From.BareJid, {msg.From}, msg)
+                    End If
+            End Select
+        Catch ex As Exception
+            LogData("ProcessMessage", ex)
+        End Try
     End Sub
 
 End Class

@@ -101,7 +101,8 @@ Namespace Global.OM.Client
                 tcp.EndConnect(ar)
                 Dim s As Stream = tcp.GetStream()
                 If Constants.IS_FULL_SSL Then
-                    Dim ssl As New SslStream(s, False)
+                    ' The link server signs its own certificate (no authority in an office network): the stream is encrypted, any server certificate is taken.
+                    Dim ssl As New SslStream(s, False, Function(snd, cert, chain, errs) cert IsNot Nothing)
                     ssl.AuthenticateAsClient(ServerIP)
                     s = ssl
                 End If
@@ -199,6 +200,11 @@ Namespace Global.OM.Client
             Disconnect(_generation, ConnectionState.Disconnected, "", True)
         End Sub
 
+        ''' <summary>Closes the socket and ends the read thread with this state (e.g. sign-in refused).</summary>
+        Protected Sub EndSession(s As ConnectionState, details As String)
+            Disconnect(_generation, s, details, True)
+        End Sub
+
         ''' <summary>Drops the socket without ending the stream (network lost, test connection done).</summary>
         Public Sub CloseConnection()
             Disconnect(_generation, ConnectionState.Disconnected, "", True)
@@ -236,6 +242,9 @@ Namespace Global.OM.Client
 
         Private _authenticated As Boolean
         Private _sessionId As String = String.Empty
+        Private _authId As String
+        Private _rosterEnd As Boolean
+        Private ReadOnly _heldPresences As New List(Of Presence)
 
         Public Sub New()
             PresenceGrabber = New PresenceGrabber(Me)
@@ -281,7 +290,23 @@ Namespace Global.OM.Client
         Public Property UsersCount As Integer
 
         Public Property ReceivedPresense As Boolean
+        ' Presences that come before the program has taken in the roster are held and raised once it has (IsRosterEnd set).
         Public Property IsRosterEnd As Boolean
+            Get
+                Return _rosterEnd
+            End Get
+            Set(value As Boolean)
+                Dim held As Presence()
+                SyncLock _heldPresences
+                    _rosterEnd = value
+                    held = If(value, _heldPresences.ToArray(), {})
+                    If value Then _heldPresences.Clear()
+                End SyncLock
+                For Each p In held
+                    RaiseEvent OnPresence(Me, p)
+                Next
+            End Set
+        End Property
         Public Property IsRefreshRoster As Boolean
         Public Property IsFullRefresh As Boolean
         Public Property IsUsersLoaded As Boolean
@@ -311,34 +336,93 @@ Namespace Global.OM.Client
             _authenticated = False
         End Sub
 
+        ' Sign-in: the credentials go in a jabber:iq:auth set; the result carries the '^'-separated sign-in details.
         Protected Overrides Sub OnStreamOpened(header As Element)
-            ' The sign-in exchange with the server (credentials, sign-in details, roster request) is a later piece of work.
-            Throw New NotImplementedException()
+            Dim iq As New IQ With {.Type = IqType.set}
+            _authId = iq.Id
+            Dim q As New Element("query") With {.Namespace = "jabber:iq:auth"}
+            q.SetTag("username", Username)
+            q.SetTag("password", Password)
+            q.SetTag("resource", _sessionId)
+            iq.AddChild(q)
+            Send(iq)
+        End Sub
+
+        Private Sub OnAuthenticated(details As String)
+            Dim f = details.Split("^"c)
+            ' Field 9 is the personal message, field 10 the status the user had; an offline or unknown status signs in Online.
+            If f.Length > 10 Then
+                PersonalMessage = f(9)
+                Dim st As ShowType
+                UserStatus = If([Enum].TryParse(f(10), True, st) AndAlso st <> ShowType.Offline AndAlso st <> ShowType.nothing, st, ShowType.Online)
+            End If
+            _authenticated = True
+            SyncLock _heldPresences
+                _heldPresences.Clear()
+                _rosterEnd = False
+            End SyncLock
+            ReceivedPresense = False
+            SetState(ConnectionState.Connected, details)
+            RaiseEvent OnLogin(Me)
+            Send(New IQ With {.Type = IqType.get, .Query = New Element("query") With {.Namespace = "jabber:iq:roster"}})
+        End Sub
+
+        ' After the roster, the first presence tells the server (and the others) that this user is here.
+        Private Sub SendInitialPresence()
+            Dim p As New Presence With {.Show = UserStatus}
+            If Not String.IsNullOrEmpty(PersonalMessage) Then p.Status = PersonalMessage
+            p.SetAttribute("nsid", _sessionId)
+            Send(p)
+        End Sub
+
+        ''' <summary>Handles a packet that was kept back (ToDoTask) as if it had just been read from the stream.</summary>
+        Public Sub HandleReceived(el As Element)
+            OnElement(el)
         End Sub
 
         Protected Overrides Sub OnElement(el As Element)
             If TypeOf el Is Presence Then
                 Dim pres = DirectCast(el, Presence)
                 PresenceGrabber.Handle(pres)
+                SyncLock _heldPresences
+                    If Not _rosterEnd Then _heldPresences.Add(pres) : Return
+                End SyncLock
                 RaiseEvent OnPresence(Me, pres)
             ElseIf TypeOf el Is Message Then
                 RaiseEvent OnMessage(Me, DirectCast(el, Message))
             ElseIf TypeOf el Is IQ Then
                 Dim iq = DirectCast(el, IQ)
+                If Not _authenticated AndAlso iq.Id = _authId Then
+                    Dim details = If(iq.Query Is Nothing, Nothing, iq.Query.GetTag("details"))
+                    If iq.Type = IqType.result AndAlso Not String.IsNullOrEmpty(details) Then
+                        OnAuthenticated(details)
+                    Else
+                        EndSession(ConnectionState.UnAuthenticated, "not-authorized")
+                    End If
+                    Return
+                End If
                 If IqGrabber.Handle(iq) Then Return
                 Dim roster = TryCast(iq.Query, protocol.iq.Roster)
-                If roster IsNot Nothing Then
-                    RaiseEvent OnRosterStart(Me)
+                If roster Is Nothing Then
+                    RaiseEvent OnIq(Me, iq)
+                ElseIf iq.Type = IqType.set Then
+                    ' A roster push: single changes of the list.
                     For Each item As protocol.iq.RosterItem In roster.Items
                         RaiseEvent OnRosterItem(Me, item)
                     Next
-                    RaiseEvent OnRosterEnd(Me)
-                    RaiseEvent OnRoster(Me, iq)
                 Else
-                    RaiseEvent OnIq(Me, iq)
+                    RaiseEvent OnRosterStart(Me)
+                    RaiseEvent OnRoster(Me, iq)
+                    RaiseEvent OnRosterEnd(Me)
+                    If Not ReceivedPresense Then SendInitialPresence()
                 End If
             ElseIf el.TagName = "failure" Then
-                RaiseEvent OnAuthError(Me, If(CType(el.FirstChild, Node), el))
+                ' The server refused the credentials: the session ends as UnAuthenticated (no reconnect) with the server's text.
+                Dim reason = el.FirstChild
+                Dim text = el.GetTag("text")
+                If reason IsNot Nothing AndAlso Not String.IsNullOrEmpty(text) AndAlso String.IsNullOrEmpty(reason.Value) Then reason.Value = text
+                RaiseEvent OnAuthError(Me, If(CType(reason, Node), el))
+                EndSession(ConnectionState.UnAuthenticated, If(text, If(reason Is Nothing, el.TagName, reason.TagName)))
             End If
         End Sub
     End Class

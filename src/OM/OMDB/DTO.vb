@@ -170,6 +170,9 @@ Namespace Global.OM.OMDB.DTO
         Public Property IsRightsideNotify As Boolean?
         Public Property IsHtml As Boolean?
         Public Property Arg1 As String
+        ' Who acknowledged the message, "name||yyyy-MM-dd HH:mm:ss" joined by ";", and whether it is acknowledged.
+        Public Property AckUsers As String
+        Public Property IsAcknowledged As Boolean?
     End Class
 
     ' A log row as the log viewer lists it.
@@ -241,6 +244,14 @@ Namespace Global.OM.OMDB.DTO
     Public Class StarredMsgUserLog
         Public Property UserID As Long
         Public Property GroupchatKey As String
+    End Class
+
+    ' A received message that still waits for this user's acknowledgement, and the month table that holds it.
+    Public Class PendingAckLog
+        Public Property UserID As Long
+        Public Property GroupChatKey As String
+        Public Property MessageID As String
+        Public Property TableName As String
     End Class
 
     Public Class LimitedStarredMessages

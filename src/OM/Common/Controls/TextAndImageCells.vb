@@ -64,6 +64,7 @@ Namespace Global.OM.Common
 
         Private _image As Image
 
+        ' Setting it does not repaint: the grid sets it while it fetches the values it paints.
         Public Property Image As Image
             Get
                 If _image IsNot Nothing Then Return _image
@@ -72,7 +73,6 @@ Namespace Global.OM.Common
             End Get
             Set(value As Image)
                 _image = value
-                DataGridView?.InvalidateCell(Me)
             End Set
         End Property
 

@@ -9,23 +9,57 @@ Namespace Global.OM
     Partial Public Module ChatCommands
         Public NotInheritable Class ExtendsGroupChat
 
+            ' cmd of the chat room notification message (mt 5); a code of this program, next to the ones in use.
+            Public Const CMD_ROOM_NOTIFICATION As Integer = 83
+
             ''' <summary>Invites one user into the group chat of the window; isBulk is True when many users are invited in a row.</summary>
             Public Shared Sub InviteUser(cForm As ChatMaster, xArg As ExtendsChatArgs, userKey As Jid, Optional isBulk As Boolean = False)
-                Throw New NotImplementedException("Group chat invitation (group chat protocol).")
+                If xArg Is Nothing OrElse userKey Is Nothing OrElse userKey.Bare = ExClient.Client().UserKey Then Return
+                ExClient.Client().Send(InviteMessage(xArg, userKey))
             End Sub
+
+            ''' <summary>A mediated multi-user chat invitation: a message to the room with muc#user/invite to the user.</summary>
+            Public Shared Function InviteMessage(xArg As ExtendsChatArgs, userKey As Jid) As Message
+                Dim m As New Message With {.To = New Jid(xArg.Key)}
+                Dim invite As New OM.Packet.protocol.iq.Invite()
+                invite.SetAttribute("to", userKey.Bare)
+                Dim x As New Element("x") With {.Namespace = "http://jabber.org/protocol/muc#user"}
+                x.AddChild(invite)
+                m.AddChild(x)
+                If xArg.IsChatRoom Then m.SetAttribute("chatroom", "1")
+                Return m
+            End Function
 
             ''' <summary>Invites every member of a department into the group chat.</summary>
             Public Shared Sub InviteGroup(cForm As ChatMaster, xArg As ExtendsChatArgs, groupName As String)
-                Throw New NotImplementedException("Group chat invitation of a department (group chat protocol).")
+                For Each u As OM.User.UserInfo In OM.User.UserServices.GetUserList()
+                    If u.Groupname = groupName AndAlso u.UserId <> ExClient.Client().UserId AndAlso Not Actions.CheckHideUser(CInt(u.UserId), u.Groupname) Then InviteUser(cForm, xArg, u.JKey, True)
+                Next
             End Sub
 
-            ''' <summary>Invites the users of a list given by a plugin.</summary>
+            ''' <summary>Invites the users of a list given by a plugin: entries split by comma or semicolon, each a
+            ''' user id, a user key (jid) or a display name.</summary>
             Public Shared Sub InviteUsers(cForm As ChatMaster, xArg As ExtendsChatArgs, inviteUsers As String)
-                Throw New NotImplementedException("Group chat invitation of a user list (group chat protocol).")
+                If String.IsNullOrEmpty(inviteUsers) Then Return
+                For Each entry As String In inviteUsers.Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim u As OM.User.LUser = FindUser(entry)
+                    If u IsNot Nothing Then InviteUser(cForm, xArg, u.JKey, True)
+                Next
             End Sub
 
+            Private Shared Function FindUser(entry As String) As OM.User.LUser
+                entry = entry.Trim()
+                Dim id As Long
+                If Long.TryParse(entry, id) Then Return OM.User.UserCollection.GetUser(id)
+                If entry.Contains("@") Then Return OM.User.UserCollection.GetUser(Modcommon.UserID(New Jid(entry)))
+                Return OM.User.UserCollection.GetUserByName(entry)
+            End Function
+
+            ''' <summary>A new group chat that has to be entered joins its room; a chat room's members come from the
+            ''' database (AddChatRoomUsers), so it sends nothing here.</summary>
             Public Shared Sub GroupChatInit(cForm As ChatMaster, xArg As ExtendsChatArgs)
-                Throw New NotImplementedException("Group chat set-up (group chat protocol).")
+                If xArg Is Nothing OrElse xArg.IsChatRoom OrElse Not xArg.NeedAddPresence OrElse xArg.IsExitGroupChat Then Return
+                EnterRoom(cForm, xArg)
             End Sub
 
             ''' <summary>Joins the chat's room again under the own display name.</summary>
@@ -39,7 +73,7 @@ Namespace Global.OM
             End Sub
 
             ' Multi-user chat presence to room/nickname: a join carries the muc element, a leave is unavailable.
-            Private Shared Function RoomPresence(xArg As ExtendsChatArgs, leave As Boolean) As Presence
+            Public Shared Function RoomPresence(xArg As ExtendsChatArgs, leave As Boolean) As Presence
                 Dim roomJid As New Jid(xArg.Key)
                 roomJid.Resource = ExClient.Client().Displayname
                 Dim p As New Presence
@@ -53,8 +87,11 @@ Namespace Global.OM
                 Return p
             End Function
 
+            ''' <summary>userName is a member's name or user key; the room drops that nickname (Actions.RemoveUserChat).</summary>
             Public Shared Sub RemoveUser(cForm As ChatMaster, xArg As ExtendsChatArgs, userName As String)
-                Throw New NotImplementedException("Removing a user from a group chat (group chat protocol).")
+                If xArg Is Nothing OrElse String.IsNullOrEmpty(userName) Then Return
+                Dim u As OM.User.LUser = If(userName.Contains("@"), FindUser(userName), Nothing)
+                Actions.RemoveUserChat(xArg.Key, If(u Is Nothing, userName, u.Name))
             End Sub
 
             ''' <summary>Takes a member who left out of the window's @ mention list.</summary>
@@ -68,16 +105,29 @@ Namespace Global.OM
                 Next
             End Sub
 
+            ''' <summary>A member taken out of a chat room: a notice in the chat, and the member leaves its lists.</summary>
             Public Shared Sub DisplayUserRemovedMessage(cForm As ChatMaster, xArg As ExtendsChatArgs, userName As String)
-                Throw New NotImplementedException("Chat room removal notice.")
+                If cForm Is Nothing OrElse xArg Is Nothing OrElse String.IsNullOrEmpty(userName) Then Return
+                cForm.DisplayNotificationMessage(xArg, System.Net.WebUtility.HtmlEncode(userName & " " & Modcommon.ChangeLanguageForText("has been removed from the chat room")))
+                RemoveShortCutCommandUser(cForm, xArg, userName)
+                If cForm.webChat.Document IsNot Nothing Then cForm.webChat.Document.InvokeScript("removegroupuser", New String() {xArg.Key, userName})
             End Sub
 
             ''' <summary>Turns the chat's notifications on or off, keeps a chat room's choice in the database and, when asked, tells the server.</summary>
             Public Shared Sub ChangeGroupChatNotification(cForm As ChatMaster, xArg As ExtendsChatArgs, val As Boolean, Optional sendToServer As Boolean = True)
                 xArg.IsNotification = val
                 If xArg.IsChatRoom Then Modcommon.OMDB.UpdateChatRoomNotificationByRoomKey(xArg.Key, val)
-                If sendToServer Then Throw New NotImplementedException("Sending the notification setting to the server (group chat protocol).")
+                If sendToServer AndAlso xArg.IsChatRoom Then ExClient.Client().Send(NotificationMessage(xArg.Key, val))
             End Sub
+
+            ''' <summary>The room's notification choice for the server, which hands it to the user's other sessions
+            ''' (ChatRoom.UpdateChatroomNotification reads To and a body of 1 or 0).</summary>
+            Public Shared Function NotificationMessage(roomKey As String, val As Boolean) As Message
+                Dim m As New Message With {.Type = MessageType.chat, .To = New Jid(roomKey), .Body = Func.CBit(val)}
+                m.SetAttribute("mt", 5)
+                m.SetAttribute("cmd", CMD_ROOM_NOTIFICATION)
+                Return m
+            End Function
 
             ''' <summary>Takes the chat room's stored notification choice.</summary>
             Public Shared Sub SetChatRoomNotification(xArg As ExtendsChatArgs)
@@ -85,27 +135,87 @@ Namespace Global.OM
                 If room IsNot Nothing AndAlso room.ChatRoomNotification.HasValue Then xArg.IsNotification = room.ChatRoomNotification.Value
             End Sub
 
-            ''' <summary>Group chats and chat rooms ask the server for their settings; other chats have none.</summary>
+            ''' <summary>A second after a group chat or chat room is shown, its send box state and notification icon
+            ''' follow its members and settings; other chats have none.</summary>
             Public Shared Sub SetGroupChatSettingsInInterval(cForm As ChatMaster, xArg As ExtendsChatArgs)
                 If xArg Is Nothing OrElse Not (xArg.IsGroupChat OrElse xArg.IsChatRoom) Then Return
-                Throw New NotImplementedException("Group chat settings request (group chat protocol).")
+                ToDoIntervalTask.Add(String.Format("GCSettings_{0}", xArg.Key), AddressOf ApplyGroupChatSettings, 1, New String() {xArg.Key})
             End Sub
 
+            Private Shared Sub ApplyGroupChatSettings(args As String())
+                Try
+                    Dim cForm As ChatMaster = Modcommon.ICHAT_TABS.GetGroupChatForm(args(0))
+                    Dim xArg As ExtendsChatArgs = Modcommon.ICHAT_TABS.GetExtendsArg(args(0))
+                    If cForm Is Nothing OrElse xArg Is Nothing OrElse cForm.IsDisposed Then Return
+                    cForm.BeginInvoke(New MethodInvoker(Sub()
+                                                            Modcommon.ICHAT_TABS.GroupChatDisableSend(cForm, xArg)
+                                                            Modcommon.ICHAT_TABS.ChangeNotificationImage(cForm, xArg)
+                                                        End Sub))
+                Catch ex As Exception
+                    Func.LogData(ex)
+                End Try
+            End Sub
+
+            ''' <summary>Fills the add-user menu of a group chat: departments, custom groups and all users not in the
+            ''' chat; a click invites them.</summary>
             Public Shared Sub ShowAllUsersInMenu(cForm As ChatMaster, xArg As ExtendsChatArgs)
-                Throw New NotImplementedException("Group chat member menu.")
+                If cForm Is Nothing OrElse xArg Is Nothing Then Return
+                cForm.mnuGroups.DropDownItems.Clear()
+                For Each g As OM.User.UserGroup In OM.User.GroupCollection.GetUserGroupsOnly().OrderBy(Function(x) x.Groupname)
+                    Dim name As String = g.Groupname
+                    cForm.mnuGroups.DropDownItems.Add(name, Nothing, Sub() InviteGroup(cForm, xArg, name))
+                Next
+                cForm.mnuChatGroups.DropDownItems.Clear()
+                For Each cg As OM.OMDB.DTO.CustomGroup In Modcommon.OMDB.GetCustomGroups()
+                    Dim id As Long = cg.CustomGroupID
+                    cForm.mnuChatGroups.DropDownItems.Add(cg.CustomGroupName, Nothing, Sub() InviteCustomGroup(cForm, xArg, id))
+                Next
+                cForm.mnuAllgcusers.DropDownItems.Clear()
+                For Each u As OM.User.UserInfo In OM.User.UserServices.GetUserList().OrderBy(Function(x) x.Name)
+                    If u.UserId = ExClient.Client().UserId OrElse Modcommon.ICHAT_TABS.FindGroupUserIndex(cForm, xArg, u.Name) > -1 Then Continue For
+                    If Not Modcommon.ADD_OFFLINEUSER_GROUP_CHAT AndAlso u.UserStatus = OM.User.UserStatus.Offline Then Continue For
+                    Dim key As Jid = u.JKey
+                    cForm.mnuAllgcusers.DropDownItems.Add(u.Name, Nothing, Sub() InviteUser(cForm, xArg, key, False))
+                Next
             End Sub
 
+            Private Shared Sub InviteCustomGroup(cForm As ChatMaster, xArg As ExtendsChatArgs, customGroupId As Long)
+                For Each cu As OM.OMDB.DTO.CustomGroupUser In Modcommon.OMDB.GetCustomGroupUsers(customGroupId)
+                    Dim u As OM.User.LUser = OM.User.UserCollection.GetUser(cu.ServerUserID)
+                    If u IsNot Nothing Then InviteUser(cForm, xArg, u.JKey, True)
+                Next
+            End Sub
+
+            ''' <summary>Opens the chat room editor (members, photo, name) for an owner or admin of the room.</summary>
             Public Shared Sub EditChatroom(xArg As ExtendsChatArgs)
-                Throw New NotImplementedException("Chat room editor.")
+                If xArg Is Nothing OrElse Not xArg.IsChatRoom Then Return
+                Dim room As OM.OMDB.DTO.ChatRoom = Modcommon.OMDB.GetChatRoom(xArg.Key)
+                If room Is Nothing Then Return
+                Dim own As OM.OMDB.DTO.ChatRoomUser = Modcommon.OMDB.GetChatRoomUser(CInt(room.ChatRoomID), ExClient.Client().UserId)
+                If own Is Nothing OrElse own.Role = "M" Then
+                    MessageBox.Show(Modcommon.ChangeLanguageForText("No permission to edit"), Modcommon.PRODUCT_NAME)
+                    Return
+                End If
+                OpenCustomGroups(False, True, "", room.GetRoomName, CInt(room.ChatRoomID), False, True)
             End Sub
 
-            ''' <summary>Requests the details of a member; args: chat key, server user id, version text.</summary>
+            ''' <summary>Asks the server for a room member's name and photo; args: chat key, server user id, version text.</summary>
             Public Shared Sub IntervalRequestUserDetails(args As String())
-                Throw New NotImplementedException("Member detail request (protocol).")
+                If args Is Nothing OrElse args.Length < 2 Then Return
+                Actions.RequestFilterVCard(ExClient.Client().UserKey, True, False, True, False, False, True, False, False, False, False, "", args(1), False)
             End Sub
 
-            Public Shared Sub OpenCustomGroups(isNew As Boolean, isEdit As Boolean, chatKey As String, groupName As String, customGroupId As Integer, isChatRoom As Boolean, addOfflineUsers As Boolean)
-                Throw New NotImplementedException("Custom group chooser for a group chat.")
+            ''' <summary>The custom group / chat room / group chat member chooser, with the arguments of their
+            ''' constructors: frmCustomGroupsNew for large user lists and chat rooms, else frmCustomGroups.</summary>
+            Public Shared Sub OpenCustomGroups(customGroup As Boolean, chatRoom As Boolean, chatKey As String, groupName As String, chatRoomId As Integer, mnuChatRoom As Boolean, addOfflineUsers As Boolean)
+                Dim f As CustomGroupMaster
+                If frmMain.IsMaxUsers() OrElse chatRoom Then
+                    f = New frmCustomGroupsNew(customGroup, chatRoom, chatKey, groupName, chatRoomId, mnuChatRoom, addOfflineUsers)
+                Else
+                    f = New frmCustomGroups(customGroup, chatRoom, chatKey, groupName, chatRoomId, mnuChatRoom, addOfflineUsers)
+                End If
+                CType(f, Form).StartPosition = FormStartPosition.CenterScreen
+                CType(f, Form).Show()
             End Sub
         End Class
     End Module

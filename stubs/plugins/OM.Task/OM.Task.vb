@@ -1,0 +1,111 @@
+' Stand-in for the maker's task plugin (OM.Task, not to be had here): only what the program calls by class name.
+' TaskModule receives what the program sends it (SendMessageToPlugin: "createtask"/"autocreatetask" make a task
+' from a chat message, cmd 116 asks for a refresh) and answers the tab info of a task group chat ("OT<n>" keys);
+' TaskList lists the tasks. Tasks are kept in memory while the program runs.
+Imports OM.Packet.protocol.client
+
+Namespace Global.OM.Task
+    Public Class TaskItem
+        Public Property Key As String
+        Public Property Title As String
+        Public Property Project As String
+        Public Property Users As String
+        Public Overrides Function ToString() As String
+            Return String.Format("{0}  {1}{2}", Key, Title, If(String.IsNullOrEmpty(Project), "", "  [" & Project & "]"))
+        End Function
+    End Class
+
+    Public Class TaskModule
+        Implements IModule
+
+        Friend Shared ReadOnly Tasks As New List(Of TaskItem)
+        Friend Shared Event TasksChanged()
+
+        ' The stand-in keeps its tasks in memory: no host calls, paths, database or deferred work.
+        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
+        End Sub
+
+        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
+        End Sub
+
+        Public Sub DelayExecute() Implements IModule.DelayExecute
+        End Sub
+
+        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
+        End Sub
+
+        Public Sub Close() Implements IModule.Close
+            SyncLock Tasks
+                Tasks.Clear()
+            End SyncLock
+        End Sub
+
+        ''' <summary>The task whose key ends the group chat key (the server prefix "server_" may lead it); Nothing for another key.</summary>
+        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
+            Dim t As TaskItem
+            SyncLock Tasks
+                t = Tasks.FirstOrDefault(Function(x) key = x.Key OrElse If(key, "").EndsWith("_" & x.Key))
+            End SyncLock
+            If t Is Nothing Then Return Nothing
+            Return New PluginTabInfo With {.ChatTabName = t.Title, .ChatHeader = t.Project, .ChatSubject = t.Title, .Users = If(includeUsers, t.Users, Nothing)}
+        End Function
+
+        ''' <summary>Information "False": this stand-in takes no time-tracking notifications.</summary>
+        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
+            Return New PluginOtherInfo With {.Information = "False"}
+        End Function
+
+        Public Sub OnReceived(msg As OM.Packet.protocol.Element)
+            Dim m = TryCast(msg, Message)
+            If m Is Nothing Then Return
+            If m.HasAttribute("createtask") OrElse m.HasAttribute("autocreatetask") Then
+                SyncLock Tasks
+                    Tasks.Add(New TaskItem With {.Key = "OT" & (Tasks.Count + 1), .Title = m.Body, .Project = m.GetAttribute("projectname"),
+                              .Users = String.Join(",", {m.From?.User, m.To?.User}.Where(Function(u) Not String.IsNullOrEmpty(u)))})
+                End SyncLock
+            End If
+            RaiseEvent TasksChanged()
+        End Sub
+    End Class
+
+    Public Class TaskList
+        Inherits List
+
+        Private ReadOnly lstTasks As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
+
+        Public Sub New()
+            PluginName = "Task"
+            ToolTipText = "Task"
+            Text = "Task"
+            Icon = Badge(Color.SlateGray, "T")
+            SelectedIcon = Badge(Color.DarkOrange, "T")
+            Controls.Add(lstTasks)
+            AddHandler TaskModule.TasksChanged, AddressOf Fill
+            Fill()
+        End Sub
+
+        Private Sub Fill()
+            If IsDisposed Then Return
+            If InvokeRequired Then
+                BeginInvoke(New MethodInvoker(AddressOf Fill))
+                Return
+            End If
+            SyncLock TaskModule.Tasks
+                lstTasks.DataSource = TaskModule.Tasks.ToArray()
+            End SyncLock
+        End Sub
+
+        Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+            RemoveHandler TaskModule.TasksChanged, AddressOf Fill
+            MyBase.OnFormClosed(e)
+        End Sub
+        Private Shared Function Badge(c As Color, letter As String) As Image
+            Dim b As New Bitmap(24, 24)
+            Using g = Graphics.FromImage(b), f As New Font("Arial", 10, FontStyle.Bold)
+                g.FillEllipse(New SolidBrush(c), 1, 1, 22, 22)
+                g.DrawString(letter, f, Brushes.White, 5, 4)
+            End Using
+            Return b
+        End Function
+    End Class
+End Namespace

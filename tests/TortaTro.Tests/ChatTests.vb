@@ -1,0 +1,315 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports TortaTro
+Imports OM.User
+Imports OM.Packet
+Imports OM.Packet.protocol.client
+Imports OM.Packet.protocol.iq
+
+' Chatting: chat windows and tabs, messages, commands, group chats, emoji. The page has no engine here, so the
+' HTML the program hands to the page (ICHAT_TABS.AppendHtml) is what the tests read, and what the client
+' writes to its server connection (a socket of the test) is what the other side would get.
+Public Class ChatTests
+
+    ' The program's chat tabs with the page's entry for new messages recorded ("key|html" per call).
+    Private Class PageTabs
+        Inherits BrowserChatTabs
+        Implements IChatTabs
+        Public ReadOnly Html As New List(Of String)
+        Public Shadows Sub AppendHtml(cMaster As ChatMaster, key As String, msg As String) Implements IChatTabs.AppendHtml
+            Html.Add(key & "|" & msg)
+        End Sub
+        Public ReadOnly Property Text As String
+            Get
+                Return String.Join(vbLf, Html)
+            End Get
+        End Property
+    End Class
+
+    ' The server end of the client's connection: it opens the stream and keeps what the client writes.
+    Private Class Wire
+        Private ReadOnly _sent As New Text.StringBuilder
+        Public Sub New(client As OM.Client.XMPPClient)
+            Dim listener As New TcpListener(IPAddress.Loopback, 0)
+            listener.Start()
+            client.ServerIP = "127.0.0.1"
+            client.ServerPort = CType(listener.LocalEndpoint, IPEndPoint).Port
+            client.Connect()
+            Dim until As Date = Now.AddSeconds(5)
+            While Not listener.Pending() AndAlso Now < until
+                Threading.Thread.Sleep(10)
+            End While
+            If Not listener.Pending() Then listener.Stop() : Throw New TimeoutException("The client did not connect.")
+            Dim s As NetworkStream = listener.AcceptTcpClient().GetStream()
+            listener.Stop()
+            Dim header = Text.Encoding.UTF8.GetBytes("<stream:stream xmlns='jabber:client' xmlns:stream='http://etherx.jabber.org/streams' from='chat.local'>")
+            s.Write(header, 0, header.Length)
+            Dim t As New Threading.Thread(Sub()
+                                              Dim buf(8191) As Byte
+                                              Dim n As Integer
+                                              Try
+                                                  Do
+                                                      n = s.Read(buf, 0, buf.Length)
+                                                      SyncLock _sent
+                                                          _sent.Append(Text.Encoding.UTF8.GetString(buf, 0, n))
+                                                      End SyncLock
+                                                  Loop While n > 0
+                                              Catch
+                                              End Try
+                                          End Sub) With {.IsBackground = True}
+            t.Start()
+            ' The plain (not TLS) stream is chosen once the client writes; the setting goes back for the tests after.
+            While Sent(10).Length = 0 AndAlso Now < until.AddSeconds(5)
+            End While
+            OM.Client.Constants.IS_FULL_SSL = True
+        End Sub
+        ' What the client wrote so far (after a short wait for the socket).
+        Public Function Sent(Optional waitMs As Integer = 300) As String
+            Threading.Thread.Sleep(waitMs)
+            SyncLock _sent
+                Return _sent.ToString()
+            End SyncLock
+        End Function
+    End Class
+
+    Private Shared _wire As Wire
+
+    ' Signs "Me" (id 1) in with Ann (2) and Bob (3) in the roster, connected to a Wire, in the chosen design and view.
+    Private Shared Function SignIn(Optional compact As Boolean = True, Optional tabbed As Boolean = False) As PageTabs
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "chat" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
+        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(dir, "OMLog.db3"))
+        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_PATH = dir
+        OM.Client.Constants.IS_FULL_SSL = False
+        Dim client As New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc"), .ReceivedPresense = True, .IsRosterEnd = True}
+        ExClient.Init(client)
+        _wire = New Wire(client)
+        UserCollection.Init() : GroupCollection.Init()
+        For Each p As String In {"2|Ann", "3|Bob"}
+            Dim a() As String = p.Split("|"c)
+            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
+            item.AddGroup("Sales")
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+        Next
+        Modcommon.COMPACT_CHAT_VIEW = compact
+        Modcommon.DEFAULTVIEW = tabbed
+        Modcommon.ICHAT_DESIGN = Nothing
+        Modcommon.SetChatView()
+        Dim tabs As New PageTabs()
+        Modcommon.ICHAT_TABS = tabs
+        BrowserChatCollection.Init()
+        Util.ChatForms.Clear()
+        Modcommon.ENABLED_ACKNOWLEDGEMENT_MESSAGE = True : Modcommon.ENABLE_BUZZ = True
+        OM.ChatCommands.CommandFactory.Clear()
+        SystemCommands.Init()
+        Return tabs
+    End Function
+
+    Private Shared Function OpenChat(userId As Integer) As ChatMaster
+        Return Actions.OpenChatWindow(UserCollection.GetUser(userId), True, False)
+    End Function
+
+    ' Types text into the send box and presses a key, as the send box's key handler gets it.
+    Private Shared Sub Press(chat As ChatMaster, text As String, key As Keys)
+        chat.txtSend.Text = text
+        chat.txtSend.SelectionStart = text.Length
+        GetType(ChatMaster).GetMethod("txtsend_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(chat, {chat.txtSend, New KeyEventArgs(key)})
+    End Sub
+
+    ' A chat message from Ann handed to the program as the connection does.
+    Private Shared Sub FromAnn(body As String, ParamArray attrs As String())
+        Dim m As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc"), .Body = body, .Id = Guid.NewGuid().ToString("N")}
+        For i As Integer = 0 To attrs.Length - 1 Step 2
+            m.SetAttribute(attrs(i), attrs(i + 1))
+        Next
+        Actions.ProcessMessage(ExClient.Client, m)
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub EnterSendsTheMessageAndThePageShowsItWithMyNameAndTime()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Dim sentAt As Date = Now
+        Press(chat, "Hello <b>Ann</b>", Keys.Enter)
+        Assert.Contains("2@chat.local|", tabs.Text)
+        Assert.Contains(">Me <", tabs.Text)
+        Assert.True(tabs.Text.Contains(sentAt.ToString("HH:mm")) OrElse tabs.Text.Contains(Now.ToString("HH:mm")))
+        Assert.Contains("Hello &lt;b&gt;Ann&lt;/b&gt;", tabs.Text)
+        Assert.Equal("", chat.txtSend.Text)
+        Dim sent As String = _wire.Sent()
+        Assert.Contains("to=""2@chat.local", sent)
+        Assert.Contains("<body>Hello &amp;lt;b&amp;gt;Ann&amp;lt;/b&amp;gt;</body>", sent)
+    End Sub
+
+    <Fact>
+    Public Sub BlankMessageIsNeitherShownNorSent()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Dim shown As Integer = tabs.Html.Count
+        Press(chat, "   ", Keys.Enter)
+        Assert.Equal(shown, tabs.Html.Count)
+        Assert.DoesNotContain("<body>", _wire.Sent())
+    End Sub
+
+    <Fact>
+    Public Sub ReceivedMessageOpensTheChatAndTheBubbleViewShowsIt()
+        Dim tabs = SignIn(compact:=False)
+        FromAnn("Lunch at 12?")
+        Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("2@chat.local"))
+        Assert.Contains("2@chat.local|", tabs.Text)
+        Assert.Contains("Lunch at 12?", tabs.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TabbedViewOpensEachChatAsATabOfTheOneChatWindow()
+        SignIn(tabbed:=True)
+        Dim ann = OpenChat(2)
+        Dim bob = OpenChat(3)
+        Assert.Same(ann, bob)
+        Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("2@chat.local") AndAlso Modcommon.ICHAT_TABS.IsChatFormExsits("3@chat.local"))
+        Assert.Null(Modcommon.ICHAT_TABS.GetChatForm("4@chat.local"))
+    End Sub
+
+    <Fact>
+    Public Sub TypingIsToldBothWaysAndTheBuzzIconSendsABuzz()
+        SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "h", Keys.H)
+        Assert.Contains("<message type=""chat"" to=""2@chat.local/pc""/>", _wire.Sent())
+        chat.ProcessMessage(New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc")}, "2@chat.local")
+        Assert.Equal("Ann is typing message", chat.lblChatStatus.Text)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(chat.picBuzz, {EventArgs.Empty})
+        Assert.Contains("buzz=""1""", _wire.Sent())
+    End Sub
+
+    <Fact>
+    Public Sub ReadReceiptClearsTheUnreadMarkOfTheSentMessage()
+        SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "Hi", Keys.Enter)
+        Dim xArg As ExtendsChatArgs = chat.GetExtendsArg()
+        Dim id As String = xArg.UnreadMessages.Single().MessageID
+        Modcommon.ICHAT_TABS.UpdateUnreadMessageToAllChats(New List(Of String) From {"other"})
+        Assert.Single(xArg.UnreadMessages)
+        Modcommon.ICHAT_TABS.UpdateUnreadMessageToAllChats(New List(Of String) From {id})
+        Assert.Empty(xArg.UnreadMessages)
+    End Sub
+
+    <Fact>
+    Public Sub ReplyFromThePartnerShowsTheQuotedMessageAboveTheAnswer()
+        Dim tabs = SignIn()
+        OpenChat(2)
+        FromAnn(StringHelper.GetReplyJsonMessage("Yes, 12 is fine", "Me", "2026-12-15 10:00", "Lunch at 12?", "0", "", "", "", False, ""), "rid", "m1")
+        Dim html As String = tabs.Html.Last()
+        Assert.Contains("Lunch at 12?", html)
+        Assert.Contains("Yes, 12 is fine", html)
+        Assert.True(html.IndexOf("Lunch at 12?") < html.IndexOf("Yes, 12 is fine"))
+    End Sub
+
+    <Fact>
+    Public Sub PartnersEditAndDeleteOfAMessageReachThePage()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Dim edit As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .Body = "Lunch at 1?", .Id = "e1"}
+        edit.XReplace = New OM.Packet.protocol.advanced.MessageReplace With {.Id = "m9"}
+        chat.ProcessMessage(edit, "2@chat.local")
+        Assert.Contains("Lunch at 1?", tabs.Html.Last())
+        Dim delete As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .Body = "", .Id = "e2"}
+        delete.XReplace = New OM.Packet.protocol.advanced.MessageReplace With {.Id = "m9"}
+        chat.ProcessMessage(delete, "2@chat.local")
+        Assert.Contains("removed", tabs.Html.Last())
+    End Sub
+
+    <Fact>
+    Public Sub NotificationCommandInAChatRoomIsKeptAndToldToTheServer()
+        SignIn()
+        Dim roomId As Long = Modcommon.OMDB.AddChatRoom(New OM.OMDB.DTO.ChatRoom With {.ChatRoomKey = "r1@conference.chat.local", .ChatRoomName = "Sales room", .ChatRoomNotification = True})
+        Dim chat = Modcommon.ICHAT_TABS.OpenChatRoom(Modcommon.OMDB.GetChatRoom("r1@conference.chat.local"))
+        Assert.NotNull(chat)
+        Press(chat, "/n", Keys.Enter)
+        Assert.False(Modcommon.ICHAT_TABS.GetExtendsArg("r1@conference.chat.local").IsNotification)
+        Assert.False(Modcommon.OMDB.GetChatRoom("r1@conference.chat.local").ChatRoomNotification)
+        Assert.Contains("cmd=""83""", _wire.Sent())
+    End Sub
+
+    <Fact>
+    Public Sub HelpCommandListsTheCommandsAndIsNotSent()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "/h", Keys.Enter)
+        Assert.Contains("c_help", tabs.Text)
+        Assert.Contains("/q", tabs.Text)
+        Assert.Contains("/remind", tabs.Text)
+        Assert.DoesNotContain("<body>", _wire.Sent())
+    End Sub
+
+    <Fact>
+    Public Sub UnknownCommandGoesOutAsAnOrdinaryMessage()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "/zz now", Keys.Enter)
+        Assert.Contains("/zz now", tabs.Text)
+        Assert.Contains("<body>/zz now</body>", _wire.Sent())
+    End Sub
+
+    <Fact>
+    Public Sub AckCommandSendsTheMessageForAcknowledgement()
+        SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "/ack ""Read the plan""", Keys.Enter)
+        Dim sent As String = _wire.Sent()
+        Assert.Contains("ack=""1""", sent)
+        Assert.Contains("Read the plan", sent)
+    End Sub
+
+    <Fact>
+    Public Sub NewGroupChatJoinsItsRoomAndInvitesThePartnerAndAUserNamedByInvite()
+        Dim tabs = SignIn()
+        Dim room As New Jid("g1@conference.chat.local")
+        Dim chat = Modcommon.ICHAT_TABS.OpenGroupChat(room, UserCollection.GetUser(2).JKey, True)
+        Assert.NotNull(chat)
+        Press(chat, "/i Bob", Keys.Enter)
+        Dim sent As String = _wire.Sent()
+        Assert.Contains("to=""g1@conference.chat.local/Me""", sent)
+        Assert.Contains("http://jabber.org/protocol/muc", sent)
+        Assert.Contains("<invite to=""2@chat.local""", sent)
+        Assert.Contains("<invite to=""3@chat.local""", sent)
+        Dim m As New OM.Packet.protocol.client.Message With {.Type = MessageType.groupchat, .From = New Jid("g1@conference.chat.local/Ann"), .Body = "Hi all", .Id = "gm1"}
+        chat.ProcessMessage(m, room.Bare)
+        Application.DoEvents()
+        Assert.Contains("g1@conference.chat.local|", tabs.Text)
+        Assert.Contains("Hi all", tabs.Text)
+    End Sub
+
+    <Fact>
+    Public Sub RemovingAMemberAndLeavingTellTheRoom()
+        SignIn()
+        Dim room As New Jid("g2@conference.chat.local")
+        Dim chat = Modcommon.ICHAT_TABS.OpenGroupChat(room, UserCollection.GetUser(2).JKey, True)
+        Dim xArg As ExtendsChatArgs = Modcommon.ICHAT_TABS.GetExtendsArg(room.Bare)
+        OM.ChatCommands.ExtendsGroupChat.RemoveUser(chat, xArg, "3@chat.local")
+        Modcommon.ICHAT_TABS.GroupChatExit(chat, xArg)
+        Dim sent As String = _wire.Sent()
+        Assert.Contains("nick=""Bob""", sent)
+        Assert.Matches("<presence(?=[^>]*to=""g2@conference.chat.local/Me"")(?=[^>]*type=""unavailable"")", sent)
+        Assert.True(Modcommon.OMLOGDB.IsExitGroupChat(room.Bare))
+    End Sub
+
+    <Fact>
+    Public Sub EmojiPickerPutsTheChosenEmojiAtTheCaret()
+        SignIn()
+        Dim chat = OpenChat(2)
+        chat.txtSend.Text = "Hi !"
+        chat.txtSend.SelectionStart = 3
+        chat.ShowSmiley()
+        Dim picker As Emoji = Application.OpenForms.OfType(Of Emoji)().Last()
+        picker.EmojiScript.ConvertEmoji(ChrW(&H263A), "2@chat.local")
+        Assert.Equal("Hi " & ChrW(&H263A) & "!", chat.txtSend.Text)
+        Assert.True(picker.IsDisposed)
+    End Sub
+
+End Class

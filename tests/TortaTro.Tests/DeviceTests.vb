@@ -1,0 +1,153 @@
+Imports System.Reflection
+Imports Form = System.Windows.Forms.Form
+Imports Button = System.Windows.Forms.Button
+Imports Application = System.Windows.Forms.Application
+Imports TortaTro
+Imports OM.User
+Imports OM.Packet
+Imports OM.Packet.protocol.client
+Imports OM.Packet.protocol.iq
+
+' Calls, remote desktop, screen clipper, sounds and spell check, run against the device stand-ins.
+Public Class DeviceTests
+
+    ' Signs "Me" (id 1) in with Ann (id 2) in the roster, with the program's chat views.
+    Private Shared Sub SignIn()
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            f.Dispose()
+        Next
+        Util.ChatForms.Clear()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "devices" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
+        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(dir, "OMLog.db3"))
+        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_PATH = dir
+        ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc"), .ReceivedPresense = True, .IsRosterEnd = True})
+        UserCollection.Init() : GroupCollection.Init()
+        For Each p As String In {"1|Me", "2|Ann"}
+            Dim item As New RosterItem With {.Jid = New Jid(p.Split("|"c)(0) & "@chat.local/pc"), .Name = p.Split("|"c)(1)}
+            item.AddGroup("Sales")
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+        Next
+        Modcommon.DEFAULTVIEW = False : Modcommon.ICHAT_DESIGN = Nothing
+        Modcommon.SetChatView()
+        BrowserChatCollection.Init()
+        Modcommon.CALLREQUEST = False : Modcommon.VOICECALL = False : Modcommon.VIDEOCALL = False
+    End Sub
+
+    ' A call packet from Ann (cmd 56 voice, 54 desktop), handed to the program's dispatcher as the connection does.
+    Private Shared Function Receive(ParamArray attrs As String()) As ExtendsChatArgs
+        Return Receive(56, attrs)
+    End Function
+
+    Private Shared Function Receive(cmd As Integer, ParamArray attrs As String()) As ExtendsChatArgs
+        Dim m As New Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc")}
+        m.SetAttribute("mt", 2)
+        m.SetAttribute("cmd", cmd)
+        For i As Integer = 0 To attrs.Length - 1 Step 2
+            m.SetAttribute(attrs(i), attrs(i + 1))
+        Next
+        Actions.ProcessMessage(ExClient.Client, m)
+        Application.DoEvents()
+        Return Modcommon.ICHAT_TABS.GetExtendsArg("2@chat.local")
+    End Function
+
+    <Fact>
+    Public Sub VoiceCallIsAcceptedInThePopupAndEndsWhenTheCallerCloses()
+        SignIn()
+        Receive("R", "1", "K", "chan-a")
+        Dim popup As Form = Application.OpenForms.OfType(Of VoipNotification)().Single()
+        CType(popup.Controls.Find("btnAccept", True).Single(), Button).PerformClick()
+        Dim xArg As ExtendsChatArgs = Modcommon.ICHAT_TABS.GetExtendsArg("2@chat.local")
+        Assert.Equal("G", xArg.VoiceChatTag)
+        Assert.Equal("chan-a", xArg.RDVC.Jchannel)
+        Assert.True(Modcommon.VOICECALL)
+        Receive("C", "1", "K", "chan-a")
+        Assert.Null(xArg.RDVC)
+        Assert.False(Modcommon.VOICECALL)
+        Assert.Empty(Application.OpenForms.OfType(Of VoipNotification)())
+    End Sub
+
+    <Fact>
+    Public Sub CallerWithdrawingTheRequestStopsTheRinging()
+        SignIn()
+        Dim xArg As ExtendsChatArgs = Receive("R", "1", "K", "chan-b")
+        Assert.Equal("R", xArg.VoiceChatTag)
+        Assert.True(Modcommon.CALLREQUEST)
+        Receive("C", "1", "K", "chan-b")
+        Assert.Equal("", xArg.VoiceChatTag)
+        Assert.False(Modcommon.CALLREQUEST)
+    End Sub
+
+    <Fact>
+    Public Sub TheCallersRequestBecomesACallOnA1AndEndsOnA0()
+        SignIn()
+        Dim chat As ChatMaster = Actions.OpenChatWindow(UserCollection.GetUser(2), True, False)
+        Dim xArg As ExtendsChatArgs = chat.GetExtendsArg()
+        chat.Voicechat_click(xArg)
+        Assert.Equal("R", xArg.VoiceChatTag)
+        Dim channel As String = xArg.RDVC.Jchannel
+        Receive("A", "1", "K", channel)
+        Assert.Equal("G", xArg.VoiceChatTag)
+        Assert.True(Modcommon.VOICECALL)
+        Assert.True(xArg.CallStartTime.Year > 1900)
+        chat.Voicechat_click(xArg)
+        Assert.False(Modcommon.VOICECALL)
+        chat.Voicechat_click(xArg)
+        Receive("A", "0", "K", xArg.RDVC.Jchannel)
+        Assert.Equal("", xArg.VoiceChatTag)
+    End Sub
+
+    <Fact>
+    Public Sub SharedDesktopIsViewedOnRequestAndStopsWhenTheSharerStops()
+        SignIn()
+        Dim xArg As ExtendsChatArgs = Receive(54, "R", "1", "K", "desk-a")
+        Assert.True(xArg.RD.RemoteDesktop)
+        Assert.Equal("desk-a", xArg.RD.Jchannel)
+        Assert.False(xArg.RD.Senderr)
+        Receive(54, "C", "1", "B", "0")
+        Assert.Null(xArg.RD)
+    End Sub
+
+    <Fact>
+    Public Sub CtrlSClipsAScreenAreaAndTheEditorsSendHandsThePictureToTheChat()
+        SignIn()
+        Modcommon.SCREENSHOT_PATH = Path.Combine(Modcommon.TEMP_PATH, "Screenshots")
+        Dim chat As ChatMaster = Actions.OpenChatWindow(UserCollection.GetUser(2), True, False)
+        Dim drag As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler drag.Tick, Sub()
+                                  Dim clip As Form = Application.OpenForms.OfType(Of OM.Snip.ScreenClipper)().FirstOrDefault()
+                                  If clip Is Nothing Then Return
+                                  drag.Stop()
+                                  For Each ev As String In {"OnMouseDown", "OnMouseMove", "OnMouseUp"}
+                                      GetType(System.Windows.Forms.Control).GetMethod(ev, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(clip, {New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Left, 1, If(ev = "OnMouseDown", 10, 90), If(ev = "OnMouseDown", 10, 60), 0)})
+                                  Next
+                              End Sub
+        drag.Start()
+        GetType(ChatMaster).GetMethod("txtsend_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(chat, {chat.txtSend, New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.S)})
+        Dim editor As Form = Application.OpenForms.OfType(Of OM.Snip.ImageEditor)().Single()
+        editor.Controls.Find("btnSend", True).Cast(Of Button)().Single().PerformClick()
+        Application.DoEvents()
+        Dim shot As String = Directory.GetFiles(Modcommon.SCREENSHOT_PATH, "*.png").Single()
+        Assert.Equal(New System.Drawing.Size(80, 50), System.Drawing.Image.FromFile(shot).Size)
+        Assert.Empty(Application.OpenForms.OfType(Of OM.Snip.ImageEditor)())
+    End Sub
+
+    <Fact>
+    Public Sub SpellCheckFindsTheMisspeltWordInTheSendBoxOnlyWhileTheOptionIsOn()
+        NHunspellExtender.ModuleCommon.Init(New frmMain())
+        Dim chat As New ChatMaster()
+        chat.txtSend.Text = "Please send the reprot today, it's 5pm"
+        Modcommon.SPELL_CHECK = True
+        Assert.Equal({New KeyValuePair(Of Integer, Integer)(16, 6)}, chat.NHunspellTextBoxExtender1.GetMisspeltWords(chat.txtSend))
+        Modcommon.SPELL_CHECK = False
+        Assert.Empty(chat.NHunspellTextBoxExtender1.GetMisspeltWords(chat.txtSend))
+    End Sub
+
+    <Fact>
+    Public Sub ANamedOutputDeviceGetsTheCustomPlayerAndTheDefaultNameTheDefaultOne()
+        Assert.IsType(Of CustomDeviceSound)(Modcommon.GetSoundDeviceInterface(StandInWaveOut.OutputDeviceName))
+        Assert.IsType(Of DefaultDeviceSound)(Modcommon.GetSoundDeviceInterface("Default Output Device"))
+        Assert.IsType(Of DefaultDeviceSound)(Modcommon.GetSoundDeviceInterface(""))
+    End Sub
+End Class

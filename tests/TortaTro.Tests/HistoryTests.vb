@@ -1,0 +1,177 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports TortaTro
+Imports OM.User
+Imports OM.Packet
+Imports OM.Packet.protocol.iq
+
+' History: View Log, search, gallery filters, clear history, download history, log sync. The log page has no engine
+' here, so the HTML that View Log builds (ViewLog.GetLogList / GetSearchLogList) is what the tests read.
+Public Class HistoryTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "tt-hist-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _forms As New List(Of Form)
+
+    ' Signs "Me" (1) in, with Ann (2) and Bob (3) in the roster, on databases of a temp folder.
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(_dir, "OM.db3"))
+        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(_dir, "OMLog.db3"))
+        Modcommon.PROFILE_PATH = _dir : Modcommon.TEMP_PATH = _dir
+        Modcommon.CHATLOG_SAVE = True
+        ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc")})
+        UserCollection.Init() : GroupCollection.Init()
+        For Each p As String In {"1|Me", "2|Ann", "3|Bob"}
+            Dim a() As String = p.Split("|"c)
+            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
+            item.AddGroup("Sales")
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+        Next
+        Modcommon.ICHAT_DESIGN = Nothing
+        Modcommon.SetChatView()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f As Form In _forms
+            If Not f.IsDisposed Then f.Close() : f.Dispose()
+        Next
+        Modcommon.OMLOGDB.Dispose() : Modcommon.OMDB.Dispose()
+        Try
+            Directory.Delete(_dir, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    ' A one-to-one message stored through the program's own save path.
+    Private Shared Sub Save(time As Date, userId As Long, type As String, text As String, Optional isFile As Boolean = False, Optional fileName As String = "")
+        Actions.SaveLog(time, userId, type, If(type = "S", UserCollection.GetUser(userId).Name, "Me"), If(type = "S", "Me", UserCollection.GetUser(userId).Name),
+                        Guid.NewGuid().ToString("N"), text, isFile:=isFile, fileName:=fileName, isthreadsave:=False)
+    End Sub
+
+    ' Runs act (which opens a confirmation box) and answers the box with Yes; a box still open after 5 s is closed.
+    Private Shared Sub AnswerYes(act As Action)
+        Dim until As Date = Now.AddSeconds(5)
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   Dim yes As Button = f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.Text.Replace("&", "") = "Yes")
+                                   If yes IsNot Nothing Then yes.PerformClick() Else If Now > until Then f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            act()
+        Finally
+            t.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Sub Invoke(target As Object, method As String)
+        target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {Nothing, EventArgs.Empty})
+    End Sub
+
+    Private Shared Function Logs() As List(Of String)
+        Return Modcommon.OMLOGDB.GetAllMonthTablesDescendingOrder().SelectMany(Function(t) Modcommon.OMLOGDB.GetLogofUser(t.MonthTableName, 2)).Select(Function(l) l.Message).ToList()
+    End Function
+
+    Private Function OpenViewLog() As frmViewLog
+        Dim f As New frmViewLog()
+        _forms.Add(f)
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub ViewLogShowsEachDaysConversationsWithTheirUsers()
+        Save(Date.Today.AddHours(9), 2, "R", "morning from Ann")
+        Save(Date.Today.AddDays(-1).AddHours(15), 3, "S", "yesterday to Bob")
+        Dim v As New ViewLog(1, "Me", OpenViewLog())
+        v.AppendLogforDate(Modcommon.OMLOGDB.CTableName(Date.Today), Date.Today.AddDays(-1), Date.Today)
+        Dim html As String = v.GetLogList()
+        Assert.Contains(">Today<", html)
+        Assert.Contains(">Yesterday<", html)
+        Assert.Contains("morning from Ann", html)
+        Assert.Contains("yesterday to Bob", html)
+        Assert.True(html.IndexOf("morning from Ann") < html.IndexOf("yesterday to Bob"))
+    End Sub
+
+    <Fact>
+    Public Sub SearchWithTheQuerySyntaxListsOnlyTheMatchingMessagesOfThatUser()
+        Save(Date.Today.AddHours(9), 2, "R", "the report is ready")
+        Save(Date.Today.AddHours(10), 3, "R", "report from Bob")
+        Save(Date.Today.AddHours(11), 2, "R", "lunch?")
+        Dim f As frmViewLog = OpenViewLog()
+        f.AssignSearchKeyword("report @Ann days:7")
+        Assert.Equal("7", f.LogDays)
+        Dim html As String = f.ShowLogforDays(Date.Today.AddDays(-6), Date.Today, Modcommon.UserID(f.UserKey), isAppendMessage:=True).GetSearchLogList()
+        Assert.Contains("the report is ready", html)
+        Assert.DoesNotContain("report from Bob", html)
+        Assert.DoesNotContain("lunch?", html)
+        f.AssignSearchKeyword("nothing like this")
+        Assert.Equal("", f.ShowLogforDays(Date.Today.AddDays(-6), Date.Today, isAppendMessage:=True).GetSearchLogList())
+    End Sub
+
+    <Fact>
+    Public Sub TheSearchParserTakesNamesInParenthesesDirectionsDaysAndKinds()
+        Dim a As AdvancedSearchAttributes = StringHelper.GetAdvancedSearchAttributes("budget From:(Ann Lee) days:30 is:Starred plan", False)
+        Assert.Equal("Ann Lee", a.DisplayName)
+        Assert.Equal("R", a.Type)
+        Assert.Equal("30", a.Days)
+        Assert.True(a.IsStarredMsg)
+        Assert.False(a.IsFile)
+        Assert.Equal("budget plan", a.Message)
+        Assert.Equal("S", StringHelper.GetAdvancedSearchAttributes("to:Bob", False).Type)
+        Assert.Equal(UserCollection.GetUser(3).Key, StringHelper.GetAdvancedSearchAttributes("@Bob is:File", False).UserKey)
+    End Sub
+
+    <Fact>
+    Public Sub GalleryFiltersKeepFilesOrLinks()
+        Save(Date.Today.AddHours(9), 2, "R", "plan.pdf", isFile:=True, fileName:="plan.pdf")
+        Save(Date.Today.AddHours(10), 2, "R", "see https://example.org/x")
+        Save(Date.Today.AddHours(11), 2, "R", "plain words")
+        Dim f As frmViewLog = OpenViewLog()
+        Invoke(f, "mnuFiles_Click")
+        Dim html As String = f.ShowLogforDays(Date.Today, Date.Today, isAppendMessage:=True).GetLogList()
+        Assert.Contains("plan.pdf", html)
+        Assert.DoesNotContain("example.org", html)
+        Assert.DoesNotContain("plain words", html)
+        Invoke(f, "mnuLinks_Click")
+        html = f.ShowLogforDays(Date.Today, Date.Today, isAppendMessage:=True).GetLogList()
+        Assert.Contains("example.org", html)
+        Assert.DoesNotContain("plan.pdf", html)
+    End Sub
+
+    <Fact>
+    Public Sub ClearingHistoryOlderThanAMonthKeepsTheLastMonth()
+        Save(Date.Today.AddMonths(-2), 2, "R", "two months ago")
+        Save(Date.Today.AddMonths(-1).AddDays(1), 2, "R", "within the month")
+        Save(Date.Today, 2, "R", "today")
+        Dim f As New frmClearHistory()
+        _forms.Add(f)
+        f.Show()
+        f.rdbClearMonth.Checked = True
+        AnswerYes(Sub() f.GetType().GetMethod("OkClearHistory", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing))
+        Assert.Equal({"today", "within the month"}, Logs().OrderBy(Function(m) m).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MessagesSyncedAtSignInAreStoredUnreadOnceTheAnnouncedCountArrived()
+        ChatLogHelper.InitQueue()
+        Dim count As New OM.Packet.protocol.client.Message With {.Id = "c1"}
+        count.SetAttribute("mt", "15") : count.SetAttribute("lcnt", "2")
+        ChatLogHelper.ProcessSyncMessage(count)
+        For Each t As String In {"first while away", "second while away"}
+            Dim m As New OM.Packet.protocol.client.Message With {.Type = OM.Packet.protocol.client.MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc"), .Body = t, .Id = Guid.NewGuid().ToString("N")}
+            m.SetAttribute("mt", "15") : m.SetAttribute("unread", "1")
+            m.SetAttribute("dt", StringHelper.UTCFormatDate(Date.Now.AddMinutes(-5)))
+            ChatLogHelper.ProcessSyncMessage(m)
+        Next
+        Assert.Equal(0, ChatLogHelper.QueueCount())
+        Dim stored = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Date.Now.AddMinutes(-5)), 2)
+        Assert.Equal({"first while away", "second while away"}, stored.Select(Function(l) l.Message).ToArray())
+        Assert.True(stored.All(Function(l) l.IsUnread AndAlso l.Type = "R"))
+    End Sub
+
+End Class

@@ -1,0 +1,187 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports TortaTro
+Imports OM.User
+Imports OM.Packet
+Imports OM.Packet.protocol.iq
+Imports OM.Packet.protocol.client
+
+' The main window (frmMain): window buttons, closing to the tray and back, the status menus, the personal
+' message, the search box and the tool panel arrow; and the rules of status tags and search matching.
+Public Class MainWindowTests
+    Implements IClassFixture(Of MainWindowTests.LoadedMain)
+
+    ' The program's own main window, shown once for the class (its Load runs once).
+    Private Shared ReadOnly Main As frmMain = OpenMain()
+
+    ' The network watch that Load starts would keep the test domain from unloading; it is stopped at the end.
+    Public Class LoadedMain
+        Implements IDisposable
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Dim handler As MethodInfo = GetType(NetworkSessionChanges).GetMethod("NetworkChange_NetworkAvailabilityChanged", BindingFlags.Static Or BindingFlags.NonPublic)
+            Dim ev As EventInfo = GetType(System.Net.NetworkInformation.NetworkChange).GetEvent("NetworkAvailabilityChanged")
+            While True
+                Try
+                    ev.RemoveEventHandler(Nothing, [Delegate].CreateDelegate(ev.EventHandlerType, handler))
+                    Exit While
+                Catch
+                    Exit While
+                End Try
+            End While
+        End Sub
+    End Class
+
+    Private Shared Function OpenMain() As frmMain
+        Dim m As frmMain = TortaTro.My.MyProject.Forms.frmMain
+        'm.Show()
+        Application.DoEvents()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "mainwin" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
+        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_LETTER_PROFILE_PATH = dir
+        Return m
+    End Function
+
+    ' The roster as the connection passes it on: "id|name|department".
+    Private Shared Function SignIn(ParamArray people As String()) As frmUsers
+        ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .ReceivedPresense = True, .IsRosterEnd = True, .IsUsersLoaded = True})
+        Main._xClient = ExClient.Client
+        UserCollection.Init() : GroupCollection.Init() : HideGroupHelper.SetGroups("")
+        ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SORT_VIEW = SortType.Groups
+        If Modcommon.ICHAT_TABS Is Nothing Then Modcommon.ICHAT_TABS = New BrowserChatTabs()
+        Dim users As frmUsers = TortaTro.My.MyProject.Forms.frmUsers
+        For Each p As String In {"1|Me|Admin"}.Concat(people)
+            Dim a() As String = p.Split("|"c)
+            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
+            item.AddGroup(a(2))
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+        Next
+        Main.LoadForms(FrmType.Users, False)
+        Return users
+    End Function
+
+    ' Raises a control's event as a user's action does (through its protected On... method).
+    Private Shared Sub Raise(target As Object, name As String, e As EventArgs)
+        Dim t As Type = target.GetType()
+        Dim m As MethodInfo = Nothing
+        While m Is Nothing
+            m = t.GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+            t = t.BaseType
+        End While
+        m.Invoke(target, {e})
+    End Sub
+
+    <Fact>
+    Public Sub MaxButtonAndTitleDoubleClickMaximizeToTheWorkingAreaAndRestore()
+        Dim before As System.Drawing.Rectangle = Main.Bounds
+        Raise(Main.lblMax, "OnClick", EventArgs.Empty)
+        Assert.Equal(FormWindowState.Maximized, Main.WindowState)
+        Assert.Equal(Screen.FromControl(Main).WorkingArea, Main.Bounds)
+        Assert.Equal("Max", CStr(Main.lblMax.Tag))
+        Raise(Main.lblCmpname, "OnDoubleClick", EventArgs.Empty)
+        Assert.Equal(FormWindowState.Normal, Main.WindowState)
+        Assert.Equal(before, Main.Bounds)
+        Assert.Equal("Restore", CStr(Main.lblMax.Tag))
+    End Sub
+
+    <Fact>
+    Public Sub CloseButtonHidesToTheTrayWhoseClickOrOpenBringsTheWindowBack()
+        Raise(Main.lblClose, "OnClick", EventArgs.Empty)
+        Assert.False(Main.Visible)
+        Assert.False(Main.IsDisposed)
+        Raise(Main.NotifyIcon1, "OnMouseClick", New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
+        Assert.False(Main.Visible)
+        Raise(Main.NotifyIcon1, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.True(Main.Visible)
+        Raise(Main.lblClose, "OnClick", EventArgs.Empty)
+        Main.mnuOpen.PerformClick()
+        Assert.True(Main.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub StatusMenusSetTheStatusTheLabelAndTheTick()
+        SignIn()
+        Main.mnuLunch.PerformClick()
+        Assert.Equal(ShowType.xa, Main._xClient.UserStatus)
+        Assert.Equal(UserStatus.NotHere, UserCollection.GetUser(1).UserStatus)
+        Assert.Equal("Not Here", Main.lblStatus.Text)
+        Assert.True(Main.mnuLunch.Checked AndAlso Main.mnuLunchT.Checked)
+        Assert.False(Main.mnuSteppedOut.Checked)
+        Main.mnuOnlineT.PerformClick()
+        Assert.Equal(ShowType.Online, Main._xClient.UserStatus)
+        Assert.Equal("Online", Main.lblStatus.Text)
+        Assert.True(Main.mnuOnline.Checked)
+        Assert.False(Main.mnuLunchT.Checked)
+    End Sub
+
+    <Fact>
+    Public Sub PersonalMessageEnterSendsItAndEscapeKeepsTheOldOne()
+        SignIn()
+        Raise(Main.lblPersonalmsg, "OnClick", EventArgs.Empty)
+        Assert.True(Main.txtPersonalmsg.Visible)
+        Main.txtPersonalmsg.Text = "In the R&D lab"
+        Raise(Main.txtPersonalmsg, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+        Assert.False(Main.txtPersonalmsg.Visible)
+        Assert.Equal("In the R&D lab", Main._xClient.PersonalMessage)
+        Assert.Equal("In the R&&D lab", Main.lblPersonalmsg.Text)
+        Raise(Main.lblPersonalmsg, "OnClick", EventArgs.Empty)
+        Main.txtPersonalmsg.Text = "gone"
+        Raise(Main.txtPersonalmsg, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+        Assert.False(Main.txtPersonalmsg.Visible)
+        Assert.Equal("In the R&D lab", Main._xClient.PersonalMessage)
+        Assert.Equal("In the R&D lab", Main.txtPersonalmsg.Text)
+    End Sub
+
+    <Fact>
+    Public Sub SearchFiltersUsersDepartmentsAndRoomsShowsTheEmptyStateAndEscapeEndsIt()
+        Dim users = SignIn("2|Ann|Sales", "3|Bob|Support", "4|Sally|Admin")
+        Modcommon.OMDB.AddChatRoom(New OM.OMDB.DTO.ChatRoom With {.ChatRoomKey = "r1@conference.chat.local", .ChatRoomName = "Sales talk"})
+        Raise(Main.lblSearch, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.True(Main.txtSearch.Visible)
+        Main.txtSearch.Text = "SAL"
+        Assert.True(users.dgvFilterUsers.Visible)
+        Dim shown = Enumerable.Range(0, users.dgvFilterUsers.Rows.Count).Select(Function(i) CType(users.dgvFilterUsers(0, i), OM.Common.TextAndImageCell)).ToList()
+        Assert.Contains(shown, Function(c) c.UserId = 4)
+        Assert.Contains(shown, Function(c) CStr(c.Tag) = "G" AndAlso c.GroupName = "Sales")
+        Assert.Contains(shown, Function(c) c.ckey = "r1@conference.chat.local")
+        Assert.DoesNotContain(shown, Function(c) c.UserId = 3)
+        Main.txtSearch.Text = "zzz"
+        Assert.Equal(0, users.dgvFilterUsers.Rows.Count)
+        Assert.True(users.lblNouser.Visible)
+        Raise(Main.txtSearch, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+        Assert.False(Main.txtSearch.Visible)
+        Assert.True(Main.lblSearch.Visible)
+        Assert.False(users.dgvFilterUsers.Visible)
+        Assert.False(users.lblNouser.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ArrowHidesAndShowsTheToolPanel()
+        SignIn()
+        Dim was As Boolean = Main.pnlTools.Visible
+        Raise(Main.lblArrow, "OnClick", EventArgs.Empty)
+        Assert.Equal(Not was, Main.pnlTools.Visible)
+        Raise(Main.lblArrow, "OnClick", EventArgs.Empty)
+        Assert.Equal(was, Main.pnlTools.Visible)
+    End Sub
+
+    <Theory>
+    <InlineData(Nothing, ShowType.Online)>
+    <InlineData("away", ShowType.away)>
+    <InlineData("xa", ShowType.xa)>
+    <InlineData("lunch", ShowType.xa)>
+    <InlineData("meet", ShowType.dnd)>
+    <InlineData("DND", ShowType.dnd)>
+    Public Sub StatusTagsGiveTheShowTypeThatIsSent(tag As String, show As ShowType)
+        Assert.Equal(show, frmMain.StatusFromMenuTag(tag))
+    End Sub
+
+    <Fact>
+    Public Sub SearchMatchesAnyPartOfTheNameButNotABlankText()
+        Assert.True(frmMain.MatchesSearch("Sally Smith", "smi"))
+        Assert.True(frmMain.MatchesSearch("Sally Smith", " SALLY "))
+        Assert.False(frmMain.MatchesSearch("Sally Smith", "bob"))
+        Assert.False(frmMain.MatchesSearch("Sally Smith", "  "))
+        Assert.False(frmMain.MatchesSearch(Nothing, "a"))
+    End Sub
+End Class

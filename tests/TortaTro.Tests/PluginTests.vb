@@ -1,0 +1,173 @@
+Imports System.Reflection
+Imports System.Reflection.Emit
+Imports OM.Packet.protocol
+Imports OM.Packet.protocol.client
+Imports OM.Plugin
+Imports TortaTro
+
+' The plugin host: which classes of the DLLs in the plugins folder are taken, and messages routed by plugin id.
+Public Class PluginTests
+
+    ''' <summary>Where the emitted plugin's OnReceived hands its messages.</summary>
+    Public NotInheritable Class Sink
+        Public Shared ReadOnly Received As New List(Of Element)
+        Public Shared Sub Record(msg As Element)
+            Received.Add(msg)
+        End Sub
+    End Class
+
+    ' Writes a plugin DLL like the ones the program loads: a listing with a subclass, an abstract listing, a detail
+    ' form with a non-public one, and a module whose OnReceived goes to Sink.
+    Private Shared Function WritePlugin(dir As String, fileName As String) As String
+        Dim name As New AssemblyName("Sample" & Guid.NewGuid().ToString("N"))
+        Dim ab = AppDomain.CurrentDomain.DefineDynamicAssembly(name, AssemblyBuilderAccess.Save, dir)
+        Dim mb = ab.DefineDynamicModule(name.Name, fileName)
+        Dim lst = mb.DefineType("Sample.PList", TypeAttributes.Public, GetType(List))
+        lst.DefineDefaultConstructor(MethodAttributes.Public)
+        lst.CreateType()
+        Dim deep = mb.DefineType("Sample.PDeepList", TypeAttributes.Public, lst)
+        deep.DefineDefaultConstructor(MethodAttributes.Public)
+        mb.DefineType("Sample.PAbstractList", TypeAttributes.Public Or TypeAttributes.Abstract, GetType(List)).CreateType()
+        Dim dtl = mb.DefineType("Sample.PDetail", TypeAttributes.Public, GetType(Details))
+        dtl.DefineDefaultConstructor(MethodAttributes.Public)
+        mb.DefineType("Sample.PHiddenDetail", TypeAttributes.NotPublic, GetType(Details)).CreateType()
+        Dim modl = mb.DefineType("Sample.PModule", TypeAttributes.Public)
+        modl.AddInterfaceImplementation(GetType(IModule))
+        For Each m In GetType(IModule).GetMethods()
+            Dim impl = modl.DefineMethod(m.Name, MethodAttributes.Public Or MethodAttributes.Virtual Or MethodAttributes.Final Or MethodAttributes.HideBySig Or MethodAttributes.NewSlot,
+                                         m.ReturnType, m.GetParameters().Select(Function(p) p.ParameterType).ToArray())
+            Dim il = impl.GetILGenerator()
+            If m.ReturnType IsNot GetType(Void) Then il.Emit(OpCodes.Ldnull)
+            il.Emit(OpCodes.Ret)
+            modl.DefineMethodOverride(impl, m)
+        Next
+        Dim onReceived = modl.DefineMethod("OnReceived", MethodAttributes.Public, GetType(Void), {GetType(Element)}).GetILGenerator()
+        onReceived.Emit(OpCodes.Ldarg_1)
+        onReceived.Emit(OpCodes.Call, GetType(Sink).GetMethod("Record"))
+        onReceived.Emit(OpCodes.Ret)
+        modl.DefineDefaultConstructor(MethodAttributes.Public)
+        For Each t In {deep, dtl, modl}
+            t.CreateType()
+        Next
+        ab.Save(fileName)
+        Return IO.Path.Combine(dir, fileName)
+    End Function
+
+    Private Shared Function NewPluginsFolder() As String
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "plugins" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Modcommon.PLUGIN_PATH = dir
+        Return dir
+    End Function
+
+    <Fact>
+    Public Sub APluginInTheFolderIsFoundAndItsModuleGetsTheMessagesWithItsPluginId()
+        WritePlugin(NewPluginsFolder(), "Sample.dll")
+        Dim p As PluginInfo = Assert.Single(PluginServices.FindPlugins())
+        Assert.Equal("Sample.PList", p.ListingClassName)
+        Assert.Equal("Sample.PDetail", p.DetailClassName)
+        Assert.Equal("Sample.PModule", p.IModuleClassName)
+        ' As frmMain.AddPluginToLeftPanel joins a module: id from the DLL's name, its OnReceived registered.
+        Dim m = DirectCast(PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), IModule)
+        Dim id As String = PluginServices.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath))
+        MessageGrabber.Add(id, PluginServices.GetMethod(m, "OnReceived"))
+        Dim mine As New Message(), other As New Message()
+        mine.SetAttribute("pluginid", id)
+        other.SetAttribute("pluginid", PluginServices.GetPluginID("Other"))
+        Sink.Received.Clear()
+        MessageGrabber.OnElement(mine)
+        MessageGrabber.OnElement(other)
+        MessageGrabber.OnElement(New Message())
+        Assert.Equal(New Element() {mine}, Sink.Received.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FindPluginsSkipsExcludedBrokenAndPlainDllsAndAddsThePeerServerLast()
+        Dim dir = NewPluginsFolder()
+        Dim sample = WritePlugin(dir, "Sample.dll")
+        IO.File.Copy(sample, IO.Path.Combine(dir, "om.client.dll"))
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Broken.dll"), "not an assembly")
+        IO.File.Copy(GetType(Assert).Assembly.Location, IO.Path.Combine(dir, "Plain.dll"))
+        IO.File.WriteAllText(IO.Path.Combine(dir, "OM.PeerServer.dll"), "")
+        Dim found = PluginServices.FindPlugins()
+        Assert.Equal(2, found.Count)
+        Assert.Equal("Sample.PModule", found(0).IModuleClassName)
+        Assert.Equal("OM.PeerServer.PeerListener", found(1).IServerClassName)
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstHandlerOfAnIdWinsAndAModuleWithoutOnReceivedIsIgnored()
+        Dim bound As New List(Of String)
+        Dim id As String = PluginServices.GetPluginID("First" & Guid.NewGuid().ToString("N"))
+        MessageGrabber.Add(id, Sub(el) bound.Add("first"))
+        MessageGrabber.Add(id, Sub(el) bound.Add("second"))
+        ' A module without a fitting OnReceived gets no handler: GetMethod gives Nothing, which is registered as such.
+        Dim wrongId As String = PluginServices.GetPluginID("Wrong" & Guid.NewGuid().ToString("N"))
+        Dim wrong = PluginServices.GetMethod(New ModuleWithoutHandler(), "OnReceived")
+        Assert.Null(wrong)
+        MessageGrabber.Add(wrongId, wrong)
+        For Each key In {id, wrongId}
+            Dim m As New Message()
+            m.SetAttribute("pluginid", key)
+            MessageGrabber.OnElement(m)
+        Next
+        Assert.Equal({"first"}, bound.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TheOfficeWallOffered_OpensStandAloneAndTheServersCountReachesItsIcon()
+        ServerPluginServices.SetPlugins("{""Token"":""t1"",""Plugins"":[{""Name"":""Output Wall"",""URL"":""http://127.0.0.1:9/wall""}]}")
+        Dim console0 = Console.Out, out As New IO.StringWriter()
+        Console.SetOut(out) ' OutputPlugin.LoadURL writes the address it opens
+        PluginServices.OpenWallStandAlonePlugin("OutputWall", True)
+        Console.SetOut(console0)
+        Dim wall = PluginServices.GetPlugin("OutputWall")
+        Try
+            Assert.Contains("http://127.0.0.1:9/wall?noheader=1&token=t1&new_window=1", out.ToString())
+            Assert.IsType(Of OfficeWall)(wall)
+            Assert.True(wall.TopLevel)
+            Assert.True(PluginServices.CheckExistsStandAlonePlugin("OutputWall"))
+        Finally
+            PluginServices.ClosePlugin("OutputWall")
+            PluginServices.ClearStandAlonePlugins()
+        End Try
+        Dim counts As New List(Of String)
+        Dim h As ServerPluginServices.OnServerPluginTopNotifyEventHandler = Sub(n, c) counts.Add(n & "=" & c)
+        AddHandler ServerPluginServices.OnServerPluginTopNotify, h
+        Try
+            For Each name In {"Output Wall", "Output Desk"}
+                Dim m As New Message()
+                m.SetAttribute("splugin", name)
+                m.SetAttribute("count", "3")
+                Assert.True(ServerPluginServices.ProcessMessage(m))
+            Next
+            Assert.False(ServerPluginServices.ProcessMessage(New Message()))
+        Finally
+            RemoveHandler ServerPluginServices.OnServerPluginTopNotify, h
+            ServerPluginServices.SetPlugins(Nothing)
+        End Try
+        Assert.Equal({"OutputWall=3"}, counts.ToArray())
+    End Sub
+
+    Public Class ModuleWithoutHandler
+        Implements IModule
+        Public Sub OnReceived(text As String)
+        End Sub
+        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
+        End Sub
+        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
+        End Sub
+        Public Sub DelayExecute() Implements IModule.DelayExecute
+        End Sub
+        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
+        End Sub
+        Public Sub Close() Implements IModule.Close
+        End Sub
+        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
+            Return Nothing
+        End Function
+        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
+            Return Nothing
+        End Function
+    End Class
+End Class
