@@ -642,15 +642,20 @@ Public Class ChatLogHelper
     End Function
 
     ''' <summary>
-    ''' Routes the server's answers to a mt=15 log request. A message with a body is a log entry: chat room entries go to
-    ''' the chat room queue, entries of a pending earlier-messages request ("rqid") to the plain queue, sign-in sync entries
-    ''' to the checked queue. Without a body, "lcnt" gives the number of entries that follow (0 ends the sync at once) and
-    ''' the message whose id is a pending request closes that request.
+    ''' Routes the server's answers to a mt=15 log request: a month of central log ("clog") to ViewCentralLog, a history
+    ''' download answer without file ("dlog") to the Download History window. A message with a body is a log entry: chat
+    ''' room entries go to the chat room queue, entries of a pending earlier-messages request ("rqid") to the plain queue,
+    ''' sign-in sync entries to the checked queue. Without a body, "lcnt" gives the number of entries that follow (0 ends
+    ''' the sync at once) and the message whose id is a pending request closes that request.
     ''' </summary>
     Public Shared Sub ProcessSyncMessage(msg As Message)
         Try
             Dim isRoom As Boolean = msg.HasAttribute("chatroom")
-            If msg.Body IsNot Nothing Then
+            If msg.HasAttribute("clog") Then
+                ViewCentralLog.ProcessCentralLog(msg)
+            ElseIf msg.HasAttribute("dlog") Then
+                DownloadLogsHelper.ProcessNoLogs()
+            ElseIf msg.Body IsNot Nothing Then
                 If ToDoTask.IsNewMessageTask(msg.GetAttribute("rqid")) Then
                     AddQueue(msg)
                 ElseIf isRoom Then

@@ -513,7 +513,7 @@ Partial Public Class frmMain
                         Information.HideTitle(True)
                         ChangeRightForm(Information)
                     End If
-                Case FrmType.ServerPlugin
+                Case FrmType.OfficeWall, FrmType.Desk, FrmType.OutputTask, FrmType.ServerPlugin
                     OpenServerPlugin(frm, True)
                 Case FrmType.LoadingScreen
                     ChangeMainForm(New LoadingScreen)

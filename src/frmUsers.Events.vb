@@ -108,7 +108,6 @@ Partial Public Class frmUsers
         Try
             Dim dgv As DataGridView = CType(sender, DataGridView)
             If dgv.HitTest(e.X, e.Y).RowIndex >= 0 Then Return
-            _dragRect = Rectangle.Empty
             If e.Button = MouseButtons.Right Then
                 SelIndex = -1
                 ShowUserMenu(dgv, Nothing)
@@ -265,7 +264,7 @@ Partial Public Class frmUsers
                 Return
             End If
             Dim name As String = CStr(GetDataGridVisible()(0, SelIndex).FormattedValue)
-            If MessageBox.Show(ChangeLanguageForText("Are you sure to remove") & " ' " & name.Split(CChar(TEXT_SEPARATOR))(0).Trim() & " ' " & ChangeLanguageForText("ChatRoom") & "?", PRODUCT_NAME, MessageBoxButtons.YesNo) = DialogResult.Yes Then
+            If MessageBox.Show(ChangeLanguageForText("Are you sure to remove") & " ' " & Split(name, TEXT_SEPARATOR)(0).Trim() & " ' " & ChangeLanguageForText("ChatRoom") & "?", PRODUCT_NAME, MessageBoxButtons.YesNo) = DialogResult.Yes Then
                 Global.TortaTro.ChatRoom.RequestDeleteChatRoom(CInt(roomId))
             End If
         Catch ex As Exception

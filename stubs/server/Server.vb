@@ -37,7 +37,7 @@ Public Class Session
     End Sub
 End Class
 
-Public Class Server
+Partial Public Class Server
     Public Shared Domain As String = "office"
     Private ReadOnly _usersFile As String
     Private ReadOnly _users As New List(Of UserRecord)

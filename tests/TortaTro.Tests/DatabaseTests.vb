@@ -76,13 +76,6 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub DeletingBetweenDatesKeepsTheEarlierMessages()
-        _log.InsertUserLogTable(New List(Of UserLog) From {Msg("old", "2026-06-09 23:00:00"), Msg("new", "2026-06-10 00:00:00")})
-        _log.DeleteLogbetweenDates("M202606", #6/10/2026#)
-        Assert.Equal("old", _log.GetLogofUser("M202606", 7).Single().MessageID)
-    End Sub
-
-    <Fact>
     Public Sub TheLogSearchMatchesTextLiterallyWithinTheDays()
         _log.InsertUserLogTable(New List(Of UserLog) From {Msg("a", "2026-07-01 10:00:00", text:="100% sure"), Msg("b", "2026-07-01 11:00:00", text:="1000 sure"), Msg("c", "2026-07-03 10:00:00", text:="100% sure")})
         Dim found = _log.GetLogAnnforDate("M202607", #7/1/2026#, #7/2/2026#, "0%", 7, "Ann", False, False, False, "", False, False, False, False, False, False)

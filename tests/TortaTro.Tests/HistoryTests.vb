@@ -44,9 +44,9 @@ Public Class HistoryTests
     End Sub
 
     ' A one-to-one message stored through the program's own save path.
-    Private Shared Sub Save(time As Date, userId As Long, type As String, text As String, Optional isFile As Boolean = False, Optional fileName As String = "")
+    Private Shared Sub Save(time As Date, userId As Long, type As String, text As String, Optional isFile As Boolean = False, Optional fileName As String = "", Optional id As String = Nothing)
         Actions.SaveLog(time, userId, type, If(type = "S", UserCollection.GetUser(userId).Name, "Me"), If(type = "S", "Me", UserCollection.GetUser(userId).Name),
-                        Guid.NewGuid().ToString("N"), text, isFile:=isFile, fileName:=fileName, isthreadsave:=False)
+                        If(id, Guid.NewGuid().ToString("N")), text, isFile:=isFile, fileName:=fileName, isthreadsave:=False)
     End Sub
 
     ' Runs act (which opens a confirmation box) and answers the box with Yes; a box still open after 5 s is closed.
@@ -88,8 +88,12 @@ Public Class HistoryTests
         Save(Date.Today.AddHours(9), 2, "R", "morning from Ann")
         Save(Date.Today.AddDays(-1).AddHours(15), 3, "S", "yesterday to Bob")
         Dim v As New ViewLog(1, "Me", OpenViewLog())
-        v.AppendLogforDate(Modcommon.OMLOGDB.CTableName(Date.Today), Date.Today.AddDays(-1), Date.Today)
+        For Each t As String In {Date.Today, Date.Today.AddDays(-1)}.Select(AddressOf Modcommon.OMLOGDB.CTableName).Distinct()
+            v.AppendLogforDate(t, Date.Today.AddDays(-1), Date.Today)
+        Next
         Dim html As String = v.GetLogList()
+        Assert.Contains("Ann</div>", html)
+        Assert.Contains("Bob</div>", html)
         Assert.Contains(">Today<", html)
         Assert.Contains(">Yesterday<", html)
         Assert.Contains("morning from Ann", html)
@@ -111,6 +115,24 @@ Public Class HistoryTests
         Assert.DoesNotContain("lunch?", html)
         f.AssignSearchKeyword("nothing like this")
         Assert.Equal("", f.ShowLogforDays(Date.Today.AddDays(-6), Date.Today, isAppendMessage:=True).GetSearchLogList())
+    End Sub
+
+    <Fact>
+    Public Sub ASearchOverACustomRangeReadsEachMonthTableOfTheRangeOnly()
+        Dim first As New Date(Date.Today.Year, Date.Today.Month, 1)
+        Save(first.AddMonths(-3).AddDays(2), 2, "R", "report too old")
+        Save(first.AddMonths(-2).AddDays(2), 2, "R", "report one")
+        Save(first.AddMonths(-1).AddDays(2), 2, "R", "report two")
+        Save(Date.Today, 2, "R", "report three")
+        Dim fmt As Globalization.DateTimeFormatInfo = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
+        Dim range As String = "(" & first.AddMonths(-2).ToString(fmt.ShortDatePattern) & If(fmt.DateSeparator = "-", "/", "-") & Date.Today.ToString(fmt.ShortDatePattern) & ")"
+        Dim f As frmViewLog = OpenViewLog()
+        f.AssignSearchKeyword("report days:" & range)
+        Dim fromDate, toDate As Date
+        StringHelper.GetCustomDateRange(f.LogDays, fromDate, toDate)
+        Dim html As String = f.ShowLogforDays(fromDate, toDate, isAppendMessage:=True).GetSearchLogList()
+        Assert.Equal(3, {"report one", "report two", "report three"}.Count(Function(m) html.Contains(m)))
+        Assert.DoesNotContain("report too old", html)
     End Sub
 
     <Fact>
@@ -172,6 +194,45 @@ Public Class HistoryTests
         Dim stored = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Date.Now.AddMinutes(-5)), 2)
         Assert.Equal({"first while away", "second while away"}, stored.Select(Function(l) l.Message).ToArray())
         Assert.True(stored.All(Function(l) l.IsUnread AndAlso l.Type = "R"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadedHistoryIsImportedOnceAndTheWindowSaysSo()
+        Save(Date.Today.AddHours(8), 2, "R", "already here", id:="k1")
+        Dim zipPath As String = Path.Combine(_dir, "logs.zip")
+        Using zip As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(zipPath))
+            zip.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry("2.csv"))
+            Dim csv As Byte() = Text.Encoding.UTF8.GetBytes("MessageID,CreatedTime,UserID,Type,FromName,Message,IsUnread" & vbCrLf &
+                "k1," & StringHelper.UTCFormatDate(Date.Today.AddHours(8)) & ",2,R,Ann,already here,0" & vbCrLf &
+                "k2," & StringHelper.UTCFormatDate(Date.Today.AddDays(-40)) & ",2,R,Ann,""from the server, """"quoted""""" & vbLf & "on two lines"",0" & vbCrLf)
+            zip.Write(csv, 0, csv.Length)
+        End Using
+        DownloadLogsHelper.ShowDownloadLogsForm()
+        Dim f As DownloadLogs = Application.OpenForms.OfType(Of DownloadLogs)().Single()
+        _forms.Add(f)
+        DownloadLogsHelper.ProcessDownloadLogs(zipPath)
+        DownloadLogsHelper.ProcessDownloadLogs(zipPath)
+        Application.DoEvents()
+        Assert.Equal({"already here", "from the server, ""quoted""" & vbLf & "on two lines"}, Logs().OrderBy(Function(m) m).ToArray())
+        Assert.Equal("Successfully Downloaded Logs!", f.lblProgressTitle.Text)
+    End Sub
+
+    <Fact>
+    Public Sub CentralLogMonthFromTheServerIsKeptAndReadBackForTheDay()
+        Dim month As String = Date.Today.ToString("yyyyMM", Globalization.CultureInfo.InvariantCulture)
+        Dim f As frmViewLog = OpenViewLog()
+        f._isCentralLogTabSelected = True
+        f.ShowLogforDays(Date.Today, Date.Today, 3)
+        Dim answer As New OM.Packet.protocol.client.Message With {.Body = "MessageID,CreatedTime,UserID,Type,FromName,Message" & vbLf &
+            "c1," & StringHelper.UTCFormatDate(Date.Today.AddHours(9)) & ",2,R,Ann,hi Bob" & vbLf & "c0," & StringHelper.UTCFormatDate(Date.Today.AddDays(-1)) & ",2,S,,earlier"}
+        For Each a As String In {"mt|15", "clog|1", "uid|3", "month|" & month}
+            answer.SetAttribute(a.Split("|"c)(0), a.Split("|"c)(1))
+        Next
+        ChatLogHelper.ProcessSyncMessage(answer)
+        Dim logs = ViewCentralLog.ConvertFileToList(Path.Combine(ViewCentralLog.CentralRootPath, "3", month & ".csv"), "Bob", False, Date.Today, Date.Today)
+        Assert.Equal("hi Bob", logs.Single().Message)
+        Assert.Equal("Bob", logs.Single().ToName)
+        Assert.Equal(Date.Today.AddHours(9), logs.Single().CreatedDate)
     End Sub
 
 End Class

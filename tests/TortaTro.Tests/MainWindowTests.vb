@@ -33,7 +33,7 @@ Public Class MainWindowTests
 
     Private Shared Function OpenMain() As frmMain
         Dim m As frmMain = TortaTro.My.MyProject.Forms.frmMain
-        'm.Show()
+        m.Show()
         Application.DoEvents()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "mainwin" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)

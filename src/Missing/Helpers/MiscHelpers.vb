@@ -119,14 +119,18 @@ Public NotInheritable Class DownloadLogsHelper
 
     ''' <summary>The server's answer that it holds no history for the request.</summary>
     Public Shared Sub ProcessNoLogs()
-        OpenForm()?.ChangeProgressTitle(DownloadLogStatusEnum.NoLogs)
+        ShowStatus(OpenForm(), DownloadLogStatusEnum.NoLogs)
+    End Sub
+
+    Private Shared Sub ShowStatus(f As DownloadLogs, status As DownloadLogStatusEnum)
+        If f IsNot Nothing AndAlso Not f.IsDisposed Then f.Invoke(New MethodInvoker(Sub() f.OnChangeProgressTitle(status)))
     End Sub
 
     ''' <summary>Imports a downloaded history file (a zip of CSV files, or one CSV) into the log database, skipping messages already there.</summary>
     Public Shared Sub ProcessDownloadLogs(filePath As String)
         Dim f As DownloadLogs = OpenForm()
         Try
-            f?.ChangeProgressTitle(DownloadLogStatusEnum.StartProcessFile)
+            ShowStatus(f, DownloadLogStatusEnum.StartProcessFile)
             Dim texts As New List(Of String)
             If IO.Path.GetExtension(filePath).Equals(".csv", StringComparison.OrdinalIgnoreCase) Then
                 texts.Add(IO.File.ReadAllText(filePath, Text.Encoding.UTF8))
@@ -148,7 +152,7 @@ Public NotInheritable Class DownloadLogsHelper
                 If Not exists AndAlso Not logs.Any(Function(x) x.MessageID = l.MessageID AndAlso x.UserID = l.UserID AndAlso x.GroupChatKey = l.GroupChatKey) Then logs.Add(l)
             Next
             If logs.Count > 0 Then OMLOGDB.InsertUserLogTable(logs)
-            f?.ChangeProgressTitle(DownloadLogStatusEnum.FinishedProcessFile)
+            ShowStatus(f, DownloadLogStatusEnum.FinishedProcessFile)
         Catch ex As Exception
             Func.LogData(ex)
         End Try

@@ -51,13 +51,19 @@ Partial Friend NotInheritable Class Actions
                 MessageGrabber.OnElement(msg)
                 Return
             End If
+            If ServerPluginServices.ProcessMessage(msg) Then Return
+            ' Call control, also in group chats and from my other devices: remote desktop, video, voice.
+            Select Case msg.GetAttributeInt("cmd")
+                Case Commands.CAD.desktopshare : RemoteDesktop(msg) : Return
+                Case Commands.CAD.videocall : Videochat(msg) : Return
+                Case Commands.CAD.StartVoiceCall : Voicechat(msg) : Return
+            End Select
             Select Case msg.GetAttribute("mt")
                 Case "2"
-                    ' Call control: remote desktop (54, desktop share request 3), voice and video (55, 56, requests 1 and 2).
-                    Select Case msg.GetAttributeInt("cmd")
-                        Case 54, Commands.CAD.desktopshare : RemoteDesktop(msg)
-                        Case Else : Voicechat(msg)
-                    End Select
+                    Voicechat(msg)
+                    Return
+                Case "14", "15"
+                    ChatLogHelper.ProcessSyncMessage(msg)
                     Return
                 Case "5"
                     Select Case msg.GetAttributeInt("cmd")
@@ -81,16 +87,30 @@ Partial Friend NotInheritable Class Actions
                 ProcessUserPresence(msg)
                 Return
             End If
-            If msg.From Is Nothing OrElse msg.Body Is Nothing Then Return
+            If msg.From Is Nothing Then Return
+            Dim invite = msg.SelectSingleElement("x")
+            If invite IsNot Nothing AndAlso invite.Namespace = "http://jabber.org/protocol/muc#user" AndAlso invite.SelectSingleElement("invite") IsNot Nothing Then
+                ICHAT_TABS.OpenGroupChat(msg.From.BareJid, True)
+                Return
+            End If
+            Dim key As String = msg.From.Bare
             Select Case msg.Type
                 Case MessageType.chat, MessageType.normal
+                    ' Typing notices, receipts and subject changes carry no body: they go to an open chat only.
+                    If msg.Body Is Nothing Then
+                        Dim cf As ChatMaster = GetChatForm(key)
+                        If cf IsNot Nothing Then cf.ProcessMessage(msg, key)
+                        Return
+                    End If
                     Dim u = UserCollection.GetUser(UserID(msg.From))
                     If u IsNot Nothing Then ICHAT_TABS.OpenChatWindow(u, msg, , , , , , , True)
                 Case MessageType.groupchat
                     If msg.HasAttribute("chatroom") Then
                         NewMessageChatroomHelper.AddQueueAndCheck(msg)
                     Else
-                        ICHAT_TABS.OpenGroupChat(msg.From.BareJid, {msg.From}, msg)
+                        Dim cf As ChatMaster = If(ICHAT_TABS.IsGroupChatFormExsits(key), ICHAT_TABS.GetGroupChatForm(key), Nothing)
+                        If cf Is Nothing AndAlso msg.Body IsNot Nothing Then cf = ICHAT_TABS.OpenGroupChat(msg.From.BareJid, True)
+                        If cf IsNot Nothing Then cf.ProcessMessage(msg, key)
                     End If
             End Select
         Catch ex As Exception

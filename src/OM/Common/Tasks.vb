@@ -132,8 +132,7 @@ Namespace Global.OM.Common
                     Return
                 End If
                 If Not task.Packet.HasAttribute("todotask2") Then task.Packet.SetAttribute("todotask", "1")
-                ' Handing the packet back to the client's receive handlers needs a public entry on XMPPClient (later work).
-                Throw New NotImplementedException("XMPPClient has no entry yet to handle a kept packet as received.")
+                task.Client.HandleReceived(task.Packet)
             Catch ex As Exception
                 LogData(ex)
             End Try

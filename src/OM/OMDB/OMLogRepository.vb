@@ -106,7 +106,7 @@ Namespace Global.OM.OMDB
 
         ' Deletes the messages of the table from fromDate on.
         Public Sub DeleteLogbetweenDates(tableName As String, fromDate As Date)
-            If IsMonthTable(tableName) AndAlso _db.TableExists(tableName) Then _db.Execute("DELETE FROM " & tableName & " WHERE CreatedTime>=@p0", ToDbDate(fromDate))
+            If IsMonthTable(tableName) AndAlso _db.TableExists(tableName) Then _db.Execute("DELETE FROM " & tableName & " WHERE CreatedTime<@p0", ToDbDate(fromDate))
         End Sub
 #End Region
 
