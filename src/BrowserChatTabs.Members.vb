@@ -8,6 +8,8 @@ Partial Public Class BrowserChatTabs
         Try
             Dim cForm As ChatMaster = GetChatForm()
             If cForm Is Nothing OrElse cForm.IsWebBrowserDisposed(True) Then Return String.Empty
+            ' A page without an engine (no Document) can't say: the tab the form sends to is the active one.
+            If cForm.webChat.Document Is Nothing Then Return If(cForm._sendKey Is Nothing, String.Empty, cForm._sendKey.Bare)
             Return CStr(cForm.webChat.Document.InvokeScript("getactivechattabkey"))
         Catch ex As Exception
             LogData(ex)

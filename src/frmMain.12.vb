@@ -620,7 +620,7 @@ PassToClickHandler:
         Try
             ' The setting defaults to True. When it is off, the tools panel moves back left, but
             ' only if it currently sits in stcCenter.
-            If Not Func.CBoolean(Modcommon.OMDB.GetSettingsValue("IsDockRight", "", True)) Then
+            If Not Func.CBoolean(Modcommon.OMDB.GetSettingsValue("IsDockRight", "True", True)) Then
                 If pnlTools.Parent.Parent.Name = stcCenter.Name Then
                     MoveToolsPanelToLeftSide()
                 End If

@@ -1,5 +1,5 @@
-' Members of the main window that its own files and the other forms call: search box, tool panel, caption
-' buttons, status menus, personal message, taskbar title and window showing.
+' Members of the main window that its own files and the other forms call (search box, tool panel, caption
+' buttons, status menus, personal message, taskbar title, window showing), and the handlers of its controls.
 
 Partial Public Class frmMain
 
@@ -145,7 +145,8 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' Puts the number of chats with unseen messages in front of the product name in the window (taskbar) title.
+    ''' Puts the number of chats with unseen messages in front of the product name in the window (taskbar) title
+    ''' and in the tray icon's tip.
     ''' isAsync posts the change to the window's thread instead of waiting for it.
     ''' </summary>
     Public Sub ChangeTitleInTaskBar(ByVal isAsync As Boolean)
@@ -154,6 +155,7 @@ Partial Public Class frmMain
                                                 Dim count As Integer = TitlebarChatCount.GetCount()
                                                 Dim title As String = If(count > 0, String.Format("({0}) {1}", count, PRODUCT_NAME), PRODUCT_NAME)
                                                 If Not String.Equals(Me.Text, title) Then Me.Text = title
+                                                NotifyIcon1.Text = title
                                             Catch ex As Exception
                                                 LogData(ex)
                                             End Try

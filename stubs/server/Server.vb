@@ -109,6 +109,7 @@ Partial Public Class Server
             ' A client with full SSL opens with a TLS handshake (first byte 22); otherwise the XML stream comes in plain text.
             Dim first(0) As Byte
             tcp.Client.Receive(first, 1, SocketFlags.Peek)
+            If first(0) = AscW("F"c) Then ServeFile(tcp) : Return
             s.Stream = tcp.GetStream()
             If first(0) = 22 Then
                 Dim ssl As New SslStream(s.Stream, False)
@@ -134,7 +135,7 @@ Partial Public Class Server
             Loop
             s.Send("</stream:stream>")
         Catch ex As Exception
-            Console.WriteLine("connection ended: {0}", ex.Message)
+            Console.WriteLine("connection ended: {0} {1}", ex.Message, ex.InnerException?.Message)
         Finally
             SignOff(s)
             tcp.Close()
@@ -263,6 +264,7 @@ Partial Public Class Server
             If _offline.TryGetValue(s.User.Id, kept) Then _offline.Remove(s.User.Id)
         End SyncLock
         If kept IsNot Nothing Then kept.ForEach(Sub(m) s.Send(m))
+        DeliverKeptFiles(s)
     End Sub
 
     ' Sends to every signed-in session of the user; returns False when none is there.
@@ -284,6 +286,7 @@ Partial Public Class Server
     Private Sub HandleMessage(s As Session, el As XElement, toJid As String)
         Dim target = FindUser(toJid)
         If target IsNot Nothing Then
+            Console.WriteLine("{0} -> {1}: message type={2} mt={3} cmd={4} [{5}]", s.User.Name, target.Name, CStr(el.Attribute("type")), CStr(el.Attribute("mt")), CStr(el.Attribute("cmd")), String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
             SendToUser(target, el, CStr(el.Attribute("type")) <> "system")
             Return
         End If
@@ -315,6 +318,7 @@ Partial Public Class Server
 
     Private Sub HandleIq(s As Session, el As XElement, toJid As String)
         Dim target = FindUser(toJid)
+        If FileOffer(s, el, target) Then Return
         If target IsNot Nothing Then
             If Not SendToUser(target, el, False) Then Reply(s, el, "error", New XElement("error", New XAttribute("code", "503"), New XAttribute("type", "cancel")))
             Return

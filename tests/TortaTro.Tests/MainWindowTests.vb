@@ -9,30 +9,17 @@ Imports OM.Packet.protocol.client
 ' The main window (frmMain): window buttons, closing to the tray and back, the status menus, the personal
 ' message, the search box and the tool panel arrow; and the rules of status tags and search matching.
 Public Class MainWindowTests
-    Implements IClassFixture(Of MainWindowTests.LoadedMain)
 
-    ' The program's own main window, shown once for the class (its Load runs once).
+    ' The program's own main window, shown once for the class without its start-up work (Load starts the
+    ' client, the network watch and the plugins, which would outlive the test domain).
     Private Shared ReadOnly Main As frmMain = OpenMain()
-
-    ' The network watch that Load starts would keep the test domain from unloading; it is stopped at the end.
-    Public Class LoadedMain
-        Implements IDisposable
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Dim handler As MethodInfo = GetType(NetworkSessionChanges).GetMethod("NetworkChange_NetworkAvailabilityChanged", BindingFlags.Static Or BindingFlags.NonPublic)
-            Dim ev As EventInfo = GetType(System.Net.NetworkInformation.NetworkChange).GetEvent("NetworkAvailabilityChanged")
-            While True
-                Try
-                    ev.RemoveEventHandler(Nothing, [Delegate].CreateDelegate(ev.EventHandlerType, handler))
-                    Exit While
-                Catch
-                    Exit While
-                End Try
-            End While
-        End Sub
-    End Class
 
     Private Shared Function OpenMain() As frmMain
         Dim m As frmMain = TortaTro.My.MyProject.Forms.frmMain
+        Dim load As MethodInfo = GetType(frmMain).GetMethod("frmMain_Load", BindingFlags.Instance Or BindingFlags.NonPublic)
+        RemoveHandler m.Load, DirectCast([Delegate].CreateDelegate(GetType(EventHandler), m, load), EventHandler)
+        ' No icon in the tray: its finalizer could not take it out once the display connection is gone.
+        m.NotifyIcon1.Visible = False
         m.Show()
         Application.DoEvents()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "mainwin" & Guid.NewGuid().ToString("N"))

@@ -4,6 +4,7 @@ Imports System.IO
 Imports OM.Packet
 Imports OM.Packet.protocol
 Imports OM.Packet.protocol.client
+Imports OM.Packet.protocol.advanced
 
 Namespace Global.OM.File
 
@@ -27,6 +28,9 @@ Namespace Global.OM.File
         Private _isRoomProfilePhoto As Boolean
         Private _isRemoteServer As Boolean
         Private _sendMessage As Boolean
+        Private _offerId As String
+        Private _accepted As Boolean
+        Private _onReceived As Action(Of String)
 
         Public Event FileCompleted()
         Public Event FileProgress(progress As Short)
@@ -111,41 +115,225 @@ Namespace Global.OM.File
             If sendMessage Then ThreadSendSiIq()
         End Sub
 
-        ''' <summary>Takes an incoming file offer; the finished file goes to the handler that fits its kind.</summary>
+        ''' <summary>Takes an incoming file offer (an SI IQ); the finished file goes to the handler that fits its kind. Silent offers are accepted at once.</summary>
         Public Sub Init(iq As IQ, onUpdate As Action(Of String), onElement As Action(Of Element), onDownloadLogs As Action(Of String),
                         onOfflineFile As Action(Of String), onProfile As Action(Of String), onRoomProfile As Action(Of String))
-            ' Reading the offer and the receive exchange belong to the file transfer protocol work.
-            Throw New NotImplementedException()
+            Dim si As SI = iq.SelectSingleElement(Of SI)()
+            FType = FileType.Receive
+            _from = iq.From
+            _to = iq.To
+            _offerId = iq.Id
+            SID = si.GetAttribute("id")
+            Hash = If(iq.GetAttribute("hash"), Id.GetNextId())
+            SaveHash = If(iq.GetAttribute("orghash"), Hash)
+            MessageID = If(iq.GetAttribute("messageid"), String.Empty)
+            FileDescription = If(iq.GetAttribute("fdescription"), String.Empty)
+            SilentMode = iq.HasAttribute("silent")
+            IsChatRoom = iq.HasAttribute("chatroom")
+            IsRetryFile = iq.HasAttribute("retryfile")
+            IsDownloadFile = iq.HasAttribute("downloadfile")
+            UserOfflineFile = iq.HasAttribute("userofflinefile")
+            IsDownloadLogs = iq.HasAttribute("downloadlogs")
+            Long.TryParse(si.File.GetAttribute("size"), _fileLength)
+            Dim kinds = {"update", "downloadlogs", "offlinefile", "profile", "roomprofile"}
+            Dim handlers = {onUpdate, onDownloadLogs, onOfflineFile, onProfile, onRoomProfile}
+            For i = 0 To kinds.Length - 1
+                If iq.HasAttribute(kinds(i)) Then _onReceived = handlers(i)
+            Next
+            Dim folder = If(_onReceived Is Nothing, Path.Combine(Settings.FilePath, "Received Files"), Settings.TempPath)
+            Directory.CreateDirectory(folder)
+            FileName = Path.Combine(folder, OM.Common.Func.CheckFilename(Path.Combine(folder, SafeFileName(si.File.Name))))
+            Util.FileForms(Hash) = Me
+            If SilentMode Then Acceptfile()
         End Sub
 
-        ''' <summary>Accepts a file offered while this client was not ready (late accept).</summary>
+        ''' <summary>The offered name as a plain file name: no folders, no characters a file name can't have.</summary>
+        Public Shared Function SafeFileName(name As String) As String
+            name = If(name, String.Empty).Replace("\"c, "/"c)
+            name = name.Substring(name.LastIndexOf("/"c) + 1)
+            name = New String(name.Select(Function(c) If(c < " "c OrElse "<>:""|?*".IndexOf(c) >= 0, "_"c, c)).ToArray())
+            name = name.Trim().TrimStart("."c)
+            Return If(name = String.Empty, "file", name)
+        End Function
+
+        ''' <summary>Accepts a file offered while this client was not ready (late accept): the message names the transfer by its hash.</summary>
         Public Sub Init(m As Message)
-            Throw New NotImplementedException()
+            Dim ft = TryCast(Util.FileForms(If(m.GetAttribute("hash"), m.Body)), FileTransfer)
+            If ft IsNot Nothing Then ft.Acceptfile()
         End Sub
 
-        ''' <summary>Sends the file offer to the receiver.</summary>
+        ''' <summary>Sends the file offer to the receiver (on a thread of its own); the answer comes back by the offer's id.</summary>
         Public Sub ThreadSendSiIq()
-            Throw New NotImplementedException()
+            Dim t As New Threading.Thread(AddressOf SendSiIq) With {.IsBackground = True}
+            t.Start()
         End Sub
 
+        Private Sub SendSiIq()
+            Try
+                Dim iq As New IQ With {.Type = IqType.set, .To = _to}
+                iq.SetAttribute("hash", Hash)
+                iq.SetAttribute("filekey", Hash)
+                If SaveHash <> Hash Then iq.SetAttribute("orghash", SaveHash)
+                iq.SetAttribute("dt", If(_messageDate.Year <= 1900, Date.Now, _messageDate).ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"))
+                Dim texts = {"messageid", MessageID, "fdescription", FileDescription, "members", _groupMembers, "chatroomkey", _chatRoomKey}
+                For i = 0 To texts.Length - 1 Step 2
+                    If Not String.IsNullOrEmpty(texts(i + 1)) Then iq.SetAttribute(texts(i), texts(i + 1))
+                Next
+                Dim flags = {"silent", SilentMode, "chatroom", IsChatRoom, "retryfile", IsRetryFile, "downloadlogs", IsDownloadLogs, "profile", _isProfilePhoto, "roomprofile", _isRoomProfilePhoto}
+                For i = 0 To flags.Length - 1 Step 2
+                    If CBool(flags(i + 1)) Then iq.SetAttribute(CStr(flags(i)), "1")
+                Next
+                Dim si As New SI
+                si.SetAttribute("id", SID)
+                si.SetAttribute("profile", XmlNs.SI_FILE_TRANSFER)
+                Dim f As New OM.Packet.protocol.advanced.File With {.Name = Path.GetFileName(FileName)}
+                f.SetAttribute("size", _fileLength)
+                si.AddChild(f)
+                iq.AddChild(si)
+                RaiseEvent FileSize(_fileLength)
+                StartTimer(True)
+                Settings.Client.IqGrabber.SendIq(iq, AddressOf OnOfferAnswer, Nothing)
+            Catch ex As Exception
+                Fail(ex)
+            End Try
+        End Sub
+
+        ' The receiver's answer to the offer: a result accepts (with "offline" the server keeps the file for the receiver), an error declines.
+        Private Sub OnOfferAnswer(sender As Object, iq As IQ, data As Object)
+            StopTimer()
+            If _closed Then Return
+            If iq.Type = IqType.error Then
+                If iq.Error IsNot Nothing AndAlso iq.Error.Code = 404 Then NoDevicesFound = True Else Cancelled = True
+                CloseFile(True)
+                Return
+            End If
+            UserOfflineFile = UserOfflineFile OrElse iq.HasAttribute("offline")
+            Dim t As New Threading.Thread(AddressOf Upload) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
+        ''' <summary>Takes the offered file: answers the offer and fetches the bytes from the server's relay.</summary>
         Public Sub Acceptfile()
-            Throw New NotImplementedException()
+            SyncLock Me
+                If _accepted OrElse _closed Then Return
+                _accepted = True
+            End SyncLock
+            StopTimer()
+            Try
+                Settings.Client.Send(New IQ With {.Type = IqType.result, .Id = _offerId, .To = _from})
+                Dim t As New Threading.Thread(AddressOf Download) With {.IsBackground = True}
+                t.Start()
+            Catch ex As Exception
+                Fail(ex)
+            End Try
         End Sub
 
-        ''' <summary>Handles an answer of the peer about this transfer (bytestream details).</summary>
+        ' One connection to the relay on the chat port: a "FILE PUT sid length" or "FILE GET sid" line, then the bytes.
+        Private Function OpenRelay(command As String) As Net.Sockets.TcpClient
+            Dim tcp As New Net.Sockets.TcpClient(Settings.Client.ServerIP, Settings.Client.ServerPort) With {.ReceiveTimeout = 30000}
+            Dim line = Text.Encoding.ASCII.GetBytes(command & vbLf)
+            tcp.GetStream().Write(line, 0, line.Length)
+            Return tcp
+        End Function
+
+        Private Sub Upload()
+            Try
+                Using tcp = OpenRelay(String.Format("FILE PUT {0} {1}", SID, _fileLength)), src As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                    Dim ns = tcp.GetStream()
+                    Copy(src, ns, _fileLength)
+                    If Not _closed AndAlso ReadLine(ns) <> "OK" Then Failed = True
+                End Using
+            Catch ex As Exception
+                If Not _closed Then Fail(ex)
+            End Try
+            CloseFile(True)
+        End Sub
+
+        Private Sub Download()
+            Try
+                Using tcp = OpenRelay("FILE GET " & SID), dst As New FileStream(FileName, FileMode.Create, FileAccess.Write)
+                    Dim ns = tcp.GetStream()
+                    Dim length As Long
+                    If Not Long.TryParse(ReadLine(ns), length) OrElse length < 0 Then Throw New IOException("The server has no such file.")
+                    _fileLength = length
+                    RaiseEvent FileSize(length)
+                    If Copy(ns, dst, length) < length AndAlso Not _closed Then Failed = True
+                End Using
+                If _closed OrElse Failed Then IO.File.Delete(FileName)
+            Catch ex As Exception
+                If Not _closed Then Fail(ex)
+            End Try
+            Dim ok = Not _closed AndAlso Not Failed
+            CloseFile(True)
+            If ok AndAlso _onReceived IsNot Nothing Then _onReceived(FileName)
+        End Sub
+
+        ' Copies up to length bytes and reports progress in whole percents; stops when the transfer is closed. Returns the bytes copied.
+        Private Function Copy(src As Stream, dst As Stream, length As Long) As Long
+            Dim buf(65535) As Byte, done As Long, n As Integer
+            If length = 0 Then PProgress = 100 : RaiseEvent FileProgress(100S)
+            Do While done < length AndAlso Not _closed
+                n = src.Read(buf, 0, CInt(Math.Min(buf.Length, length - done)))
+                If n <= 0 Then Exit Do
+                dst.Write(buf, 0, n)
+                done += n
+                Dim pct = CShort(done * 100 \ length)
+                If pct <> PProgress Then
+                    PProgress = pct
+                    RaiseEvent FileProgress(pct)
+                End If
+            Loop
+            dst.Flush()
+            Return done
+        End Function
+
+        Private Shared Function ReadLine(s As Stream) As String
+            Dim sb As New Text.StringBuilder
+            Dim b = s.ReadByte()
+            Do While b >= 0 AndAlso b <> 10
+                sb.Append(ChrW(b))
+                b = s.ReadByte()
+            Loop
+            Return sb.ToString()
+        End Function
+
+        Private Sub Fail(ex As Exception)
+            OM.Common.Func.LogData(ex)
+            Failed = True
+            CloseFile(True)
+        End Sub
+
+        ''' <summary>A cancel from the peer (a bytestream IQ with this sid and "cancel") ends the transfer as cancelled.</summary>
         Public Sub OnIq(sender As Object, iq As IQ)
-            Throw New NotImplementedException()
+            If iq.Query IsNot Nothing AndAlso iq.Query.HasAttribute("cancel") Then
+                Cancelled = True
+                CloseFile(True)
+            End If
         End Sub
 
-        ''' <summary>Writes the file message to the chat log.</summary>
+        ''' <summary>Writes the file message to the chat log ("offline" when it could not go out now).</summary>
         Public Sub SaveLog(status As String, uid As Short, createdTime As Date, isNewMessage As Boolean)
-            Throw New NotImplementedException()
+            Try
+                If SilentMode OrElse String.IsNullOrEmpty(Settings.OMLogPath) Then Return
+                Dim peer = If(FType = FileType.Send, _to, _from)
+                Dim log As New OM.OMDB.DTO.UserLog With {.CreatedTime = createdTime.ToString("yyyy-MM-dd HH:mm:ss"), .Type = If(FType = FileType.Send, "S", "R"),
+                    .MessageID = SaveHash, .Message = If(FType = FileType.Send, "file sent", "file received"), .IsFile = True, .IsUnread = isNewMessage,
+                    .FileName = Path.GetFileName(FileName), .FilePath = GetFullPath(), .FileSize = GetFileSize(), .FileDescription = FileDescription,
+                    .FromName = If(_from Is Nothing, "", _from.Bare), .ToName = If(_to Is Nothing, "", _to.Bare), .IsServerDelivered = status <> "offline",
+                    .IsChatRoom = IsChatRoom, .IsGroupChat = IsChatRoom OrElse IsGroupFile}
+                If log.IsGroupChat Then log.GroupChatKey = peer.Bare Else log.UserID = If(uid > 0, uid, CLng(Val(peer.User)))
+                Dim repo As New OM.OMDB.OMLogRepository(Settings.OMLogPath)
+                repo.InsertUserLogTable(repo.CTableName(createdTime), log)
+            Catch ex As Exception
+                OM.Common.Func.LogData(ex)
+            End Try
         End Sub
 
         Public Sub CancelReceivingFile()
             Cancelled = True
+            If Not _accepted Then Decline()
             CloseFile(True)
-            NotifyPeerCancel()
+            If _accepted Then NotifyPeerCancel()
         End Sub
 
         Public Sub CancelSendingFile()
@@ -154,8 +342,25 @@ Namespace Global.OM.File
             NotifyPeerCancel()
         End Sub
 
+        ' A declined offer is answered with an error to its id.
+        Private Sub Decline()
+            Dim answer As New IQ With {.Type = IqType.error, .Id = _offerId, .To = _from}
+            Dim er As New Element("error")
+            er.SetAttribute("code", 406)
+            er.SetAttribute("type", "cancel")
+            answer.AddChild(er)
+            Settings.Client.Send(answer)
+        End Sub
+
         Private Sub NotifyPeerCancel()
-            Throw New NotImplementedException()
+            Try
+                Dim q As New ByteStream
+                q.SetAttribute("sid", SID)
+                q.SetAttribute("cancel", "1")
+                Settings.Client.Send(New IQ With {.Type = IqType.set, .To = If(FType = FileType.Send, _to, _from), .Query = q})
+            Catch ex As Exception
+                OM.Common.Func.LogData(ex)
+            End Try
         End Sub
 
         ''' <summary>Waits for the receiver to accept; with no answer in time the transfer ends as timed out.</summary>
