@@ -76,7 +76,7 @@ Partial Public Class BrowserChatTabs
                 browserChat.ExtendsArgs.PluginName = pluginName
                 browserChat.ExtendsArgs.IsRecentTab = isRecentTab
                 browserChat.ExtendsArgs.NeedAddPresence = needAddPresence
-                browserChat.ExtendsArgs.MessageType = MessageType.Chat
+                browserChat.ExtendsArgs.MessageType = MessageType.groupchat
                 browserChat.ExtendsArgs.NewChat = isNChat
                 browserChat.ExtendsArgs.Open = isOpen
                 browserChat.ExtendsArgs.IsExitGroupChat = OMLOGDB.IsExitGroupChat(rm)

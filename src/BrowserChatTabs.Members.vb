@@ -30,6 +30,8 @@ Partial Public Class BrowserChatTabs
         Try
             Dim cForm As ChatMaster = GetChatForm()
             If cForm Is Nothing OrElse cForm.IsWebBrowserDisposed(True) Then Exit Sub
+            ' Without an engine the page's script can't call back (ActiveChatTab) for the tab it selects: called here.
+            If cForm.webChat.Document Is Nothing Then cForm.ActiveChatTab(key) : Exit Sub
             cForm.webChat.Document.InvokeScript("activetab", New String() {key})
             If arrange Then cForm.webChat.Document.InvokeScript("resizechattabs")
         Catch ex As Exception

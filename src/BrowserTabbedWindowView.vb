@@ -75,7 +75,10 @@ Public Class BrowserTabbedWindowView
 
     Public Sub AddWebUserChatTab(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal isActive As Boolean, ByVal tabhtml As String, ByVal chattopicons As String, ByVal UserStatusHtmlClass As String) Implements IBrowserWindowView.AddWebUserChatTab
         Try
-            If cMaster.webChat.Document Is Nothing Then Exit Sub
+            If cMaster.webChat.Document Is Nothing Then
+                If isActive Then cMaster.ActiveChatTab(xArg)
+                Exit Sub
+            End If
             cMaster.webChat.Document.InvokeScript("addtab", {xArg.Key, tabhtml, Func.CBit(isActive)})
             Dim body As String = TabBody(New BrowserPopupWindowView().GetChatBody(xArg, xArg.ToUser, isActive, chattopicons, UserStatusHtmlClass))
             cMaster.webChat.Document.InvokeScript("addbodycontainer", {xArg.Key, body})
@@ -86,7 +89,10 @@ Public Class BrowserTabbedWindowView
 
     Public Sub AddWebGroupChatTab(ByVal cMaster As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal tabhtml As String, ByVal vUsersHtml As String, ByVal hUsersHtml As String, ByVal usersCount As Integer, ByVal chattopiconshtml As String, ByVal isActive As Boolean) Implements IBrowserWindowView.AddWebGroupChatTab
         Try
-            If cMaster.webChat.Document Is Nothing Then Exit Sub
+            If cMaster.webChat.Document Is Nothing Then
+                If isActive Then cMaster.ActiveChatTab(xArg)
+                Exit Sub
+            End If
             Dim popup As New BrowserPopupWindowView()
             Dim body As String
             If xArg.IsChatRoom Then

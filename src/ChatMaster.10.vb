@@ -231,7 +231,7 @@ Partial Public Class ChatMaster
             ' Group messages are not drawn or logged locally by this method. All other types are
             ' drawn before the namespace, chatroom and mention attributes below are added, so the
             ' local copy never carries them.
-            If xArg.MessageType <> OM.Packet.protocol.client.MessageType.Group Then
+            If xArg.MessageType <> OM.Packet.protocol.client.MessageType.groupchat Then
                 OutgoingMessage(xArg, msg, False)
             End If
 
@@ -308,7 +308,7 @@ Partial Public Class ChatMaster
                 End If
             End If
 
-            If xArg.MessageType <> OM.Packet.protocol.client.MessageType.Group Then
+            If xArg.MessageType <> OM.Packet.protocol.client.MessageType.groupchat Then
                 OutgoingMessage(xArg, msg, False)
             End If
 
@@ -525,7 +525,7 @@ Partial Public Class ChatMaster
 
             DisplayDateHeader(xArg.Key, msgDate, False)
 
-            If xArg.MessageType = OM.Packet.protocol.client.MessageType.Group Then
+            If xArg.MessageType = OM.Packet.protocol.client.MessageType.groupchat Then
                 s = ICHAT_DESIGN.GetGroupchatOutgoingMessage(Me, xArg, msg.Id, rptname, ExClient.Client.Displayname, msgDate, lineHeight, bulletstr, style, body, replyHtml, ackImage, isRTLLanguage, fileDesc, "shown animated zoomIn fadeInUp")
                 If isCall Then s = ICHAT_DESIGN.GetVoiceMessage(body, msgDate)
                 AppendHtml(xArg.Key, s, msg.Id)

@@ -465,8 +465,8 @@ Public Class frmCustomGroups
             For Each row As DataGridViewRow In dgvGUsers.SelectedRows
                 ' A DataGridViewRow can belong to only one grid, so it must be removed before it
                 ' is added to the other grid.
-                dgvGUsers.Rows.Remove(row)
                 row.Selected = False
+                dgvGUsers.Rows.Remove(row)
                 dgvGroupusers.Rows.Add(row)
                 If (Not _cgroups AndAlso Not _chattroom) Then
                     ' After Rows.Add, row.Index refers to the row's position in dgvGroupusers.
@@ -1196,8 +1196,8 @@ Public Class frmCustomGroups
                     Continue For
                 End If
                 Dim dr As DataGridViewRow = dgvGUsers.Item(0, rc).OwningRow
-                dgvGUsers.Rows.Remove(dr)
                 dr.Selected = False
+                dgvGUsers.Rows.Remove(dr)
                 dgvGroupusers.Rows.Add(dr)
                 If (Not _cgroups AndAlso Not _chattroom AndAlso usersList.Contains(cell2.Value)) Then
                     usersList.Remove(cell2.Value)

@@ -269,6 +269,7 @@ Public Class frmLogin
     Private Sub txtShadowPassw_GotFocus(sender As Object, e As EventArgs)
         stxtPassw.Visible = True
         stxtShadowPassw.Visible = False
+        stxtPassw.TBox.Focus()
     End Sub
 
     Private Sub txtPassword_LostFocus(sender As Object, e As EventArgs)

@@ -33,6 +33,8 @@ Partial Public Class frmMain
                     ' Order matters: child windows close first, then the connection, then this
                     ' form, and Application.Exit comes last.
                     CloseForms()
+                    ' Its Disconnected change must not reach this window once closed (Mono still runs queued calls).
+                    RemoveHandler _xClient.ServerStatusChange, AddressOf OnServerStatusChange
                     CloseConnection()
                     Me.Close()
                     Application.Exit()
@@ -43,6 +45,7 @@ Partial Public Class frmMain
             Else
                 _Exit = True
                 CloseForms()
+                RemoveHandler _xClient.ServerStatusChange, AddressOf OnServerStatusChange
                 CloseConnection()
                 Me.Close()
                 Application.Exit()

@@ -362,10 +362,8 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    ' The title labels (DragLabel) maximize or restore the form right after this event; where frmResize keeps
-    ' the window state itself (Mono), that state is toggled here.
     Private Sub lblTopRest_DoubleClick(sender As Object, e As EventArgs) Handles lblTopRest.DoubleClick, lblCmpname.DoubleClick
-        If _ownState Then lblMax_Click(sender, e) Else SetMaxSize()
+        lblMax_Click(sender, e)
     End Sub
 
     ' Closing with the button only hides the window to the tray (FormClosing cancels a user close).

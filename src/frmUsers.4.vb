@@ -484,6 +484,7 @@ Partial Public Class frmUsers
 
                 rowscount = dgvUsers.RowCount
             End If
+            If guser.UserId = ExClient.Client.UserId Then Exit Sub ' LoadCurrentUser adds the signed-in user's own row
 
             Dim isuseronline As Boolean = UserHelper.IsOnlineUser(guser.UserStatus)
             ' Offline users stay inside their own group when groups are not split by status and

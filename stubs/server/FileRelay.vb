@@ -1,7 +1,9 @@
 ' File relay of the chat server stand-in: the bytes of accepted file offers (SI IQs) pass through it on the chat port
 ' ("FILE PUT sid length" + bytes, answered "OK"; "FILE GET sid", answered "length" + bytes as they arrive). An offer to
 ' a user with no session is answered for them ("offline") and its file kept; at their next sign-in the kept files go
-' to them as one zip (entries "n@D@name", each with Info/n@D@name-without-extension.txt) offered silently.
+' to them as one zip (entries "n@D@name", each with Info/n@D@name-without-extension.txt) offered silently. Profile and
+' room photos come as offers marked "profile"/"roomprofile" and are kept; asked for (mt=5 cmd=102 with user ids; mt=16
+' cmd=1 with room keys), they go back as a zip of "uid_photokey.jpg" or "roomkey@D@photokey" entries.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Text
@@ -13,13 +15,14 @@ Partial Public Class Server
     End Class
 
     Private Class KeptFile
-        Public Offer As XElement, FromJid As String, Data As Byte()
+        Public Offer As XElement, FromJid As String, Data As Byte(), PhotoKey As String
     End Class
 
     Private Const RELAY_WAIT_MS As Integer = 30000
     Private ReadOnly _relay As New Dictionary(Of String, RelayFile)
     Private ReadOnly _offlineOffers As New Dictionary(Of String, KeptFile)
     Private ReadOnly _keptFiles As New Dictionary(Of Integer, List(Of KeptFile))
+    Private ReadOnly _photos As New Dictionary(Of String, KeptFile)
 
     Private Function Relay(sid As String) As RelayFile
         SyncLock _relay
@@ -28,15 +31,37 @@ Partial Public Class Server
         End SyncLock
     End Function
 
-    ' A file offer to a known user with no session: answered with "offline", its file kept when uploaded. Returns True when handled.
+    ' A file offer to a known user with no session (answered with "offline"), or a profile or room photo: the file is kept when uploaded. Returns True when handled.
     Private Function FileOffer(s As Session, el As XElement, target As UserRecord) As Boolean
         Dim si = el.Elements().FirstOrDefault(Function(c) c.Name.LocalName = "si")
-        If si Is Nothing OrElse target Is Nothing OrElse CStr(el.Attribute("type")) <> "set" OrElse Sessions().Any(Function(x) x.User Is target) Then Return False
+        If si Is Nothing OrElse CStr(el.Attribute("type")) <> "set" Then Return False
+        Dim photoKey = If(el.Attribute("profile") IsNot Nothing, "u" & s.User.Id, If(el.Attribute("roomprofile") IsNot Nothing, "r" & CStr(el.Attribute("to")).Split("/"c)(0), Nothing))
+        If photoKey Is Nothing AndAlso (target Is Nothing OrElse Sessions().Any(Function(x) x.User Is target)) Then Return False
         SyncLock _offlineOffers
-            _offlineOffers(CStr(si.Attribute("id"))) = New KeptFile With {.Offer = el, .FromJid = s.Jid}
+            _offlineOffers(CStr(si.Attribute("id"))) = New KeptFile With {.Offer = el, .FromJid = s.Jid, .PhotoKey = photoKey}
         End SyncLock
-        s.Send(New XElement("iq", New XAttribute("type", "result"), New XAttribute("id", If(CStr(el.Attribute("id")), "")), New XAttribute("to", s.Jid),
-                            New XAttribute("from", CStr(el.Attribute("to"))), New XAttribute("offline", "1")))
+        Dim answer As New XElement("iq", New XAttribute("type", "result"), New XAttribute("id", If(CStr(el.Attribute("id")), "")), New XAttribute("to", s.Jid), New XAttribute("from", CStr(el.Attribute("to"))))
+        If photoKey Is Nothing Then answer.SetAttributeValue("offline", "1")
+        s.Send(answer)
+        Return True
+    End Function
+
+    ' Asked-for photos: user ids (mt=5 cmd=102) or room keys (mt=16 cmd=1), comma-separated in the body. Returns True when handled.
+    Private Function PhotoRequest(s As Session, el As XElement) As Boolean
+        Dim mt = CStr(el.Attribute("mt")), cmd = CStr(el.Attribute("cmd"))
+        Dim isUser = mt = "5" AndAlso cmd = "102"
+        If Not isUser AndAlso Not (mt = "16" AndAlso cmd = "1") Then Return False
+        Dim body = CStr(el.Elements().FirstOrDefault(Function(c) c.Name.LocalName = "body"))
+        Dim dir = NewFolder()
+        For Each key In If(body, "").Split(","c).Where(Function(k) k <> "")
+            Dim k As KeptFile = Nothing
+            SyncLock _photos
+                If Not _photos.TryGetValue(If(isUser, "u", "r") & key, k) Then Continue For
+            End SyncLock
+            Dim name = Path.GetFileName(CStr(k.Offer.Descendants().First(Function(c) c.Name.LocalName = "file").Attribute("name")).Replace("\", "/"))
+            File.WriteAllBytes(Path.Combine(dir, If(isUser, String.Format("{0}_{1}.jpg", key, Path.GetFileNameWithoutExtension(name)), key & "@D@" & name)), k.Data)
+        Next
+        OfferZip(s, dir, If(isUser, "profile", "roomprofile"))
         Return True
     End Function
 
@@ -109,6 +134,12 @@ Partial Public Class Server
             _relay.Remove(sid)
         End SyncLock
         k.Data = data
+        If k.PhotoKey IsNot Nothing Then
+            SyncLock _photos
+                _photos(k.PhotoKey) = k
+            End SyncLock
+            Return
+        End If
         Dim u = FindUser(CStr(k.Offer.Attribute("to")))
         SyncLock _keptFiles
             If Not _keptFiles.ContainsKey(u.Id) Then _keptFiles(u.Id) = New List(Of KeptFile)
@@ -123,7 +154,7 @@ Partial Public Class Server
             If Not _keptFiles.TryGetValue(s.User.Id, kept) Then Return
             _keptFiles.Remove(s.User.Id)
         End SyncLock
-        Dim dir = Path.Combine(Path.GetTempPath(), "relay" & Guid.NewGuid.ToString("N"))
+        Dim dir = NewFolder()
         Directory.CreateDirectory(Path.Combine(dir, "Info"))
         For i = 0 To kept.Count - 1
             Dim k = kept(i), o = k.Offer
@@ -133,9 +164,21 @@ Partial Public Class Server
             Dim jidParts = k.FromJid.Split("/"c)
             Dim sender = FindUser(k.FromJid)
             Dim info = {jidParts(0), If(jidParts.Length > 1, jidParts(1), ""), sender.Display, CStr(o.Attribute("silent") IsNot Nothing), "", If(CStr(o.Attribute("messageid")), ""),
-                CStr(o.Attribute("chatroom") IsNot Nothing), "", If(CStr(o.Attribute("orghash")), CStr(o.Attribute("hash"))), "False", If(CStr(o.Attribute("dt")), ""), If(CStr(o.Attribute("fdescription")), "")}
+                CStr(o.Attribute("chatroom") IsNot Nothing), "", If(CStr(o.Attribute("orghash")), CStr(o.Attribute("hash"))), "False", If(CStr(o.Attribute("dt")), Date.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")), If(CStr(o.Attribute("fdescription")), "")}
             File.WriteAllText(Path.Combine(dir, "Info", Path.GetFileNameWithoutExtension(name) & ".txt"), String.Join("@D@", info))
         Next
+        OfferZip(s, dir, "offlinefile")
+        Console.WriteLine("{0}: {1} kept file(s) offered", s.User.Name, kept.Count)
+    End Sub
+
+    Private Shared Function NewFolder() As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "relay" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ' Zips the folder (and deletes it) and offers the zip silently to the session, from the user's own address, marked with its kind.
+    Private Sub OfferZip(s As Session, dir As String, kind As String)
         Dim zip = dir & ".zip"
         ' The zip is made by the framework's ZipFile (System.IO.Compression.FileSystem, loaded by name).
         Dim zf = Reflection.Assembly.Load("System.IO.Compression.FileSystem, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089").GetType("System.IO.Compression.ZipFile")
@@ -147,9 +190,8 @@ Partial Public Class Server
         r.Length = data.Length : r.Data.Write(data, 0, data.Length) : r.Ended = True
         Dim siNs As XNamespace = "http://jabber.org/protocol/si"
         s.Send(New XElement("iq", New XAttribute("type", "set"), New XAttribute("id", sid), New XAttribute("from", own), New XAttribute("to", s.Jid),
-            New XAttribute("silent", "1"), New XAttribute("offlinefile", "1"), New XAttribute("hash", sid),
+            New XAttribute("silent", "1"), New XAttribute(kind, "1"), New XAttribute("hash", sid),
             New XElement(siNs + "si", New XAttribute("id", sid), New XElement(XName.Get("file", "http://jabber.org/protocol/si/profile/file-transfer"),
-                New XAttribute("name", "offline.zip"), New XAttribute("size", data.Length)))))
-        Console.WriteLine("{0}: {1} kept file(s) offered", s.User.Name, kept.Count)
+                New XAttribute("name", kind & ".zip"), New XAttribute("size", data.Length)))))
     End Sub
 End Class

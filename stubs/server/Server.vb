@@ -113,7 +113,10 @@ Partial Public Class Server
             s.Stream = tcp.GetStream()
             If first(0) = 22 Then
                 Dim ssl As New SslStream(s.Stream, False)
-                ssl.AuthenticateAsServer(_cert, False, System.Security.Authentication.SslProtocols.Tls12, False)
+                ' One handshake at a time: Mono's TLS fails (for good) when two use the certificate's key at once.
+                SyncLock _cert
+                    ssl.AuthenticateAsServer(_cert, False, System.Security.Authentication.SslProtocols.Tls12, False)
+                End SyncLock
                 s.Stream = ssl
             End If
             Dim reader = XmlReader.Create(s.Stream, New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit})
@@ -149,6 +152,13 @@ Partial Public Class Server
             wasAvailable = s.Available
         End SyncLock
         Console.WriteLine("{0} signed out", s.User.Name)
+        Dim rooms As KeyValuePair(Of String, Dictionary(Of Session, String))()
+        SyncLock _rooms
+            rooms = _rooms.Where(Function(r) r.Value.ContainsKey(s)).ToArray()
+        End SyncLock
+        For Each r In rooms
+            Leave(r.Key, s, r.Value(s), Nothing)
+        Next
         If wasAvailable AndAlso Not Sessions().Any(Function(o) o.User Is s.User AndAlso o.Available) Then
             Broadcast(New XElement("presence", New XAttribute("from", s.Jid), New XAttribute("type", "unavailable")))
         End If
@@ -187,6 +197,10 @@ Partial Public Class Server
         End If
         Dim toJid = CStr(el.Attribute("to"))
         el.SetAttributeValue("from", s.Jid)
+        If IsRoom(toJid) Then
+            HandleRoom(s, el, name, toJid)
+            Return True
+        End If
         Select Case name
             Case "presence" : HandlePresence(s, el, toJid)
             Case "message" : HandleMessage(s, el, toJid)
@@ -275,6 +289,7 @@ Partial Public Class Server
         Next
         If targets.Length = 0 AndAlso keepOffline Then
             el.Add(New XElement(XName.Get("delay", "urn:xmpp:delay"), New XAttribute("stamp", Date.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"))))
+            If el.Attribute("dt") Is Nothing Then el.SetAttributeValue("dt", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))
             SyncLock _offline
                 If Not _offline.ContainsKey(u.Id) Then _offline(u.Id) = New List(Of XElement)
                 _offline(u.Id).Add(el)
@@ -287,11 +302,18 @@ Partial Public Class Server
         Dim target = FindUser(toJid)
         If target IsNot Nothing Then
             Console.WriteLine("{0} -> {1}: message type={2} mt={3} cmd={4} [{5}]", s.User.Name, target.Name, CStr(el.Attribute("type")), CStr(el.Attribute("mt")), CStr(el.Attribute("cmd")), String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
-            SendToUser(target, el, CStr(el.Attribute("type")) <> "system")
+            ' Only messages with a body are kept for an offline user; the sender hears that the server has it.
+            Dim hasBody = el.Elements().Any(Function(c) c.Name.LocalName = "body")
+            If Not SendToUser(target, el, hasBody AndAlso CStr(el.Attribute("type")) <> "system") AndAlso hasBody AndAlso CStr(el.Attribute("id")) <> "" Then
+                Dim ev As XNamespace = "jabber:x:event"
+                s.Send(New XElement("message", New XAttribute("type", "chat"), New XAttribute("from", String.Format("{0}@{1}", target.Id, Domain)), New XAttribute("to", s.Jid),
+                    If(el.Attribute("mtable") Is Nothing, Nothing, New XAttribute("mtable", CStr(el.Attribute("mtable")))), New XElement(ev + "x", New XElement(ev + "serverdelivered"), New XElement(ev + "id", CStr(el.Attribute("id"))))))
+            End If
             Return
         End If
         Dim cmd = CStr(el.Attribute("cmd")), body = CStr(el.Elements().FirstOrDefault(Function(c) c.Name.LocalName = "body"))
         Console.WriteLine("{0}: command mt={1} cmd={2}", s.User.Name, CStr(el.Attribute("mt")), cmd)
+        If PhotoRequest(s, el) Then Return
         If CStr(el.Attribute("mt")) <> "5" Then Return
         Select Case cmd
             Case "53", "41"
@@ -309,11 +331,96 @@ Partial Public Class Server
                     o.Send("</stream:stream>")
                     o.Stream.Close()
                 Next
+            Case "90" : HandleCustomGroups(s, el)
             Case "69", "70", "108"
                 ' Temporary group chats, sealed (OTR) chats and active voice chats of the user: this server keeps none, so there is nothing to list.
             Case Else
                 Console.WriteLine("  no handler for cmd {0}", cmd)
         End Select
+    End Sub
+
+    ' Group chats (multi-user chat rooms at conference.<domain>): who is in a room under which nickname.
+    Private ReadOnly _rooms As New Dictionary(Of String, Dictionary(Of Session, String))(StringComparer.OrdinalIgnoreCase)
+    Private Shared ReadOnly MucUser As XNamespace = "http://jabber.org/protocol/muc#user"
+
+    Private Shared Function IsRoom(jid As String) As Boolean
+        Return Not String.IsNullOrEmpty(jid) AndAlso jid.Contains("@conference.")
+    End Function
+
+    Private Function Occupants(room As String) As KeyValuePair(Of Session, String)()
+        SyncLock _rooms
+            Dim r As Dictionary(Of Session, String) = Nothing
+            Return If(_rooms.TryGetValue(room, r), r.ToArray(), New KeyValuePair(Of Session, String)() {})
+        End SyncLock
+    End Function
+
+    Private Function OccupantPresence(room As String, nick As String, o As Session, type As String, ParamArray more As Object()) As XElement
+        Dim p As New XElement("presence", New XAttribute("from", room & "/" & nick), New XElement(MucUser + "x", New XElement(MucUser + "item", New XAttribute("jid", o.Jid))), more)
+        If type IsNot Nothing Then p.SetAttributeValue("type", type)
+        Return p
+    End Function
+
+    ' Join/leave by presence to room/nickname, invitations, group messages relayed to all occupants (the sender too, who shows it then), removal by a muc#admin IQ.
+    Private Sub HandleRoom(s As Session, el As XElement, name As String, toJid As String)
+        Dim room = toJid.Split("/"c)(0), nick = If(toJid.Contains("/"), toJid.Substring(toJid.IndexOf("/"c) + 1), s.User.Display)
+        Dim inRoom = Occupants(room)
+        Dim mine = inRoom.FirstOrDefault(Function(o) o.Key Is s).Value
+        If name = "presence" Then
+            If CStr(el.Attribute("type")) = "unavailable" Then
+                If mine Is Nothing Then Return
+                Leave(room, s, mine, New XAttribute("leave", "1"))
+            ElseIf mine Is Nothing Then
+                For Each o In inRoom
+                    s.Send(OccupantPresence(room, o.Value, o.Key, Nothing))
+                Next
+                SyncLock _rooms
+                    If Not _rooms.ContainsKey(room) Then _rooms(room) = New Dictionary(Of Session, String)
+                    _rooms(room)(s) = nick
+                End SyncLock
+                Console.WriteLine("{0} joined {1} as {2}", s.User.Name, room, nick)
+                For Each o In Occupants(room)
+                    o.Key.Send(OccupantPresence(room, nick, s, Nothing))
+                Next
+            End If
+        ElseIf name = "message" Then
+            Dim invite = el.Elements(MucUser + "x").Elements(MucUser + "invite").FirstOrDefault()
+            If invite IsNot Nothing Then
+                Dim target = FindUser(CStr(invite.Attribute("to")))
+                If target Is Nothing Then Return
+                Console.WriteLine("{0} invites {1} to {2}", s.User.Name, target.Name, room)
+                Dim m As New XElement("message", New XAttribute("from", room), el.Attributes().Where(Function(a) a.Name.LocalName = "chatroom"),
+                    New XElement(MucUser + "x", New XElement(MucUser + "invite", New XAttribute("from", s.Jid))))
+                SendToUser(target, m, True)
+            ElseIf CStr(el.Attribute("type")) = "groupchat" AndAlso mine IsNot Nothing Then
+                el.SetAttributeValue("from", room & "/" & mine)
+                el.SetAttributeValue("to", Nothing)
+                Console.WriteLine("{0} -> {1}: group message [{2}]", s.User.Name, room, String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
+                For Each o In inRoom
+                    o.Key.Send(el)
+                Next
+            End If
+        ElseIf name = "iq" Then
+            Dim item = el.Elements().Where(Function(c) c.Name.NamespaceName = "http://jabber.org/protocol/muc#admin").Elements().FirstOrDefault(Function(c) c.Name.LocalName = "item")
+            Dim gone = inRoom.FirstOrDefault(Function(o) item IsNot Nothing AndAlso o.Value = CStr(item.Attribute("nick")))
+            If mine Is Nothing OrElse gone.Key Is Nothing Then
+                Reply(s, el, "error", New XElement("error", New XAttribute("code", "404"), New XAttribute("type", "cancel")))
+                Return
+            End If
+            Leave(room, gone.Key, gone.Value, New XElement(MucUser + "status", New XAttribute("code", "307")))
+            Reply(s, el, "result")
+        End If
+    End Sub
+
+    Private Sub Leave(room As String, who As Session, nick As String, why As Object)
+        Dim p = OccupantPresence(room, nick, who, "unavailable", why)
+        For Each o In Occupants(room)
+            o.Key.Send(p)
+        Next
+        SyncLock _rooms
+            _rooms(room).Remove(who)
+            If _rooms(room).Count = 0 Then _rooms.Remove(room)
+        End SyncLock
+        Console.WriteLine("{0} left {1}", who.User.Name, room)
     End Sub
 
     Private Sub HandleIq(s As Session, el As XElement, toJid As String)

@@ -1,4 +1,4 @@
-' Title-bar label: dragging it moves ContainerForm, a double click maximizes/restores it (or copies the text).
+' Title-bar label: dragging it moves ContainerForm; a double click copies the text if asked (the form's DoubleClick handler maximizes/restores).
 Public Class DragLabel
     Inherits Label
 
@@ -33,11 +33,7 @@ Public Class DragLabel
         MyBase.OnMouseDoubleClick(e)
         _dragging = False
         Try
-            If CopyTextOnDoubleClick Then
-                If Not String.IsNullOrEmpty(Text) Then Clipboard.SetText(Text)
-            ElseIf ContainerForm IsNot Nothing AndAlso e.Button = MouseButtons.Left Then
-                ContainerForm.WindowState = If(ContainerForm.WindowState = FormWindowState.Maximized, FormWindowState.Normal, FormWindowState.Maximized)
-            End If
+            If CopyTextOnDoubleClick AndAlso Not String.IsNullOrEmpty(Text) Then Clipboard.SetText(Text)
         Catch ex As Exception
             OM.Common.Func.LogData(ex)
         End Try

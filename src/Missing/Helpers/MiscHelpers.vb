@@ -59,16 +59,32 @@ End Class
 ''' <summary>Custom groups and favourites kept on the server; the server exchange is a later piece of work.</summary>
 Public NotInheritable Class CustomGroupHelper
     Public Const FAVORITES_GROUP As String = "Favorites"
+    ' Requests are system messages mt 5, cmd 90 with an "op": list (ver = the version held, unless forced), save (gid 0 = new, name,
+    ' default, users/groups/rooms as comma lists), delete (gid), member (gid, add 1/0, users/groups/rooms). The answer has the
+    ' request's id and either a body (error text) or ver and the user's whole list: <groups><group id name [default]><member
+    ' user|group|room/>...; with unchanged="1" instead when a list request's version is current.
+    Friend Const CMD_CUSTOM_GROUPS As Integer = 90
+    Friend Const VERSION_SETTING As String = "CustomGroupVersion"
 
-    ''' <summary>Favourite users of this session: the members of the Favorites custom group stored locally.</summary>
+    ''' <summary>Favourite users and rooms of this session: the members of the default (Favorites) custom group stored locally.</summary>
     Public Shared Sub SetFavoriteUsers()
         Try
-            Dim groups = Modcommon.OMDB.GetCustomGroups()
+            Dim groups = Modcommon.OMDB.GetDefaultCustomGroup()
             Dim users = Modcommon.OMDB.GetCustomGroupUsers()
             If groups Is Nothing OrElse users Is Nothing Then Exit Sub
-            For Each g In groups.Where(Function(x) String.Equals(x.CustomGroupName, FAVORITES_GROUP, StringComparison.OrdinalIgnoreCase))
+            SyncLock FavouriteHelper.Users
+                FavouriteHelper.Users.Clear()
+            End SyncLock
+            SyncLock FavouriteHelper.ChatRooms
+                FavouriteHelper.ChatRooms.Clear()
+            End SyncLock
+            For Each g In groups
                 For Each u In users.Where(Function(x) x.CustomGroupID = g.CustomGroupID)
-                    If Not String.IsNullOrEmpty(u.ckey) Then FavouriteHelper.AddFavouriteChatRooms(u.ckey) Else FavouriteHelper.AddFavouriteUsers(CStr(u.ServerUserID))
+                    If Not String.IsNullOrEmpty(u.ckey) Then
+                        FavouriteHelper.AddFavouriteChatRooms(u.ckey)
+                    ElseIf u.ServerUserID > 0 Then
+                        FavouriteHelper.AddFavouriteUsers(CStr(u.ServerUserID))
+                    End If
                 Next
             Next
         Catch ex As Exception
@@ -77,20 +93,100 @@ Public NotInheritable Class CustomGroupHelper
     End Sub
 
     Public Shared Sub RequestCustomGroups(taskID As String, isForce As Boolean)
-        Throw New NotImplementedException("Custom groups are not exchanged with the server yet.")
+        Dim m = NewRequest("list")
+        If Not isForce Then m.SetAttribute("ver", Modcommon.OMDB.GetSettingsValue(VERSION_SETTING, "", True))
+        Send(m, taskID)
     End Sub
 
+    ''' <summary>Saves this session's favourite users and rooms as the default group (groupID: its server ID; 0 = the one held, else new).</summary>
     Public Shared Sub AddFavoriteGroup(taskID As String, Optional groupID As Long = 0)
-        Throw New NotImplementedException("Custom groups are not exchanged with the server yet.")
+        If groupID = 0 Then groupID = Modcommon.OMDB.GetDefaultCustomGroup().Select(Function(g) g.ServerCustomGroupID).FirstOrDefault()
+        Dim m = NewRequest("save")
+        m.SetAttribute("gid", groupID) : m.SetAttribute("name", FAVORITES_GROUP) : m.SetAttribute("default", 1)
+        SyncLock FavouriteHelper.Users
+            m.SetAttribute("users", String.Join(",", FavouriteHelper.Users))
+        End SyncLock
+        SyncLock FavouriteHelper.ChatRooms
+            m.SetAttribute("rooms", String.Join(",", FavouriteHelper.ChatRooms))
+        End SyncLock
+        Send(m, taskID)
     End Sub
 
+    ''' <summary>Creates (ID 0) or renames and refills a group; an existing group with no name (or isDelete) is deleted.</summary>
     Public Shared Sub AddCustomGroupToServer(taskID As String, serverCustomGroupID As Long, groupName As String, isDelete As Boolean, userIDs As String, userNames As String, chatRoomKeys As String)
-        Throw New NotImplementedException("Custom groups are not exchanged with the server yet.")
+        Dim m As OM.Packet.protocol.client.Message
+        If isDelete OrElse (serverCustomGroupID > 0 AndAlso String.IsNullOrEmpty(groupName)) Then
+            m = NewRequest("delete")
+        Else
+            m = NewRequest("save")
+            m.SetAttribute("name", groupName) : SetMembers(m, userIDs, userNames, chatRoomKeys)
+        End If
+        m.SetAttribute("gid", serverCustomGroupID)
+        Send(m, taskID)
     End Sub
 
+    ''' <summary>Adds the users, departments or rooms to the group (by server ID) when userExists is True (the caller's "not yet in it"), else removes them.</summary>
     Public Shared Sub AddCustomGroupUsersToServer(taskID As String, groupID As Long, userExists As Boolean, userIDs As String, userNames As String, chatRoomKeys As String)
-        Throw New NotImplementedException("Custom groups are not exchanged with the server yet.")
+        Dim m = NewRequest("member")
+        m.SetAttribute("gid", groupID) : m.SetAttribute("add", If(userExists, 1, 0)) : SetMembers(m, userIDs, userNames, chatRoomKeys)
+        Send(m, taskID)
     End Sub
+
+    Private Shared Function NewRequest(op As String) As OM.Packet.protocol.client.Message
+        Dim m As New OM.Packet.protocol.client.Message With {.Type = OM.Packet.protocol.client.MessageType.system, .Id = Func.GetUniqueAlphaNumericID()}
+        m.SetAttribute("mt", 5) : m.SetAttribute("cmd", CMD_CUSTOM_GROUPS) : m.SetAttribute("op", op)
+        Return m
+    End Function
+
+    Private Shared Sub SetMembers(m As OM.Packet.protocol.client.Message, userIDs As String, userNames As String, chatRoomKeys As String)
+        m.SetAttribute("users", If(userIDs, "")) : m.SetAttribute("groups", If(userNames, "")) : m.SetAttribute("rooms", If(chatRoomKeys, ""))
+    End Sub
+
+    ' The answer is stored first, then handed to the caller's task; without a connection the caller gets an error answer at once.
+    Private Shared Sub Send(m As OM.Packet.protocol.client.Message, taskID As String)
+        ToDoDelegateArgTask.Add(m.Id, Sub(answer) OnAnswer(answer, taskID))
+        Dim c = ExClient.Client()
+        If c IsNot Nothing AndAlso c.Authenticated Then
+            m.From = c.MyJid
+            c.Send(m)
+        Else
+            ToDoDelegateArgTask.DoTask(m.Id, New OM.Packet.protocol.client.Message With {.Id = m.Id, .Body = Modcommon.ChangeLanguageForText("Not connected to the server.")})
+        End If
+    End Sub
+
+    Private Shared Sub OnAnswer(m As OM.Packet.protocol.client.Message, taskID As String)
+        Dim changed As Boolean
+        Try
+            changed = String.IsNullOrEmpty(m.Body) AndAlso SaveAnswer(m)
+        Catch ex As Exception
+            Func.LogData(ex)
+        End Try
+        If Not String.IsNullOrEmpty(taskID) Then
+            ToDoDelegateArgTask.DoTask(taskID, m)
+        ElseIf changed Then
+            frmUsers.ShowFavouriteUsers(m)
+        End If
+    End Sub
+
+    ' Replaces the local groups with the answer's list; returns False when the answer holds none (version current).
+    Private Shared Function SaveAnswer(m As OM.Packet.protocol.client.Message) As Boolean
+        Dim list = m.SelectSingleElement("groups")
+        If list Is Nothing Then Return False
+        Dim groups As New List(Of OM.OMDB.DTO.CustomGroup), users As New List(Of OM.OMDB.DTO.CustomGroupUser)
+        For Each g In list.ChildNodes.OfType(Of OM.Packet.protocol.Element)().Where(Function(x) x.TagName = "group")
+            Dim id As Long = CLng(g.GetAttribute("id"))
+            groups.Add(New OM.OMDB.DTO.CustomGroup With {.CustomGroupID = id, .ServerCustomGroupID = id, .CustomGroupName = g.GetAttribute("name"), .IsDefault = g.GetAttribute("default") = "1"})
+            For Each u In g.ChildNodes.OfType(Of OM.Packet.protocol.Element)().Where(Function(x) x.TagName = "member")
+                Dim userID As Long
+                Long.TryParse(u.GetAttribute("user"), userID)
+                users.Add(New OM.OMDB.DTO.CustomGroupUser With {.CustomGroupID = id, .ServerUserID = userID, .GroupName = u.GetAttribute("group"), .ckey = u.GetAttribute("room")})
+            Next
+        Next
+        Modcommon.OMDB.SaveCustomGroups(groups, users)
+        Modcommon.OMDB.SaveSettingstoDB(VERSION_SETTING, m.GetAttribute("ver"))
+        SetFavoriteUsers()
+        Return True
+    End Function
 End Class
 
 ''' <summary>

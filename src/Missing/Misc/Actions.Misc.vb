@@ -88,6 +88,11 @@ Partial Friend NotInheritable Class Actions
                 Return
             End If
             If msg.From Is Nothing Then Return
+            ' Messages that come before the user list is there (offline ones at sign-in) wait for it: SetReceivedPresense runs them.
+            If Not xClient.ReceivedPresense Then
+                ToDoTask.Add(xClient, "Message", msg)
+                Return
+            End If
             Dim invite = msg.SelectSingleElement("x")
             If invite IsNot Nothing AndAlso invite.Namespace = "http://jabber.org/protocol/muc#user" AndAlso invite.SelectSingleElement("invite") IsNot Nothing Then
                 ICHAT_TABS.OpenGroupChat(msg.From.BareJid, True)

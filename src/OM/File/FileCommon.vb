@@ -98,7 +98,7 @@ Namespace Global.OM.File
     Public NotInheritable Class FileServer
         Private Shared _listener As TcpListener
 
-        ''' <summary>Resets for a new session. Listening for direct transfers belongs to the file transfer work (not written yet).</summary>
+        ''' <summary>Resets for a new session. Nothing listens here: FileTransfer sends the bytes through the server's relay, not peer to peer.</summary>
         Public Shared Sub Init()
             StopListen()
         End Sub

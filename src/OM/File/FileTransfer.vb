@@ -175,11 +175,11 @@ Namespace Global.OM.File
                 iq.SetAttribute("filekey", Hash)
                 If SaveHash <> Hash Then iq.SetAttribute("orghash", SaveHash)
                 iq.SetAttribute("dt", If(_messageDate.Year <= 1900, Date.Now, _messageDate).ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"))
-                Dim texts = {"messageid", MessageID, "fdescription", FileDescription, "members", _groupMembers, "chatroomkey", _chatRoomKey}
+                Dim texts = {"messageid", MessageID, "fileid", FileID, "fdescription", FileDescription, "members", _groupMembers, "chatroomkey", _chatRoomKey}
                 For i = 0 To texts.Length - 1 Step 2
                     If Not String.IsNullOrEmpty(texts(i + 1)) Then iq.SetAttribute(texts(i), texts(i + 1))
                 Next
-                Dim flags = {"silent", SilentMode, "chatroom", IsChatRoom, "retryfile", IsRetryFile, "downloadlogs", IsDownloadLogs, "profile", _isProfilePhoto, "roomprofile", _isRoomProfilePhoto}
+                Dim flags = {"silent", SilentMode, "chatroom", IsChatRoom, "retryfile", IsRetryFile, "downloadfile", _isRequestedFile, "downloadlogs", IsDownloadLogs, "profile", _isProfilePhoto, "roomprofile", _isRoomProfilePhoto}
                 For i = 0 To flags.Length - 1 Step 2
                     If CBool(flags(i + 1)) Then iq.SetAttribute(CStr(flags(i)), "1")
                 Next
@@ -317,9 +317,9 @@ Namespace Global.OM.File
                 If SilentMode OrElse String.IsNullOrEmpty(Settings.OMLogPath) Then Return
                 Dim peer = If(FType = FileType.Send, _to, _from)
                 Dim log As New OM.OMDB.DTO.UserLog With {.CreatedTime = createdTime.ToString("yyyy-MM-dd HH:mm:ss"), .Type = If(FType = FileType.Send, "S", "R"),
-                    .MessageID = SaveHash, .Message = If(FType = FileType.Send, "file sent", "file received"), .IsFile = True, .IsUnread = isNewMessage,
+                    .MessageID = SaveHash, .Message = Path.GetFileName(FileName), .FileMode = If(FType = FileType.Send, "file sent", "file received"), .IsFile = True, .IsUnread = isNewMessage,
                     .FileName = Path.GetFileName(FileName), .FilePath = GetFullPath(), .FileSize = GetFileSize(), .FileDescription = FileDescription,
-                    .FromName = If(_from Is Nothing, "", _from.Bare), .ToName = If(_to Is Nothing, "", _to.Bare), .IsServerDelivered = status <> "offline",
+                    .FromName = DisplayName(_from), .ToName = DisplayName(_to), .IsServerDelivered = status <> "offline",
                     .IsChatRoom = IsChatRoom, .IsGroupChat = IsChatRoom OrElse IsGroupFile}
                 If log.IsGroupChat Then log.GroupChatKey = peer.Bare Else log.UserID = If(uid > 0, uid, CLng(Val(peer.User)))
                 Dim repo As New OM.OMDB.OMLogRepository(Settings.OMLogPath)
@@ -328,6 +328,13 @@ Namespace Global.OM.File
                 OM.Common.Func.LogData(ex)
             End Try
         End Sub
+
+        ' A user's display name for the log; the address when the user is not in the list.
+        Private Shared Function DisplayName(j As Jid) As String
+            If j Is Nothing Then Return String.Empty
+            Dim u = OM.User.UserCollection.GetUser(CLng(Val(j.User)))
+            Return If(u Is Nothing OrElse String.IsNullOrEmpty(u.Name), j.Bare, u.Name)
+        End Function
 
         Public Sub CancelReceivingFile()
             Cancelled = True

@@ -22,7 +22,7 @@ Namespace Global.OM.OMDB
             "CREATE TABLE IF NOT EXISTS om_chatroom (ChatRoomID INTEGER PRIMARY KEY AUTOINCREMENT, ChatRoomKey TEXT, ChatRoomName TEXT, NewChatRoomKey TEXT, NewChatRoomName TEXT, PhotoKey TEXT, ChatRoomNotification INTEGER, LeaveRoom INTEGER, IsRemoteServer INTEGER DEFAULT 0, IsActive INTEGER DEFAULT 1, LastMessageId TEXT, LastMessageDate TEXT, UpdatedDate TEXT)",
             "CREATE TABLE IF NOT EXISTS om_chatroom_user (ChatRoomUserID INTEGER PRIMARY KEY AUTOINCREMENT, ChatRoomID INTEGER, ServerUserID INTEGER, UserDisplayName TEXT, Role TEXT)",
             "CREATE TABLE IF NOT EXISTS om_customgroup (CustomGroupID INTEGER PRIMARY KEY AUTOINCREMENT, ServerCustomGroupID INTEGER, CustomGroupName TEXT, IsDefault INTEGER DEFAULT 0)",
-            "CREATE TABLE IF NOT EXISTS om_customgroup_user (CustomGroupUserID INTEGER PRIMARY KEY AUTOINCREMENT, CustomGroupID INTEGER, ServerUserID INTEGER, ckey TEXT)",
+            "CREATE TABLE IF NOT EXISTS om_customgroup_user (CustomGroupUserID INTEGER PRIMARY KEY AUTOINCREMENT, CustomGroupID INTEGER, ServerUserID INTEGER, ckey TEXT, GroupName TEXT)",
             "CREATE TABLE IF NOT EXISTS om_customstatus (ID INTEGER PRIMARY KEY AUTOINCREMENT, Status TEXT, ReplyMessage TEXT, ChatWindow TEXT)",
             "CREATE TABLE IF NOT EXISTS om_presetmessage (ID INTEGER PRIMARY KEY AUTOINCREMENT, PresetMsg TEXT, ShortcutKey TEXT, InstantSend TEXT)",
             "CREATE TABLE IF NOT EXISTS om_escapemessage (ID INTEGER PRIMARY KEY AUTOINCREMENT, EscapeMsg TEXT)",
@@ -440,12 +440,26 @@ Namespace Global.OM.OMDB
             Return CLng(If(_db.Scalar("SELECT ServerCustomGroupID FROM om_customgroup WHERE CustomGroupID=@p0", customGroupID), 0L))
         End Function
 
-        ' Members of one group, or of every group when the ID is 0; the user's department comes from the user list.
+        ' Members of one group, or of every group when the ID is 0; a member with a GroupName (and ServerUserID 0) stands for that whole department.
         Public Function GetCustomGroupUsers(Optional customGroupID As Long = 0) As List(Of CustomGroupUser)
-            Return _db.Query("SELECT cu.CustomGroupID, g.CustomGroupName, cu.ServerUserID, cu.ckey, u.NewGroupName FROM om_customgroup_user cu LEFT JOIN om_customgroup g ON g.CustomGroupID=cu.CustomGroupID LEFT JOIN om_user u ON u.ServerUserID=cu.ServerUserID WHERE @p0=0 OR cu.CustomGroupID=@p0 ORDER BY cu.CustomGroupUserID", customGroupID).Select(
+            Return _db.Query("SELECT cu.CustomGroupID, g.CustomGroupName, cu.ServerUserID, cu.ckey, cu.GroupName FROM om_customgroup_user cu LEFT JOIN om_customgroup g ON g.CustomGroupID=cu.CustomGroupID WHERE @p0=0 OR cu.CustomGroupID=@p0 ORDER BY cu.CustomGroupUserID", customGroupID).Select(
                 Function(r) New CustomGroupUser With {.CustomGroupID = CLng(r("CustomGroupID")), .CustomGroupName = CStr(r("CustomGroupName")),
-                    .ServerUserID = CLng(If(r("ServerUserID"), 0L)), .ckey = CStr(r("ckey")), .GroupName = CStr(r("NewGroupName"))}).ToList()
+                    .ServerUserID = CLng(If(r("ServerUserID"), 0L)), .ckey = CStr(r("ckey")), .GroupName = CStr(r("GroupName"))}).ToList()
         End Function
+
+        ' Replaces all custom groups and members with the server's list; a group's local ID is its server ID, so both IDs find it.
+        Public Sub SaveCustomGroups(groups As List(Of CustomGroup), users As List(Of CustomGroupUser))
+            _db.RunInTransaction(Sub()
+                                     _db.Execute("DELETE FROM om_customgroup_user")
+                                     _db.Execute("DELETE FROM om_customgroup")
+                                     For Each g As CustomGroup In groups
+                                         _db.Execute("INSERT INTO om_customgroup (CustomGroupID, ServerCustomGroupID, CustomGroupName, IsDefault) VALUES (@p0, @p0, @p1, @p2)", g.ServerCustomGroupID, g.CustomGroupName, If(g.IsDefault, 1, 0))
+                                     Next
+                                     For Each u As CustomGroupUser In users
+                                         _db.Execute("INSERT INTO om_customgroup_user (CustomGroupID, ServerUserID, ckey, GroupName) VALUES (@p0, @p1, @p2, @p3)", u.CustomGroupID, u.ServerUserID, u.ckey, u.GroupName)
+                                     Next
+                                 End Sub)
+        End Sub
 
         Public Function CheckUserExistsInCustomGroup(customGroupID As Long, serverUserID As Long, roomKey As String) As Boolean
             If serverUserID > 0 Then Return CLng(_db.Scalar("SELECT COUNT(*) FROM om_customgroup_user WHERE CustomGroupID=@p0 AND ServerUserID=@p1", customGroupID, serverUserID)) > 0

@@ -7,7 +7,8 @@ Namespace Global.OM
             Bool
             User
             Text
-            [String]
+            ' Free text as well (a message): it is typed like Text, with its name as the hint.
+            [String] = Text
         End Enum
 
         ''' <summary>One argument of a command: a name shown as hint and its kind.</summary>
