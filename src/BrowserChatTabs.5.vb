@@ -244,7 +244,6 @@ Partial Public Class BrowserChatTabs
             ' A disposed browser is skipped without logging. Arguments go to the script as a
             ' String array.
             If cMaster.IsWebBrowserDisposed(True) = True Then Exit Sub
-            LogData("H8TMP appendhtml " & key & " " & msg)
             cMaster.webChat.Document.InvokeScript("appendhtml", New String() {key, msg})
         Catch ex As Exception
             LogData(ex)

@@ -61,7 +61,6 @@ Partial Public Class ChatMaster : Inherits OM.Plugin.Details
             End If
 
             SetChatStatus(_lblStatus)
-            LogData("H8TMP status " & _lblStatus)
             _chatStatusShowingInterval = 0
             StartChatStateTimer()
         Catch ex As Exception

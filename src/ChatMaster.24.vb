@@ -291,7 +291,7 @@ Partial Public Class ChatMaster
                 Exit Sub
 
             End If
-            webChat.Document.InvokeScript("closechattabheader", New String() {xArg.Key})
+            If webChat.Document IsNot Nothing Then webChat.Document.InvokeScript("closechattabheader", New String() {xArg.Key})
             'For videocall take out
             If VIDEOCALL OrElse VOICECALL Then
                 ' Only the tab holding the call ends it. Each click handler is called once to

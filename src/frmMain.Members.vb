@@ -212,11 +212,14 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    ''' <summary>Shows or hides the plugin icons inside the tools panel (hidden while signed out).</summary>
+    ''' <summary>Shows or hides the plugin icons inside the tools panel and the tray's signed-in items (hidden while signed out).</summary>
     Private Sub ShowHideToolsIcons(ByVal show As Boolean)
         Try
             For Each ctrl As Control In pnlTools.Controls
                 If TypeOf ctrl Is PluginImage Then ctrl.Visible = show
+            Next
+            For Each item As ToolStripItem In {mnuStatusT, mnuViewLog, mnuMyProfile, mnuSignout}
+                item.Visible = show
             Next
         Catch ex As Exception
             LogData(ex)
@@ -255,10 +258,11 @@ Partial Public Class frmMain
     ' Tag of the status item chosen last: Lunch and Meeting share their status with Stepped out and Busy.
     Private _statusMenuTag As String
 
-    ''' <summary>Ticks the status menu items (main and tray menu) that match the signed-in user's status.</summary>
+    ''' <summary>Signed in: shows the tools icons and tray items, and ticks the status menu items (main and tray menu) that match the user's status.</summary>
     Private Sub SelectMenuStatus()
         Try
             DeSelectMenuStatus()
+            ShowHideToolsIcons(True)
             Dim u As LUser = UserCollection.GetUser(_xClient.UserId)
             If u Is Nothing Then Exit Sub
             Dim items As ToolStripMenuItem() = Nothing

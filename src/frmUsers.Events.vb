@@ -173,14 +173,14 @@ Partial Public Class frmUsers
         mnuGroupAnnouncement.Visible = isGroup AndAlso tag <> "O"
         mnuGroupMail.Visible = isGroup AndAlso tag <> "O"
         mnuChatGroups.Visible = isList AndAlso isFavouriteView
-        If mnuChatGroups.Visible Then LoadCustomGroupsMenu()
+        If mnuChatGroups.Available Then LoadCustomGroupsMenu()
         ToolStripSeparator2.Visible = isUser OrElse isGroup
         mnuAlertOnStatusChange.Visible = isUser AndAlso Not isOwn
-        If mnuAlertOnStatusChange.Visible Then mnuAlertOnStatusChange.Checked = AlertUserStatusChange.CheckUserExists(cell.UserId)
+        If mnuAlertOnStatusChange.Available Then mnuAlertOnStatusChange.Checked = AlertUserStatusChange.CheckUserExists(cell.UserId)
         mnuFavoriteGroup.Visible = tag = "G" AndAlso Not isCustomGroup AndAlso ALL_USERS_TAB_SELECTED AndAlso SORT_VIEW = SortType.Groups
-        If mnuFavoriteGroup.Visible Then mnuFavoriteGroup.Checked = FavouriteHelper.CheckFavouriteGroupsExists(cell.GroupName)
+        If mnuFavoriteGroup.Available Then mnuFavoriteGroup.Checked = FavouriteHelper.CheckFavouriteGroupsExists(cell.GroupName)
         mnuMyGroup.Visible = isUser AndAlso SHOW_FAVOURITE_USERS
-        If mnuMyGroup.Visible Then LoadMyGroupMenus(mnuMyGroup, cell.UserId)
+        If mnuMyGroup.Available Then LoadMyGroupMenus(mnuMyGroup, cell.UserId)
         mnuNewGroup.Visible = SHOW_FAVOURITE_USERS AndAlso (isList OrElse isCustomGroup)
         mnuEditGroup.Visible = isCustomGroup
         mnuDeleteGroup.Visible = isCustomGroup
@@ -197,7 +197,7 @@ Partial Public Class frmUsers
         mnuEditChatRoom.Visible = isRoom AndAlso (cell.role = "O" OrElse cell.role = "A")
         mnuDeleteChatRoom.Visible = isRoom
         mnuMyFavoriteRoom.Visible = isRoom AndAlso SHOW_FAVOURITE_USERS
-        If mnuMyFavoriteRoom.Visible Then LoadMyGroupMenus(mnuMyFavoriteRoom, 0, cell.ckey)
+        If mnuMyFavoriteRoom.Available Then LoadMyGroupMenus(mnuMyFavoriteRoom, 0, cell.ckey)
         mnuRoomSep.Visible = isRoom
         mnuOpenReceivedFolder.Visible = isList
         mnuSsettings.Visible = isList

@@ -300,6 +300,7 @@ Partial Public Class Server
 
     Private Sub HandleMessage(s As Session, el As XElement, toJid As String)
         Dim target = FindUser(toJid)
+        If Activity(s, el, target) Then Return
         If target IsNot Nothing Then
             Console.WriteLine("{0} -> {1}: message type={2} mt={3} cmd={4} [{5}]", s.User.Name, target.Name, CStr(el.Attribute("type")), CStr(el.Attribute("mt")), CStr(el.Attribute("cmd")), String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
             ' Only messages with a body are kept for an offline user; the sender hears that the server has it.

@@ -12,6 +12,19 @@ Imports OM.Packet.protocol.iq
 ' HTML the program hands to the page (ICHAT_TABS.AppendHtml) is what the tests read, and what the client
 ' writes to its server connection (a socket of the test) is what the other side would get.
 Public Class ChatTests
+    Implements IDisposable
+
+    ' Each test's chat windows, emoji picker and connection are closed after it.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim forms As New List(Of Form)(Application.OpenForms.OfType(Of Form)().Where(Function(f) TypeOf f Is ChatMaster OrElse TypeOf f Is Emoji))
+        forms.AddRange(Util.ChatForms.Values.OfType(Of Form)())
+        forms.AddRange(Util.GroupChatForms.Values.OfType(Of Form)())
+        For Each f In forms.Distinct()
+            If Not f.IsDisposed Then f.Dispose()
+        Next
+        Util.ChatForms.Clear() : Util.GroupChatForms.Clear()
+        If ExClient.Client IsNot Nothing Then ExClient.Client.Close()
+    End Sub
 
     ' The program's chat tabs with the page's entry for new messages recorded ("key|html" per call).
     Private Class PageTabs
@@ -297,6 +310,59 @@ Public Class ChatTests
         Assert.Contains("nick=""Bob""", sent)
         Assert.Matches("<presence(?=[^>]*to=""g2@conference.chat.local/Me"")(?=[^>]*type=""unavailable"")", sent)
         Assert.True(Modcommon.OMLOGDB.IsExitGroupChat(room.Bare))
+    End Sub
+
+    <Fact>
+    Public Sub InTheTabbedViewTheNewTabIsTheActiveOneAndShowsItsPartnerTyping()
+        SignIn(tabbed:=True)
+        OpenChat(2)
+        Dim chat = OpenChat(3)
+        Assert.Equal("3@chat.local", Modcommon.ICHAT_TABS.GetActiveChatKey())
+        chat.ProcessMessage(New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("3@chat.local/pc"), .To = New Jid("1@chat.local/pc")}, "3@chat.local")
+        Assert.Equal("Bob is typing message", chat.lblChatStatus.Text)
+    End Sub
+
+    <Fact>
+    Public Sub MessageThatComesBeforeTheUserListWaitsAndIsShownOnceTheListIsThere()
+        Dim tabs = SignIn()
+        Dim handler As OM.Client.XMPPClient.OnMessageEventHandler = Sub(s, m) Actions.ProcessMessage(ExClient.Client, m)
+        AddHandler ExClient.Client.OnMessage, handler
+        Try
+            ExClient.Client.ReceivedPresense = False
+            FromAnn("Sent while you were away")
+            Assert.DoesNotContain("Sent while you were away", tabs.Text)
+            ExClient.Client.ReceivedPresense = True
+            OM.Common.ToDoTask.DoTask("Message")
+            Application.DoEvents()
+            Assert.Contains("Sent while you were away", tabs.Text)
+        Finally
+            RemoveHandler ExClient.Client.OnMessage, handler
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub KeysTypedIntoTheMessageOfACommandAreNotSwallowed()
+        SignIn()
+        Dim chat = OpenChat(2)
+        chat.txtSend.Text = "/ack p"
+        chat.txtSend.SelectionStart = 6
+        Dim e As New KeyEventArgs(Keys.P)
+        GetType(ChatMaster).GetMethod("txtsend_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(chat, {chat.txtSend, e})
+        Assert.False(e.SuppressKeyPress)
+    End Sub
+
+    <Fact>
+    Public Sub GroupMessageGoesToTheRoomAndIsShownWhenTheRoomHandsItBack()
+        Dim tabs = SignIn()
+        Dim room As New Jid("g3@conference.chat.local")
+        Dim chat = Modcommon.ICHAT_TABS.OpenGroupChat(room, UserCollection.GetUser(2).JKey, True)
+        Press(chat, "Hi team", Keys.Enter)
+        Assert.Matches("<message(?=[^>]*type=""groupchat"")(?=[^>]*to=""g3@conference.chat.local/Me"")[^>]*><body>Hi team</body>", _wire.Sent())
+        Assert.DoesNotContain("Hi team", tabs.Text)
+        chat.ProcessMessage(New OM.Packet.protocol.client.Message With {.Type = MessageType.groupchat, .From = New Jid("g3@conference.chat.local/Me"), .Body = "Hi team", .Id = "gm3"}, room.Bare)
+        Application.DoEvents()
+        Assert.Contains("g3@conference.chat.local|", tabs.Html.Last())
+        Assert.Contains("Hi team", tabs.Html.Last())
     End Sub
 
     <Fact>

@@ -72,6 +72,40 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub OfflineCountLeavesOutTheSignedInUser()
+        ' A new list, as at sign-in: the roster (which names me too) makes its groups.
+        TortaTro.My.MyProject.Forms.frmUsers.Dispose()
+        OFFLINEUSER_SEPARATEGROUP = True
+        Try
+            SignIn("2|Ann|Sales", "3|Bob|Support")
+            Assert.Equal(2, GroupCollection.GetGroup("Offline Users").UsersListCount)
+        Finally
+            OFFLINEUSER_SEPARATEGROUP = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SignInScreenHidesTheSignedInTrayItemsAndPasswordTakesTheFirstTyping()
+        Dim path As String = ConfigHelper.GetPath()
+        Dim backup As String = If(File.Exists(path), File.ReadAllText(path), Nothing)
+        Try
+            File.WriteAllText(path, "<ConfigOpt><Linkserver>127.0.0.1:14999</Linkserver></ConfigOpt>")
+            SignIn()
+            Main.ChangeStatus()
+            Assert.True(Main.mnuSignout.Available AndAlso Main.mnuMyProfile.Available)
+            Main.LoadForms(FrmType.Login)
+            Assert.False(Main.mnuSignout.Available OrElse Main.mnuMyProfile.Available)
+            Dim login As frmLogin = Main._frmlogin
+            Raise(login.stxtShadowPassw.TBox, "OnGotFocus", EventArgs.Empty)
+            Assert.True(login.stxtPassw.Visible)
+            Assert.Same(login.stxtPassw.TBox, login.stxtPassw.ActiveControl)
+        Finally
+            Main._frmlogin?.Dispose()
+            If backup Is Nothing Then File.Delete(path) Else File.WriteAllText(path, backup)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CloseButtonHidesToTheTrayWhoseClickOrOpenBringsTheWindowBack()
         Raise(Main.lblClose, "OnClick", EventArgs.Empty)
         Assert.False(Main.Visible)

@@ -169,8 +169,25 @@ Public NotInheritable Class StarredMessagesHelper
         End SyncLock
     End Sub
 
+    ''' <summary>Tells the server that the star of the message is gone (mt=5 cmd=74 rmtype=SR); while not signed in it is kept as an "SR" row for the next sign-in.</summary>
     Public Shared Sub SendDeleteStarredMessage(messageID As String, userID As Long, groupChatKey As String, readDate As Object)
-        Throw New NotImplementedException("Starring a message is not available yet.")
+        Try
+            Dim dt As Date? = If(readDate Is Nothing, Now, CType(readDate, Date?))
+            If Not ExClient.Client.Authenticated Then
+                Modcommon.OMLOGDB.AddOfflineReadMessageIds(New OfflineReadMessageIds With {.Type = CsvLogMessageType.Star, .MessageID = messageID, .UserID = userID, .GroupChatKey = groupChatKey, .MessageReadDate = dt})
+                Return
+            End If
+            Dim m As New OM.Packet.protocol.client.Message With {.Type = OM.Packet.protocol.client.MessageType.chat, .From = ExClient.Client.MyJid}
+            m.SetAttribute("mt", 5)
+            m.SetAttribute("cmd", 74)
+            m.SetAttribute("rmtype", CsvLogMessageType.Star)
+            m.SetAttribute("mid", messageID)
+            If userID > 0 Then m.SetAttribute("uid", userID) Else m.SetAttribute("gkey", groupChatKey)
+            m.SetAttribute("dt", StringHelper.UTCFormatDate(dt))
+            ExClient.Client.Send(m)
+        Catch ex As Exception
+            Func.LogData(ex)
+        End Try
     End Sub
 End Class
 

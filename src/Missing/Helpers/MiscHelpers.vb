@@ -424,19 +424,63 @@ Public NotInheritable Class DBHelper
                                        fullPath As String, fileLength As Long, message As String, saveHash As String, isSaved As Integer,
                                        isChatRoom As Boolean, msgState As String, imageWidth As Long, imageHeight As Long, refID As String,
                                        isUnread As Boolean, fileDescription As String)
-        Throw New NotImplementedException("Saving offline files to the log database is not available yet.")
+        Dim tableName As String = Modcommon.OMLOGDB.CTableName(createdTime)
+        If Modcommon.OMLOGDB.CheckGroupChatFileLogTable(tableName, groupChatKey, saveHash, createdTime) Then Return
+        Save(tableName, New OM.OMDB.DTO.UserLog With {.CreatedTime = ToStandardDateString(createdTime), .Type = "R", .FromName = groupChatName, .GroupChatKey = groupChatKey,
+             .IsGroupChat = True, .IsChatRoom = isChatRoom}, msgType, fileName, fullPath, fileLength, message, saveHash, msgState, imageWidth, imageHeight, refID, isUnread, fileDescription)
     End Sub
 
     Public Shared Sub SaveFileLog(createdTime As Date, userID As Long, msgType As String, toName As String, fromName As String, fileName As String,
                                   fullPath As String, fileLength As Long, message As String, saveHash As String, msgState As String,
                                   imageWidth As Long, imageHeight As Long, isUnread As Boolean, refID As String, fileDescription As String)
-        Throw New NotImplementedException("Saving offline files to the log database is not available yet.")
+        Dim tableName As String = Modcommon.OMLOGDB.CTableName(createdTime)
+        If Modcommon.OMLOGDB.CheckLogExists(tableName, userID, saveHash, createdTime) Then Return
+        Save(tableName, New OM.OMDB.DTO.UserLog With {.CreatedTime = ToStandardDateString(createdTime), .UserID = userID, .Type = "R", .FromName = fromName, .ToName = toName},
+             msgType, fileName, fullPath, fileLength, message, saveHash, msgState, imageWidth, imageHeight, refID, isUnread, fileDescription)
+    End Sub
+
+    ' A received file row (msgType "1" is a file; the file's hash is its message id), only while the chat log is kept.
+    Private Shared Sub Save(tableName As String, log As OM.OMDB.DTO.UserLog, msgType As String, fileName As String, fullPath As String, fileLength As Long, message As String,
+                            saveHash As String, msgState As String, imageWidth As Long, imageHeight As Long, refID As String, isUnread As Boolean, fileDescription As String)
+        If Not Modcommon.CHATLOG_SAVE Then Return
+        Dim delivered As Boolean
+        Boolean.TryParse(msgState, delivered)
+        With log
+            .IsFile = msgType = "1" : .FileName = fileName : .FilePath = fullPath : .FileSize = CStr(fileLength) : .FileMode = message : .Message = fileName
+            .MessageID = saveHash : .IsDelivered = delivered : .IsServerDelivered = delivered : .ImageWidth = CInt(imageWidth) : .ImageHeight = CInt(imageHeight)
+            .ReplyMessageID = refID : .IsUnread = isUnread : .FileDescription = fileDescription : .IsPeer = ExClient.Client IsNot Nothing AndAlso ExClient.Client.IsPeerClient
+        End With
+        Modcommon.OMLOGDB.InsertUserLogTable(tableName, log)
     End Sub
 End Class
 
 Public NotInheritable Class ActivityLogHelper
+    ''' <summary>Asks the server (mt=5 cmd=74 rmtype=X) for the reads since the newest held message ("mid" = id|userid); the answer comes back by id.</summary>
     Public Shared Sub RequestActivityLog(activityLog As Object)
-        Throw New NotImplementedException("Activity log sync is not available yet.")
+        Dim log = TryCast(activityLog, OM.OMDB.DTO.ActivityLog)
+        Dim m As New OM.Packet.protocol.client.Message With {.Type = OM.Packet.protocol.client.MessageType.chat, .From = ExClient.Client.MyJid, .Id = Func.GetUniqueAlphaNumericID()}
+        m.SetAttribute("mt", 5)
+        m.SetAttribute("cmd", 74)
+        m.SetAttribute("rmtype", CsvLogMessageType.ActivityLog)
+        If log IsNot Nothing Then m.SetAttribute("mid", log.MessageID & If(log.UserID > 0, "|" & log.UserID, ""))
+        ToDoDelegateArgTask.Add(m.Id, AddressOf ProcessActivityLog)
+        ExClient.Client.Send(m)
+    End Sub
+
+    ''' <summary>The answer: rows "Type,MessageID,UserID,GroupChatKey,CreatedTime,Arg1" a line; reads of sent (S) and received (R) messages are marked, the newest row's message is where the next sync starts.</summary>
+    Private Shared Sub ProcessActivityLog(m As OM.Packet.protocol.client.Message)
+        Try
+            Dim rows = If(m.Body, "").Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries).Select(Function(r) r.Split(","c)).Where(Function(r) r.Length > CsvActivityLogEnum.CreatedTime).ToList()
+            If rows.Count = 0 Then Return
+            For Each type In {CsvLogMessageType.Send, CsvLogMessageType.Receive}
+                Dim t = type
+                Modcommon.OMLOGDB.UpdateUnreadMessages(rows.Where(Function(r) r(CsvActivityLogEnum.Type) = t).Select(Function(r) r(CsvActivityLogEnum.MessageID)).ToArray(), t)
+            Next
+            Actions.SaveLastSyncActivityMessageID(rows.Last()(CsvActivityLogEnum.MessageID))
+            ToDoIntervalTask.Add("RECENTTAB", AddressOf Actions.LoadRecentTab, 5)
+        Catch ex As Exception
+            Func.LogData(ex)
+        End Try
     End Sub
 End Class
 

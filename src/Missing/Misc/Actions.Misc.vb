@@ -104,7 +104,6 @@ Partial Friend NotInheritable Class Actions
                     ' Typing notices, receipts and subject changes carry no body: they go to an open chat only.
                     If msg.Body Is Nothing Then
                         Dim cf As ChatMaster = GetChatForm(key)
-                        LogData("H8TMP nobody " & (cf IsNot Nothing).ToString() & " " & msg.ToString())
                         If cf IsNot Nothing Then cf.ProcessMessage(msg, key)
                         Return
                     End If

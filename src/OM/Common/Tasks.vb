@@ -269,15 +269,50 @@ Namespace Global.OM.Common
         Private Sub New()
         End Sub
 
-        ''' <summary>Queues a forwarded file for the users of each server (file transfer: later work).</summary>
+        ''' <summary>Offers the forwarded file to every user of each server (a FileTransfer each, under the file key of the message), then sends them the message.</summary>
         Public Shared Sub Add(ByVal currentUserKey As String, ByVal serverList As Collection, ByVal filePath As String, ByVal message As OM.Packet.protocol.client.Message)
-            Throw New NotImplementedException("Forwarding a file to many users belongs to the file transfer work.")
+            Dim fileKey As String = String.Empty
+            Try
+                fileKey = CStr(Newtonsoft.Json.Linq.JObject.Parse(message.Body)("Reply")("FileKey"))
+            Catch ex As Exception
+                LogData(ex)
+            End Try
+            For Each uKey As String In UserKeys(serverList)
+                Dim ft As New OM.File.FileTransfer
+                ft.Init(New OM.Packet.Jid(uKey), filePath, "", False, message.Id, False, "", "", 1, "", True, "", False, "", "", "", "", False, False, False, False, False, False, False, True, #1/1/1900#, fileKey, "", "", False, "", False,
+                        TortaTro.ServerKey(uKey) <> TortaTro.ServerKey(currentUserKey))
+            Next
+            SendForwardMessage(New TaskFileInfo With {.CurrentUserKey = currentUserKey, .ServerList = serverList, .Files = {filePath}, .UserMessage = message})
         End Sub
 
-        ''' <summary>Sends the forwarded message to the users of each server (protocol exchange: later work).</summary>
+        ''' <summary>Sends the forwarded message to every user of each server (a fresh id each) and keeps it in the sent log of the chat with that user.</summary>
         Public Shared Sub SendForwardMessage(ByVal task As TaskFileInfo)
-            Throw New NotImplementedException("Forwarding a message to many users belongs to the protocol work.")
+            Dim m As OM.Packet.protocol.client.Message = task.UserMessage
+            For Each uKey As String In UserKeys(task.ServerList)
+                Try
+                    m.To = New OM.Packet.Jid(uKey)
+                    m.Id = GetUniqueAlphaNumericID()
+                    TortaTro.ExClient.Client.Send(m)
+                    Dim u As OM.User.UserInfo = OM.User.UserCollection.GetUser(TortaTro.UserID(uKey))
+                    TortaTro.Actions.SaveLog(Now, TortaTro.UserID(uKey), "S", If(u Is Nothing, uKey, u.Name), TortaTro.ExClient.Client.Displayname, m.Id, m.Body, isFile:=task.Files IsNot Nothing,
+                                             replyMessageID:=m.GetAttribute("rid"), isthreadsave:=False)
+                Catch ex As Exception
+                    LogData(ex)
+                End Try
+            Next
         End Sub
+
+        ' The user keys of the per-server collections, each once.
+        Private Shared Function UserKeys(serverList As Collection) As List(Of String)
+            Dim keys As New List(Of String)
+            If serverList Is Nothing Then Return keys
+            For Each users As Collection In serverList
+                For Each uKey As String In users
+                    If Not String.IsNullOrEmpty(uKey) AndAlso Not keys.Contains(uKey) Then keys.Add(uKey)
+                Next
+            Next
+            Return keys
+        End Function
 
     End Class
 
