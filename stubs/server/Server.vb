@@ -197,6 +197,7 @@ Partial Public Class Server
         End If
         Dim toJid = CStr(el.Attribute("to"))
         el.SetAttributeValue("from", s.Jid)
+        If LogSync(s, el, toJid) Then Return True
         If IsRoom(toJid) Then
             HandleRoom(s, el, name, toJid)
             Return True
@@ -344,6 +345,15 @@ Partial Public Class Server
     Private ReadOnly _rooms As New Dictionary(Of String, Dictionary(Of Session, String))(StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly MucUser As XNamespace = "http://jabber.org/protocol/muc#user"
 
+    Private ReadOnly _roomMembers As New Dictionary(Of String, List(Of UserRecord))(StringComparer.OrdinalIgnoreCase)
+
+    Private Function RoomMembers(room As String) As UserRecord()
+        SyncLock _roomMembers
+            Dim l As List(Of UserRecord) = Nothing
+            Return If(_roomMembers.TryGetValue(room, l), l.ToArray(), New UserRecord() {})
+        End SyncLock
+    End Function
+
     Private Shared Function IsRoom(jid As String) As Boolean
         Return Not String.IsNullOrEmpty(jid) AndAlso jid.Contains("@conference.")
     End Function
@@ -380,7 +390,9 @@ Partial Public Class Server
                 End SyncLock
                 Console.WriteLine("{0} joined {1} as {2}", s.User.Name, room, nick)
                 For Each o In Occupants(room)
-                    o.Key.Send(OccupantPresence(room, nick, s, Nothing))
+                    Dim p = OccupantPresence(room, nick, s, Nothing)
+                    If o.Key Is s AndAlso el.Attribute("id") IsNot Nothing Then p.SetAttributeValue("id", CStr(el.Attribute("id")))
+                    o.Key.Send(p)
                 Next
             End If
         ElseIf name = "message" Then
@@ -392,6 +404,14 @@ Partial Public Class Server
                 Dim m As New XElement("message", New XAttribute("from", room), el.Attributes().Where(Function(a) a.Name.LocalName = "chatroom"),
                     New XElement(MucUser + "x", New XElement(MucUser + "invite", New XAttribute("from", s.Jid))))
                 SendToUser(target, m, True)
+            ElseIf CStr(el.Attribute("type")) = "groupchat" AndAlso el.Attribute("chatroom") IsNot Nothing AndAlso RoomMembers(room).Length > 0 Then
+                ' A chat room reaches all its members, signed in or not (kept for them), under the sender's name.
+                el.SetAttributeValue("from", room & "/" & s.User.Display)
+                el.SetAttributeValue("to", Nothing)
+                Console.WriteLine("{0} -> {1}: chat room message [{2}]", s.User.Name, room, String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
+                For Each u In RoomMembers(room)
+                    SendToUser(u, New XElement(el), el.Elements().Any(Function(c) c.Name.LocalName = "body"))
+                Next
             ElseIf CStr(el.Attribute("type")) = "groupchat" AndAlso mine IsNot Nothing Then
                 el.SetAttributeValue("from", room & "/" & mine)
                 el.SetAttributeValue("to", Nothing)
@@ -400,6 +420,24 @@ Partial Public Class Server
                     o.Key.Send(el)
                 Next
             End If
+        ElseIf name = "iq" AndAlso (CStr(el.Attribute("type")) = "result" OrElse CStr(el.Attribute("type")) = "error") Then
+            Return
+        ElseIf name = "iq" AndAlso el.Elements().Any(Function(c) c.Name.NamespaceName = "http://jabber.org/protocol/muc#owner") AndAlso CStr(el.Attribute("type")) = "set" Then
+            ' A chat room's settings (name, owners, admins, members): kept, and handed to every member's sessions.
+            Dim members = el.Descendants().Where(Function(f) f.Name.LocalName = "field" AndAlso CStr(f.Attribute("var")).StartsWith("muc#roomconfig_room") AndAlso CStr(f.Attribute("var")) <> "muc#roomconfig_roomname").
+                SelectMany(Function(f) f.Elements().Where(Function(v) v.Name.LocalName = "value").Select(Function(v) FindUser(v.Value))).Where(Function(u) u IsNot Nothing).Distinct().ToList()
+            SyncLock _roomMembers
+                _roomMembers(room) = members
+            End SyncLock
+            Console.WriteLine("{0} sets chat room {1}: {2}", s.User.Name, room, String.Join(", ", members.Select(Function(u) u.Name)))
+            Dim push As New XElement(el)
+            push.SetAttributeValue("from", room)
+            push.SetAttributeValue("id", "cr" & Guid.NewGuid.ToString("N"))
+            For Each t In Sessions().Where(Function(x) x IsNot s AndAlso members.Contains(x.User))
+                push.SetAttributeValue("to", t.Jid)
+                t.Send(push)
+            Next
+            Reply(s, el, "result")
         ElseIf name = "iq" Then
             Dim item = el.Elements().Where(Function(c) c.Name.NamespaceName = "http://jabber.org/protocol/muc#admin").Elements().FirstOrDefault(Function(c) c.Name.LocalName = "item")
             Dim gone = inRoom.FirstOrDefault(Function(o) item IsNot Nothing AndAlso o.Value = CStr(item.Attribute("nick")))
