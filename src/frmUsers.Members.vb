@@ -896,16 +896,21 @@ Partial Public Class frmUsers
                 Return
             End If
             NewRecentUsersHelper.AddRecentUser(key)
-            Dim info As RecentInfo = RecentCollection.GetRecent(key)
-            If info IsNot Nothing Then
-                info.NewMessage = True
-                info.Recentcount = True
-                RefreshRecentRow(key)
-            End If
-            SetMessageCountforRecentTab()
+            MarkRecentRow(key, True)
         Catch ex As Exception
             LogData(ex)
         End Try
+    End Sub
+
+    ' Sets or clears the new-message mark of the key's recent row and recounts the Recent tab.
+    Private Sub MarkRecentRow(ByVal key As String, ByVal isNew As Boolean)
+        Dim info As RecentInfo = RecentCollection.GetRecent(key)
+        If info IsNot Nothing Then
+            info.NewMessage = isNew
+            info.Recentcount = isNew
+            RefreshRecentRow(key)
+        End If
+        SetMessageCountforRecentTab()
     End Sub
 
     Public Sub ClearRecentTabOrangecolor(ByVal key As String, ByVal isGroupChat As Boolean, ByVal isChatRoom As Boolean)
@@ -917,13 +922,7 @@ Partial Public Class frmUsers
             ' A chat with acknowledgements still pending keeps its mark.
             If AckUnreadMessageCollection.CheckUserExists(key) Then Return
             NewRecentUsersHelper.RemoveRecentUser(key)
-            Dim info As RecentInfo = RecentCollection.GetRecent(key)
-            If info IsNot Nothing Then
-                info.NewMessage = False
-                info.Recentcount = False
-                RefreshRecentRow(key)
-            End If
-            SetMessageCountforRecentTab()
+            MarkRecentRow(key, False)
         Catch ex As Exception
             LogData(ex)
         End Try

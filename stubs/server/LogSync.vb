@@ -1,7 +1,8 @@
 ' Log sync of the chat server stand-in: keeps the chat and chat room messages it relays, and answers the client's log
 ' requests from them: at sign-in (mt=15, "mid"/"amid"/"tdt", "mday" or "offline"; chatroom="1" with "key|id|ids|date;...")
 ' first the count (lcnt), then the messages the client lacks; for earlier messages (mt=14 chat, mt=15 with "tmsg" and
-' id=R) up to tmsg entries older than "mid"/"dt", each with rqid=R, closed by a message with id=R and "tcnt".
+' id=R) up to tmsg entries older than "mid"/"dt", each with rqid=R, closed by a message with id=R and "tcnt". The
+' one-to-one messages kept for a user who was offline come to the client through the sync, not at its presence.
 Imports System.Globalization
 
 Partial Public Class Server
@@ -47,6 +48,20 @@ Partial Public Class Server
         Return True
     End Function
 
+    ' Kept one-to-one messages of a user who was offline: the log sync at sign-in hands them over, not the presence.
+    Private ReadOnly _held As New Dictionary(Of Integer, List(Of Logged))
+
+    Private Function HeldForSync(s As Session, m As XElement) As Boolean
+        Dim l As Logged
+        SyncLock _logged
+            l = _logged.FirstOrDefault(Function(x) x.Room Is Nothing AndAlso x.ToId = s.User.Id AndAlso x.Id = CStr(m.Attribute("id")))
+            If l Is Nothing OrElse m.Name.LocalName <> "message" Then Return False
+            If Not _held.ContainsKey(s.User.Id) Then _held(s.User.Id) = New List(Of Logged)
+            _held(s.User.Id).Add(l)
+        End SyncLock
+        Return True
+    End Function
+
     Private Function UserLogs(s As Session) As List(Of Logged)
         SyncLock _logged
             Return _logged.Where(Function(l) l.Room Is Nothing AndAlso (l.FromId = s.User.Id OrElse l.ToId = s.User.Id)).ToList()
@@ -61,10 +76,18 @@ Partial Public Class Server
 
     ' The one-to-one messages of the user that follow the newest one the client names (all when it names none it has).
     Private Function UserSyncLogs(s As Session, el As XElement) As List(Of Logged)
-        Dim logs = UserLogs(s)
-        If el.Attribute("offline") IsNot Nothing Then Return logs.Where(Function(l) l.ToId = s.User.Id AndAlso IsUnread(l, s)).ToList()
-        If el.Attribute("mday") IsNot Nothing Then Return logs.Where(Function(l) l.Time >= Date.UtcNow.AddDays(-CInt(el.Attribute("mday")))).ToList()
-        Return After(logs, CStr(el.Attribute("mid")), CStr(el.Attribute("amid")), CStr(el.Attribute("tdt")))
+        Dim logs = UserLogs(s), found As List(Of Logged), held As New List(Of Logged)
+        If el.Attribute("offline") IsNot Nothing Then
+            found = logs.Where(Function(l) l.ToId = s.User.Id AndAlso IsUnread(l, s)).ToList()
+        ElseIf el.Attribute("mday") IsNot Nothing Then
+            found = logs.Where(Function(l) l.Time >= Date.UtcNow.AddDays(-CInt(el.Attribute("mday")))).ToList()
+        Else
+            found = After(logs, CStr(el.Attribute("mid")), CStr(el.Attribute("amid")), CStr(el.Attribute("tdt")))
+        End If
+        SyncLock _logged
+            If _held.TryGetValue(s.User.Id, held) AndAlso el.Attribute("mcnt") Is Nothing Then _held.Remove(s.User.Id)
+        End SyncLock
+        Return logs.Where(Function(l) found.Contains(l) OrElse (held IsNot Nothing AndAlso held.Contains(l))).ToList()
     End Function
 
     Private Shared Function After(logs As List(Of Logged), mid As String, amid As String, tdt As String) As List(Of Logged)

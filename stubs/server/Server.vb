@@ -278,7 +278,7 @@ Partial Public Class Server
         SyncLock _offline
             If _offline.TryGetValue(s.User.Id, kept) Then _offline.Remove(s.User.Id)
         End SyncLock
-        If kept IsNot Nothing Then kept.ForEach(Sub(m) s.Send(m))
+        If kept IsNot Nothing Then kept.Where(Function(m) Not HeldForSync(s, m)).ToList().ForEach(Sub(m) s.Send(m))
         DeliverKeptFiles(s)
     End Sub
 

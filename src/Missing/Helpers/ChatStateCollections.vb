@@ -71,18 +71,18 @@ Public Class AckUnreadUser
     Inherits UnreadUser(Of AckUnreadUserTable)
 End Class
 
-''' <summary>Messages shown in a chat but not yet reported as displayed, per chat key.</summary>
-Public NotInheritable Class UnreadMessageCollection
-    Private Shared ReadOnly _users As New Dictionary(Of String, UnreadUser)
+''' <summary>Chat keys with their messages per log table; each collection below keeps its own.</summary>
+Public Class UnreadCollection(Of TUser As {UnreadUser(Of TTable), New}, TTable As {UnreadUserTable, New})
+    Protected Shared ReadOnly _users As New Dictionary(Of String, TUser)
 
-    Public Shared Sub Add(key As String, messageID As String, messageDate As Date, isOTR As Boolean)
+    Protected Shared Sub AddMessage(key As String, tableName As String, messageID As String, isOTR As Boolean)
         SyncLock _users
-            Dim u As UnreadUser = Nothing
+            Dim u As TUser = Nothing
             If Not _users.TryGetValue(key, u) Then
-                u = New UnreadUser With {.Key = key}
+                u = New TUser With {.Key = key}
                 _users(key) = u
             End If
-            u.AddMessage(Modcommon.OMLOGDB.CTableName(messageDate), messageID, isOTR)
+            u.AddMessage(tableName, messageID, isOTR)
         End SyncLock
     End Sub
 
@@ -92,17 +92,11 @@ Public NotInheritable Class UnreadMessageCollection
         End SyncLock
     End Function
 
-    Public Shared Function GetUser(key As String) As UnreadUser
+    Public Shared Function GetUser(key As String) As TUser
         SyncLock _users
-            Dim u As UnreadUser = Nothing
+            Dim u As TUser = Nothing
             If key IsNot Nothing Then _users.TryGetValue(key, u)
             Return u
-        End SyncLock
-    End Function
-
-    Public Shared Function GetUserCount() As Integer
-        SyncLock _users
-            Return _users.Count
         End SyncLock
     End Function
 
@@ -119,33 +113,33 @@ Public NotInheritable Class UnreadMessageCollection
     End Sub
 End Class
 
+''' <summary>Messages shown in a chat but not yet reported as displayed, per chat key.</summary>
+Public NotInheritable Class UnreadMessageCollection
+    Inherits UnreadCollection(Of UnreadUser, UnreadUserTable)
+
+    Public Shared Sub Add(key As String, messageID As String, messageDate As Date, isOTR As Boolean)
+        AddMessage(key, Modcommon.OMLOGDB.CTableName(messageDate), messageID, isOTR)
+    End Sub
+
+    Public Shared Function GetUserCount() As Integer
+        SyncLock _users
+            Return _users.Count
+        End SyncLock
+    End Function
+End Class
+
 ''' <summary>Messages that ask for an acknowledgement not given yet, per chat key.</summary>
 Public NotInheritable Class AckUnreadMessageCollection
-    Private Shared ReadOnly _users As New Dictionary(Of String, AckUnreadUser)
+    Inherits UnreadCollection(Of AckUnreadUser, AckUnreadUserTable)
 
     ''' <summary>Starts the session with no pending acknowledgements.</summary>
     Public Shared Sub Init()
-        SyncLock _users
-            _users.Clear()
-        End SyncLock
+        Clear()
     End Sub
 
     Public Shared Sub Add(key As String, messageID As String, tableName As String, isOTR As Boolean)
-        SyncLock _users
-            Dim u As AckUnreadUser = Nothing
-            If Not _users.TryGetValue(key, u) Then
-                u = New AckUnreadUser With {.Key = key}
-                _users(key) = u
-            End If
-            u.AddMessage(tableName, messageID, isOTR)
-        End SyncLock
+        AddMessage(key, tableName, messageID, isOTR)
     End Sub
-
-    Public Shared Function CheckUserExists(key As String) As Boolean
-        SyncLock _users
-            Return key IsNot Nothing AndAlso _users.ContainsKey(key)
-        End SyncLock
-    End Function
 
     Public Shared Function CheckMessageExists(key As String, messageID As String) As Boolean
         Dim u As AckUnreadUser = GetUser(key)
@@ -159,14 +153,6 @@ Public NotInheritable Class AckUnreadMessageCollection
         End SyncLock
     End Function
 
-    Public Shared Function GetUser(key As String) As AckUnreadUser
-        SyncLock _users
-            Dim u As AckUnreadUser = Nothing
-            If key IsNot Nothing Then _users.TryGetValue(key, u)
-            Return u
-        End SyncLock
-    End Function
-
     ''' <summary>Removes one message; the chat key goes when it has no message left.</summary>
     Public Shared Sub RemoveMessage(key As String, messageID As String, tableName As String)
         SyncLock _users
@@ -174,12 +160,6 @@ Public NotInheritable Class AckUnreadMessageCollection
             If key Is Nothing OrElse Not _users.TryGetValue(key, u) Then Exit Sub
             u.RemoveMessage(messageID, tableName)
             If u.GetTableCount() = 0 Then _users.Remove(key)
-        End SyncLock
-    End Sub
-
-    Public Shared Sub Remove(key As String)
-        SyncLock _users
-            If key IsNot Nothing Then _users.Remove(key)
         End SyncLock
     End Sub
 End Class
@@ -214,37 +194,27 @@ End Class
 
 ''' <summary>Chat keys with new messages counted in the main window's title.</summary>
 Public NotInheritable Class TitlebarChatCount
-    Private Shared ReadOnly _keys As New List(Of String)
+    Private Shared ReadOnly _keys As New NameList
 
     Public Shared Function CheckUserExists(key As String) As Boolean
-        SyncLock _keys
-            Return _keys.Contains(key)
-        End SyncLock
+        Return _keys.Contains(key)
     End Function
 
     Public Shared Sub AddUser(key As String)
-        SyncLock _keys
-            If Not _keys.Contains(key) Then _keys.Add(key)
-        End SyncLock
+        _keys.Add(key)
     End Sub
 
     ''' <summary>Takes the key out of the count (its messages have been seen).</summary>
     Public Shared Sub ReplaceUser(key As String)
-        SyncLock _keys
-            _keys.Remove(key)
-        End SyncLock
+        _keys.Remove(key)
     End Sub
 
     Public Shared Function GetCount() As Integer
-        SyncLock _keys
-            Return _keys.Count
-        End SyncLock
+        Return _keys.Count()
     End Function
 
     Public Shared Sub ClearUsers()
-        SyncLock _keys
-            _keys.Clear()
-        End SyncLock
+        _keys.Clear()
     End Sub
 End Class
 

@@ -3,72 +3,99 @@
 Imports OM.Common
 Imports OM.OMDB.DTO
 
-''' <summary>Groups the user hid in the list; saved as one text (names separated by ";") in the HideGroups setting.</summary>
-Public NotInheritable Class HideGroupHelper
-    Private Const SEPARATOR As Char = ";"c
-    Private Shared ReadOnly _groups As New List(Of String)
+''' <summary>A locked list of distinct names, read and written as one text of names separated by ";".</summary>
+Friend NotInheritable Class NameList
+    Private ReadOnly _names As New List(Of String)
 
-    Public Shared Sub SetGroups(groups As String)
-        SyncLock _groups
-            _groups.Clear()
-            If Not String.IsNullOrEmpty(groups) Then _groups.AddRange(groups.Split({SEPARATOR}, StringSplitOptions.RemoveEmptyEntries).Distinct())
+    Public Sub SetText(text As String)
+        SyncLock _names
+            _names.Clear()
+            If Not String.IsNullOrEmpty(text) Then _names.AddRange(text.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Distinct())
         End SyncLock
     End Sub
 
-    Public Shared Function GetGroups() As String
-        SyncLock _groups
-            Return String.Join(SEPARATOR, _groups)
+    Public Function GetText() As String
+        SyncLock _names
+            Return String.Join(";", _names)
         End SyncLock
     End Function
 
-    Public Shared Sub AddGroup(group As String)
-        SyncLock _groups
-            If Not _groups.Contains(group) Then _groups.Add(group)
+    Public Sub Add(name As String)
+        SyncLock _names
+            If Not _names.Contains(name) Then _names.Add(name)
         End SyncLock
+    End Sub
+
+    Public Sub Remove(name As String)
+        SyncLock _names
+            _names.Remove(name)
+        End SyncLock
+    End Sub
+
+    Public Function Contains(name As String) As Boolean
+        SyncLock _names
+            Return _names.Contains(name)
+        End SyncLock
+    End Function
+
+    Public Function Count() As Integer
+        SyncLock _names
+            Return _names.Count
+        End SyncLock
+    End Function
+
+    Public Sub Clear()
+        SyncLock _names
+            _names.Clear()
+        End SyncLock
+    End Sub
+End Class
+
+''' <summary>Groups the user hid in the list; saved as one text (names separated by ";") in the HideGroups setting.</summary>
+Public NotInheritable Class HideGroupHelper
+    Private Shared ReadOnly _groups As New NameList
+
+    Public Shared Sub SetGroups(groups As String)
+        _groups.SetText(groups)
+    End Sub
+
+    Public Shared Function GetGroups() As String
+        Return _groups.GetText()
+    End Function
+
+    Public Shared Sub AddGroup(group As String)
+        _groups.Add(group)
     End Sub
 
     Public Shared Sub RemoveGroup(group As String)
-        SyncLock _groups
-            _groups.Remove(group)
-        End SyncLock
+        _groups.Remove(group)
     End Sub
 
     Public Shared Function CheckGroupExists(group As String) As Boolean
-        SyncLock _groups
-            Return _groups.Contains(group)
-        End SyncLock
+        Return _groups.Contains(group)
     End Function
 End Class
 
 ''' <summary>Favourite groups (saved as one ";"-separated text), users and chat rooms of this session.</summary>
 Public NotInheritable Class FavouriteHelper
-    Friend Shared ReadOnly Groups As New List(Of String)
+    Friend Shared ReadOnly Groups As New NameList
     Friend Shared ReadOnly Users As New HashSet(Of String)
     Friend Shared ReadOnly ChatRooms As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Public Shared Function GetFavouriteGroups() As String
-        SyncLock Groups
-            Return String.Join(";", Groups)
-        End SyncLock
+        Return Groups.GetText()
     End Function
 
     Public Shared Sub SetFavouriteGroups(groupNames As String)
-        SyncLock Groups
-            Groups.Clear()
-            If Not String.IsNullOrEmpty(groupNames) Then Groups.AddRange(groupNames.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Distinct())
-        End SyncLock
+        Groups.SetText(groupNames)
     End Sub
 
     Public Shared Sub AddFavouriteGroups(group As String)
-        SyncLock Groups
-            If Not Groups.Contains(group) Then Groups.Add(group)
-        End SyncLock
+        Groups.Add(group)
     End Sub
 
     Public Shared Sub RemoveFavouriteGroups(group As String)
-        SyncLock Groups
-            Groups.Remove(group)
-        End SyncLock
+        Groups.Remove(group)
     End Sub
 
     Public Shared Function CheckFavouriteGroupsExists(group As String) As Boolean
@@ -88,9 +115,7 @@ Public NotInheritable Class FavouriteHelper
     End Sub
 
     Public Shared Sub ClearAll()
-        SyncLock Groups
-            Groups.Clear()
-        End SyncLock
+        Groups.Clear()
         SyncLock Users
             Users.Clear()
         End SyncLock
@@ -103,9 +128,7 @@ End Class
 ''' <summary>Favourite checks used unqualified by the user list (over FavouriteHelper's lists).</summary>
 Public Module Favourites
     Public Function IsFavouriteGroup(group As String) As Boolean
-        SyncLock FavouriteHelper.Groups
-            Return group IsNot Nothing AndAlso FavouriteHelper.Groups.Contains(group)
-        End SyncLock
+        Return group IsNot Nothing AndAlso FavouriteHelper.Groups.Contains(group)
     End Function
 
     Public Function IsFavouriteUser(userID As String) As Boolean

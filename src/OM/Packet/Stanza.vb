@@ -67,10 +67,6 @@ Namespace Global.OM.Packet.protocol.client
         chat
         groupchat
         headline
-        Group
-        GroupMessage
-        SingleChatMessage
-        ChatMessage
         sealchat
         sealgroupchat
         OTRChatMessage
@@ -86,6 +82,11 @@ Namespace Global.OM.Packet.protocol.client
         NonChatContent
         system
         VideoCall
+        ' Other names the program uses for a one-to-one chat and a group chat.
+        Group = groupchat
+        GroupMessage = groupchat
+        SingleChatMessage = chat
+        ChatMessage = chat
     End Enum
 
     Public Enum IqType
@@ -144,7 +145,12 @@ Namespace Global.OM.Packet.protocol.client
                 Return GetEnumAttribute("type", MessageType.normal)
             End Get
             Set(value As MessageType)
-                If value = MessageType.normal Then RemoveAttribute("type") Else SetAttribute("type", value.ToString())
+                Select Case value
+                    Case MessageType.normal : RemoveAttribute("type")
+                    Case MessageType.chat : SetAttribute("type", "chat")
+                    Case MessageType.groupchat : SetAttribute("type", "groupchat")
+                    Case Else : SetAttribute("type", value.ToString())
+                End Select
             End Set
         End Property
 

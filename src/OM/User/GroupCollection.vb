@@ -24,9 +24,7 @@ Namespace Global.OM.User
         End Sub
 
         Public Shared Sub Dispose()
-            SyncLock _lock
-                _groups.Clear()
-            End SyncLock
+            Init()
         End Sub
 
         ''' <summary>Adds the group, or replaces the one stored under the same name.</summary>

@@ -11,9 +11,7 @@ Namespace Global.OM.User
         End Sub
 
         Public Shared Sub Dispose()
-            SyncLock _lock
-                _users.Clear()
-            End SyncLock
+            Init()
         End Sub
 
         ''' <summary>Adds the user, or replaces the one stored under the same id.</summary>
