@@ -631,7 +631,7 @@ Public Class frmCustomGroupsNew
                 _roomKey = room.GetRoomKey
                 _oldchatroom = room.GetRoomName
                 txtCusGroup.TBox.Text = room.GetRoomName
-                pctPhoto.Image = OM.Common.Modcommon.ImageFromFile(Path.Combine(Modcommon.CHATROOM_PHOTO_PATH, room.PhotoKey))
+                If File.Exists(Path.Combine(Modcommon.CHATROOM_PHOTO_PATH, room.PhotoKey)) Then pctPhoto.Image = OM.Common.Modcommon.ImageFromFile(Path.Combine(Modcommon.CHATROOM_PHOTO_PATH, room.PhotoKey))
                 _isNotificationEnabled = room.ChatRoomNotification
                 ' A missing notification setting counts as enabled.
                 If Not _isNotificationEnabled.HasValue Then _isNotificationEnabled = True

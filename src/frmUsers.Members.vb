@@ -639,7 +639,7 @@ Partial Public Class frmUsers
             info.Recentcount = newMessage
             info.IsAcknowledgement = AckUnreadMessageCollection.CheckUserExists(roomKey)
             RecentCollection.Add(roomKey, info)
-            AddUserToDataTable(room.GetRoomName, "CU", -1, roomKey, ConstGroupChatRooms, "", "", False, True, insert)
+            AddUserToDataTable(room.GetRoomName, "CU", UserStatus.Chatroom, roomKey, ConstGroupChatRooms, "", "", False, True, insert)
         Catch ex As Exception
             LogData("AddChatRoomToRecentGrid", ex)
         End Try
@@ -986,14 +986,15 @@ Partial Public Class frmUsers
             AddUserGroup(ConstGroupChatRooms)
             Dim grp = GroupCollection.GetGroup(ConstGroupChatRooms)
             grp.UsersListCount = 0
-            For Each room As OM.OMDB.DTO.ChatRoom In rooms.Where(Function(r) Not (r.IsRemoteServer AndAlso Not r.IsActive))
+            Dim shown = rooms.Where(Function(r) Not (r.IsRemoteServer AndAlso Not r.IsActive)).ToList()
+            ' The header goes first: a room row holds the group name, which AddUserToDataTable then takes for the header's key.
+            Dim headerRow As Short
+            If shown.Count > 0 AndAlso Not IsGroupExists(ConstGroupChatRooms, headerRow) Then AddChatRoomGroup()
+            For Each room As OM.OMDB.DTO.ChatRoom In shown
                 Dim users As List(Of ChatRoomUser) = GetRoomUsers(room.ChatRoomID)
                 AddChatRoomsToGrid(room.GetRoomKey, room.GetRoomName, room.ChatRoomID, GetOwnRole(users), CStr(users.Count), room.ChatRoomNotification.GetValueOrDefault(True), False, room.LeaveRoom.GetValueOrDefault(False), room.PhotoKey)
             Next
-            Dim headerRow As Short
-            If grp.UsersListCount > 0 Then
-                If Not IsGroupExists(ConstGroupChatRooms, headerRow) Then AddChatRoomGroup()
-            ElseIf FindTableRow(userstable, ConstGroupChatRooms) IsNot Nothing Then
+            If grp.UsersListCount = 0 AndAlso FindTableRow(userstable, ConstGroupChatRooms) IsNot Nothing Then
                 RemoveRowsByKey(ConstGroupChatRooms)
             End If
             SortGrid()

@@ -18,7 +18,7 @@ Partial Public Class Server
         If el.Name.LocalName <> "message" OrElse el.Attribute("clog") IsNot Nothing OrElse el.Attribute("dlog") IsNot Nothing Then Return False
         Dim mt = CStr(el.Attribute("mt")), type = CStr(el.Attribute("type")), id = CStr(el.Attribute("id"))
         Dim hasBody = el.Elements().Any(Function(c) c.Name.LocalName = "body")
-        If hasBody AndAlso mt <> "5" AndAlso mt <> "14" AndAlso mt <> "15" Then
+        If hasBody AndAlso mt <> "5" AndAlso mt <> "14" AndAlso mt <> "15" AndAlso Not el.Attributes().Any(Function(a) {"cmd", "pluginid", "splugin"}.Contains(a.Name.LocalName)) Then
             Dim l As New Logged With {.Id = id, .FromId = s.User.Id, .Time = Date.UtcNow, .Msg = New XElement(el)}
             If IsRoom(toJid) Then
                 l.Room = toJid.Split("/"c)(0) : l.Nick = s.User.Display
@@ -128,7 +128,7 @@ Partial Public Class Server
             e.Add(New XAttribute("type", "groupchat"), New XAttribute("chatroom", "1"), New XAttribute("id", l.Id), New XAttribute("from", l.Room & "/" & l.Nick))
         End If
         e.Add(l.Msg.Attributes().Where(Function(a) LogAttributes.Contains(a.Name.LocalName)).Select(Function(a) New XAttribute(a.Name.LocalName, a.Value)))
-        e.Add(l.Msg.Elements().Where(Function(c) c.Name.LocalName = "body" OrElse c.Name.LocalName = "replace" OrElse c.Name.LocalName = "subject").Select(Function(c) New XElement(c)))
+        e.Add(l.Msg.Elements().Where(Function(c) c.Name.LocalName = "body" OrElse c.Name.LocalName = "replace" OrElse c.Name.LocalName = "subject").Select(Function(c) New XElement(If(c.Name.NamespaceName = "jabber:client", XName.Get(c.Name.LocalName), c.Name), c.Attributes(), c.Nodes())))
         Return e
     End Function
 

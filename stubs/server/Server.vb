@@ -408,7 +408,7 @@ Partial Public Class Server
                 ' A chat room reaches all its members, signed in or not (kept for them), under the sender's name.
                 el.SetAttributeValue("from", room & "/" & s.User.Display)
                 el.SetAttributeValue("to", Nothing)
-                Console.WriteLine("{0} -> {1}: chat room message [{2}]", s.User.Name, room, String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
+                Console.WriteLine("{0} -> {1}: chat room message [{2}] [{3}]", s.User.Name, room, String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)), String.Join(" ", el.Attributes().Select(Function(a) a.Name.LocalName & "=" & a.Value)))
                 For Each u In RoomMembers(room)
                     SendToUser(u, New XElement(el), el.Elements().Any(Function(c) c.Name.LocalName = "body"))
                 Next
