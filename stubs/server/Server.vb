@@ -378,6 +378,7 @@ Partial Public Class Server
         Dim mine = inRoom.FirstOrDefault(Function(o) o.Key Is s).Value
         If name = "presence" Then
             If CStr(el.Attribute("type")) = "unavailable" Then
+                If el.Attribute("chatroom") IsNot Nothing Then RemoveRoomMembers(room, {s.User})
                 If mine Is Nothing Then Return
                 Leave(room, s, mine, New XAttribute("leave", "1"))
             ElseIf mine Is Nothing Then
@@ -426,9 +427,11 @@ Partial Public Class Server
             ' A chat room's settings (name, owners, admins, members): kept, and handed to every member's sessions.
             Dim members = el.Descendants().Where(Function(f) f.Name.LocalName = "field" AndAlso CStr(f.Attribute("var")).StartsWith("muc#roomconfig_room") AndAlso CStr(f.Attribute("var")) <> "muc#roomconfig_roomname").
                 SelectMany(Function(f) f.Elements().Where(Function(v) v.Name.LocalName = "value").Select(Function(v) FindUser(v.Value))).Where(Function(u) u IsNot Nothing).Distinct().ToList()
+            Dim gone = RoomMembers(room).Except(members).ToArray()
             SyncLock _roomMembers
                 _roomMembers(room) = members
             End SyncLock
+            RemoveRoomMembers(room, gone)
             Console.WriteLine("{0} sets chat room {1}: {2}", s.User.Name, room, String.Join(", ", members.Select(Function(u) u.Name)))
             Dim push As New XElement(el)
             push.SetAttributeValue("from", room)
@@ -436,6 +439,11 @@ Partial Public Class Server
             For Each t In Sessions().Where(Function(x) x IsNot s AndAlso members.Contains(x.User))
                 push.SetAttributeValue("to", t.Jid)
                 t.Send(push)
+            Next
+            For Each u In members.Where(Function(m) Not Sessions().Any(Function(x) x.User Is m))
+                Dim kept As New XElement(push)
+                kept.SetAttributeValue("to", Nothing)
+                SendToUser(u, kept, True)
             Next
             Reply(s, el, "result")
         ElseIf name = "iq" Then
@@ -448,6 +456,21 @@ Partial Public Class Server
             Leave(room, gone.Key, gone.Value, New XElement(MucUser + "status", New XAttribute("code", "307")))
             Reply(s, el, "result")
         End If
+    End Sub
+
+    ' Members who left a chat room or were taken off it: all their sessions and the other members' sessions hear it (presence from room/<user id>).
+    Private Sub RemoveRoomMembers(room As String, gone As UserRecord())
+        SyncLock _roomMembers
+            Dim l As List(Of UserRecord) = Nothing
+            If _roomMembers.TryGetValue(room, l) Then l.RemoveAll(Function(u) gone.Contains(u))
+        End SyncLock
+        For Each u In gone
+            Console.WriteLine("{0} left chat room {1}", u.Name, room)
+            Dim p As New XElement("presence", New XAttribute("from", room & "/" & u.Id), New XAttribute("type", "unavailable"), New XAttribute("chatroom", "1"))
+            For Each t In Sessions().Where(Function(x) x.User Is u OrElse RoomMembers(room).Contains(x.User))
+                t.Send(New XElement(p))
+            Next
+        Next
     End Sub
 
     Private Sub Leave(room As String, who As Session, nick As String, why As Object)

@@ -77,7 +77,7 @@ Public Class MainWindowTests
         TortaTro.My.MyProject.Forms.frmUsers.Dispose()
         OFFLINEUSER_SEPARATEGROUP = True
         Try
-            SignIn("2|Ann|Sales", "3|Bob|Support")
+            SignIn("802|Ann|Sales", "803|Bob|Support")
             Assert.Equal(2, GroupCollection.GetGroup("Offline Users").UsersListCount)
         Finally
             OFFLINEUSER_SEPARATEGROUP = False
