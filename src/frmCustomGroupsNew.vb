@@ -926,7 +926,7 @@ Public Class frmCustomGroupsNew
 
                         ' The count adds one for the current user, who is not in the box. For
                         ' example, 3 selected users gives "4".
-                        frmUsers.EditChatRoomsInGrid(_roomKey, _oldchatroom, txtCusGroup.TBox.Text, "",
+                        frmUsers.EditChatRoomsInGrid(_roomKey, _oldchatroom, txtCusGroup.TBox.Text, If(RecentCollection.GetRecent(_roomKey)?.role, ""),
                                                      CStr(SearchUserBox.SelectedUsers.Count + 1), True, room.LeaveRoom.Value, room.PhotoKey)
 
                         frmUsers.UpdateCellValue(_roomKey)

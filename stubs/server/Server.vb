@@ -458,7 +458,7 @@ Partial Public Class Server
         End If
     End Sub
 
-    ' Members who left a chat room or were taken off it: all their sessions and the other members' sessions hear it (presence from room/<user id>).
+    ' Members who left a chat room or were taken off it: they and the other members hear it (presence from room/<user id>; kept for those signed out).
     Private Sub RemoveRoomMembers(room As String, gone As UserRecord())
         SyncLock _roomMembers
             Dim l As List(Of UserRecord) = Nothing
@@ -467,8 +467,8 @@ Partial Public Class Server
         For Each u In gone
             Console.WriteLine("{0} left chat room {1}", u.Name, room)
             Dim p As New XElement("presence", New XAttribute("from", room & "/" & u.Id), New XAttribute("type", "unavailable"), New XAttribute("chatroom", "1"))
-            For Each t In Sessions().Where(Function(x) x.User Is u OrElse RoomMembers(room).Contains(x.User))
-                t.Send(New XElement(p))
+            For Each m In RoomMembers(room).Concat({u})
+                SendToUser(m, New XElement(p), True)
             Next
         Next
     End Sub

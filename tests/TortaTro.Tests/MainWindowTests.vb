@@ -34,6 +34,7 @@ Public Class MainWindowTests
         ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .ReceivedPresense = True, .IsRosterEnd = True, .IsUsersLoaded = True})
         Main._xClient = ExClient.Client
         UserCollection.Init() : GroupCollection.Init() : HideGroupHelper.SetGroups("")
+        Modcommon.HIDE_USER_GROUPS = New List(Of OM.OMDB.DTO.HideUserGroup)
         ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SORT_VIEW = SortType.Groups
         If Modcommon.ICHAT_TABS Is Nothing Then Modcommon.ICHAT_TABS = New BrowserChatTabs()
         Dim users As frmUsers = TortaTro.My.MyProject.Forms.frmUsers

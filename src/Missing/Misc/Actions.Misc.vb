@@ -111,7 +111,10 @@ Partial Friend NotInheritable Class Actions
                     If u IsNot Nothing Then ICHAT_TABS.OpenChatWindow(u, msg, , , , , , , True)
                 Case MessageType.groupchat
                     If msg.HasAttribute("chatroom") Then
-                        NewMessageChatroomHelper.AddQueueAndCheck(msg)
+                        ' The helper saves room messages; an open room window shows them too.
+                        If msg.Body IsNot Nothing Then NewMessageChatroomHelper.AddQueueAndCheck(msg)
+                        Dim rf As ChatMaster = If(ICHAT_TABS.IsGroupChatFormExsits(key), ICHAT_TABS.GetGroupChatForm(key), Nothing)
+                        If rf IsNot Nothing Then rf.ProcessMessage(msg, key)
                     Else
                         Dim cf As ChatMaster = If(ICHAT_TABS.IsGroupChatFormExsits(key), ICHAT_TABS.GetGroupChatForm(key), Nothing)
                         If cf Is Nothing AndAlso msg.Body IsNot Nothing Then cf = ICHAT_TABS.OpenGroupChat(msg.From.BareJid, True)

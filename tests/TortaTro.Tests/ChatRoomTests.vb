@@ -1,0 +1,133 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports System.Xml
+Imports TortaTro
+Imports OM.User
+Imports OM.Packet
+Imports OM.Packet.protocol
+Imports OM.Packet.protocol.iq
+Imports OM.Packet.protocol.client
+
+' Chat rooms in the user list: a room the server hands over is listed under its header and opens on a
+' double press; the rooms of the database listed at sign-in; the edit form shows the members; leaving.
+Public Class ChatRoomTests
+    Implements IDisposable
+
+    Private Const RoomKey As String = "office_1@conference.chat.local"
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Modcommon.ICHAT_TABS IsNot Nothing AndAlso Modcommon.ICHAT_TABS.IsGroupChatFormExsits(RoomKey) Then Modcommon.ICHAT_TABS.GetGroupChatForm(RoomKey).Dispose()
+        OM.Common.ToDoIntervalTask.RemoveTask("REQUESTNEWCHATROOMMESSAGE")
+        Dim f = Global.TortaTro.My.MyProject.Forms.frmUsers
+        If f.FrmCusgroup IsNot Nothing Then CType(f.FrmCusgroup, Form).Dispose()
+        f.Dispose()
+    End Sub
+
+    ' Signs "me" (id 1) in with Bob (id 3) online and opens the All tab of the program's own frmUsers.
+    Private Shared Function SignIn() As frmUsers
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "rooms" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
+        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(dir, "OMLog.db3"))
+        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_LETTER_PROFILE_PATH = dir
+        Modcommon.CHATROOM_PHOTO_PATH = dir : Modcommon.CHATROOM_PHOTO_SMALL_PATH = dir
+        ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .ReceivedPresense = True, .IsRosterEnd = True, .IsUsersLoaded = True})
+        UserCollection.Init() : GroupCollection.Init() : HideGroupHelper.SetGroups("") : FavouriteHelper.ClearAll() : HIDE_USER_GROUPS = Nothing
+        ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SHOW_FAVOURITE_USERS = False : SHOW_RECENT_USERS = False
+        SORT_VIEW = SortType.Groups : OFFLINEUSER_SEPARATEGROUP = True : HIDE_PHOTO = False : ENABLED_CREATE_CHATROOM = True
+        If Modcommon.ICHAT_TABS Is Nothing Then Modcommon.ICHAT_TABS = New BrowserChatTabs()
+        Dim f As frmUsers = Global.TortaTro.My.MyProject.Forms.frmUsers
+        If Not f.Visible Then f.Show()
+        f.ClearUsers()
+        For Each p In {"1|Me", "3|Bob"}
+            Dim a() As String = p.Split("|"c)
+            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
+            item.AddGroup("Sales")
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+            Dim pres As New Presence With {.From = New Jid(a(0) & "@chat.local/pc"), .Show = ShowType.normal}
+            pres.SetAttribute("bulk", "1")
+            Actions.ProcessPresence(ExClient.Client, pres)
+        Next
+        f.ShowAllUsers()
+        Return f
+    End Function
+
+    ' A packet as it comes off the stream.
+    Private Shared Function Packet(xml As String) As Element
+        Using r = XmlReader.Create(New StringReader(xml))
+            r.MoveToContent()
+            Return ElementFactory.ReadElement(r, "jabber:client")
+        End Using
+    End Function
+
+    ' The room's settings as the server hands them to a member (ProcessIQ passes them on): name, owner 1 (me), member 3.
+    Private Shared Sub ServerSendsRoom()
+        Global.TortaTro.ChatRoom.CreateChatRoom(CType(Packet("<iq xmlns='jabber:client' type='set' from='" & RoomKey & "' id='cr1' dt='2026-12-15 05:00:00'><query xmlns='http://jabber.org/protocol/muc#owner'><x xmlns='jabber:x:data' type='submit'>" &
+            "<field var='muc#roomconfig_roomname'><value>Room1</value></field><field var='muc#roomconfig_roomowners'><value>1@chat.local</value></field>" &
+            "<field var='muc#roomconfig_roommembers'><value>3@chat.local</value></field></x></query></iq>"), IQ))
+    End Sub
+
+    Private Shared Sub Settle()
+        Dim until As Date = Now.AddSeconds(1.8)
+        While Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Shared Function Rows(f As frmUsers) As String()
+        Settle()
+        Return Enumerable.Range(0, f.dgvUsers.Rows.Count).Select(Function(i) CStr(f.dgvUsers(0, i).FormattedValue).Split(">"c)(0) & ":" & CStr(f.dgvUsers(0, i).Tag)).ToArray()
+    End Function
+
+    Private Shared Sub Press(f As frmUsers, row As Integer, button As MouseButtons, Optional clicks As Integer = 1)
+        Dim args As New DataGridViewCellMouseEventArgs(0, row, 40, 5, New MouseEventArgs(button, clicks, 40, 5, 0))
+        GetType(DataGridView).GetMethod("OnCellMouseDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f.dgvUsers, {args})
+    End Sub
+
+    <Fact>
+    Public Sub ARoomTheServerHandsOverIsListedUnderItsHeaderAndADoublePressOpensIt()
+        Dim f = SignIn()
+        ServerSendsRoom()
+        Dim shown = Rows(f)
+        Assert.Equal({"Chat Rooms (1):C", "Room1:CU"}, shown.Skip(shown.Length - 2))
+        Press(f, shown.Length - 1, MouseButtons.Left, 2)
+        Assert.True(Modcommon.ICHAT_TABS.IsGroupChatFormExsits(RoomKey))
+    End Sub
+
+    <Fact>
+    Public Sub AtSignInTheStoredRoomsAreListedBelowTheirHeader()
+        Dim f = SignIn()
+        Dim id As Long = Modcommon.OMDB.AddChatRoom(New OM.OMDB.DTO.ChatRoom With {.ChatRoomKey = RoomKey, .ChatRoomName = "Room1", .NewChatRoomKey = RoomKey, .NewChatRoomName = "Room1", .PhotoKey = "", .ChatRoomNotification = True, .LeaveRoom = True})
+        Modcommon.OMDB.AddChatRoomUsers(id, "1|O;3|M", False)
+        f.AddChatRooms()
+        Dim shown = Rows(f)
+        Assert.Equal({"Chat Rooms (1):C", "Room1:CU"}, shown.Skip(shown.Length - 2))
+    End Sub
+
+    <Fact>
+    Public Sub EditingARoomWithoutAPhotoShowsItsMembers()
+        Dim f = SignIn()
+        ServerSendsRoom()
+        Press(f, Rows(f).Length - 1, MouseButtons.Right)
+        f.mnuUser.Close()
+        f.mnuEditChatRoom.PerformClick()
+        Dim edit = CType(f.FrmCusgroup, frmCustomGroupsNew)
+        Assert.Equal("Room1", edit.txtCusGroup.TBox.Text)
+        Assert.Equal(1, edit.SearchUserBox.SelectedUsers.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AMemberLeavingLowersTheCountAndBeingRemovedTakesTheRoomAway()
+        Dim f = SignIn()
+        ServerSendsRoom()
+        Dim leaves = Function(uid As Integer) CType(Packet("<presence xmlns='jabber:client' type='unavailable' chatroom='1' from='" & RoomKey & "/" & uid & "'/>"), Presence)
+        Actions.ProcessPresence(ExClient.Client, leaves(3))
+        Assert.Equal(1, Modcommon.OMDB.GetChatRoomUsers(Modcommon.OMDB.GetChatRoom(RoomKey).ChatRoomID).Count)
+        Assert.Equal("1", RecentCollection.GetRecent(RoomKey).chatroomUserscount)
+        Actions.ProcessPresence(ExClient.Client, leaves(1))
+        Assert.Null(Modcommon.OMDB.GetChatRoom(RoomKey))
+        Assert.DoesNotContain(Rows(f), Function(r) r.EndsWith(":CU") OrElse r.EndsWith(":C"))
+    End Sub
+End Class
