@@ -47,7 +47,7 @@ Partial Public Class frmUsers
             inforecent.notification = isnotify
             inforecent.ChatRoomName = chatroomname
             RecentCollection.Add(chatroomkey, inforecent)
-            AddUserToDataTable(chatroomname, "CU", UserStatus.Chatroom, chatroomkey, "Chat Rooms", cid)
+            AddUserToDataTable(chatroomname, "CU", -1, chatroomkey, "Chat Rooms", cid)
 
             Dim grp As GroupInfo = GroupCollection.GetGroup("Chat Rooms")
             If (Not grp Is Nothing) Then

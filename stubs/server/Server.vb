@@ -61,7 +61,10 @@ Partial Public Class Server
         If _settings.ContainsKey("domain") Then Domain = _settings("domain")
         ' Mono has no CertificateRequest: the certificate is built and packed (PKCS#12) with Mono.Security.
         Dim key As New RSACryptoServiceProvider(2048)
-        Dim cb As New Mono.Security.X509.X509CertificateBuilder(3) With {.SerialNumber = Guid.NewGuid.ToByteArray(), .IssuerName = "CN=" & Domain,
+        ' A positive serial number whatever the byte order (TLS refuses a negative one).
+        Dim serial() As Byte = Guid.NewGuid.ToByteArray()
+        serial(0) = CByte((serial(0) And &H7F) Or 1) : serial(15) = CByte((serial(15) And &H7F) Or 1)
+        Dim cb As New Mono.Security.X509.X509CertificateBuilder(3) With {.SerialNumber = serial, .IssuerName = "CN=" & Domain,
             .SubjectName = "CN=" & Domain, .NotBefore = Date.UtcNow.AddDays(-1), .NotAfter = Date.UtcNow.AddYears(1), .SubjectPublicKey = key, .Hash = "SHA256"}
         Dim p12 As New Mono.Security.X509.PKCS12() With {.Password = ""}
         p12.AddCertificate(New Mono.Security.X509.X509Certificate(cb.Sign(key)))

@@ -46,6 +46,7 @@ Public Class ConnectionTests
     Private Function SignIn(user As String, password As String, Optional presences As BlockingCollection(Of Presence) = Nothing) As BlockingCollection(Of String)
         If _server Is Nothing Then StartServer()
         Dim states As New BlockingCollection(Of String)
+        OM.Client.Constants.IS_FULL_SSL = True ' the connection's own tests go over TLS
         Dim c As New XMPPClient With {.ServerIP = "127.0.0.1", .ServerPort = _port, .Username = user, .Password = password}
         AddHandler c.ServerStatusChange, Sub(s, st, details) states.Add(st.ToString() & "|" & details)
         AddHandler c.OnRoster, Sub(s, iq)

@@ -44,6 +44,7 @@ Public Class CustomGroupTests
         _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --users ""{2}""", Path.Combine(root, "stubs", "server", "bin", "Debug", "net48", "ChatServer.exe"), port, users)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         Assert.StartsWith("listening", _server.StandardOutput.ReadLine())
+        OM.Client.Constants.IS_FULL_SSL = False ' plain stream: the TLS path is the connection tests'
         _client = New XMPPClient With {.ServerIP = "127.0.0.1", .ServerPort = port, .Username = "alice", .Password = "alice1"}
         AddHandler _client.OnRoster, Sub(s, iq) _client.IsRosterEnd = True
         AddHandler _client.OnMessage, Sub(s, m) Actions.ProcessMessage(_client, m)

@@ -41,6 +41,7 @@ Public Class LogSyncTests
     End Sub
 
     Private Function SignIn(port As Integer, user As String, onMessage As Action(Of XMPPClient, Message)) As XMPPClient
+        OM.Client.Constants.IS_FULL_SSL = False ' plain stream: the TLS path is the connection tests'
         Dim c As New XMPPClient With {.ServerIP = "127.0.0.1", .ServerPort = port, .Username = user, .Password = user & "1"}
         AddHandler c.OnRoster, Sub(s, iq) c.IsRosterEnd = True
         AddHandler c.OnMessage, Sub(s, m) onMessage(c, m)

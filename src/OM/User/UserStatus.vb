@@ -24,7 +24,7 @@ Namespace Global.OM.User
             <Description("Mobile")> MobileActive = 9
             <Description("Do Not Disturb")> NonDisturb = 10
             <Description("Hidden")> Hidden = 11
-            <Description("Chat Room")> Chatroom = 12
+            <Description("Chat Room")> Chatroom = -1
             <Description("Unknown")> Unknown = 13
             <Description("Disabled")> Disabled = 14
             <Description("Offline Message")> OfflineMessage = 15
