@@ -60,7 +60,13 @@ Partial Public Class Server
         Next
         If _settings.ContainsKey("domain") Then Domain = _settings("domain")
         ' Mono has no CertificateRequest: the certificate is built and packed (PKCS#12) with Mono.Security.
-        Dim key As New RSACryptoServiceProvider(2048)
+        ' A key whose numbers all have their full length: TLS under Mono fails now and then with a shorter one.
+        Dim key As RSACryptoServiceProvider
+        Dim k As RSAParameters
+        Do
+            key = New RSACryptoServiceProvider(2048)
+            k = key.ExportParameters(True)
+        Loop Until k.Modulus.Length = 256 AndAlso k.D.Length = 256 AndAlso {k.P, k.Q, k.DP, k.DQ, k.InverseQ}.All(Function(b) b.Length = 128)
         ' A positive serial number whatever the byte order (TLS refuses a negative one).
         Dim serial() As Byte = Guid.NewGuid.ToByteArray()
         serial(0) = CByte((serial(0) And &H7F) Or 1) : serial(15) = CByte((serial(15) And &H7F) Or 1)
