@@ -7,6 +7,9 @@ Imports OM.User
 Public Class BrowserTabbedWindowView
     Implements IBrowserWindowView
 
+    ' The members that are the same in both views are the popup view's.
+    Private ReadOnly _popupView As New BrowserPopupWindowView()
+
     ''' <summary>The one window that holds the tabs, or Nothing when none is open.</summary>
     Private Function TabbedForm() As ChatMaster
         Try
@@ -223,18 +226,7 @@ Public Class BrowserTabbedWindowView
     End Function
 
     Public Sub ShowHistoryMenu(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IBrowserWindowView.ShowHistoryMenu
-        Try
-            Dim el As HtmlElement = cForm.webChat.Document.GetElementById("cti_" & xArg.Key)
-            If el Is Nothing Then Exit Sub
-            Dim xPoint As New Point(el.OffsetRectangle.X + 8, el.OffsetRectangle.Y + 17)
-            If xArg.IsChatRoom OrElse xArg.IsPluginGroupChat Then
-                cForm.mnuMoreHistory.Show(cForm.webChat, xPoint)
-            Else
-                cForm.mnuHistory.Show(cForm.webChat, xPoint)
-            End If
-        Catch ex As Exception
-            Func.LogData(ex)
-        End Try
+        _popupView.ShowHistoryMenu(cForm, xArg)
     End Sub
 
     Public Sub AutoCloseTimerElapsed(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IBrowserWindowView.AutoCloseTimerElapsed
@@ -344,24 +336,7 @@ function setexternalscrolltop(id){
     End Sub
 
     Public Sub EndVoiceRequestTimer(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IBrowserWindowView.EndVoiceRequestTimer
-        Try
-            If cForm._tmrvoicerequest Is Nothing Then Exit Sub
-            cForm.StopVoiceRequestTimer()
-            cForm.HideRequestcall(xArg)
-            cForm.SendVoiceVideocallMessage(False, xArg.Vsender, True, "")
-            If xArg.VoiceChatTag.Equals("R") Then
-                xArg.RDVC = Nothing
-                cForm.ChangeVoicechatImage(xArg, "", False)
-                cForm.CancelVoiceChatcmd(xArg)
-            Else
-                xArg.RDV = Nothing
-                cForm.ChangeVideochatImage(xArg, "", False)
-                cForm.CancelVideoChatcmd()
-            End If
-            VoiceRequestChatHelper.RemoveChat(xArg.Key)
-        Catch ex As Exception
-            Func.LogData("EndVoiceRequestTimer", ex)
-        End Try
+        _popupView.EndVoiceRequestTimer(cForm, xArg)
     End Sub
 
     ''' <summary>The tab bar sits above the header, so the add-user menu drops lower than in a popup.</summary>
