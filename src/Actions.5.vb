@@ -600,6 +600,7 @@ Partial Friend NotInheritable Class Actions
             ' so the stored flag always reflects this client.
             logDetail.IsPeer = ExClient.Client.IsPeerClient
             OMLOGDB.InsertUserLogTable(cTbl, ParseLogToDTOLog(logDetail))
+            SyncMessageLog.Add(logDetail.messageId)
         Catch ex As Exception
             Func.LogData(ex)
         End Try

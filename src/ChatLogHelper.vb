@@ -646,7 +646,8 @@ Public Class ChatLogHelper
     ''' download answer without file ("dlog") to the Download History window. A message with a body is a log entry: chat
     ''' room entries go to the chat room queue, entries of a pending earlier-messages request ("rqid") to the plain queue,
     ''' sign-in sync entries to the checked queue. Without a body, "lcnt" gives the number of entries that follow (0 ends
-    ''' the sync at once) and the message whose id is a pending request closes that request.
+    ''' the sync at once) and the message whose id is a pending request closes that request: the request itself comes
+    ''' back (todotask) and its chat window shows the page just saved (ChatMaster.LoadEarlierMessageLogs).
     ''' </summary>
     Public Shared Sub ProcessSyncMessage(msg As Message)
         Try
@@ -655,6 +656,10 @@ Public Class ChatLogHelper
                 ViewCentralLog.ProcessCentralLog(msg)
             ElseIf msg.HasAttribute("dlog") Then
                 DownloadLogsHelper.ProcessNoLogs()
+            ElseIf msg.HasAttribute("todotask") Then
+                Dim key As String = msg.To.Bare
+                Dim cf As ChatMaster = If(ICHAT_TABS.IsGroupChatFormExsits(key), ICHAT_TABS.GetGroupChatForm(key), If(ICHAT_TABS.IsChatFormExsits(key), ICHAT_TABS.GetChatForm(key), Nothing))
+                If cf IsNot Nothing Then cf.LoadEarlierMessageLogs(key, msg)
             ElseIf msg.Body IsNot Nothing Then
                 If ToDoTask.IsNewMessageTask(msg.GetAttribute("rqid")) Then
                     AddQueue(msg)

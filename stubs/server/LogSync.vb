@@ -2,7 +2,8 @@
 ' requests from them: at sign-in (mt=15, "mid"/"amid"/"tdt", "mday" or "offline"; chatroom="1" with "key|id|ids|date;...")
 ' first the count (lcnt), then the messages the client lacks; for earlier messages (mt=14 chat, mt=15 with "tmsg" and
 ' id=R) up to tmsg entries older than "mid"/"dt", each with rqid=R, closed by a message with id=R and "tcnt". The
-' one-to-one messages kept for a user who was offline come to the client through the sync, not at its presence.
+' one-to-one messages kept for a user who was offline come to the client through the sync, not at its presence. Central
+' log and history download requests (clog, dlog) are answered in CentralLog.vb.
 Imports System.Globalization
 
 Partial Public Class Server
@@ -15,7 +16,8 @@ Partial Public Class Server
 
     ' Notes a message that is relayed (returns False); answers a log request (returns True).
     Private Function LogSync(s As Session, el As XElement, toJid As String) As Boolean
-        If el.Name.LocalName <> "message" OrElse el.Attribute("clog") IsNot Nothing OrElse el.Attribute("dlog") IsNot Nothing Then Return False
+        If el.Name.LocalName <> "message" Then Return False
+        If el.Attribute("clog") IsNot Nothing OrElse el.Attribute("dlog") IsNot Nothing Then Return HistoryRequest(s, el)
         Dim mt = CStr(el.Attribute("mt")), type = CStr(el.Attribute("type")), id = CStr(el.Attribute("id"))
         Dim hasBody = el.Elements().Any(Function(c) c.Name.LocalName = "body")
         If hasBody AndAlso mt <> "5" AndAlso mt <> "14" AndAlso mt <> "15" AndAlso Not el.Attributes().Any(Function(a) {"cmd", "pluginid", "splugin"}.Contains(a.Name.LocalName)) Then

@@ -136,6 +136,19 @@ Public Class HistoryTests
     End Sub
 
     <Fact>
+    Public Sub AdvancedSearchPanelPutsItsChoicesIntoTheSearchBoxAsAQuery()
+        Dim f As frmViewLog = OpenViewLog()
+        Dim ads As New Advanced_Search(f)
+        _forms.Add(ads)
+        ads.Show()
+        ads.txtUsers.TBox.Text = "Ann"
+        ads.txtkeyword.TBox.Text = "lunch"
+        ads.AssignSearchAndClose()
+        Assert.Equal("lunch @Ann days:1", f.txtFilterSearch.TBox.Text)
+        Assert.Equal("1", f.LogDays)
+    End Sub
+
+    <Fact>
     Public Sub TheSearchParserTakesNamesInParenthesesDirectionsDaysAndKinds()
         Dim a As AdvancedSearchAttributes = StringHelper.GetAdvancedSearchAttributes("budget From:(Ann Lee) days:30 is:Starred plan", False)
         Assert.Equal("Ann Lee", a.DisplayName)
@@ -194,6 +207,21 @@ Public Class HistoryTests
         Dim stored = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Date.Now.AddMinutes(-5)), 2)
         Assert.Equal({"first while away", "second while away"}, stored.Select(Function(l) l.Message).ToArray())
         Assert.True(stored.All(Function(l) l.IsUnread AndAlso l.Type = "R"))
+    End Sub
+
+    <Fact>
+    Public Sub AMessageSavedAsItCameIsNotSavedAgainWhenTheSyncBringsIt()
+        Dim sent As Date = Date.Now.AddMinutes(-5)
+        Save(sent, 2, "R", "live and synced", id:="L1")
+        ChatLogHelper.InitQueue()
+        Dim count As New OM.Packet.protocol.client.Message With {.Id = "c2"}
+        count.SetAttribute("mt", "15") : count.SetAttribute("lcnt", "1")
+        ChatLogHelper.ProcessSyncMessage(count)
+        Dim m As New OM.Packet.protocol.client.Message With {.Type = OM.Packet.protocol.client.MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc"), .Body = "live and synced", .Id = "L1"}
+        m.SetAttribute("mt", "15") : m.SetAttribute("dt", StringHelper.UTCFormatDate(sent))
+        ChatLogHelper.ProcessSyncMessage(m)
+        Assert.Equal(0, ChatLogHelper.QueueCount())
+        Assert.Equal({"live and synced"}, Logs().ToArray())
     End Sub
 
     <Fact>

@@ -45,11 +45,21 @@ Public NotInheritable Class SyncLog
     End Sub
 End Class
 
-''' <summary>Ids (one a line) of the messages saved by the last history sync, in the temporary folder.</summary>
+''' <summary>Ids (one a line) of the messages saved as they came (not by the history sync), in the temporary folder: the
+''' next sync batch leaves them out (ChatLogHelper.TrimSyncLogs), so a message is not saved twice.</summary>
 Public NotInheritable Class SyncMessageLog
+    Private Shared ReadOnly _lock As New Object
+
     Private Shared Function FilePath() As String
         Return IO.Path.Combine(TEMP_PATH, "syncmessages.log")
     End Function
+
+    Public Shared Sub Add(messageID As String)
+        If String.IsNullOrEmpty(messageID) Then Exit Sub
+        SyncLock _lock
+            IO.File.AppendAllText(FilePath(), messageID & vbCrLf)
+        End SyncLock
+    End Sub
 
     Public Shared Function Read() As String
         Dim path As String = FilePath()
