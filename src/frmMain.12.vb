@@ -619,11 +619,12 @@ PassToClickHandler:
     Public Sub DockToRight()
         Try
             ' The setting defaults to True. When it is off, the tools panel moves back left, but
-            ' only if it currently sits in stcCenter.
+            ' only if it currently sits in stcCenter, and the user list is shown.
             If Not Func.CBoolean(Modcommon.OMDB.GetSettingsValue("IsDockRight", "True", True)) Then
                 If pnlTools.Parent.Parent.Name = stcCenter.Name Then
                     MoveToolsPanelToLeftSide()
                 End If
+                ShowPlugin("User", False)
                 Exit Sub
             End If
 

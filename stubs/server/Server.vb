@@ -91,6 +91,7 @@ Partial Public Class Server
             t.Start()
         End If
         Console.WriteLine("listening on 127.0.0.1:{0}, {1} users", CType(listener.LocalEndpoint, IPEndPoint).Port, _users.Count)
+        If WebPort > 0 Then ServeWall()
         Do
             Dim tcp = listener.AcceptTcpClient()
             Dim t As New Thread(Sub() Serve(tcp)) With {.IsBackground = True}
@@ -246,7 +247,7 @@ Partial Public Class Server
             "1", u.Id.ToString(), String.Format("{0}@{1}", u.Id, Domain), u.Name, u.Display, u.Dept, u.Gender, u.Email, u.Phone, u.Status, u.Show,
             Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", "10"), "1", "1", "0", "0", "0", "0",
             "0", "1", "0", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), Setting("version", "2.0.0"), "0", "1", "0", "0", "0", "1", "0", "1", "1", "0", "0",
-            "0", "1", "1", "0", "1", "0", "0", "14125", "0"}
+            "0", "1", "1", "0", "1", "0", "0", WebPort.ToString(), "0"}
         Return String.Join("^", f)
     End Function
 
@@ -550,15 +551,16 @@ End Class
 
 Public Module Program
     Public Sub Main(args As String())
-        Dim port = 14121, udpPort = 14129
+        Dim port = 14121, udpPort = 14129, webPort = 14125
         Dim usersFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "users.txt")
         For i = 0 To args.Length - 2
             Select Case args(i)
                 Case "--port" : port = CInt(args(i + 1))
                 Case "--udp" : udpPort = CInt(args(i + 1))
                 Case "--users" : usersFile = args(i + 1)
+                Case "--web" : webPort = CInt(args(i + 1))
             End Select
         Next
-        Call New Server(usersFile).Run(port, udpPort)
+        Call New Server(usersFile) With {.WebPort = webPort}.Run(port, udpPort)
     End Sub
 End Module

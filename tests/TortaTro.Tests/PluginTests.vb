@@ -5,7 +5,8 @@ Imports OM.Packet.protocol.client
 Imports OM.Plugin
 Imports TortaTro
 
-' The plugin host: which classes of the DLLs in the plugins folder are taken, and messages routed by plugin id.
+' The plugin host: which classes of the DLLs in the plugins folder are taken, and messages routed by plugin id; the
+' Office Wall that the server offers at sign-in, opened from its icon, and its count; the tools docked left.
 Public Class PluginTests
 
     ''' <summary>Where the emitted plugin's OnReceived hands its messages.</summary>
@@ -147,6 +148,99 @@ Public Class PluginTests
             ServerPluginServices.SetPlugins(Nothing)
         End Try
         Assert.Equal({"OutputWall=3"}, counts.ToArray())
+    End Sub
+
+    ' The main window shown without its start-up work (Load starts the client and the plugins), as MainWindowTests does.
+    Private Shared Function ShownMain(ByRef wasShown As Boolean) As frmMain
+        Dim main As frmMain = TortaTro.My.MyProject.Forms.frmMain
+        RemoveHandler main.Load, DirectCast([Delegate].CreateDelegate(GetType(EventHandler), main, GetType(frmMain).GetMethod("frmMain_Load", BindingFlags.Instance Or BindingFlags.NonPublic)), EventHandler)
+        main.NotifyIcon1.Visible = False
+        wasShown = main.Visible
+        main.Show()
+        Return main
+    End Function
+
+    ' The stand-in (built by .ci/run) on free loopback ports, its web API on the second; the caller kills it.
+    Private Shared Function StartServer(ByRef webPort As Integer) As Process
+        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not IO.Directory.Exists(IO.Path.Combine(root, "stubs", "server"))
+            root = IO.Path.GetDirectoryName(root.TrimEnd(IO.Path.DirectorySeparatorChar))
+        End While
+        Dim ports = Enumerable.Range(0, 2).Select(Function(i) New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)).ToArray()
+        Dim p = ports.Select(Function(l)
+                                 l.Start()
+                                 Return CType(l.LocalEndpoint, Net.IPEndPoint).Port
+                             End Function).ToArray()
+        Array.ForEach(ports, Sub(l) l.Stop())
+        Dim dir = IO.Path.Combine(root, "stubs", "server", "bin", "Debug", "net48")
+        Dim server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --web {2} --users ""{3}""", IO.Path.Combine(dir, "ChatServer.exe"), p(0), p(1), IO.Path.Combine(dir, "users.txt"))) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.StartsWith("listening", server.StandardOutput.ReadLine())
+        webPort = p(1)
+        Return server
+    End Function
+
+    <Fact>
+    Public Sub TheOfficeWallOfferedAtSignInOpensFromItsIconOnTheServersPageAndItsIconShowsTheCount()
+        Dim server = StartServer(Modcommon.WEB_API_PORT)
+        ExClient.Init(New OM.Client.XMPPClient() With {.ServerIP = "127.0.0.1", .UserId = 1})
+        Modcommon.OMDB = New OM.OMDB.OMRepository(IO.Path.Combine(IO.Path.GetTempPath(), "wall" & Guid.NewGuid().ToString("N") & ".db3"))
+        Dim wasShown As Boolean
+        Dim main As frmMain = ShownMain(wasShown)
+        Dim console0 = Console.Out, out As New IO.StringWriter()
+        Try
+            ServerPluginServices.SignInPlugins(Nothing) ' as at sign-in: the server's plugins, then their icons
+            Dim icon As PluginImage = Nothing, until = Date.Now.AddSeconds(10)
+            While icon Is Nothing AndAlso Date.Now < until
+                Windows.Forms.Application.DoEvents()
+                icon = DirectCast(main.GetControlFromPluginTools("OutputWall"), PluginImage)
+            End While
+            Assert.NotNull(icon)
+            Console.SetOut(out)
+            main.ShowServerPlugin(icon.Controls(0), EventArgs.Empty) ' a click on the icon's picture
+            Console.SetOut(console0)
+            Assert.False(PluginServices.GetPlugin("OutputWall").TopLevel)
+            Assert.Equal("OutputWall", main.ActivePluginName)
+            Dim url = out.ToString().Trim()
+            Assert.Contains("/wall?noheader=1&token=" & ServerPluginServices.GetPluginToken(), url)
+            Using wc As New Net.WebClient()
+                Assert.Contains("Wall of Alice Adams", wc.DownloadString(url))
+            End Using
+            For Each count As Short In {4, 0}
+                main.AddServerPluginTopNotify("OutputWall", count)
+                Windows.Forms.Application.DoEvents()
+                Assert.Equal(count > 0, icon.IsAlertNotification())
+            Next
+        Finally
+            Console.SetOut(console0)
+            server.Kill()
+            PluginServices.ClosePlugin("OutputWall")
+            main.RemoveServerPluginControls("OutputWall")
+            If Not wasShown Then main.Hide()
+            ServerPluginServices.SetPlugins(Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DockedLeftTheToolsStayLeftAtTheNextSignInWhichShowsTheUserList()
+        Modcommon.OMDB = New OM.OMDB.OMRepository(IO.Path.Combine(IO.Path.GetTempPath(), "dock" & Guid.NewGuid().ToString("N") & ".db3"))
+        Modcommon.OMDB.SaveSettingstoDB("IsDockRight", "False") ' as Dock Left on the tools panel's menu saves it
+        Dim wasShown As Boolean
+        Dim main As frmMain = ShownMain(wasShown)
+        Dim userIcon As PluginImage = Nothing
+        If main.GetControlFromPluginTools("User") Is Nothing Then ' the icon that the first sign-in binds
+            userIcon = New PluginImage(New Drawing.Bitmap(1, 1), New Drawing.Bitmap(1, 1), Nothing, Nothing, "User") With {.Name = "User"}
+            main.pnlTools.Controls.Add(userIcon)
+        End If
+        Try
+            main.ChangeMainForm(New Windows.Forms.Form With {.Text = "Sign In"})
+            main.DockToRight() ' at the end of the roster after signing in
+            Assert.Same(TortaTro.My.MyProject.Forms.frmUsers, Modcommon.CURRENTMAIN_FORM)
+            Assert.NotSame(main.stcCenter, main.pnlTools.Parent.Parent)
+        Finally
+            If userIcon IsNot Nothing Then main.pnlTools.Controls.Remove(userIcon)
+            If Not wasShown Then main.Hide()
+        End Try
     End Sub
 
     Public Class ModuleWithoutHandler

@@ -7,45 +7,36 @@ Imports OM.Packet.protocol.client
 
 Namespace Global.ExamplePlugin
     Public Class ExampleModule
-        Implements IModule
+        Inherits StandInModule
 
         Friend Shared Host As IPluginHost
         Friend Shared PluginID As String
         Friend Shared ReadOnly Entries As New List(Of String)
         Friend Shared Event EntriesChanged()
 
-        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
+        Public Overrides Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String)
             ExampleModule.Host = host
             ExampleModule.PluginID = pluginID
             AddEntry("Loaded by the host")
         End Sub
 
-        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
-            AddEntry("Signed in; database " & IO.Path.GetFileName(dbPath))
+        Public Overrides Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean)
+            AddEntry(String.Format("Signed in; databases {0} and {1}", IO.Path.GetFileName(dbPath), IO.Path.GetFileName(logDbPath)))
         End Sub
 
-        Public Sub DelayExecute() Implements IModule.DelayExecute
+        Public Overrides Sub DelayExecute()
             AddEntry("DelayExecute")
         End Sub
 
-        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
+        Public Overrides Sub MoreDelayExecute()
             AddEntry("MoreDelayExecute")
         End Sub
 
-        Public Sub Close() Implements IModule.Close
+        Public Overrides Sub Close()
             SyncLock Entries
                 Entries.Clear()
             End SyncLock
         End Sub
-
-        ' The example opens no group chat tabs and has no information entries.
-        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
-            Return Nothing
-        End Function
-
-        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
-            Return Nothing
-        End Function
 
         ''' <summary>Called by the host's MessageGrabber for each element carrying this plugin's id.</summary>
         Public Sub OnReceived(msg As protocol.Element)
@@ -85,9 +76,9 @@ Namespace Global.ExamplePlugin
             PluginName = NAME
             ToolTipText = "Example plugin"
             Text = NAME
-            Icon = DrawIcon(Color.SteelBlue)
-            SelectedIcon = DrawIcon(Color.DarkOrange)
-            AlertIcon = DrawIcon(Color.Crimson)
+            Icon = Badge(Color.SteelBlue, "E")
+            SelectedIcon = Badge(Color.DarkOrange, "E")
+            AlertIcon = Badge(Color.Crimson, "E")
             SelectedAlertIcon = AlertIcon
             Controls.Add(lstEntries)
             Controls.Add(btnOpen)
@@ -111,6 +102,11 @@ Namespace Global.ExamplePlugin
             End SyncLock
         End Sub
 
+        ' A click in the list, which stays open on the right while messages come, reads them: the alert goes.
+        Private Sub lstEntries_Click(sender As Object, e As EventArgs) Handles lstEntries.Click
+            _host.RemoveAlertIcon(NAME)
+        End Sub
+
         Private Sub Open(sender As Object, e As EventArgs) Handles btnOpen.Click, lstEntries.DoubleClick
             _host.ShowDetailForm(New ExampleDetail(CStr(lstEntries.SelectedItem)))
         End Sub
@@ -119,16 +115,6 @@ Namespace Global.ExamplePlugin
             RemoveHandler ExampleModule.EntriesChanged, AddressOf Fill
             MyBase.OnFormClosed(e)
         End Sub
-
-        Private Shared Function DrawIcon(c As Color) As Image
-            Dim b As New Bitmap(24, 24)
-            Using g = Graphics.FromImage(b), f As New Font("Arial", 10, FontStyle.Bold)
-                g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-                g.FillEllipse(New SolidBrush(c), 1, 1, 22, 22)
-                g.DrawString("E", f, Brushes.White, 5, 4)
-            End Using
-            Return b
-        End Function
     End Class
 
     Public Class ExampleDetail

@@ -5,40 +5,23 @@ Imports OM.Packet.protocol.client
 
 Namespace Global.OM.Desk
     Public Class DeskModule
-        Implements IModule
+        Inherits StandInModule
 
         Friend Shared Host As IPluginHost
         Friend Shared ReadOnly Tickets As New List(Of String)
         Friend Shared Event TicketsChanged()
 
-        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
+        ' The stand-in keeps its tickets in memory: no paths, database or deferred work; desk keys never name a group
+        ' chat tab, and the desk has no information entries.
+        Public Overrides Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String)
             DeskModule.Host = host
         End Sub
 
-        ' The stand-in keeps its tickets in memory: no paths, database or deferred work.
-        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
-        End Sub
-
-        Public Sub DelayExecute() Implements IModule.DelayExecute
-        End Sub
-
-        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
-        End Sub
-
-        Public Sub Close() Implements IModule.Close
+        Public Overrides Sub Close()
             SyncLock Tickets
                 Tickets.Clear()
             End SyncLock
         End Sub
-
-        ' Desk keys never name a group chat tab, and the desk has no information entries.
-        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
-            Return Nothing
-        End Function
-
-        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
-            Return Nothing
-        End Function
 
         Public Sub OnReceived(msg As OM.Packet.protocol.Element)
             Dim m = TryCast(msg, Message)
@@ -86,14 +69,6 @@ Namespace Global.OM.Desk
             RemoveHandler DeskModule.TicketsChanged, AddressOf Fill
             MyBase.OnFormClosed(e)
         End Sub
-        Private Shared Function Badge(c As Color, letter As String) As Image
-            Dim b As New Bitmap(24, 24)
-            Using g = Graphics.FromImage(b), f As New Font("Arial", 10, FontStyle.Bold)
-                g.FillEllipse(New SolidBrush(c), 1, 1, 22, 22)
-                g.DrawString(letter, f, Brushes.White, 5, 4)
-            End Using
-            Return b
-        End Function
     End Class
 
     Public Class TicketDetail

@@ -22,41 +22,24 @@ Namespace Global.OM.Mail
     End Class
 
     Public Class MailModule
-        Implements IModule
+        Inherits StandInModule
 
         Friend Shared Host As IPluginHost
         Friend Shared PluginID As String
         Friend Shared ReadOnly Items As New List(Of MailItem)
         Friend Shared Event ItemsChanged()
 
-        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
+        ' Mails are kept in memory only: signing in opens no database, and nothing waits for later.
+        Public Overrides Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String)
             MailModule.Host = host
             MailModule.PluginID = pluginID
         End Sub
 
-        ' Mails are kept in memory only: signing in opens no database, and nothing waits for later.
-        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
-        End Sub
-
-        Public Sub DelayExecute() Implements IModule.DelayExecute
-        End Sub
-
-        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
-        End Sub
-
-        Public Sub Close() Implements IModule.Close
+        Public Overrides Sub Close()
             SyncLock Items
                 Items.Clear()
             End SyncLock
         End Sub
-
-        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
-            Return Nothing
-        End Function
-
-        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
-            Return Nothing
-        End Function
 
         ''' <summary>A mail ("mail" attribute empty) alerts the Mail icon; an announcement ("A") opens at once.</summary>
         Public Sub OnReceived(msg As protocol.Element)
@@ -168,6 +151,7 @@ Namespace Global.OM.Mail
                 lblTo.Text = "To: " & String.Join(", ", _recipients.Select(Function(u) u.Name))
                 host.MailCollection()(Key) = Me
             End If
+            If Not defaultView Then showborder(False, Text) ' the host titled the window before the tag chose the kind
             MyBase.Init(host, list, defaultView, filePath, userKey)
         End Sub
 

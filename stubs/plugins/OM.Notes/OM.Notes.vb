@@ -25,13 +25,5 @@ Namespace Global.OM.Notes
             txtNote.Clear()
             lstNotes.DataSource = Notes.ToArray()
         End Sub
-        Private Shared Function Badge(c As Color, letter As String) As Image
-            Dim b As New Bitmap(24, 24)
-            Using g = Graphics.FromImage(b), f As New Font("Arial", 10, FontStyle.Bold)
-                g.FillEllipse(New SolidBrush(c), 1, 1, 22, 22)
-                g.DrawString(letter, f, Brushes.White, 5, 4)
-            End Using
-            Return b
-        End Function
     End Class
 End Namespace

@@ -16,32 +16,20 @@ Namespace Global.OM.Task
     End Class
 
     Public Class TaskModule
-        Implements IModule
+        Inherits StandInModule
 
         Friend Shared ReadOnly Tasks As New List(Of TaskItem)
         Friend Shared Event TasksChanged()
 
         ' The stand-in keeps its tasks in memory: no host calls, paths, database or deferred work.
-        Public Sub Init(host As IPluginHost, pluginID As String, arg1 As String, arg2 As String) Implements IModule.Init
-        End Sub
-
-        Public Sub Init(filePath As String, dbPath As String, logDbPath As String, emojiPath As String, saveChatLog As Boolean, isLoggedIn As Boolean) Implements IModule.Init
-        End Sub
-
-        Public Sub DelayExecute() Implements IModule.DelayExecute
-        End Sub
-
-        Public Sub MoreDelayExecute() Implements IModule.MoreDelayExecute
-        End Sub
-
-        Public Sub Close() Implements IModule.Close
+        Public Overrides Sub Close()
             SyncLock Tasks
                 Tasks.Clear()
             End SyncLock
         End Sub
 
         ''' <summary>The task whose key ends the group chat key (the server prefix "server_" may lead it); Nothing for another key.</summary>
-        Public Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo Implements IModule.GetTabInfo
+        Public Overrides Function GetTabInfo(key As String, includeUsers As Boolean) As PluginTabInfo
             Dim t As TaskItem
             SyncLock Tasks
                 t = Tasks.FirstOrDefault(Function(x) key = x.Key OrElse If(key, "").EndsWith("_" & x.Key))
@@ -51,7 +39,7 @@ Namespace Global.OM.Task
         End Function
 
         ''' <summary>Information "False": this stand-in takes no time-tracking notifications.</summary>
-        Public Function GetOtherInfo() As PluginOtherInfo Implements IModule.GetOtherInfo
+        Public Overrides Function GetOtherInfo() As PluginOtherInfo
             Return New PluginOtherInfo With {.Information = "False"}
         End Function
 
@@ -99,13 +87,5 @@ Namespace Global.OM.Task
             RemoveHandler TaskModule.TasksChanged, AddressOf Fill
             MyBase.OnFormClosed(e)
         End Sub
-        Private Shared Function Badge(c As Color, letter As String) As Image
-            Dim b As New Bitmap(24, 24)
-            Using g = Graphics.FromImage(b), f As New Font("Arial", 10, FontStyle.Bold)
-                g.FillEllipse(New SolidBrush(c), 1, 1, 22, 22)
-                g.DrawString(letter, f, Brushes.White, 5, 4)
-            End Using
-            Return b
-        End Function
     End Class
 End Namespace
