@@ -286,7 +286,7 @@ Partial Public Class ChatMaster
 
             ' Returns True only for a non-blank reply message whose chat-window action is
             ' "Minimize". An exception returns False.
-            If cs IsNot Nothing AndAlso Not cs.ReplyMessage.Trim.Equals("") AndAlso cs.ChatWindow.Equals("Minimize") Then
+            If cs IsNot Nothing AndAlso Not cs.ReplyMessage.Trim.Equals("") AndAlso cs.ChatWindow.Equals("Minimize", StringComparison.OrdinalIgnoreCase) Then
                 Return True
             Else
                 Return False
@@ -311,7 +311,7 @@ Partial Public Class ChatMaster
             ' Chatwindow is set before the per-user check, so it reflects the status even when no
             ' reply is sent.
             If cs IsNot Nothing AndAlso Not cs.ReplyMessage.Trim.Equals("") Then
-                Chatwindow = cs.ChatWindow
+                Chatwindow = StrConv(cs.ChatWindow, VbStrConv.ProperCase)
                 Dim amsg As String = "Auto Reply : " & cs.ReplyMessage
                 If CustomStatusHelper.CanAutoReplyUser(arg.ToUser.UserId) Then
                     ' The user is recorded only when a reply is actually sent. Calls with msgsent

@@ -342,8 +342,8 @@ Partial Public Class ChatMaster
         Try
             Dim presetmsg As PresetMessage = Actions.GetPresetMessage(shortcutkey)
             If presetmsg Is Nothing Then Exit Sub
-            ' InstantSend must equal "Yes" exactly, including case.
-            If Not String.IsNullOrEmpty(presetmsg.InstantSend) AndAlso presetmsg.InstantSend.Equals("Yes") Then
+            ' InstantSend is "Yes" in any case (Settings stores it as ChangeEnglishText gives it, lower case).
+            If Not String.IsNullOrEmpty(presetmsg.InstantSend) AndAlso presetmsg.InstantSend.Equals("Yes", StringComparison.OrdinalIgnoreCase) Then
                 If txtSend.ReadOnly Then Exit Sub
 
                 ' The draft being typed is kept and put back after the preset is sent, with the

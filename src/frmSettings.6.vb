@@ -500,6 +500,7 @@ Partial Public Class frmSettings
                 txtEmail.Tag = String.Empty
                 Exit Sub
             End If
+            SaveEmailToDB()
             ' The tag is read before Applysettings runs. A value of "1" keeps the window open.
             Dim previoustab As String = pnldisplayoptions.Tag
             OM.OMDB.OMRepository.ClearSettingsFromMemory()

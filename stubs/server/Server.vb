@@ -245,7 +245,7 @@ Partial Public Class Server
     Private Function Details(u As UserRecord) As String
         Dim f As String() = {
             "1", u.Id.ToString(), String.Format("{0}@{1}", u.Id, Domain), u.Name, u.Display, u.Dept, u.Gender, u.Email, u.Phone, u.Status, u.Show,
-            Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", "10"), "1", "1", "0", "0", "0", "0",
+            Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", ""), "1", "1", Setting("remotedesktop", "0"), Setting("voicechat", "0"), Setting("videochat", "0"), "0",
             "0", "1", "0", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), Setting("version", "2.0.0"), "0", "1", "0", "0", "0", "1", "0", "1", "1", "0", "0",
             "0", "1", "1", "0", "1", "0", "0", WebPort.ToString(), "0"}
         Return String.Join("^", f)
@@ -391,7 +391,10 @@ Partial Public Class Server
                 If el.Attribute("chatroom") IsNot Nothing Then RemoveRoomMembers(room, {s.User})
                 If mine Is Nothing Then Return
                 Leave(room, s, mine, New XAttribute("leave", "1"))
-            ElseIf mine Is Nothing Then
+            ElseIf mine IsNot Nothing Then
+                ' An occupant's presence again (a chat room being edited): its own presence comes back as on joining.
+                s.Send(OccupantPresence(room, mine, s, Nothing, New XAttribute("id", If(CStr(el.Attribute("id")), ""))))
+            Else
                 For Each o In inRoom
                     s.Send(OccupantPresence(room, o.Value, o.Key, Nothing))
                 Next
@@ -497,7 +500,7 @@ Partial Public Class Server
 
     Private Sub HandleIq(s As Session, el As XElement, toJid As String)
         Dim target = FindUser(toJid)
-        If FileOffer(s, el, target) Then Return
+        If FileOffer(s, el, target) OrElse VcardIq(s, el, target) Then Return
         If target IsNot Nothing Then
             If Not SendToUser(target, el, False) Then Reply(s, el, "error", New XElement("error", New XAttribute("code", "503"), New XAttribute("type", "cancel")))
             Return

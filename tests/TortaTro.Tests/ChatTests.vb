@@ -280,6 +280,30 @@ Public Class ChatTests
     End Sub
 
     <Fact>
+    Public Sub PresetSavedInSettingsForInstantSendGoesOutOnItsShortcutAndKeepsTheDraft()
+        SignIn()
+        ' The language file's entry (its keys are kept in lower case), as the program loads it beside the exe.
+        Util.LanguageText("yes") = "Yes"
+        Dim settings As New frmSettings()
+        Try
+            settings.Show() : Application.DoEvents()
+            settings.txtPremsg1.TBox.Text = "On my way"
+            settings.cboPreKeys.CBox.Text = "Ctrl+K"
+            For Each l As Label In {settings.lblPresetAdd, settings.lblSaveSettings}
+                GetType(Label).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(l, {EventArgs.Empty})
+            Next
+        Finally
+            Util.LanguageText.Remove("yes")
+            If Not settings.IsDisposed Then settings.Close()
+        End Try
+        Dim chat = OpenChat(2)
+        chat.txtSend.Text = "draft"
+        GetType(ChatMaster).GetMethod("txtSend_PreviewKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(chat, {chat.txtSend, New PreviewKeyDownEventArgs(Keys.Control Or Keys.K)})
+        Assert.Contains("<body>On my way</body>", _wire.Sent())
+        Assert.Equal("draft", chat.txtSend.Text)
+    End Sub
+
+    <Fact>
     Public Sub NewGroupChatJoinsItsRoomAndInvitesThePartnerAndAUserNamedByInvite()
         Dim tabs = SignIn()
         Dim room As New Jid("g1@conference.chat.local")

@@ -142,8 +142,10 @@ Public Class SettingsTests
         f.chkShowPhoto.Checked = False
         f.chkFavouriteUsers.Checked = False
         Pick(f.cboChatView, "Compact")
+        f.txtEmail.TBox.Text = "me@example.org"
         f = SaveAndReopen(f)
         Dim o As DisplayOptions = UserSettings.GetDisplayOptions()
+        Assert.Equal("me@example.org", o.Email)
         Assert.True(o.HidePhoto)
         Assert.False(o.FavouriteUsers)
         Assert.True(o.CompactView)
