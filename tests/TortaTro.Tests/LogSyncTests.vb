@@ -152,13 +152,13 @@ Public Class LogSyncTests
         Dim port = StartServer()
         AliceWritesToBob(port, "older one", "older two")
         Dim inbox = SignInAsMe(port, "bob")
-        Modcommon.SAVE_LOG_ON_SERVER = True
         Modcommon.DEFAULTVIEW = False : Modcommon.ICHAT_DESIGN = Nothing : Modcommon.SetChatView()
         Dim tabs As New PageTabs()
         Modcommon.ICHAT_TABS = tabs
         BrowserChatCollection.Init()
         ChatLogHelper.InitQueue()
         Dim chat As ChatMaster = Actions.OpenChatWindow(UserCollection.GetUser(1), True, False)
+        Modcommon.SAVE_LOG_ON_SERVER = True ' only now: the window opened above asks the server on its own when it is on
         Dim xArg = ICHAT_TABS.GetExtendsArg(chat, "1@office")
         chat.ChatScript.ShowMorelog(xArg.Key, "0", "", CInt(xArg.ChatHistoryType).ToString(), "false")
         Pump(inbox, Function() tabs.Inserted.Any(Function(h) h.Contains("older two")))
