@@ -493,7 +493,7 @@ Partial Public Class ChatMaster
             xArg.LastMessage = xArg.LastMessage.Replace("&nbsp;", " ")
             If String.IsNullOrEmpty(fontSize) Then fontSize = "10"
             ''Increased the line height by 2pt
-            Dim lineHeight As String = String.Format("style='height:{0}pt'", IIf(fontSize > 9, CInt(fontSize) + 2, 12))
+            Dim lineHeight As String = String.Format("height:{0}pt", IIf(fontSize > 9, CInt(fontSize) + 2, 12))
             Dim s As String = String.Empty
 
 

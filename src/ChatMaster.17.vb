@@ -290,6 +290,7 @@ Partial Public Class ChatMaster
                         _chatCommand = String.Empty
                         _iChatArgType = Nothing
                         _validCommand = False
+                        HideChatCommandControls()
                         e.SuppressKeyPress = True
                         Exit Sub
                     End If

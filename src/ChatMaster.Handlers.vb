@@ -6,29 +6,43 @@ Imports OM.Packet
 Partial Public Class ChatMaster
     Inherits OM.Plugin.Details
 
-    ''' <summary>The page document (_htmlDoc); setting it moves the document event handlers from the old page to the new one.</summary>
+    ''' <summary>The page document (_htmlDoc); setting it moves the document event handlers from the old page to the new one.
+    ''' The handlers are Functions on Sub events, so each delegate is made once and kept: RemoveHandler with a new AddressOf would remove nothing.</summary>
     Private Property _htmlDocument As mshtml.IHTMLDocument2
         Get
             Return _htmlDoc
         End Get
         Set(value As mshtml.IHTMLDocument2)
             Dim ev As mshtml.HTMLDocumentEvents2_Event = TryCast(_htmlDoc, mshtml.HTMLDocumentEvents2_Event)
-            If ev IsNot Nothing Then
-                RemoveHandler ev.onclick, AddressOf WebChat_mouseclick
-                RemoveHandler ev.ondblclick, AddressOf WebChat_mousedoubleclick
+            If ev IsNot Nothing AndAlso _docClick IsNot Nothing Then
+                RemoveHandler ev.onclick, _docClick
+                RemoveHandler ev.ondblclick, _docDblClick
                 RemoveHandler ev.onmousedown, AddressOf WebChat_mousedown
-                RemoveHandler ev.onselectionchange, AddressOf WebChat_onselectionchange
+                RemoveHandler ev.onselectionchange, _docSelection
+                RemoveHandler ev.onkeypress, _docKeyPress
+                RemoveHandler ev.onkeyup, _docKeyUp
+                RemoveHandler ev.ondragstart, _docDragStart
             End If
             _htmlDoc = value
             ev = TryCast(value, mshtml.HTMLDocumentEvents2_Event)
             If ev IsNot Nothing Then
-                AddHandler ev.onclick, AddressOf WebChat_mouseclick
-                AddHandler ev.ondblclick, AddressOf WebChat_mousedoubleclick
+                If _docClick Is Nothing Then
+                    _docClick = AddressOf WebChat_mouseclick : _docDblClick = AddressOf WebChat_mousedoubleclick : _docSelection = AddressOf WebChat_onselectionchange
+                    _docKeyPress = AddressOf WebChat_keypress : _docKeyUp = AddressOf WebChat_keyup : _docDragStart = AddressOf WebChat_Dragstart
+                End If
+                AddHandler ev.onclick, _docClick
+                AddHandler ev.ondblclick, _docDblClick
                 AddHandler ev.onmousedown, AddressOf WebChat_mousedown
-                AddHandler ev.onselectionchange, AddressOf WebChat_onselectionchange
+                AddHandler ev.onselectionchange, _docSelection
+                AddHandler ev.onkeypress, _docKeyPress
+                AddHandler ev.onkeyup, _docKeyUp
+                AddHandler ev.ondragstart, _docDragStart
             End If
         End Set
     End Property
+    Private _docClick As mshtml.HTMLDocumentEvents2_onclickEventHandler, _docDblClick As mshtml.HTMLDocumentEvents2_ondblclickEventHandler
+    Private _docSelection As mshtml.HTMLDocumentEvents2_onselectionchangeEventHandler, _docKeyPress As mshtml.HTMLDocumentEvents2_onkeypressEventHandler
+    Private _docKeyUp As mshtml.HTMLDocumentEvents2_onkeyupEventHandler, _docDragStart As mshtml.HTMLDocumentEvents2_ondragstartEventHandler
 
 #Region "Message menu"
 

@@ -300,11 +300,13 @@ Partial Public Class ChatMaster
 
             xArg.LastMessage = msg.Body.Replace("&amp;", "&").Replace("&nbsp;", " ")
             If String.IsNullOrEmpty(fontSize) Then fontSize = "10"
-            Dim lineHeight As String = String.Format("style='height:{0}pt'", IIf(CInt(Val(fontSize)) > 9, CInt(Val(fontSize)) + 2, 12))
+            Dim lineHeight As String = String.Format("height:{0}pt", IIf(CInt(Val(fontSize)) > 9, CInt(Val(fontSize)) + 2, 12))
             Dim sdate As String = msgDate.ToString("hh:mm tt", CultureInfo.InvariantCulture)
 
+            ' An edit the page could not take (no page here) still edits or deletes the logged message; it is never a new one.
             If msg.SelectSingleElement("replace") IsNot Nothing Then
-                If EditMessage(xArg, msg, body, sdate, lineHeight, style, isFromNotification, replyHtml, rhtml, False, isAck) Then Return
+                If Not EditMessage(xArg, msg, body, sdate, lineHeight, style, isFromNotification, replyHtml, rhtml, False, isAck) Then Actions.SaveLog(msg)
+                Return
             End If
 
             DisplayDateHeader(xArg.Key, msgDate, False)

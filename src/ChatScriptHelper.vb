@@ -628,6 +628,9 @@ Public NotInheritable Class ChatScriptHelper
     Public Sub DragLeaveNavTab()
         _chatMaster.DragLeaveNavTab()
     End Sub
+    Public Sub DragEnterNavChatTab()
+        _chatMaster.DragEnterNavChatTab()
+    End Sub
     Public Sub DragLeaveNavChatTab()
         _chatMaster.DragLeaveNavChatTab()
     End Sub

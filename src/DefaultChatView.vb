@@ -663,7 +663,7 @@ Public Class DefaultChatView
             textStyle &= ";max-width:70%"
         End If
         Return IIf(Not sameUser, "<span  class=""currentusernickname""  " & timeArg & " >" & ToHtmlText(displayName) & " </span>" & "<span class=""msg_time"">" & Modcommon.ToFullDateTimeFormat(sentDate) & "</span><div class='sep'></div>", "") &
-               "<span id=""b_" & messageID & """ class='" & bulletClass & "' " & bulletStyle & ">" & readImg & "</span>" &
+               "<span id=""b_" & messageID & """ class='" & bulletClass & "' style='" & bulletStyle & "'>" & readImg & "</span>" &
                "<div id=c_" & messageID & Modcommon.GetTmArg(sentDate) & Modcommon.GetUnArg(displayName) & " class=""msg_body"" style='" & textStyle & "'>" & replyMessage & content & forwardMessage & GetFileDescriptionHtml(fileDescription) & "</div>" & AcknowledgementMessage &
                "<div class='sep'></div>"
     End Function
@@ -700,7 +700,7 @@ Public Class DefaultChatView
             displayNameHtml = String.Format("<div class='name-container'>{4}<span class=""currentusernickname"" {0} style='color:{1}' >{2} </span><span class=""msg_time"">{3}</span></div><div class='sep'></div>", timeArg, xArg.Gcolor(displayName), ToHtmlText(displayName), Modcommon.ToFullDateTimeFormat(sentDate), noProfileImgHtml)
         End If
         Return displayNameHtml &
-               "<span id=""b_" & messageID & """ class=""bullet"" " & bulletStyle & ">" & readImg & "</span>" &
+               "<span id=""b_" & messageID & """ class=""bullet"" style='" & bulletStyle & "'>" & readImg & "</span>" &
                "<div id=c_" & messageID & Modcommon.GetTmArg(sentDate) & Modcommon.GetUnArg(displayName) & " class=""msg_body"" style='" & textStyle & "'>" & replyMessage & content & GetFileDescriptionHtml(fileDescription) & "</div>" &
                "<div class='sep'></div>"
     End Function

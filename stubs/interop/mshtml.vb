@@ -87,11 +87,17 @@ Namespace Global.mshtml
     Public Delegate Sub HTMLDocumentEvents2_ondblclickEventHandler(pEvtObj As IHTMLEventObj)
     Public Delegate Sub HTMLDocumentEvents2_onmousedownEventHandler(pEvtObj As IHTMLEventObj)
     Public Delegate Sub HTMLDocumentEvents2_onselectionchangeEventHandler(pEvtObj As IHTMLEventObj)
+    Public Delegate Sub HTMLDocumentEvents2_onkeypressEventHandler(pEvtObj As IHTMLEventObj)
+    Public Delegate Sub HTMLDocumentEvents2_onkeyupEventHandler(pEvtObj As IHTMLEventObj)
+    Public Delegate Sub HTMLDocumentEvents2_ondragstartEventHandler(pEvtObj As IHTMLEventObj)
 
     Public Interface HTMLDocumentEvents2_Event
         Event onclick As HTMLDocumentEvents2_onclickEventHandler
         Event ondblclick As HTMLDocumentEvents2_ondblclickEventHandler
         Event onmousedown As HTMLDocumentEvents2_onmousedownEventHandler
         Event onselectionchange As HTMLDocumentEvents2_onselectionchangeEventHandler
+        Event onkeypress As HTMLDocumentEvents2_onkeypressEventHandler
+        Event onkeyup As HTMLDocumentEvents2_onkeyupEventHandler
+        Event ondragstart As HTMLDocumentEvents2_ondragstartEventHandler
     End Interface
 End Namespace

@@ -223,18 +223,37 @@ Public Class ChatTests
         Assert.True(html.IndexOf("Lunch at 12?") < html.IndexOf("Yes, 12 is fine"))
     End Sub
 
+    ' The partner's edit and delete change the log row of the message (the page has no engine here to take the edit); neither is a new message.
     <Fact>
-    Public Sub PartnersEditAndDeleteOfAMessageReachThePage()
+    Public Sub PartnersEditAndDeleteChangeTheLoggedMessageAndAddNone()
         Dim tabs = SignIn()
+        Dim send = Sub(body As String, id As String, replaceId As String)
+                       Dim m As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .To = New Jid("1@chat.local/pc"), .Body = body, .Id = id}
+                       If replaceId IsNot Nothing Then m.XReplace = New OM.Packet.protocol.advanced.MessageReplace With {.Id = replaceId}
+                       Actions.ProcessMessage(ExClient.Client, m)
+                       Application.DoEvents()
+                   End Sub
+        Dim logged = Function() Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 2)
+        send("Lunch at 12?", "m9", Nothing)
+        Dim shown As Integer = tabs.Html.Count
+        send("Lunch at 1?", "", "m9")
+        Assert.Equal("Lunch at 1?", logged().Single().Message)
+        Assert.Equal(shown, tabs.Html.Count)
+        send("", "", "m9")
+        Assert.Equal("", logged().Single().Message)
+        Assert.Contains("This message has been removed", tabs.Html.Last())
+    End Sub
+
+    ' What the page's edit (menu, Up arrow) and delete end with: a replacement of the message's id, with the new text or none.
+    <Fact>
+    Public Sub MyEditAndDeleteGoOutAsReplacementsOfTheMessageId()
+        SignIn()
         Dim chat = OpenChat(2)
-        Dim edit As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .Body = "Lunch at 1?", .Id = "e1"}
-        edit.XReplace = New OM.Packet.protocol.advanced.MessageReplace With {.Id = "m9"}
-        chat.ProcessMessage(edit, "2@chat.local")
-        Assert.Contains("Lunch at 1?", tabs.Html.Last())
-        Dim delete As New OM.Packet.protocol.client.Message With {.Type = MessageType.chat, .From = New Jid("2@chat.local/pc"), .Body = "", .Id = "e2"}
-        delete.XReplace = New OM.Packet.protocol.advanced.MessageReplace With {.Id = "m9"}
-        chat.ProcessMessage(delete, "2@chat.local")
-        Assert.Contains("removed", tabs.Html.Last())
+        chat.SendEditMessage("Lunch at 1?", "c_m7")
+        chat.SendEditMessage("", "c_m7")
+        Dim sent As String = _wire.Sent()
+        Assert.Matches("<message[^>]*to=""2@chat.local[^>]*><replace[^>]*id=""m7""[^>]*/><body>Lunch at 1\?</body>", sent)
+        Assert.Matches("<message[^>]*to=""2@chat.local[^>]*><replace[^>]*id=""m7""[^>]*/>(<body ?/>)?</message>", sent)
     End Sub
 
     <Fact>
@@ -400,6 +419,131 @@ Public Class ChatTests
         picker.EmojiScript.ConvertEmoji(ChrW(&H263A), "2@chat.local")
         Assert.Equal("Hi " & ChrW(&H263A) & "!", chat.txtSend.Text)
         Assert.True(picker.IsDisposed)
+    End Sub
+
+    ' The bullet's height reaches the page as one style attribute, in both designs, for sent and received messages.
+    <Fact>
+    Public Sub MessageBulletsCarryOneStyleAttribute()
+        For Each compact In {True, False}
+            Dim tabs = SignIn(compact)
+            Press(OpenChat(2), "Hi", Keys.Enter)
+            FromAnn("Hello")
+            Assert.DoesNotContain("style='style=", tabs.Text)
+            Assert.Equal(2, Text.RegularExpressions.Regex.Matches(tabs.Text, "id=.b_\w+.[^>]*style='height:12pt'").Count)
+            Dispose()
+        Next
+    End Sub
+
+    ' The page's buttons: Acknowledge calls the script function the page defines, which hands the message to the program,
+    ' and the room's leave button (exitgroupchat) ends in the same handler object.
+    <Fact>
+    Public Sub PageButtonsAcknowledgeAndLeaveReachTheirHandlers()
+        SignIn()
+        Dim chat = OpenChat(2)
+        Dim button As String = CStr(Modcommon.ICHAT_DESIGN.GetAckButton(chat.GetExtendsArg(), "m5", "M202612"))
+        Assert.Contains("sendacknowledgement('2@chat.local','m5','M202612')", button)
+        Assert.Contains("function sendacknowledgement(key, id, table) { window.external.SendAcknowledgement(key, id, table); }", HtmlHelper.GetJavascript())
+        Dim page As New ChatScriptHelper(chat)
+        page.SendAcknowledgement("2@chat.local", "m5", "M202612")
+        Dim room As New Jid("g5@conference.chat.local")
+        Dim group = Modcommon.ICHAT_TABS.OpenGroupChat(room, UserCollection.GetUser(2).JKey, True)
+        Assert.Contains("exitgroupchat(", Modcommon.ICHAT_TABS.GetChatTabsJS())
+        Call New ChatScriptHelper(group).ExitGroupChat(room.Bare)
+        Dim sent As String = _wire.Sent()
+        Assert.Matches("<message(?=[^>]*to=""2@chat.local"")(?=[^>]*mtable=""M202612"")[^>]*>", sent)
+        Assert.Contains("m5", sent)
+        Assert.Matches("<presence(?=[^>]*to=""g5@conference.chat.local/Me"")(?=[^>]*type=""unavailable"")", sent)
+    End Sub
+
+    ' A reply bar (the page's Reply, or a plugin's request) makes the next message a reply: the quote goes with it.
+    <Fact>
+    Public Sub MessageSentWithTheReplyBarQuotesTheRepliedMessage()
+        SignIn()
+        ChatMaster.InvokeAppendReplyMessage(2, "m3", "Lunch at 12?", "2026-12-15 10:00")
+        Dim chat = Modcommon.ICHAT_TABS.GetChatForm("2@chat.local")
+        Press(chat, "Yes", Keys.Enter)
+        Dim sent As String = _wire.Sent()
+        Assert.Matches("<message[^>]*rid=""m3""", sent)
+        Assert.Contains("Lunch at 12?", sent)
+        Assert.Contains("Yes", sent)
+    End Sub
+
+    ' The font and colour chosen under picText go with the next message (its "ft" format).
+    <Fact>
+    Public Sub ChosenFontAndColourGoWithTheMessage()
+        SignIn()
+        Dim chat = OpenChat(2)
+        Dim before() As String = {Modcommon.CHAT_FONT_BOLD, Modcommon.CHAT_FONT_COLOR}
+        Try
+            Modcommon.CHAT_FONT_BOLD = "Bold" : Modcommon.CHAT_FONT_COLOR = "#FF0000"
+            chat.GetRTFHtmlHeaderStyle()
+            Press(chat, "Red and bold", Keys.Enter)
+            Assert.Matches("<message[^>]*ft=""[^""]*\|#ff0000\|B""", _wire.Sent())
+        Finally
+            Modcommon.CHAT_FONT_BOLD = before(0) : Modcommon.CHAT_FONT_COLOR = before(1)
+        End Try
+    End Sub
+
+    ' The forward form as the chat's Forward fills it: the chosen user gets the message quoted, with the comment.
+    <Fact>
+    Public Sub ForwardFormSendsTheQuotedMessageToTheChosenUser()
+        SignIn()
+        Using frm As New ForwardMessage
+            frm.ParentKey = "2"
+            frm.Init("Ann", "Lunch at 12?", Now.ToString("yyyy-MM-dd HH:mm:ss"), False, 2, "m4", False, "")
+            frm.txtMessage.Text = "See below"
+            frm.ToUserBox.AddUserBox("Bob", "3@chat.local", False, False, "", True)
+            GetType(ForwardMessage).GetMethod("picSend_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {frm.picSend, EventArgs.Empty})
+        End Using
+        Dim forwarded As String = Text.RegularExpressions.Regex.Match(_wire.Sent(), "<message[^>]*to=""3@chat.local""[^>]*>.*?</message>").Value
+        Assert.Contains("rid=""1""", forwarded)
+        Assert.Contains("Lunch at 12?", forwarded)
+        Assert.Contains("See below", forwarded)
+    End Sub
+
+    ' Star this Message keeps the star of the chosen message; a second time takes it away.
+    <Fact>
+    Public Sub StarringAMessageKeepsItAndASecondTimeTakesItAway()
+        SignIn()
+        StarredMessagesHelper.Init()
+        Dim chat = OpenChat(2)
+        Dim toggle = GetType(ChatMaster).GetMethod("ToggleStarredMessage", BindingFlags.NonPublic Or BindingFlags.Instance)
+        toggle.Invoke(chat, {"m6", Modcommon.OMLOGDB.CTableName(Now), "Ann", False})
+        Assert.True(StarredMessagesHelper.CheckMessageExists("m6"))
+        Assert.Contains("m6", Modcommon.OMLOGDB.GetStarredMessageIDs())
+        toggle.Invoke(chat, {"m6", Modcommon.OMLOGDB.CTableName(Now), "Ann", False})
+        Assert.False(StarredMessagesHelper.CheckMessageExists("m6"))
+        Assert.DoesNotContain("m6", Modcommon.OMLOGDB.GetStarredMessageIDs())
+    End Sub
+
+    ' A reminder whose time the command does not read is answered in the chat, not sent.
+    <Fact>
+    Public Sub ReminderWithoutATimeIsAnsweredAsInvalid()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "/remind me ""call Bob"" later", Keys.Enter)
+        Assert.Contains("Invalid Reminder", tabs.Text)
+        Assert.DoesNotContain("<body>", _wire.Sent())
+    End Sub
+
+    ' Create a Chat Room: the room is joined with its name, and once the room answers, its settings go out with the chosen member.
+    <Fact>
+    Public Sub NewChatRoomIsJoinedAndItsMembersGoOutOnceTheRoomAnswers()
+        SignIn()
+        Dim meItem As New RosterItem With {.Jid = New Jid("1@chat.local/pc"), .Name = "Me"}
+        meItem.AddGroup("Sales")
+        Actions.ProcessRoster(ExClient.Client, meItem, True, False, False)
+        Using f As New frmCustomGroupsNew(False, True)
+            f.Show()
+            f.txtCusGroup.TBox.Text = "Sales room"
+            f.SearchUserBox.AddUserBox("Bob", "3@chat.local", False, False, "", True)
+            GetType(frmCustomGroupsNew).GetMethod("lblSaveSettings_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f.lblSaveSettings, EventArgs.Empty})
+            Dim join As String = Text.RegularExpressions.Regex.Match(_wire.Sent(), "<presence[^>]*chatroomname=""Sales room""[^>]*>").Value
+            Dim room As String = Text.RegularExpressions.Regex.Match(join, "to=""([^""/]+)").Groups(1).Value
+            Assert.Contains("conference.", room)
+            ExClient.Client.PresenceGrabber.Handle(New Presence With {.Id = Text.RegularExpressions.Regex.Match(join, " id=""([^""]+)""").Groups(1).Value, .From = New Jid(room & "/Me")})
+            Assert.Matches("<iq[^>]*to=""" & room & """[^>]*>.*muc#owner.*Sales room.*3@chat.local", _wire.Sent())
+        End Using
     End Sub
 
 End Class

@@ -266,8 +266,11 @@ Public Module HtmlHelper
         Return ICHAT_DESIGN.GetStyles()
     End Function
 
+    ''' <summary>The design's script and the page functions its message buttons name: acknowledge, and close of a command's answer.</summary>
     Public Function GetJavascript() As String
-        Return ICHAT_DESIGN.GetJS()
+        Return ICHAT_DESIGN.GetJS() & vbCrLf &
+               "function sendacknowledgement(key, id, table) { window.external.SendAcknowledgement(key, id, table); }" & vbCrLf &
+               "function closechatcommand(el) { var d = el.parentNode; if (d && d.parentNode) d.parentNode.removeChild(d); }"
     End Function
 
     Public Function GetViewlogStyles() As String
