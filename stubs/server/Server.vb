@@ -99,13 +99,14 @@ Partial Public Class Server
         Loop
     End Sub
 
-    ' Discovery: any datagram (the client sends IAMLINKSERVER) is answered, so the client learns this machine's address.
+    ' Discovery: the client's IAMLINKSERVER is answered when it comes over loopback (where the TCP listener is), so the
+    ' client learns an address it can reach.
     Private Sub AnswerDiscovery(udpPort As Integer)
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Any, udpPort))
             Do
                 Dim remote As New IPEndPoint(IPAddress.Any, 0)
                 Dim data = udp.Receive(remote)
-                If Encoding.UTF8.GetString(data).Trim = "IAMLINKSERVER" Then
+                If Encoding.UTF8.GetString(data).Trim = "IAMLINKSERVER" AndAlso IPAddress.IsLoopback(remote.Address) Then
                     Dim reply = Encoding.UTF8.GetBytes("IAMLINKSERVER")
                     udp.Send(reply, reply.Length, remote)
                 End If

@@ -2,12 +2,15 @@ Imports System.Collections.Concurrent
 Imports System.Diagnostics
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
+Imports TortaTro
 Imports OM.Client
 Imports OM.Packet.protocol.client
 
 ' The connection: XMPPClient signs in over its TLS stream to the chat server stand-in (started here on a free
 ' loopback port), gets the roster and sees other clients' presence; a wrong password ends as UnAuthenticated;
-' the message router hands an awaited reply to its callback.
+' the message router hands an awaited reply to its callback. The sign-in form finds the stand-in by discovery and
+' test-connects a typed address; the stand-in going away and coming back; change password; the update check.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -17,21 +20,36 @@ Public Class ConnectionTests
     Private _rosterSize As Integer
     Private ReadOnly _clients As New List(Of XMPPClient)
 
-    ' Starts the stand-in (built by .ci/run) on a free loopback port with a copy of its users file.
-    Private Sub StartServer()
+    ' Starts the stand-in (built by .ci/run) on a free loopback port with a copy of its users file and these setting
+    ' lines; udp 0 turns its discovery answer off. Started again, it keeps its port and file.
+    Private Sub StartServer(Optional udp As Integer = 0, Optional settings As String = "")
         Dim root As String = AppDomain.CurrentDomain.BaseDirectory
         While Not Directory.Exists(Path.Combine(root, "stubs", "server"))
             root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
         End While
         Dim dir As String = Path.Combine(root, "stubs", "server", "bin", "Debug", "net48")
-        _users = Path.Combine(Path.GetTempPath(), "users" & Guid.NewGuid().ToString("N") & ".txt")
-        File.Copy(Path.Combine(root, "stubs", "server", "users.txt"), _users)
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : _port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --users ""{2}""", Path.Combine(dir, "ChatServer.exe"), _port, _users)) With {
+        If _users Is Nothing Then
+            _users = Path.Combine(Path.GetTempPath(), "users" & Guid.NewGuid().ToString("N") & ".txt")
+            File.WriteAllText(_users, settings & File.ReadAllText(Path.Combine(root, "stubs", "server", "users.txt")))
+            _port = FreePort()
+        End If
+        _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp {3} --users ""{2}""", Path.Combine(dir, "ChatServer.exe"), _port, _users, udp)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         Assert.StartsWith("listening", _server.StandardOutput.ReadLine())
     End Sub
+
+    ' A free loopback port under 32768: the sign-in form keeps a port in a Short.
+    Private Shared Function FreePort() As Integer
+        Dim rnd As New Random()
+        Do
+            Dim l As New TcpListener(IPAddress.Loopback, rnd.Next(20000, 32768))
+            Try
+                l.Start() : l.Stop()
+                Return CType(l.LocalEndpoint, IPEndPoint).Port
+            Catch ex As SocketException
+            End Try
+        Loop
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each c In _clients
@@ -39,7 +57,7 @@ Public Class ConnectionTests
         Next
         If _server Is Nothing Then Return
         If Not _server.HasExited Then _server.Kill()
-        File.Delete(_users)
+        If _users IsNot Nothing Then File.Delete(_users)
     End Sub
 
     ' Connects a client and returns the queue of its state changes (state|details).
@@ -64,6 +82,19 @@ Public Class ConnectionTests
         Assert.True(q.TryTake(s, 15000), "no state change within 15 s")
         Return s
     End Function
+
+    ' Lets the forms' queued calls run until the condition holds (10 s at most).
+    Private Shared Function WaitFor(cond As Func(Of Boolean)) As Boolean
+        Dim deadline As Date = Now.AddSeconds(10)
+        While Not cond() AndAlso Now < deadline
+            System.Windows.Forms.Application.DoEvents() : Threading.Thread.Sleep(20)
+        End While
+        Return cond()
+    End Function
+
+    Private Shared Sub Click(c As System.Windows.Forms.Control)
+        GetType(System.Windows.Forms.Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {EventArgs.Empty})
+    End Sub
 
     <Fact>
     Public Sub SignInGetsDetailsRosterAndOwnPresence()
@@ -118,5 +149,97 @@ Public Class ConnectionTests
         TortaTro.Actions.ProcessMessage(Nothing, m)
         Assert.Same(m, got)
         Assert.False(OM.Common.ToDoDelegateArgTask.CheckTaskExists(m.Id))
+    End Sub
+
+    <Fact>
+    Public Sub SignInFormWithNoAddressFindsTheStandInAndContinueTestConnectsAndSavesOrSaysItFailed()
+        StartServer(TortaTro.Constants.UDP_SERVER_PORT)
+        Dim config As String = ConfigHelper.GetPath(), hadConfig As Boolean = File.Exists(config)
+        Dim saved As String = CStr(RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverIP))
+        If hadConfig Then File.Move(config, config & ".bak")
+        RegistryHelper.DeleteValue("Security", RegistryKeyword.LinkserverIP)
+        Dim f As New frmLogin
+        Try
+            f.Show()
+            Assert.True(WaitFor(Function() f.pnlUserDetail.Visible), "discovery found no server")
+            Assert.Equal("127.0.0.1", f.stxtServerIP.TBox.Text)
+            Assert.Equal("127.0.0.1", RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverIP))
+            f.stxtServerIP.TBox.Text = "127.0.0.1:" & FreePort()
+            Click(f.lblContinue)
+            Assert.True(WaitFor(Function() f.lblTestStatus.Text <> ""), "no answer for a wrong address")
+            Assert.Equal("Connection to Server has failed", f.lblTestStatus.Text)
+            f.stxtServerIP.TBox.Text = "127.0.0.1:" & _port
+            Click(f.lblContinue)
+            Assert.True(WaitFor(Function() CStr(RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverIP)) = f.stxtServerIP.TBox.Text), "address not saved: " & f.lblTestStatus.Text)
+        Finally
+            f.Close() : f.Dispose()
+            RegistryHelper.SetValue("Security", RegistryKeyword.LinkserverIP, saved)
+            If hadConfig Then File.Move(config & ".bak", config)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StandInStoppingGivesDisconnectedAndTheReconnectSignsInWhenItIsBack()
+        Dim states = SignIn("dave", "dave1")
+        NextState(states) : NextState(states)
+        _server.Kill()
+        Assert.StartsWith("Disconnected|", NextState(states))
+        Assert.Equal(ConnectionState.Disconnected, _clients(0).XmppConnectionState)
+        StartServer()
+        _clients(0).Connect()
+        NextState(states)
+        Assert.StartsWith("Connected|", NextState(states))
+    End Sub
+
+    <Fact>
+    Public Sub ChangePasswordFormStoresTheNewPasswordThatTheNextSignInNeeds()
+        Dim states = SignIn("carol", "carol1")
+        NextState(states) : NextState(states)
+        Dim replies As New BlockingCollection(Of IQ)
+        AddHandler _clients(0).OnIq, Sub(s, iq) replies.Add(iq)
+        Dim before As XMPPClient = ExClient.Client()
+        Dim f As New ChangePassword
+        Try
+            ExClient.Init(_clients(0))
+            f.txtOldPassword.TBox.Text = "carol1" : f.txtNewPassword.TBox.Text = "carol2" : f.txtConfirmPassword.TBox.Text = "carol2"
+            Click(f.lblOkPassword)
+        Finally
+            ExClient.Init(before) : f.Dispose()
+        End Try
+        Dim reply As IQ = Nothing
+        Assert.True(replies.TryTake(reply, 15000))
+        Assert.Equal(IqType.result, reply.Type)
+        Dim old = SignIn("carol", "carol1")
+        NextState(old)
+        Assert.StartsWith("UnAuthenticated|", NextState(old))
+        Dim renewed = SignIn("carol", "carol2")
+        NextState(renewed)
+        Assert.StartsWith("Connected|", NextState(renewed))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCheckShowsTheStandInsNewerVersionAndTheOwnVersionIsNoUpdate()
+        StartServer(settings:="clientversion=9.9.9" & vbLf)
+        Dim messages As New BlockingCollection(Of Message)
+        Dim states = SignIn("dave", "dave1")
+        AddHandler _clients(0).OnMessage, Sub(s, m) messages.Add(m)
+        NextState(states) : NextState(states)
+        Dim before As XMPPClient = ExClient.Client()
+        Dim updates As UpdateVersion = TortaTro.My.MyProject.Forms.UpdateVersion
+        Try
+            ExClient.Init(_clients(0))
+            AutoUpdateClient.RequestLatestVersionNumber()
+            Dim m As Message = Nothing
+            Do
+                Assert.True(messages.TryTake(m, 15000), "no update answer")
+            Loop Until m.GetAttribute("cmd") = "53"
+            Actions.ProcessMessage(_clients(0), m)
+            Assert.True(updates.Visible)
+            Assert.Contains("9.9.9", updates.Controls(0).Text)
+            m.Body = "om_wpatch_" & TortaTro.My.MyProject.Application.Info.Version.ToString()
+            Assert.False(AutoUpdateClient.IsLatestVersion(m, Nothing))
+        Finally
+            ExClient.Init(before) : updates.Close()
+        End Try
     End Sub
 End Class

@@ -140,7 +140,8 @@ Namespace Global.OM.Client
             Catch ex As Exception
                 Func.AppendFile(ex)
                 If gen = _generation Then
-                    Disconnect(gen, If(IsTestConnection, ConnectionState.ConnectionRefused, ConnectionState.Disconnected), ex.Message, False)
+                    ' A socket error goes by its name (e.g. ConnectionRefused), which the sign-in form turns into its own text.
+                    Disconnect(gen, If(IsTestConnection, ConnectionState.ConnectionRefused, ConnectionState.Disconnected), If(TypeOf ex Is SocketException, DirectCast(ex, SocketException).SocketErrorCode.ToString(), ex.Message), False)
                 End If
             Finally
                 If reader IsNot Nothing Then reader.Close()
