@@ -270,6 +270,7 @@ Partial Friend NotInheritable Class Actions
                                     '/* Message Declined Voicecall
                                     recexargs = ICHAT_TABS.GetExtendsArg(key)
                                     If recexargs Is Nothing Then Exit Sub
+                                    cf.CloseRD(recexargs, "V")
                                     cf.ChangeVoicechatImage(recexargs, "")
                                     cf.HideVoiceVideoRequestPanel(recexargs)
                                     cf.SendVoiceVideocallMessage(False, UserCollection.GetUser(UserID(CType(CType(msg, XMPPMessage).To, Jid).Bare)).Name, , key)
@@ -324,6 +325,7 @@ Partial Friend NotInheritable Class Actions
                                 voicerequestgroup = True
                             End If
                             cf.CloseRD(recexargs, "V")
+                            cf.StopVoiceRequestTimer()
                             cf.ChangeVoicechatImage(recexargs, "")
                             If voicerequestgroup = True Then
                                 cf.SendVoiceVideocallMessage(True, UserCollection.GetUser(UserID(CType(CType(msg, XMPPMessage).To, Jid).Bare)).Name, , key)

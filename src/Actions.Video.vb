@@ -76,6 +76,7 @@ Partial Friend NotInheritable Class Actions
                 ' the other side ended the call or withdrew the request
                 Dim inCall As Boolean = xArg.VideoChatTag.Equals("G")
                 cf.CloseRD(xArg, CALLTYPE.VideoChat)
+                cf.StopVoiceRequestTimer()
                 cf.ChangeVideochatImage(xArg, "")
                 If inCall Then cf.SendVoiceVideocallMessage(True, UserCollection.GetUser(UserID(CType(CType(msg, XMPPMessage).To, Jid).Bare)).Name, , key)
                 cf.HideRequestcall(xArg)

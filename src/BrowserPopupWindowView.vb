@@ -426,11 +426,11 @@ function setexternalscrolltop(id){
             cForm.HideRequestcall(xArg)
             cForm.SendVoiceVideocallMessage(False, xArg.Vsender, True, "")
             If xArg.VoiceChatTag.Equals("R") Then
-                xArg.RDVC = Nothing
+                cForm.CloseRD(xArg, CALLTYPE.VoiceChat)
                 cForm.ChangeVoicechatImage(xArg, "", False)
                 cForm.CancelVoiceChatcmd(xArg)
             Else
-                xArg.RDV = Nothing
+                cForm.CloseRD(xArg, CALLTYPE.VideoChat)
                 cForm.ChangeVideochatImage(xArg, "", False)
                 cForm.CancelVideoChatcmd()
             End If

@@ -438,7 +438,7 @@ Partial Public Class ChatMaster
                 If Not msg.Body.ToString().Contains(":") Then
                     body = ChangeLanguageForText("Call to") & " " & UserCollection.GetUser(Modcommon.UserID(msg.To)).Name
                 Else
-                    body = ChangeLanguageForText("Call to") & " " & UserCollection.GetUser(Modcommon.UserID(msg.To)).Name & " (" & Microsoft.VisualBasic.Right(msg.Body.ToString(), 5) & ")"
+                    body = ChangeLanguageForText("Call to") & " " & UserCollection.GetUser(Modcommon.UserID(msg.To)).Name & " (" & Mid(msg.Body.ToString(), msg.Body.ToString().Length - 5, 5) & ")"
                 End If
                 isCall = True
             End If

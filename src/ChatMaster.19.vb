@@ -147,6 +147,7 @@ Partial Public Class ChatMaster
             ' On the calling side, ringing runs as an interval task, while the receiving side
             ' calls Playring directly.
             ToDoIntervalTask.Add("PLAYRING", AddressOf Playring, 1)
+            StartVoiceRequestTimer(xArg)
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -12,6 +12,7 @@ Partial Public Class ChatMaster
     Inherits OM.Plugin.Details
 
     Private Const RING_REPEAT_SECONDS As Integer = 3
+    Private Const VOICE_REQUEST_SECONDS As Integer = 60
 
 #Region "Page output"
 
@@ -618,6 +619,14 @@ Partial Public Class ChatMaster
 
 #Region "Timers"
 
+    ''' <summary>A call request nobody answers ends after VOICE_REQUEST_SECONDS as a missed call (EndVoiceRequestTimer).</summary>
+    Private Sub StartVoiceRequestTimer(ByVal xArg As ExtendsChatArgs)
+        StopVoiceRequestTimer()
+        _tmrvoicerequest = New System.Timers.Timer(VOICE_REQUEST_SECONDS * 1000) With {.AutoReset = False, .SynchronizingObject = Me}
+        AddHandler _tmrvoicerequest.Elapsed, Sub() ICHAT_TABS.EndVoiceRequestTimer(Me, xArg)
+        _tmrvoicerequest.Start()
+    End Sub
+
     Public Sub StopVoiceRequestTimer()
         Try
             If _tmrvoicerequest Is Nothing Then Return
@@ -756,6 +765,7 @@ Partial Public Class ChatMaster
             If Not String.IsNullOrEmpty(VOICE_CODEC_SETTINGS) Then message.SetAttribute("codecsettings", VOICE_CODEC_SETTINGS)
             ExClient.Client().Send(message)
             ToDoIntervalTask.Add("PLAYRING", AddressOf Playring, 1)
+            StartVoiceRequestTimer(xArg)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -795,7 +805,7 @@ Partial Public Class ChatMaster
         End Try
     End Sub
 
-    ''' <summary>Refuses (or, as caller, withdraws) a pending voice or video request: C=1 to the other side, A=0 to the own other sessions.</summary>
+    ''' <summary>Refuses (or, as caller, withdraws) a pending voice or video request: A=0 (C=1 when withdrawn) to the other side, A=0 to the own other sessions.</summary>
     Public Sub CancelVideoVoiceRequest(ByVal xArg As ExtendsChatArgs, ByVal str As String, ByVal sendername As String)
         Try
             If xArg Is Nothing Then Return
@@ -820,7 +830,7 @@ Partial Public Class ChatMaster
             m.SetAttribute("cmd", IIf(isVoice, 56, 55))
             m.SetAttribute("sname", ExClient.Client().Displayname)
             m.SetAttribute("K", xArg.Vchannel)
-            m.SetAttribute("C", "1")
+            If sendername = ExClient.Client().Displayname Then m.SetAttribute("C", "1") Else m.SetAttribute("A", "0")
             ExClient.Client().Send(m)
             CancelVideoVoiceRequestofOtherDevices(xArg, IIf(isVoice, "voice", "video"))
             VoiceRequestChatHelper.RemoveChat(xArg.Key)
@@ -925,7 +935,7 @@ Partial Public Class ChatMaster
                     If xArg.remotedesktopTag <> CALLTYPE.RejoinChannel Then ChangeRemoteDesktopImage(xArg, "", False)
                 End If
             End If
-            If xArg.Key = _sendKey.Bare Then DisplayChatToolIcons(xArg, False)
+            If xArg.Key = _sendKey.Bare Then DisplayChatToolIcons(xArg, False) : DisplayChatToolMoreIcons(xArg)
         Catch ex As Exception
             Func.LogData("CloseRD", ex)
         End Try

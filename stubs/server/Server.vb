@@ -246,7 +246,7 @@ Partial Public Class Server
     Private Function Details(u As UserRecord) As String
         Dim f As String() = {
             "1", u.Id.ToString(), String.Format("{0}@{1}", u.Id, Domain), u.Name, u.Display, u.Dept, u.Gender, u.Email, u.Phone, u.Status, u.Show,
-            Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", ""), "1", "1", Setting("remotedesktop", "0"), Setting("voicechat", "0"), Setting("videochat", "0"), "0",
+            Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", ""), "1", "1", Setting("remotedesktop", "1"), Setting("voicechat", "1"), Setting("videochat", "1"), "0",
             "0", "1", "0", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), Setting("version", "2.0.0"), "0", "1", "0", "0", "0", "1", "0", "1", "1", "0", "0",
             "0", "1", "1", "0", "1", "0", "0", WebPort.ToString(), "0"}
         Return String.Join("^", f)
@@ -313,6 +313,7 @@ Partial Public Class Server
     Private Sub HandleMessage(s As Session, el As XElement, toJid As String)
         Dim target = FindUser(toJid)
         If Activity(s, el, target) Then Return
+        If CodecSettings(s, el, target) Then Return
         If target IsNot Nothing Then
             Console.WriteLine("{0} -> {1}: message type={2} mt={3} cmd={4} [{5}]", s.User.Name, target.Name, CStr(el.Attribute("type")), CStr(el.Attribute("mt")), CStr(el.Attribute("cmd")), String.Join(" ", el.Elements().Select(Function(c) c.Name.LocalName)))
             ' Only messages with a body are kept for an offline user; the sender hears that the server has it.

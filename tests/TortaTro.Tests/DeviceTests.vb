@@ -93,9 +93,59 @@ Public Class DeviceTests
         Assert.True(xArg.CallStartTime.Year > 1900)
         chat.Voicechat_click(xArg)
         Assert.False(Modcommon.VOICECALL)
+        Assert.Matches("^Call to Ann \(\d\d:\d\d\)$", Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 2).Last().Message)
         chat.Voicechat_click(xArg)
         Receive("A", "0", "K", xArg.RDVC.Jchannel)
         Assert.Equal("", xArg.VoiceChatTag)
+        Assert.Null(xArg.RDVC)
+        Assert.False(Modcommon.CALLREQUEST)
+    End Sub
+
+    <Fact>
+    Public Sub VideoCallIsAcceptedInThePopupAndItsToolIconComesBackWhenItEnds()
+        SignIn()
+        Modcommon.ENABLE_VIDEO_CHAT = True
+        Receive(55, "R", "1", "K", "video-a")
+        Application.OpenForms.OfType(Of VoipNotification)().Single().Controls.Find("btnAccept", True).Cast(Of Button)().Single().PerformClick()
+        Dim chat As ChatMaster = Modcommon.ICHAT_TABS.GetChatForm("2@chat.local")
+        Dim xArg As ExtendsChatArgs = chat.GetExtendsArg()
+        Assert.True(Modcommon.VIDEOCALL)
+        Assert.Equal("video-a", xArg.RDV.Jchannel)
+        Assert.Same(chat.pnlChatToolContainer, chat.picVideoChat.Parent)
+        Receive(55, "C", "1", "K", "video-a")
+        Assert.Null(xArg.RDV)
+        Assert.False(Modcommon.VIDEOCALL)
+        Assert.Same(chat.pnlMoreIcons, chat.picVideoChat.Parent)
+    End Sub
+
+    ' The server's codec answer (mt=5 cmd=122, as from the peer) sends the request its cmd2 names.
+    <Theory>
+    <InlineData(56, True, False, False)>
+    <InlineData(55, False, True, False)>
+    <InlineData(54, False, False, True)>
+    Public Sub TheServersCodecAnswerSendsTheRequestOfTheKindItNames(cmd2 As Integer, voice As Boolean, video As Boolean, desktop As Boolean)
+        SignIn()
+        Dim chat As ChatMaster = Actions.OpenChatWindow(UserCollection.GetUser(2), True, False)
+        Receive(122, "mt", "5", "cmd2", cmd2.ToString())
+        Dim xArg As ExtendsChatArgs = chat.GetExtendsArg()
+        Assert.Equal({voice, video, desktop}, {xArg.RDVC IsNot Nothing, xArg.RDV IsNot Nothing, xArg.RD IsNot Nothing})
+        Assert.True(If(xArg.RDVC, If(xArg.RDV, xArg.RD)).Senderr)
+        chat.CloseRD(xArg, "")
+    End Sub
+
+    <Fact>
+    Public Sub ARequestNobodyAnswersEndsAsAMissedCall()
+        SignIn()
+        Dim chat As ChatMaster = Actions.OpenChatWindow(UserCollection.GetUser(2), True, False)
+        Dim xArg As ExtendsChatArgs = chat.GetExtendsArg()
+        chat.Voicechat_click(xArg)
+        chat._tmrvoicerequest.Interval = 50
+        Dim until As Date = Now.AddSeconds(5)
+        While xArg.VoiceChatTag = "R" AndAlso Now < until
+            Application.DoEvents()
+        End While
+        Assert.False(Modcommon.CALLREQUEST)
+        Assert.Equal("Call to Ann", Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 2).Last().Message)
     End Sub
 
     <Fact>

@@ -304,15 +304,15 @@ Public Module HtmlHelper
     ''' <summary>showvoipnotification(name, photo, text, isVoice, key, channel, imageType, groupTitle, groupPhoto) and hidevoipnotification().</summary>
     Public Function GetVoipNotificationJS() As String
         Return "var voip = {};" & vbCrLf &
+               "function voipfield(c) { var a = $('voip-notification').getElementsByTagName('*'); for (var i = 0; i < a.length; i++) if ((' ' + a[i].className + ' ').indexOf(' ' + c + ' ') >= 0) return a[i]; }" & vbCrLf &
                "function showvoipnotification(name, photo, msg, isVoice, key, channel, imageType, groupTitle, groupPhoto) {" & vbCrLf &
                " voip = { name: name, key: key, channel: channel, type: (isVoice == '1' ? 'voice' : 'video') };" & vbCrLf &
-               " if ($('voipphoto')) $('voipphoto').src = groupTitle ? groupPhoto : photo;" & vbCrLf &
-               " if ($('voipname')) $('voipname').innerText = groupTitle ? groupTitle : name;" & vbCrLf &
-               " if ($('voipmsg')) $('voipmsg').innerText = msg;" & vbCrLf &
-               " show('voip'); }" & vbCrLf &
-               "function hidevoipnotification() { hide('voip'); }" & vbCrLf &
-               "function acceptvoip() { window.external.AcceptVideoVoiceRequest(voip.key, voip.name, voip.channel, voip.type); }" & vbCrLf &
-               "function declinevoip() { window.external.CancelVideoVoiceRequest(voip.key, voip.name, voip.type); }"
+               " voipfield('photo').src = photo; voipfield('name').innerText = name; voipfield('call-status').innerText = msg;" & vbCrLf &
+               " if (groupTitle) { voipfield('gphoto').src = groupPhoto; voipfield('gname').innerText = groupTitle; voipfield('group-name').className = 'group-name'; }" & vbCrLf &
+               " show('voip-notification'); }" & vbCrLf &
+               "function hidevoipnotification() { hide('voip-notification'); }" & vbCrLf &
+               "function voicevideoaccept(type) { window.external.AcceptVideoVoiceRequest(voip.key, voip.name, voip.channel, type); }" & vbCrLf &
+               "function voicevideodecline() { window.external.CancelVideoVoiceRequest(voip.key, voip.name, voip.type); }"
     End Function
 
     Public Function GetViewLogUserListCSS() As String
