@@ -619,7 +619,7 @@ PassToClickHandler:
     Public Sub DockToRight()
         Try
             ' The setting defaults to True. When it is off, the tools panel moves back left, but
-            ' only if it currently sits in stcCenter, and the user list is shown.
+            ' only if it currently sits in stcCenter, and the user list is shown (as MoveRightSide does).
             If Not Func.CBoolean(Modcommon.OMDB.GetSettingsValue("IsDockRight", "True", True)) Then
                 If pnlTools.Parent.Parent.Name = stcCenter.Name Then
                     MoveToolsPanelToLeftSide()

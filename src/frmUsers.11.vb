@@ -681,6 +681,7 @@ Partial Public Class frmUsers
             ' Columns are created only when the grid has none, so existing column setup is kept.
             If (dgvUsers.ColumnCount = 0) Then
                 InitializeUserGrid(True)
+                If ExClient.Client.Authenticated Then LoadCurrentUser()
             End If
             ' The Online Users count is reset to 0 before the grid is rebuilt from all users.
             GroupCollection.GetGroup("Online Users").UsersCount = 0

@@ -371,6 +371,7 @@ Partial Public Class frmUsers
             dgvUsers.AllowUserToAddRows = False
             dgvUsers.VirtualMode = True
             InitializeUserTable()
+            dgvUsers.AutoGenerateColumns = False
             dgvUsers.DataSource = userstable
             Dim txtCol As New TextAndImageColumn()
             txtCol.Image = My.Resources.arrow_new_down2

@@ -407,8 +407,8 @@ Partial Public Class frmUsers
     Private Function GetRect2(ByVal status As String, ByVal p As Point, ByVal dgv As DataGridView, ByVal sz As SizeF, ByVal fp As Font) As String
         Dim rText As New Rectangle(p.X, p.Y, (dgv.Width - 40), 40)
         Dim s As String = StrDup(status.Length, " ")
-        ' Widen one space at a time until the measured width passes sz.Width.
-        While TextRenderer.MeasureText(s, fp).Width <= sz.Width
+        ' Widen one space at a time until the measured width passes sz.Width (measured before a bar: trailing spaces may not count).
+        While TextRenderer.MeasureText(s & "|", fp).Width - TextRenderer.MeasureText("|", fp).Width <= sz.Width
             s = s & StrDup(1, " ")
         End While
         Return s

@@ -332,15 +332,8 @@ Partial Public Class frmUsers
         If SHOW_FAVOURITE_USERS AndAlso Not RECENT_TAB_SELECTED AndAlso Not ALL_USERS_TAB_SELECTED Then ShowFavouriteUsers(True)
     End Sub
 
-    ' The local Favorites group, used when the server keeps no default custom group.
+    ' The Favorites group: the favourite users and rooms (the members of the default custom group that the server keeps).
     Private Sub AddDefaultFavorites()
-        Dim defaults As List(Of CustomGroup) = Nothing
-        Try
-            defaults = OMDB.GetDefaultCustomGroup()
-        Catch ex As Exception
-            LogData(ex)
-        End Try
-        If defaults IsNot Nothing AndAlso defaults.Count > 0 Then Return
         Dim favUsers As New List(Of LUser)
         For Each id As String In FavouriteHelper.Users.ToList()
             Dim uid As Long

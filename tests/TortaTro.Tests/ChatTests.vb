@@ -23,6 +23,7 @@ Public Class ChatTests
             If Not f.IsDisposed Then f.Dispose()
         Next
         Util.ChatForms.Clear() : Util.GroupChatForms.Clear()
+        Modcommon.CHAT_PRESET_MESSAGES = Nothing
         If ExClient.Client IsNot Nothing Then ExClient.Client.Close()
     End Sub
 

@@ -73,6 +73,18 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub ABorderedWindowsMaxButtonAndTitleDoubleClickMaximizeAndRestore()
+        Using w As New OM.Plugin.Details() With {.Size = New System.Drawing.Size(400, 300)}
+            w.Show()
+            Dim before As System.Drawing.Rectangle = w.Bounds
+            Raise(w.lblMax, "OnClick", EventArgs.Empty)
+            Assert.Equal(Screen.FromControl(w).WorkingArea, w.Bounds)
+            Raise(w.lblTitle, "OnDoubleClick", EventArgs.Empty)
+            Assert.Equal(before, w.Bounds)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OfflineCountLeavesOutTheSignedInUser()
         ' A new list, as at sign-in: the roster (which names me too) makes its groups.
         TortaTro.My.MyProject.Forms.frmUsers.Dispose()
@@ -185,6 +197,31 @@ Public Class MainWindowTests
         Assert.Equal(Not was, Main.pnlTools.Visible)
         Raise(Main.lblArrow, "OnClick", EventArgs.Empty)
         Assert.Equal(was, Main.pnlTools.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ToolIconsOpenInformationAndTheListWhichASignInDockedLeftShowsToo()
+        SignIn()
+        GetType(frmMain).GetField("_plugins", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Main, New List(Of PluginInfo))
+        GetType(frmMain).GetMethod("BindPlugins", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Main, Nothing)
+        Dim info As Information = TortaTro.My.MyProject.Forms.Information
+        Dim shown As New List(Of Form)
+        Try
+            Raise(Main.pnlTools.Controls("Information").Controls(0), "OnClick", EventArgs.Empty)
+            Assert.True(info.Visible)
+            Main.LoadForms(FrmType.LoadingScreen) : shown.Add(CURRENTMAIN_FORM)
+            Raise(Main.pnlTools.Controls("User").Controls(0), "OnClick", EventArgs.Empty)
+            Assert.Same(TortaTro.My.MyProject.Forms.frmUsers, CURRENTMAIN_FORM)
+            Assert.Equal(1, TortaTro.My.MyProject.Forms.frmUsers.dgvUsers.Columns.Count)
+            Main.LoadForms(FrmType.LoadingScreen) : shown.Add(CURRENTMAIN_FORM)
+            Modcommon.OMDB.SaveSettingstoDB("IsDockRight", "False")
+            Main.DockToRight()
+            Assert.Same(TortaTro.My.MyProject.Forms.frmUsers, CURRENTMAIN_FORM)
+        Finally
+            Modcommon.OMDB.SaveSettingstoDB("IsDockRight", "True")
+            info.Dispose()
+            shown.ForEach(Sub(f) f.Dispose())
+        End Try
     End Sub
 
     <Theory>

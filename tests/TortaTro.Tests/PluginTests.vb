@@ -221,28 +221,6 @@ Public Class PluginTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub DockedLeftTheToolsStayLeftAtTheNextSignInWhichShowsTheUserList()
-        Modcommon.OMDB = New OM.OMDB.OMRepository(IO.Path.Combine(IO.Path.GetTempPath(), "dock" & Guid.NewGuid().ToString("N") & ".db3"))
-        Modcommon.OMDB.SaveSettingstoDB("IsDockRight", "False") ' as Dock Left on the tools panel's menu saves it
-        Dim wasShown As Boolean
-        Dim main As frmMain = ShownMain(wasShown)
-        Dim userIcon As PluginImage = Nothing
-        If main.GetControlFromPluginTools("User") Is Nothing Then ' the icon that the first sign-in binds
-            userIcon = New PluginImage(New Drawing.Bitmap(1, 1), New Drawing.Bitmap(1, 1), Nothing, Nothing, "User") With {.Name = "User"}
-            main.pnlTools.Controls.Add(userIcon)
-        End If
-        Try
-            main.ChangeMainForm(New Windows.Forms.Form With {.Text = "Sign In"})
-            main.DockToRight() ' at the end of the roster after signing in
-            Assert.Same(TortaTro.My.MyProject.Forms.frmUsers, Modcommon.CURRENTMAIN_FORM)
-            Assert.NotSame(main.stcCenter, main.pnlTools.Parent.Parent)
-        Finally
-            If userIcon IsNot Nothing Then main.pnlTools.Controls.Remove(userIcon)
-            If Not wasShown Then main.Hide()
-        End Try
-    End Sub
-
     Public Class ModuleWithoutHandler
         Implements IModule
         Public Sub OnReceived(text As String)

@@ -91,6 +91,16 @@ Public Class UserListTests
     End Sub
 
     <Fact>
+    Public Sub SortByNameListsEveryOnlineUserWithMeUnderOneHeader()
+        Dim f = LoadRoster(Staff.Concat({"1|Me|Admin|"}).ToArray())
+        ExClient.Client.Displayname = "Me" : ExClient.Client.UserKey = "1@chat.local"
+        GetType(OM.Client.XMPPClient).GetField("_authenticated", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(ExClient.Client, True)
+        f.mnuSortName.PerformClick()
+        Settle()
+        Assert.Equal({"Online Users (4):G", "Ann:U", "Bob:U", "Dee:U", "Me:U", "Offline Users (1):O"}, Rows(f))
+    End Sub
+
+    <Fact>
     Public Sub PressOnAGroupHeaderCollapsesItAndASecondPressExpandsIt()
         Dim f = LoadRoster(Staff)
         Press(f, 2, MouseButtons.Left)
@@ -134,6 +144,16 @@ Public Class UserListTests
     End Sub
 
     <Fact>
+    Public Sub MyTabListsTheFavouritesThatTheServerKeepsAsTheDefaultGroup()
+        Dim f = LoadRoster(Staff)
+        Modcommon.OMDB.SaveCustomGroups(New List(Of OM.OMDB.DTO.CustomGroup) From {New OM.OMDB.DTO.CustomGroup With {.ServerCustomGroupID = 7, .CustomGroupName = "Favorites", .IsDefault = True}},
+                                        New List(Of OM.OMDB.DTO.CustomGroupUser) From {New OM.OMDB.DTO.CustomGroupUser With {.CustomGroupID = 7, .ServerUserID = 5}})
+        CustomGroupHelper.SetFavoriteUsers()
+        ClickOn(f.lblFavouriteUser)
+        Assert.Equal({"Favorites:G", "Dee:U"}, Rows(f))
+    End Sub
+
+    <Fact>
     Public Sub RecentTabListsTheChatWithItsLastMessageAndCountsItUntilRead()
         Dim f = LoadRoster(Staff)
         ClickOn(f.lblRecent)
@@ -144,6 +164,16 @@ Public Class UserListTests
         Assert.Equal("Recent (1)", f.lblRecent.Text)
         f.ChangeRecentTabUserGrid("5@chat.local", True, "", False, False, False, False, "Dee")
         Assert.Equal("Recent", f.lblRecent.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheSpacesBeforeAPersonalMessageReachPastTheStatusText()
+        Dim f = Users()
+        Dim font As New System.Drawing.Font("Segoe UI", 8)
+        Dim status As System.Drawing.Size = TextRenderer.MeasureText("Busy | 09:15 ", font)
+        Dim pad = Threading.Tasks.Task.Run(Of String)(Function() CStr(GetType(frmUsers).GetMethod("GetRect2", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {"Busy | 09:15 ", System.Drawing.Point.Empty, f.dgvUsers, New System.Drawing.SizeF(status.Width, status.Height), font})))
+        Assert.True(pad.Wait(5000), "no padding within 5 s")
+        Assert.True(TextRenderer.MeasureText(pad.Result & "|", font).Width - TextRenderer.MeasureText("|", font).Width > status.Width)
     End Sub
 
     <Fact>

@@ -20,6 +20,10 @@ Namespace Global.OM.Plugin
         Private _borderPadding As Padding?
         Private Const WM_NCHITTEST As Integer = &H84
         Private Const GRIP As Integer = 5
+        ' Under Mono the form's WindowState never reads back a maximize (the window manager's state does not reach it,
+        ' and with none nothing maximizes): there the form keeps it itself, as frmResize does, by its bounds before.
+        Private Shared ReadOnly _ownMax As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+        Private _normalBounds As Rectangle?
 
         Public Sub New()
             InitializeBorder()
@@ -111,7 +115,7 @@ Namespace Global.OM.Plugin
         End Sub
 
         Private Sub SetButtonImages()
-            Dim maxed As Boolean = WindowState = FormWindowState.Maximized
+            Dim maxed As Boolean = IsMaximized()
             If _isDark Then
                 lblMin.Image = Global.TortaTro.My.Resources.Resources.min2
                 lblMax.Image = If(maxed, Global.TortaTro.My.Resources.Resources.restore2, Global.TortaTro.My.Resources.Resources.max2)
@@ -143,12 +147,26 @@ Namespace Global.OM.Plugin
             Me.WindowState = FormWindowState.Minimized
         End Sub
 
+        Private Function IsMaximized() As Boolean
+            Return If(_ownMax, _normalBounds.HasValue, WindowState = FormWindowState.Maximized)
+        End Function
+
         Private Sub lblMax_Click(sender As Object, e As EventArgs) Handles lblMax.Click
-            If Me.WindowState = FormWindowState.Maximized Then
-                Me.WindowState = FormWindowState.Normal
+            If IsMaximized() Then
+                If Not _ownMax Then
+                    Me.WindowState = FormWindowState.Normal
+                Else
+                    Me.Bounds = _normalBounds.Value
+                    _normalBounds = Nothing
+                End If
             Else
                 Me.MaximumSize = Screen.FromControl(Me).WorkingArea.Size
-                Me.WindowState = FormWindowState.Maximized
+                If Not _ownMax Then
+                    Me.WindowState = FormWindowState.Maximized
+                Else
+                    _normalBounds = Me.Bounds
+                    Me.Bounds = Screen.FromControl(Me).WorkingArea
+                End If
             End If
             SetButtonImages()
         End Sub
