@@ -335,9 +335,53 @@ Partial Public Class frmMain
         End Try
     End Function
 
-    ''' <summary>"/remind" chat command: sets a reminder for the user at the time given in the text.</summary>
+    ''' <summary>
+    ''' "/remind" chat command. The reminder list is a plugin of its own, so the reminder is kept here until its
+    ''' time: "in N mins", or the date/time after "at" or "on" ("at 3 pm", "on 12/24 at 3pm"; an "at" time already
+    ''' past is tomorrow's). The chat shows that it is set, and the reminder when it is due.
+    ''' </summary>
     Public Sub AddReminderinchat(ByVal username As String, ByVal message As String, ByVal buzzRequest As String, ByVal chatKey As String)
-        Throw New NotImplementedException("Reminders from the chat command are not available yet.")
+        Try
+            Dim whenText As String = message.Substring(buzzRequest.Length).Trim()
+            Dim words As String() = whenText.Split(" "c)
+            Dim remindAt As Date, minutes As Double
+            If words(0).ToLower = "in" AndAlso words.Length > 1 AndAlso Double.TryParse(words(1), minutes) Then
+                remindAt = Now.AddMinutes(minutes)
+            ElseIf Date.TryParse(whenText.Substring(words(0).Length).Replace(" at ", " "), remindAt) Then
+                If words(0).ToLower = "at" AndAlso remindAt < Now Then remindAt = remindAt.AddDays(1)
+            Else
+                ShowReminderNotification(chatKey, "Invalid Reminder") : Return
+            End If
+            ShowReminderNotification(chatKey, ChangeLanguageForText("Reminder set for") & " " & ToFullDateTimeFormat(remindAt))
+            Dim due As New System.Windows.Forms.Timer With {.Interval = CInt(Math.Max(1, (remindAt - Now).TotalMilliseconds))}
+            AddHandler due.Tick, Sub()
+                                     due.Dispose()
+                                     RemindInChat(username, ChangeLanguageForText("Reminder") & ": " & buzzRequest, chatKey)
+                                 End Sub
+            due.Start()
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+
+    ''' <summary>A due reminder is shown in its chat; "me" hears the buzz sound, anyone else ("all", @user) gets it as a buzz through that user's chat or this one.</summary>
+    Private Sub RemindInChat(ByVal username As String, ByVal reminder As String, ByVal chatKey As String)
+        Try
+            ShowReminderNotification(chatKey, reminder)
+            Dim chat As ChatMaster = If(ICHAT_TABS.IsChatFormExsits(chatKey), ICHAT_TABS.GetChatForm(chatKey), ICHAT_TABS.GetGroupChatForm(chatKey))
+            If username.ToLower = "me" Then
+                If chat IsNot Nothing Then chat.PlayBuzzSound()
+                Return
+            End If
+            Dim u As LUser = UserCollection.GetUserByName(username.TrimStart("@"c))
+            If u IsNot Nothing Then chat = ICHAT_TABS.OpenChatWindow(u, False)
+            If chat Is Nothing Then Return
+            Dim buzz As New OM.Packet.protocol.client.Message With {.Type = chat.GetExtendsArg().MessageType, .Body = reminder}
+            buzz.SetAttribute("buzz", "1")
+            chat.Send(buzz)
+        Catch ex As Exception
+            LogData(ex)
+        End Try
     End Sub
 #End Region
 

@@ -527,6 +527,22 @@ Public Class ChatTests
         Assert.DoesNotContain("<body>", _wire.Sent())
     End Sub
 
+    ' A reminder for me is shown as set, and with its text in the chat when its time comes; nothing is sent.
+    <Fact>
+    Public Sub ReminderForMeIsShownInTheChatWhenItIsDue()
+        Dim tabs = SignIn()
+        Dim chat = OpenChat(2)
+        Press(chat, "/remind me ""call Bob"" in 0.03 mins", Keys.Enter)
+        Assert.Contains("Reminder set for", tabs.Text)
+        Assert.DoesNotContain("Reminder: call Bob", tabs.Text)
+        Dim until As Date = Now.AddSeconds(5)
+        While Not tabs.Text.Contains("Reminder: call Bob") AndAlso Now < until
+            Application.DoEvents()
+        End While
+        Assert.Contains("Reminder: call Bob", tabs.Text)
+        Assert.DoesNotContain("<body>", _wire.Sent())
+    End Sub
+
     ' Create a Chat Room: the room is joined with its name, and once the room answers, its settings go out with the chosen member.
     <Fact>
     Public Sub NewChatRoomIsJoinedAndItsMembersGoOutOnceTheRoomAnswers()
