@@ -117,8 +117,8 @@ Partial Public Class ChatMaster
         ByVal dwExtraInfo As UInt32)
 
     'Declaration for Sending and Receiving Voice Messages As a Record File.
-    <System.Runtime.InteropServices.DllImport("winmm.dll")> _
-    Private Shared Function mciSendString(ByVal command As String, _
+    <System.Runtime.InteropServices.DllImport("winmm.dll", EntryPoint:="mciSendString")> _
+    Private Shared Function winmmSendString(ByVal command As String, _
                                           ByVal buffer As String, _
                                           ByVal bufferSize As Integer, _
                                           ByVal hwndCallback As IntPtr) _
