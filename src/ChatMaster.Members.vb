@@ -197,8 +197,8 @@ Partial Public Class ChatMaster
 
     ''' <summary>
     ''' Shows a received message (or one of the own account's task messages) in the chat, keeps it in the log and
-    ''' reports it as displayed or delivered. isNewMessage is False for a message that was already announced (the
-    ''' message that opened the window, a local copy): no sound, buzz or tab alert; isFromNotification: no sound.
+    ''' reports it as displayed or delivered. isNewMessage is False for the message that opened the window (it still
+    ''' gets its popup or sound and buzz) and for a local copy (none of them, nor a tab alert); isFromNotification: no sound.
     ''' </summary>
     Public Sub IncomingMessage(ByVal xArg As ExtendsChatArgs, ByVal msg As OM.Packet.protocol.client.Message, ByVal isNewMessage As Boolean, ByVal isFromNotification As Boolean)
         If xArg Is Nothing OrElse msg Is Nothing Then Return
@@ -278,7 +278,7 @@ Partial Public Class ChatMaster
 
             If msg.HasAttribute("buzz") Then
                 isBuzz = True
-                If isNewMessage AndAlso Not isOwn Then
+                If (isNewMessage OrElse msg Is xArg.DefaultMessage) AndAlso Not isOwn Then
                     PlayBuzzSound()
                     StartBuzzTimer(True)
                 End If
@@ -346,7 +346,8 @@ Partial Public Class ChatMaster
                 Else
                     MessageAcknowledgement.SendDisplayedReport(msg)
                 End If
-                If isNewMessage AndAlso Not isFromNotification AndAlso xArg.IsNotification AndAlso Not isBuzz Then PlayMessageSound()
+                ' The message that opens the chat (its default message) is as new as one to an open chat: both get the popup or sound.
+                If (isNewMessage OrElse msg Is xArg.DefaultMessage) AndAlso Not isFromNotification AndAlso xArg.IsNotification Then ShowNotification(xArg, body, xArg.Key, msg.Body, isBuzz)
             End If
 
             If SHOW_RECENT_USERS Then

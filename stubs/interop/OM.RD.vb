@@ -1,5 +1,6 @@
 ' Stand-in for the remote desktop / voice / video library OM.RD (its engine and devices are not available here):
-' a session object that keeps the state the chat windows read and raises the events they listen to.
+' a session object that keeps the state the chat windows read and raises the events they listen to; its one
+' camera is a stand-in camera that draws test frames.
 Imports NAudio.Wave
 
 Namespace Global.OM.RD
@@ -78,7 +79,7 @@ Namespace Global.OM.RD
         Public Event UpdateVideoDevice As UpdateVideoDeviceEventHandler
         Public Event SendLocalVideo As SendLocalVideoEventHandler
 
-        ''' <summary>Last local video frame (none without a camera engine).</summary>
+        ''' <summary>Last frame of the camera preview (Nothing while none runs).</summary>
         Public Shared Property VideoBmp As Bitmap
         Public Shared ReadOnly VideoDevices As New Dictionary(Of String, String)
         Public Shared ReadOnly captureformats As New Dictionary(Of String, String)
@@ -93,6 +94,12 @@ Namespace Global.OM.RD
         Private _testingVoice As Boolean
         Private _popupShown As Boolean
         Private _statusPopup As Boolean
+        Private WithEvents _cameraClock As System.Windows.Forms.Timer
+        Private _frameCount As Integer
+
+        ''' <summary>The camera listed on this machine, which has no camera engine: it draws colour bars with its name, the time and the frame number.</summary>
+        Public Const StandInCameraName As String = "Stand-in Camera"
+        Private Shared ReadOnly StandInFrameSize As New Size(320, 240)
 
         Public ReadOnly Property dlgv As New VideoDialog
         Public Property Senderr As Boolean
@@ -126,18 +133,21 @@ Namespace Global.OM.RD
             End SyncLock
         End Sub
 
-        ''' <summary>Refreshes the camera list (none without a camera engine) and tells the listeners.</summary>
+        ''' <summary>Refreshes the camera list (the stand-in camera, by its key, and its one capture format, whose key holds the camera's name) and tells the listeners.</summary>
         Public Sub GetVideodevices()
             VideoDevices.Clear()
             captureformats.Clear()
+            VideoDevices("0") = StandInCameraName
+            captureformats(String.Format("{0} {1}x{2}", StandInCameraName, StandInFrameSize.Width, StandInFrameSize.Height)) = String.Format("{0} x {1}", StandInFrameSize.Width, StandInFrameSize.Height)
             RaiseEvent UpdateVideoDevice()
         End Sub
 
-        ''' <summary>First camera as "camera|formatkey|format"; empty when there is no camera.</summary>
+        ''' <summary>First camera as its list position, the key and the text of its first capture format, joined by the program's TEXT_SEPARATOR; empty when there is no camera.</summary>
         Public Function InitializeVideodevicesfirst() As String
             GetVideodevices()
             If VideoDevices.Count = 0 Then Return String.Empty
-            Return VideoDevices.Keys.First()
+            Dim format = captureformats.First(Function(f) f.Key.Contains(VideoDevices.Values.First()))
+            Return String.Join(Global.TortaTro.Modcommon.TEXT_SEPARATOR, "0", format.Key, format.Value)
         End Function
 
         Public Sub ConnectToServer(isSsl As Boolean, serverIP As String, isSender As Boolean, myName As String, peerName As String,
@@ -320,12 +330,39 @@ Namespace Global.OM.RD
             _testingVoice = False
         End Sub
 
-        ''' <summary>Starts the camera preview: False when there is no camera.</summary>
+        ''' <summary>Starts the camera preview (on the calling window thread): a frame in VideoBmp and SendLocalVideo ten times a second; False when there is no camera.</summary>
         Public Function TestVideo() As Boolean
-            Return VideoDevices.Count > 0
+            If VideoDevices.Count = 0 Then Return False
+            _frameCount = 0
+            _cameraClock = New System.Windows.Forms.Timer With {.Interval = 100}
+            _cameraClock.Start()
+            Return True
         End Function
 
+        Private Sub _cameraClock_Tick(sender As Object, e As EventArgs) Handles _cameraClock.Tick
+            _frameCount += 1
+            Dim frame As New Bitmap(StandInFrameSize.Width, StandInFrameSize.Height)
+            Using g As Graphics = Graphics.FromImage(frame)
+                Dim bars() As Color = {Color.White, Color.Yellow, Color.Cyan, Color.Lime, Color.Magenta, Color.Red, Color.Blue}
+                Dim w As Integer = frame.Width \ bars.Length + 1
+                For i As Integer = 0 To bars.Length - 1
+                    Using b As New SolidBrush(bars(i))
+                        g.FillRectangle(b, i * frame.Width \ bars.Length, 0, w, frame.Height)
+                    End Using
+                Next
+                g.FillRectangle(Brushes.Black, 0, frame.Height - 28, frame.Width, 28)
+                g.DrawString(String.Format("{0}  {1:HH:mm:ss}  #{2}", StandInCameraName, Now, _frameCount), SystemFonts.DefaultFont, Brushes.White, 6, frame.Height - 22)
+            End Using
+            Dim last As Bitmap = VideoBmp
+            VideoBmp = frame
+            RaiseEvent SendLocalVideo()
+            If last IsNot Nothing Then last.Dispose()
+        End Sub
+
+        ''' <summary>Stops the camera preview.</summary>
         Public Sub closeVideo()
+            If _cameraClock IsNot Nothing Then _cameraClock.Dispose()
+            _cameraClock = Nothing
             VideoBmp = Nothing
         End Sub
     End Class

@@ -178,6 +178,43 @@ Public Class ChatTests
         Assert.Contains("Lunch at 12?", tabs.Text)
     End Sub
 
+    ' The sound device as the program's player interface gets it: the files played.
+    Private Class HeardSound
+        Implements IPlaySound
+        Public ReadOnly Played As New List(Of String)
+        Public Property IsTemp As Boolean Implements IPlaySound.IsTemp
+        Public Sub PlaySound(fileName As String) Implements IPlaySound.PlaySound
+            Played.Add(fileName)
+        End Sub
+        Public Sub PlaySound(deviceName As String, fileName As String) Implements IPlaySound.PlaySound
+            Played.Add(fileName)
+        End Sub
+        Public Sub ClearSound() Implements IPlaySound.ClearSound
+        End Sub
+    End Class
+
+    ' With "show new messages at the right bottom" on, a message to a closed chat pops up with its text and plays the message sound.
+    <Fact>
+    Public Sub MessageToAClosedChatShowsThePopupAndPlaysTheMessageSound()
+        SignIn()
+        Dim heard As New HeardSound()
+        Dim player As IPlaySound = Modcommon.IPLAY_SOUND
+        Modcommon.IPLAY_SOUND = heard : Modcommon.IS_MESSAGE_SOUND = True : Modcommon.CHAT_BOTTOM = True
+        Modcommon.MESSAGE_SOUND = Path.Combine(Modcommon.PROFILE_PATH, "message.wav")
+        File.WriteAllBytes(Modcommon.MESSAGE_SOUND, {0})
+        Try
+            FromAnn("Lunch at 12?")
+            Dim popup As MessageNotification = Application.OpenForms.OfType(Of MessageNotification)().Single()
+            Assert.Contains(popup.Controls(0).Controls.OfType(Of Label)(), Function(l) l.Text = "Lunch at 12?")
+            Assert.Equal({Modcommon.MESSAGE_SOUND}, heard.Played)
+        Finally
+            For Each f In Application.OpenForms.OfType(Of MessageNotification)().ToList()
+                f.Close()
+            Next
+            Modcommon.IPLAY_SOUND = player : Modcommon.IS_MESSAGE_SOUND = False : Modcommon.CHAT_BOTTOM = False
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TabbedViewOpensEachChatAsATabOfTheOneChatWindow()
         SignIn(tabbed:=True)

@@ -14,7 +14,7 @@ Public Class SettingsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Modcommon.ENABLE_REMOTE_DESKTOP = False : Modcommon.ENABLE_VOICE_CHAT = False
+        Modcommon.ENABLE_REMOTE_DESKTOP = False : Modcommon.ENABLE_VOICE_CHAT = False : Modcommon.ENABLE_VIDEO_CHAT = False
     End Sub
 
     Private Shared Sub Pump(Optional n As Integer = 20)
@@ -213,6 +213,30 @@ Public Class SettingsTests
         Assert.Equal("12000", o.mastervolume)
         Assert.Equal(Find(Of OM.Common.FlatDropDown)(f, "cboSndoutput").CBox.Text, o.outputdevicename)
         Assert.Equal(12000, Find(Of TrackBar)(f, "trbvolume").Value)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub VideoPageListsTestsAndKeepsTheCamera()
+        Modcommon.ENABLE_VIDEO_CHAT = True
+        Dim f As frmSettings = Open()
+        Raise(f.lblOther, "OnClick", EventArgs.Empty)
+        Raise(f.lblVideochat, "OnClick", EventArgs.Empty)
+        Pump(50)
+        Assert.True(Find(Of GroupBox)(f, "gbxvideodev").Enabled)
+        Assert.Equal(OM.RD.RemoteDesktop.StandInCameraName, Find(Of OM.Common.FlatDropDown)(f, "cbovdev").CBox.Text)
+        Assert.Equal("320 x 240", Find(Of OM.Common.FlatDropDown)(f, "cbovcap").CBox.Text)
+        Raise(f.lbltestvideo, "OnClick", EventArgs.Empty)
+        Pump(30)
+        Assert.Equal(New Drawing.Size(320, 240), OM.RD.RemoteDesktop.VideoBmp.Size)
+        f = SaveAndReopen(f)
+        Assert.Null(OM.RD.RemoteDesktop.VideoBmp)
+        Dim o As VideochatOptions = UserSettings.GetVideoChatOptions()
+        Assert.Equal({"0", "320 x 240"}, {o.camera, o.captureformat})
+        Raise(f.lblOther, "OnClick", EventArgs.Empty)
+        Raise(f.lblVideochat, "OnClick", EventArgs.Empty)
+        Pump(50)
+        Assert.Equal(0, Find(Of OM.Common.FlatDropDown)(f, "cbovdev").CBox.SelectedIndex)
         f.Close()
     End Sub
 

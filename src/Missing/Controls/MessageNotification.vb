@@ -40,7 +40,7 @@ Public Class MessageNotification
         BackColor = OM.Common.Template.POPUP_BORDER_COLOR
         Dim body As New Panel With {.Dock = DockStyle.Fill, .BackColor = OM.Common.Template.POPUP_BG_COLOR, .Cursor = Cursors.Hand}
         _picPhoto = New PictureBox With {.Location = New Point(10, 12), .Size = New Size(40, 40), .SizeMode = PictureBoxSizeMode.Zoom,
-                                         .Image = If(photo, My.Resources.om_icon32)}
+                                         .Image = If(photo, My.Resources.om_icon32.ToBitmap())}
         Dim lblClose As New Label With {.Text = "×", .Size = New Size(20, 20), .Location = New Point(276, 2), .TextAlign = ContentAlignment.MiddleCenter,
                                         .ForeColor = Color.Gray}
         _lblTitle = New Label With {.Location = New Point(60, 8), .Size = New Size(212, 20), .AutoEllipsis = True,
