@@ -157,9 +157,9 @@ Partial Public Class frmUsers
 
     Private Sub dgvUsers_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dgvUsers.DragEnter, dgvFilterUsers.DragEnter
         Try
-            ' File drops and text drags get Move. Any other data keeps its effect unchanged here.
+            ' File drops get Copy and text drags Move. Any other data keeps its effect unchanged here.
             If e.Data.GetDataPresent(DataFormats.FileDrop) Then ' check for the file drop type
-                e.Effect = DragDropEffects.Move
+                e.Effect = DragDropEffects.Copy
             ElseIf e.Data.GetDataPresent(DataFormats.Text) Then
                 e.Effect = DragDropEffects.Move
             End If
@@ -196,7 +196,7 @@ Partial Public Class frmUsers
                 Dim s As Short = gridview.HitTest(uPosition.X, uPosition.Y).RowIndex
                 ' Over empty grid space no row is highlighted.
                 If s = -1 Then Exit Sub
-                e.Effect = DragDropEffects.Move
+                e.Effect = DragDropEffects.Copy
                 ' Selecting the first cell highlights the target row, and Refresh repaints it at
                 ' once during the drag.
                 sender(0, s).Selected = True
