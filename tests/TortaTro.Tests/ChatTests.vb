@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports TortaTro
@@ -25,6 +23,7 @@ Public Class ChatTests
         Util.ChatForms.Clear() : Util.GroupChatForms.Clear()
         Modcommon.CHAT_PRESET_MESSAGES = Nothing
         If ExClient.Client IsNot Nothing Then ExClient.Client.Close()
+        If _wire IsNot Nothing Then _wire.Close()
     End Sub
 
     ' The program's chat tabs with the page's entry for new messages recorded ("key|html" per call).
@@ -42,72 +41,15 @@ Public Class ChatTests
         End Property
     End Class
 
-    ' The server end of the client's connection: it opens the stream and keeps what the client writes.
-    Private Class Wire
-        Private ReadOnly _sent As New Text.StringBuilder
-        Public Sub New(client As OM.Client.XMPPClient)
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            client.ServerIP = "127.0.0.1"
-            client.ServerPort = CType(listener.LocalEndpoint, IPEndPoint).Port
-            client.Connect()
-            Dim until As Date = Now.AddSeconds(5)
-            While Not listener.Pending() AndAlso Now < until
-                Threading.Thread.Sleep(10)
-            End While
-            If Not listener.Pending() Then listener.Stop() : Throw New TimeoutException("The client did not connect.")
-            Dim s As NetworkStream = listener.AcceptTcpClient().GetStream()
-            listener.Stop()
-            Dim header = Text.Encoding.UTF8.GetBytes("<stream:stream xmlns='jabber:client' xmlns:stream='http://etherx.jabber.org/streams' from='chat.local'>")
-            s.Write(header, 0, header.Length)
-            Dim t As New Threading.Thread(Sub()
-                                              Dim buf(8191) As Byte
-                                              Dim n As Integer
-                                              Try
-                                                  Do
-                                                      n = s.Read(buf, 0, buf.Length)
-                                                      SyncLock _sent
-                                                          _sent.Append(Text.Encoding.UTF8.GetString(buf, 0, n))
-                                                      End SyncLock
-                                                  Loop While n > 0
-                                              Catch
-                                              End Try
-                                          End Sub) With {.IsBackground = True}
-            t.Start()
-            ' The plain (not TLS) stream is chosen once the client writes; the setting goes back for the tests after.
-            While Sent(10).Length = 0 AndAlso Now < until.AddSeconds(5)
-            End While
-            OM.Client.Constants.IS_FULL_SSL = True
-        End Sub
-        ' What the client wrote so far (after a short wait for the socket).
-        Public Function Sent(Optional waitMs As Integer = 300) As String
-            Threading.Thread.Sleep(waitMs)
-            SyncLock _sent
-                Return _sent.ToString()
-            End SyncLock
-        End Function
-    End Class
-
     Private Shared _wire As Wire
 
     ' Signs "Me" (id 1) in with Ann (2) and Bob (3) in the roster, connected to a Wire, in the chosen design and view.
     Private Shared Function SignIn(Optional compact As Boolean = True, Optional tabbed As Boolean = False) As PageTabs
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "chat" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
-        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(dir, "OMLog.db3"))
-        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_PATH = dir
-        OM.Client.Constants.IS_FULL_SSL = False
+        TempDatabases("chat")
         Dim client As New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc"), .ReceivedPresense = True, .IsRosterEnd = True}
         ExClient.Init(client)
         _wire = New Wire(client)
-        UserCollection.Init() : GroupCollection.Init()
-        For Each p As String In {"2|Ann", "3|Bob"}
-            Dim a() As String = p.Split("|"c)
-            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
-            item.AddGroup("Sales")
-            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
-        Next
+        Roster("chat.local/pc", "2|Ann", "3|Bob")
         Modcommon.COMPACT_CHAT_VIEW = compact
         Modcommon.DEFAULTVIEW = tabbed
         Modcommon.ICHAT_DESIGN = Nothing

@@ -20,22 +20,10 @@ Public Class ConnectionTests
     Private _rosterSize As Integer
     Private ReadOnly _clients As New List(Of XMPPClient)
 
-    ' Starts the stand-in (built by .ci/run) on a free loopback port with a copy of its users file and these setting
-    ' lines; udp 0 turns its discovery answer off. Started again, it keeps its port and file.
+    ' Starts the stand-in with a copy of its users file and these setting lines; started again, it keeps its port and file.
     Private Sub StartServer(Optional udp As Integer = 0, Optional settings As String = "")
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(root, "stubs", "server"))
-            root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim dir As String = Path.Combine(root, "stubs", "server", "bin", "Debug", "net48")
-        If _users Is Nothing Then
-            _users = Path.Combine(Path.GetTempPath(), "users" & Guid.NewGuid().ToString("N") & ".txt")
-            File.WriteAllText(_users, settings & File.ReadAllText(Path.Combine(root, "stubs", "server", "users.txt")))
-            _port = FreePort()
-        End If
-        _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp {3} --users ""{2}""", Path.Combine(dir, "ChatServer.exe"), _port, _users, udp)) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", _server.StandardOutput.ReadLine())
+        If _users Is Nothing Then _users = Path.Combine(Path.GetTempPath(), "users" & Guid.NewGuid().ToString("N") & ".txt") : _port = FreePort()
+        _server = StandInServer(_users, _port, udp, settings)
     End Sub
 
     ' A free loopback port under 32768: the sign-in form keeps a port in a Short.

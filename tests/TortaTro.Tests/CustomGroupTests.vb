@@ -1,7 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Diagnostics
-Imports System.Net
-Imports System.Net.Sockets
 Imports OM.Client
 Imports OM.Common
 Imports OM.Packet.protocol.client
@@ -33,28 +31,12 @@ Public Class CustomGroupTests
 
     ' Starts the stand-in (built by .ci/run) and signs alice (id 1) in; incoming messages go to the program's dispatcher.
     Private Sub SignIn()
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(root, "stubs", "server"))
-            root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim users As String = Path.Combine(_dir, "users.txt")
-        File.Copy(Path.Combine(root, "stubs", "server", "users.txt"), users)
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --users ""{2}""", Path.Combine(root, "stubs", "server", "bin", "Debug", "net48", "ChatServer.exe"), port, users)) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", _server.StandardOutput.ReadLine())
-        OM.Client.Constants.IS_FULL_SSL = False ' plain stream: the TLS path is the connection tests'
-        _client = New XMPPClient With {.ServerIP = "127.0.0.1", .ServerPort = port, .Username = "alice", .Password = "alice1"}
-        AddHandler _client.OnRoster, Sub(s, iq) _client.IsRosterEnd = True
+        Dim port = LoopbackPort()
+        _server = StandInServer(Path.Combine(_dir, "users.txt"), port)
+        _client = New XMPPClient With {.Username = "alice", .Password = "alice1"}
         AddHandler _client.OnMessage, Sub(s, m) Actions.ProcessMessage(_client, m)
         ExClient.Init(_client)
-        _client.Connect()
-        Dim until = Date.Now.AddSeconds(10)
-        While Not _client.Authenticated AndAlso Date.Now < until
-            Threading.Thread.Sleep(50)
-        End While
-        Assert.True(_client.Authenticated, "not signed in within 10 s")
+        SignInTo(_client, port)
     End Sub
 
     ' Runs a request under a caller's task ID, as the program's callers register one, and returns the answer handed to it.

@@ -17,18 +17,9 @@ Public Class DeviceTests
             f.Dispose()
         Next
         Util.ChatForms.Clear()
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "devices" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(dir, "OM.db3"))
-        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(dir, "OMLog.db3"))
-        Modcommon.PROFILE_PATH = dir : Modcommon.TEMP_PATH = dir
+        TempDatabases("devices")
         ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc"), .ReceivedPresense = True, .IsRosterEnd = True})
-        UserCollection.Init() : GroupCollection.Init()
-        For Each p As String In {"1|Me", "2|Ann"}
-            Dim item As New RosterItem With {.Jid = New Jid(p.Split("|"c)(0) & "@chat.local/pc"), .Name = p.Split("|"c)(1)}
-            item.AddGroup("Sales")
-            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
-        Next
+        Roster("chat.local/pc", "1|Me", "2|Ann")
         Modcommon.DEFAULTVIEW = False : Modcommon.ICHAT_DESIGN = Nothing
         Modcommon.SetChatView()
         BrowserChatCollection.Init()

@@ -10,24 +10,14 @@ Imports OM.Packet.protocol.iq
 Public Class HistoryTests
     Implements IDisposable
 
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "tt-hist-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _dir As String = TempDatabases("tt-hist-")
     Private ReadOnly _forms As New List(Of Form)
 
     ' Signs "Me" (1) in, with Ann (2) and Bob (3) in the roster, on databases of a temp folder.
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(_dir, "OM.db3"))
-        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(_dir, "OMLog.db3"))
-        Modcommon.PROFILE_PATH = _dir : Modcommon.TEMP_PATH = _dir
         Modcommon.CHATLOG_SAVE = True
         ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc")})
-        UserCollection.Init() : GroupCollection.Init()
-        For Each p As String In {"1|Me", "2|Ann", "3|Bob"}
-            Dim a() As String = p.Split("|"c)
-            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
-            item.AddGroup("Sales")
-            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
-        Next
+        Roster("chat.local/pc", "1|Me", "2|Ann", "3|Bob")
         Modcommon.ICHAT_DESIGN = Nothing
         Modcommon.SetChatView()
     End Sub
@@ -36,11 +26,7 @@ Public Class HistoryTests
         For Each f As Form In _forms
             If Not f.IsDisposed Then f.Close() : f.Dispose()
         Next
-        Modcommon.OMLOGDB.Dispose() : Modcommon.OMDB.Dispose()
-        Try
-            Directory.Delete(_dir, True)
-        Catch ex As IOException
-        End Try
+        DropDatabases(_dir)
     End Sub
 
     ' A one-to-one message stored through the program's own save path.

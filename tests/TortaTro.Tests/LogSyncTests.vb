@@ -1,7 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Diagnostics
-Imports System.Net
-Imports System.Net.Sockets
 Imports OM.Client
 Imports OM.Common
 Imports OM.Packet
@@ -16,15 +14,11 @@ Imports TortaTro
 Public Class LogSyncTests
     Implements IDisposable
 
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "tt-ls-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _dir As String = TempDatabases("tt-ls-")
     Private _server As Process
     Private ReadOnly _clients As New List(Of XMPPClient)
 
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(_dir, "OM.db3"))
-        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(_dir, "OMLog.db3"))
-        Modcommon.PROFILE_PATH = _dir : Modcommon.TEMP_PATH = _dir
         Modcommon.CHATLOG_SAVE = True
     End Sub
 
@@ -43,25 +37,12 @@ Public Class LogSyncTests
         OM.Common.ToDoIntervalTask.RemoveTask("RECENTTAB")
         ExClient.Init(Nothing)
         Modcommon.SERVER_VERSION = Nothing
-        Modcommon.OMLOGDB.Dispose() : Modcommon.OMDB.Dispose()
-        Try
-            Directory.Delete(_dir, True)
-        Catch ex As IOException
-        End Try
+        DropDatabases(_dir)
     End Sub
 
     Private Function StartServer() As Integer
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(root, "stubs", "server"))
-            root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim users As String = Path.Combine(_dir, "users.txt")
-        File.Copy(Path.Combine(root, "stubs", "server", "users.txt"), users)
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        _server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --users ""{2}""", Path.Combine(root, "stubs", "server", "bin", "Debug", "net48", "ChatServer.exe"), port, users)) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", _server.StandardOutput.ReadLine())
+        Dim port = LoopbackPort()
+        _server = StandInServer(Path.Combine(_dir, "users.txt"), port)
         Return port
     End Function
 
@@ -74,12 +55,7 @@ Public Class LogSyncTests
         ExClient.Init(c)
         Modcommon.SERVER_VERSION = New System.Version(2, 0, 0)
         Dim fileSettings As New OM.File.Settings(c, "127.0.0.1", 0, _dir, _dir, Path.Combine(_dir, "OMLog.db3"), _dir, New System.Version(2, 0))
-        UserCollection.Init() : GroupCollection.Init()
-        For Each u In {"1|Alice Adams", "2|Bob Brown"}
-            Dim item As New OM.Packet.protocol.iq.RosterItem With {.Jid = New Jid(u.Split("|"c)(0) & "@office/om"), .Name = u.Split("|"c)(1)}
-            item.AddGroup("Sales")
-            Actions.ProcessRoster(c, item, True, False, False)
-        Next
+        Roster("office/om", "1|Alice Adams", "2|Bob Brown")
         Return inbox
     End Function
 
@@ -106,17 +82,10 @@ Public Class LogSyncTests
     End Sub
 
     Private Function SignIn(port As Integer, user As String, onMessage As Action(Of XMPPClient, Message)) As XMPPClient
-        OM.Client.Constants.IS_FULL_SSL = False ' plain stream: the TLS path is the connection tests'
-        Dim c As New XMPPClient With {.ServerIP = "127.0.0.1", .ServerPort = port, .Username = user, .Password = user & "1"}
-        AddHandler c.OnRoster, Sub(s, iq) c.IsRosterEnd = True
+        Dim c As New XMPPClient With {.Username = user, .Password = user & "1"}
         AddHandler c.OnMessage, Sub(s, m) onMessage(c, m)
         _clients.Add(c)
-        c.Connect()
-        Dim until = Date.Now.AddSeconds(10)
-        While Not c.Authenticated AndAlso Date.Now < until
-            Threading.Thread.Sleep(50)
-        End While
-        Assert.True(c.Authenticated, user & " not signed in within 10 s")
+        SignInTo(c, port)
         Return c
     End Function
 

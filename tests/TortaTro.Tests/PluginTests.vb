@@ -162,20 +162,13 @@ Public Class PluginTests
 
     ' The stand-in (built by .ci/run) on free loopback ports, its web API on the second; the caller kills it.
     Private Shared Function StartServer(ByRef webPort As Integer) As Process
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not IO.Directory.Exists(IO.Path.Combine(root, "stubs", "server"))
-            root = IO.Path.GetDirectoryName(root.TrimEnd(IO.Path.DirectorySeparatorChar))
-        End While
         Dim ports = Enumerable.Range(0, 2).Select(Function(i) New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)).ToArray()
         Dim p = ports.Select(Function(l)
                                  l.Start()
                                  Return CType(l.LocalEndpoint, Net.IPEndPoint).Port
                              End Function).ToArray()
         Array.ForEach(ports, Sub(l) l.Stop())
-        Dim dir = IO.Path.Combine(root, "stubs", "server", "bin", "Debug", "net48")
-        Dim server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --udp 0 --web {2} --users ""{3}""", IO.Path.Combine(dir, "ChatServer.exe"), p(0), p(1), IO.Path.Combine(dir, "users.txt"))) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", server.StandardOutput.ReadLine())
+        Dim server = StandInServer(IO.Path.Combine(ServerFolder(), "bin", "Debug", "net48", "users.txt"), p(0), more:="--web " & p(1))
         webPort = p(1)
         Return server
     End Function

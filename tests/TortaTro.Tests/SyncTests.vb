@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports TortaTro
@@ -14,25 +12,14 @@ Imports OM.Packet.protocol.iq
 Public Class SyncTests
     Implements IDisposable
 
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "tt-sync-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _sent As New Text.StringBuilder
-    Private _tcp As TcpClient
+    Private ReadOnly _dir As String = TempDatabases("tt-sync-")
+    Private _wire As Wire
 
     ' Signs "Me" (1) in with Ann (2) and Bob (3) in the roster, on databases of a temp folder.
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Modcommon.OMDB = New OM.OMDB.OMRepository(Path.Combine(_dir, "OM.db3"))
-        Modcommon.OMLOGDB = New OM.OMDB.OMLogRepository(Path.Combine(_dir, "OMLog.db3"))
-        Modcommon.PROFILE_PATH = _dir : Modcommon.TEMP_PATH = _dir
         Modcommon.CHATLOG_SAVE = True
         ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .Displayname = "Me", .MyJid = New Jid("1@chat.local/pc"), .ReceivedPresense = True})
-        UserCollection.Init() : OM.User.GroupCollection.Init()
-        For Each p As String In {"1|Me", "2|Ann", "3|Bob"}
-            Dim a() As String = p.Split("|"c)
-            Dim item As New RosterItem With {.Jid = New Jid(a(0) & "@chat.local/pc"), .Name = a(1)}
-            item.AddGroup("Sales")
-            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
-        Next
+        Roster("chat.local/pc", "1|Me", "2|Ann", "3|Bob")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -41,65 +28,25 @@ Public Class SyncTests
         Next
         OM.Common.ToDoIntervalTask.RemoveTask("RECENTTAB")
         ExClient.Client.Close()
-        If _tcp IsNot Nothing Then _tcp.Close()
+        If _wire IsNot Nothing Then _wire.Close()
         OM.Client.Constants.IS_FULL_SSL = True
         Modcommon.SERVER_VERSION = Nothing
-        Modcommon.OMLOGDB.Dispose() : Modcommon.OMDB.Dispose()
-        Try
-            Directory.Delete(_dir, True)
-        Catch ex As IOException
-        End Try
+        DropDatabases(_dir)
     End Sub
 
     ' Connects the client to a socket of the test that keeps what the client writes; marks it signed in.
     Private Sub Connect()
-        Dim client = ExClient.Client
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Try
-            OM.Client.Constants.IS_FULL_SSL = False
-            client.ServerIP = "127.0.0.1"
-            client.ServerPort = CType(listener.LocalEndpoint, IPEndPoint).Port
-            client.Connect()
-            Dim accept = listener.AcceptTcpClientAsync()
-            Assert.True(accept.Wait(5000), "The client did not connect.")
-            _tcp = accept.Result
-        Finally
-            listener.Stop()
-        End Try
-        Dim s As NetworkStream = _tcp.GetStream()
-        Dim header = Text.Encoding.UTF8.GetBytes("<stream:stream xmlns='jabber:client' xmlns:stream='http://etherx.jabber.org/streams' from='chat.local'>")
-        s.Write(header, 0, header.Length)
-        Dim t As New Threading.Thread(Sub()
-                                          Dim buf(8191) As Byte
-                                          Dim n As Integer
-                                          Try
-                                              Do
-                                                  n = s.Read(buf, 0, buf.Length)
-                                                  SyncLock _sent
-                                                      _sent.Append(Text.Encoding.UTF8.GetString(buf, 0, n))
-                                                  End SyncLock
-                                              Loop While n > 0
-                                          Catch
-                                          End Try
-                                      End Sub) With {.IsBackground = True}
-        t.Start()
-        GetType(OM.Client.XMPPClient).GetField("_authenticated", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(client, True)
-        Sent("")
+        _wire = New Wire(ExClient.Client)
+        GetType(OM.Client.XMPPClient).GetField("_authenticated", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(ExClient.Client, True)
     End Sub
 
     ' What the client wrote so far, once the pattern is found there (count times; at most 5 s).
     Private Function Sent(pattern As String, Optional count As Integer = 1) As String
-        Dim until As Date = Now.AddSeconds(5)
+        Dim until As Date = Now.AddSeconds(5), s As String
         Do
-            SyncLock _sent
-                If _sent.Length > 0 AndAlso Regex.Matches(_sent.ToString(), pattern).Count >= count Then Return _sent.ToString()
-            End SyncLock
-            Threading.Thread.Sleep(20)
-        Loop While Now < until
-        SyncLock _sent
-            Return _sent.ToString()
-        End SyncLock
+            s = _wire.Sent(20)
+        Loop Until Regex.Matches(s, pattern).Count >= count OrElse Now >= until
+        Return s
     End Function
 
     Private Shared Function Row(userId As Long, messageId As String, Optional isFile As Boolean = False) As OM.OMDB.DTO.UserLog
