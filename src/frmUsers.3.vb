@@ -210,12 +210,11 @@ Partial Public Class frmUsers
 
             Dim usersStatus = ExClient.Client()
             Try
-                ' When no presence data has arrived, photos are forced hidden and that choice is
-                ' saved. The save happens only when photos were not already hidden.
+                ' When no presence data has arrived, photos are forced hidden; the saved choice
+                ' stays, and ChangeHidePhoto reads it back once presence arrives.
                 If Not usersStatus.ReceivedPresense Then
                     If (HIDE_PHOTO = False) Then
                         HIDE_PHOTO = True
-                        UserSettings.ToggleHidePhoto(HIDE_PHOTO)
                     End If
 
                 End If

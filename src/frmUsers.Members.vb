@@ -19,22 +19,16 @@ Partial Public Class frmUsers
         Return dgvUsers
     End Function
 
-    ' The grid shows the table it is bound to, which SortGrid may already have replaced in userstable.
-    Private Function GetBoundTable() As DataTable
-        Dim bound As DataTable = TryCast(dgvUsers.DataSource, DataTable)
-        If bound Is Nothing Then bound = userstable
-        Return bound
-    End Function
-
     Private Function FindTableRow(ByVal table As DataTable, ByVal key As String) As DataRow
         If table Is Nothing OrElse String.IsNullOrEmpty(key) OrElse table.Columns.Count = 0 Then Return Nothing
         Dim c As New CellKeyClosure With {.Key = key, .Form = Me}
         Return table.AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso c.RowContainsKey(r)).FirstOrDefault()
     End Function
 
+    ' Grid row i shows userstable's row i (dgvusers_CellValueNeeded), even before the grid is rebound to it.
     Public Function GetDataGridViewRow(ByVal key As String) As DataGridViewRow
         Try
-            Dim table As DataTable = GetBoundTable()
+            Dim table As DataTable = userstable
             Dim row As DataRow = FindTableRow(table, key)
             If row Is Nothing Then Return Nothing
             Dim index As Integer = table.Rows.IndexOf(row)
@@ -52,6 +46,8 @@ Partial Public Class frmUsers
                 Me.BeginInvoke(New MethodInvoker(Sub() UpdateCellValue(key)))
                 Return
             End If
+            ' An add that skipped its refresh (changegrid) leaves the grid's row count behind userstable's.
+            If dgvUsers.RowCount <> userstable.Rows.Count Then ChangeGridRowCount()
             Dim row As DataGridViewRow = GetDataGridViewRow(key)
             If row Is Nothing Then Return
             dgvUsers.UpdateCellValue(0, row.Index)
@@ -390,6 +386,9 @@ Partial Public Class frmUsers
             PrepareTabSwitch()
             InitializeUserGrid(True)
             RecentCollection.Init()
+            ICHAT_TABS.SetRecentOpenedChatUsers()
+            ' At sign-in the list starts from the chats of the saved log (without a saved log, only opened chats).
+            If Not RECENT_USERS_LOADED AndAlso CHATLOG_SAVE Then OMLOGDB.GetRecentChatKeys().ForEach(AddressOf RecentUsersHelper.AddRecentUser)
             For Each key As String In RecentUsersHelper.GetRecentUsers().ToList()
                 AddRecentKey(key, False)
             Next

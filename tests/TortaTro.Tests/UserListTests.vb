@@ -37,6 +37,7 @@ Public Class UserListTests
         RecentUsersHelper.RemoveAll() : NewRecentUsersHelper.RemoveAll()
         SORT_VIEW = SortType.Groups : OFFLINEUSER_SEPARATEGROUP = True : HIDE_PHOTO = False
         If Modcommon.ICHAT_TABS Is Nothing Then Modcommon.ICHAT_TABS = New BrowserChatTabs()
+        BrowserChatCollection.Init()
         Dim f As frmUsers = Users()
         If Not f.Visible Then f.Show()
         f.ClearUsers()
@@ -237,5 +238,65 @@ Public Class UserListTests
                       f.JoinValuesOfDataTable("Al", "U", "Online", "8@x", "Admin")}
         Dim sorted = rowsIn.OrderBy(Function(s) s, New frmUsers.CDataGridViewComparer(False)).Select(Function(s) s.Split("|"c)(0))
         Assert.Equal({"Admin", "Al", "Zoe", "Sales", "Ann"}, sorted)
+    End Sub
+
+    <Fact>
+    Public Sub AfterAReconnectAUserWhoSignsOffAndOnAgainIsListedWithTheOfflineHeaderStillShown()
+        Dim f = LoadRoster(Staff)
+        For Each u As OM.User.User In UserCollection.GetUsers().Where(Function(x) x.UserStatus <> OM.User.UserStatus.Offline)
+            u.UserStatus = OM.User.UserStatus.Offline : f.RemoveUserOnline(u)
+        Next
+        Settle()
+        For Each p As String In Staff
+            Dim item As New RosterItem With {.Jid = New Jid(p.Split("|"c)(0) & "@chat.local/pc"), .Name = p.Split("|"c)(1)}
+            item.AddGroup(p.Split("|"c)(2))
+            Actions.ProcessRoster(ExClient.Client, item, True, False, False)
+        Next
+        Settle()
+        For Each id As String In {"2", "3", "5"}
+            Actions.ProcessPresence(ExClient.Client, New Presence With {.From = New Jid(id & "@chat.local/pc")})
+        Next
+        Settle()
+        Actions.ProcessPresence(ExClient.Client, New Presence With {.From = New Jid("3@chat.local/pc"), .Type = PresenceType.unavailable})
+        Settle()
+        Actions.ProcessPresence(ExClient.Client, New Presence With {.From = New Jid("3@chat.local/pc")})
+        Settle()
+        Assert.Equal({"Admin (1):G", "Dee:U", "Sales (2):G", "Ann:U", "Bob:U", "Offline Users (1):O"}, Rows(f))
+    End Sub
+
+    <Fact>
+    Public Sub TheShownProfilePicturesStayChosenAfterTheListLoadsBeforeAnyPresence()
+        Dim f = LoadRoster(Staff)
+        UserSettings.ToggleHidePhoto(False)
+        ExClient.Client.ReceivedPresense = False
+        f.LoadCurrentUser()
+        f.ChangeHidePhoto()
+        Assert.False(HIDE_PHOTO)
+    End Sub
+
+    <Fact>
+    Public Sub AChatOpenedOnTheAllTabIsListedOnTheRecentTab()
+        Dim f = LoadRoster(Staff)
+        Press(f, 1, MouseButtons.Left, 2)
+        ClickOn(f.lblRecent)
+        Assert.Equal({"Dee:U"}, Rows(f))
+    End Sub
+
+    <Fact>
+    Public Sub AMatchingDepartmentIsFoundWithItsHeaderAboveItsUsers()
+        Dim f = LoadRoster(Staff)
+        f.ShowFilterUsers()
+        f.AddFilterDepartmentsToGrid("Sales")
+        Assert.Equal({"G:Sales (2)", "U:Ann", "U:Bob"}, Enumerable.Range(0, f.dgvFilterUsers.Rows.Count).Select(Function(i) f.dgvFilterUsers(0, i).Tag & ":" & CStr(f.dgvFilterUsers(0, i).Value).Split(">"c)(0).Trim()))
+    End Sub
+
+    <Fact>
+    Public Sub AfterARestartTheRecentTabListsTheChatsOfTheSavedLog()
+        Dim f = LoadRoster(Staff)
+        Modcommon.OMLOGDB.InsertUserLogTable(New List(Of OM.OMDB.DTO.UserLog) From {New OM.OMDB.DTO.UserLog With {.MessageID = "m1", .CreatedTime = Now.ToString("yyyy-MM-dd HH:mm:ss"), .UserID = 3, .Type = "R", .Message = "lunch?", .FromName = "Bob"}})
+        RECENT_USERS_LOADED = False
+        ClickOn(f.lblRecent)
+        Assert.Equal({"Bob:U"}, Rows(f))
+        Assert.Equal("lunch?", CType(f.dgvUsers(0, 0), OM.Common.TextAndImageCell).LastMessage)
     End Sub
 End Class

@@ -500,6 +500,17 @@ Namespace Global.OM.OMDB
             Return Nothing
         End Function
 
+        ' The chats of the two newest month tables, newest first: a user's id, or the group chat's or room's key.
+        Public Function GetRecentChatKeys() As List(Of String)
+            Dim newest As New Dictionary(Of String, String)
+            For Each t As TableLog In GetLastTwoMonthTables()
+                For Each r In _db.Query("SELECT CASE WHEN " & OneToOne & " THEN CAST(UserID AS TEXT) ELSE GroupChatKey END AS K, MAX(CreatedTime) AS T FROM " & t.MonthTableName & " WHERE (UserID>0 AND " & OneToOne & ") OR IFNULL(GroupChatKey,'')<>'' GROUP BY K")
+                    If Not newest.ContainsKey(CStr(r("K"))) OrElse String.CompareOrdinal(CStr(r("T")), newest(CStr(r("K")))) > 0 Then newest(CStr(r("K"))) = CStr(r("T"))
+                Next
+            Next
+            Return newest.OrderByDescending(Function(kv) kv.Value, StringComparer.Ordinal).Select(Function(kv) kv.Key).ToList()
+        End Function
+
         ' The group chat's messages in the two newest month tables, oldest first, without its subject rows.
         Public Function GetGroupChatLogforRecentTab(groupChatKey As String) As List(Of UserLog)
             Dim logs As New List(Of UserLog)
