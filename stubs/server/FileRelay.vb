@@ -138,6 +138,7 @@ Partial Public Class Server
             SyncLock _photos
                 _photos(k.PhotoKey) = k
             End SyncLock
+            If k.PhotoKey.StartsWith("r") Then RoomPhotoKept(k)
             Return
         End If
         Dim u = FindUser(CStr(k.Offer.Attribute("to")))

@@ -210,7 +210,7 @@ Partial Public Class Server
         el.SetAttributeValue("from", s.Jid)
         If LogSync(s, el, toJid) Then Return True
         If IsRoom(toJid) Then
-            HandleRoom(s, el, name, toJid)
+            If Not (name = "iq" AndAlso FileOffer(s, el, Nothing)) Then HandleRoom(s, el, name, toJid)
             Return True
         End If
         Select Case name
@@ -450,6 +450,7 @@ Partial Public Class Server
             Console.WriteLine("{0} sets chat room {1}: {2}", s.User.Name, room, String.Join(", ", members.Select(Function(u) u.Name)))
             Dim push As New XElement(el)
             push.SetAttributeValue("from", room)
+            push.SetAttributeValue("pkey", RoomPhotoKey(room, el))
             push.SetAttributeValue("id", "cr" & Guid.NewGuid.ToString("N"))
             For Each t In Sessions().Where(Function(x) x IsNot s AndAlso members.Contains(x.User))
                 push.SetAttributeValue("to", t.Jid)

@@ -130,4 +130,67 @@ Public Class ChatRoomTests
         Assert.Null(Modcommon.OMDB.GetChatRoom(RoomKey))
         Assert.DoesNotContain(Rows(f), Function(r) r.EndsWith(":CU") OrElse r.EndsWith(":C"))
     End Sub
+
+    ' A photo one member sets for a room goes up through the stand-in, which tells the other members; bob's client (the
+    ' program's, its user list open) fetches it and keeps it under the room's new key in its room photo folder.
+    <Fact>
+    Public Sub ARoomPhotoOneMemberSetsComesToAnotherMembersClient()
+        SignIn()
+        Dim dir = Modcommon.CHATROOM_PHOTO_PATH, port = LoopbackPort(), room = "team_1@conference.office", ui As New Control
+        Modcommon.CHATROOM_PHOTO_SMALL_PATH = Path.Combine(dir, "Small") : Directory.CreateDirectory(Modcommon.CHATROOM_PHOTO_SMALL_PATH)
+        Dim server = StandInServer(Path.Combine(dir, "users.txt"), port)
+        Dim alice As New OM.Client.XMPPClient With {.Username = "alice", .Password = "alice1", .MyJid = New Jid("1@office")}
+        Dim bob As New OM.Client.XMPPClient With {.Username = "bob", .Password = "bob1", .MyJid = New Jid("2@office"), .UserId = 2}
+        Try
+            ui.CreateControl()
+            AddHandler bob.OnMessage, Sub(s, m) ui.BeginInvoke(Sub() Actions.ProcessMessage(bob, m))
+            AddHandler bob.OnIq, Sub(s, iq) ui.BeginInvoke(Sub()
+                                                                Dim use As New OM.File.Settings(bob, "127.0.0.1", 0, dir, dir, "", dir, New System.Version(2, 0))
+                                                                Actions.ProcessIQ(bob, iq)
+                                                            End Sub)
+            SignInTo(alice, port) : SignInTo(bob, port)
+            ExClient.Init(bob) : bob.ReceivedPresense = True
+            alice.Send(Packet("<iq xmlns='jabber:client' type='set' to='" & room & "' id='r1' dt='2026-12-15 06:00:00'><query xmlns='http://jabber.org/protocol/muc#owner'><x xmlns='jabber:x:data' type='submit'>" &
+                "<field var='muc#roomconfig_roomname'><value>Team</value></field><field var='muc#roomconfig_roomowners'><value>1@office</value></field>" &
+                "<field var='muc#roomconfig_roommembers'><value>2@office</value></field></x></query></iq>"))
+            Dim photo = Path.Combine(dir, "alice", "C11215060000.jpg")
+            Directory.CreateDirectory(Path.GetDirectoryName(photo))
+            Call New Drawing.Bitmap(60, 60).Save(photo, Drawing.Imaging.ImageFormat.Jpeg)
+            Dim until = Now.AddSeconds(8)
+            While Modcommon.OMDB.GetChatRoom(room) Is Nothing AndAlso Now < until
+                Application.DoEvents()
+            End While
+            Dim aliceFiles As New OM.File.Settings(alice, "127.0.0.1", 0, Path.GetDirectoryName(photo), Path.GetDirectoryName(photo), "", Path.GetDirectoryName(photo), New System.Version(2, 0))
+            RoomProfileHelper.SendProfileAsFile(room, photo)
+            until = Now.AddSeconds(8)
+            While Not RoomProfileHelper.CheckRoomExists(room) AndAlso Now < until
+                Application.DoEvents()
+            End While
+            RoomProfileHelper.RequestDownloadRoomProfile() ' what the program's task does 5 s after the notice
+            until = Now.AddSeconds(8)
+            While Not RoomProfileHelper.ProfileExists(Modcommon.OMDB.GetChatRoomPhoto(room)) AndAlso Now < until
+                Application.DoEvents()
+            End While
+            Assert.Equal("C11215060000.jpg", Modcommon.OMDB.GetChatRoomPhoto(room))
+            Assert.True(File.Exists(Path.Combine(dir, "C11215060000.jpg")) AndAlso RoomProfileHelper.ProfileExists("C11215060000.jpg"))
+        Finally
+            OM.Common.ToDoIntervalTask.RemoveTask("DOWNLOADROOMPROFILE") : RoomProfileHelper.ClearRooms()
+            alice.Close() : bob.Close() : ui.Dispose()
+            If Not server.HasExited Then server.Kill()
+        End Try
+    End Sub
+
+    ' The photo key a room's notice names is fetched only when it stays inside the room photo folder.
+    <Theory>
+    <InlineData("C11215060000.jpg", True)>
+    <InlineData("../../C11215060000.jpg", False)>
+    Public Sub APhotoKeyLeadingOutOfTheRoomPhotoFolderIsNotFetched(key As String, fetched As Boolean)
+        Modcommon.CHATROOM_PHOTO_PATH = Path.Combine(Path.GetTempPath(), "rooms" & Guid.NewGuid().ToString("N"))
+        Try
+            RoomProfileHelper.ProcessRoomProfile(CType(Packet("<message xmlns='jabber:client' type='headline' from='" & RoomKey & "' mt='16' cmd='1'><body>" & key & "</body></message>"), OM.Packet.protocol.client.Message))
+            Assert.Equal(fetched, RoomProfileHelper.CheckRoomExists(RoomKey))
+        Finally
+            OM.Common.ToDoIntervalTask.RemoveTask("DOWNLOADROOMPROFILE") : RoomProfileHelper.ClearRooms()
+        End Try
+    End Sub
 End Class

@@ -182,7 +182,7 @@ Public Class ConnectionTests
     <Fact>
     Public Sub ChangePasswordFormStoresTheNewPasswordThatTheNextSignInNeeds()
         Dim states = SignIn("carol", "carol1")
-        NextState(states) : NextState(states)
+        NextState(states) : Assert.StartsWith("Connected|", NextState(states))
         Dim replies As New BlockingCollection(Of IQ)
         AddHandler _clients(0).OnIq, Sub(s, iq) replies.Add(iq)
         Dim before As XMPPClient = ExClient.Client()

@@ -297,8 +297,8 @@ Public Module HtmlHelper
 
     Public Function GetVoipNotificationCSS() As String
         Return "body { margin: 0; font-family: 'Segoe UI'; font-size: 12px; overflow: hidden; }" & vbCrLf &
-               "#voip { display: none; padding: 8px; } #voip img.photo { width: 40px; height: 40px; border-radius: 20px; float: left; margin-right: 8px; }" & vbCrLf &
-               "#voip .name { font-weight: bold; } #voip .actions { clear: both; text-align: right; padding-top: 6px; } #voip .actions img { cursor: pointer; margin-left: 8px; }"
+               "#voip-notification { display: none; padding: 8px; } #voip-notification img.photo { width: 40px; height: 40px; border-radius: 20px; float: left; margin-right: 8px; }" & vbCrLf &
+               "#voip-notification .name { font-weight: bold; } #voip-notification .actions { clear: both; text-align: right; padding-top: 6px; } #voip-notification .actions img { cursor: pointer; margin-left: 8px; }"
     End Function
 
     ''' <summary>showvoipnotification(name, photo, text, isVoice, key, channel, imageType, groupTitle, groupPhoto) and hidevoipnotification().</summary>

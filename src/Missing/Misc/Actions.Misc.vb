@@ -62,6 +62,9 @@ Partial Friend NotInheritable Class Actions
                 Case "2"
                     Voicechat(msg)
                     Return
+                Case "16"
+                    If msg.GetAttributeInt("cmd") = ContentModifiedOwnerCommand.UpdatePhotoKey Then RoomProfileHelper.ProcessRoomProfile(msg)
+                    Return
                 Case "14", "15"
                     ChatLogHelper.ProcessSyncMessage(msg)
                     Return
