@@ -60,22 +60,24 @@ Partial Public Class Server
         Next
         If _settings.ContainsKey("domain") Then Domain = _settings("domain")
         ' Mono has no CertificateRequest: the certificate is built and packed (PKCS#12) with Mono.Security.
-        ' A key whose numbers all have their full length: TLS under Mono fails now and then with a shorter one.
+        ' A key whose numbers all have their full length: TLS under Mono fails now and then with a shorter one. Mono's TLS reads
+        ' the key from the PKCS#12 itself and, for about one key in 100, takes none (every handshake then fails): made again then.
         Dim key As RSACryptoServiceProvider
         Dim k As RSAParameters
         Do
             key = New RSACryptoServiceProvider(2048)
             k = key.ExportParameters(True)
-        Loop Until k.Modulus.Length = 256 AndAlso k.D.Length = 256 AndAlso {k.P, k.Q, k.DP, k.DQ, k.InverseQ}.All(Function(b) b.Length = 128)
-        ' A positive serial number whatever the byte order (TLS refuses a negative one).
-        Dim serial() As Byte = Guid.NewGuid.ToByteArray()
-        serial(0) = CByte((serial(0) And &H7F) Or 1) : serial(15) = CByte((serial(15) And &H7F) Or 1)
-        Dim cb As New Mono.Security.X509.X509CertificateBuilder(3) With {.SerialNumber = serial, .IssuerName = "CN=" & Domain,
-            .SubjectName = "CN=" & Domain, .NotBefore = Date.UtcNow.AddDays(-1), .NotAfter = Date.UtcNow.AddYears(1), .SubjectPublicKey = key, .Hash = "SHA256"}
-        Dim p12 As New Mono.Security.X509.PKCS12() With {.Password = ""}
-        p12.AddCertificate(New Mono.Security.X509.X509Certificate(cb.Sign(key)))
-        p12.AddPkcs8ShroudedKeyBag(key)
-        _cert = New X509Certificate2(p12.GetBytes(), "")
+            If k.Modulus.Length <> 256 OrElse k.D.Length <> 256 OrElse Not {k.P, k.Q, k.DP, k.DQ, k.InverseQ}.All(Function(b) b.Length = 128) Then Continue Do
+            ' A positive serial number whatever the byte order (TLS refuses a negative one).
+            Dim serial() As Byte = Guid.NewGuid.ToByteArray()
+            serial(0) = CByte((serial(0) And &H7F) Or 1) : serial(15) = CByte((serial(15) And &H7F) Or 1)
+            Dim cb As New Mono.Security.X509.X509CertificateBuilder(3) With {.SerialNumber = serial, .IssuerName = "CN=" & Domain,
+                .SubjectName = "CN=" & Domain, .NotBefore = Date.UtcNow.AddDays(-1), .NotAfter = Date.UtcNow.AddYears(1), .SubjectPublicKey = key, .Hash = "SHA256"}
+            Dim p12 As New Mono.Security.X509.PKCS12() With {.Password = ""}
+            p12.AddCertificate(New Mono.Security.X509.X509Certificate(cb.Sign(key)))
+            p12.AddPkcs8ShroudedKeyBag(key)
+            _cert = New X509Certificate2(p12.GetBytes(), "")
+        Loop Until _cert IsNot Nothing AndAlso _cert.HasPrivateKey
     End Sub
 
     Private Function Setting(name As String, def As String) As String
