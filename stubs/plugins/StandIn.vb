@@ -1,6 +1,6 @@
 ' Shared by the plugin libraries of this folder (linked into each by Directory.Build.props): the IModule members that
 ' a plugin kept in memory leaves empty (no paths, database or deferred work, no group chat tabs or information
-' entries), which a module overrides where it does more; and the round letter badge of the icons.
+' entries), which a module overrides where it does more; the round letter badge of the icons, and the filling of a list.
 Public MustInherit Class StandInModule
     Implements IModule
 
@@ -28,7 +28,7 @@ Public MustInherit Class StandInModule
     End Function
 End Class
 
-Friend Module StandInIcons
+Friend Module StandInControls
     ''' <summary>A 24-pixel round badge of the colour with a white letter.</summary>
     Friend Function Badge(c As Color, letter As String) As Image
         Dim b As New Bitmap(24, 24)
@@ -39,4 +39,16 @@ Friend Module StandInIcons
         End Using
         Return b
     End Function
+
+    ''' <summary>Shows the items (read under the lock of sync) in a plugin's list, on the list's own thread.</summary>
+    Friend Sub ShowItems(list As ListBox, sync As Object, items As Func(Of Object()))
+        If list.IsDisposed Then Return
+        If list.InvokeRequired Then
+            list.BeginInvoke(New MethodInvoker(Sub() ShowItems(list, sync, items)))
+            Return
+        End If
+        SyncLock sync
+            list.DataSource = items()
+        End SyncLock
+    End Sub
 End Module

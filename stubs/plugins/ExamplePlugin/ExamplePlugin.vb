@@ -92,14 +92,7 @@ Namespace Global.ExamplePlugin
         End Sub
 
         Private Sub Fill()
-            If IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New MethodInvoker(AddressOf Fill))
-                Return
-            End If
-            SyncLock ExampleModule.Entries
-                lstEntries.DataSource = ExampleModule.Entries.ToArray()
-            End SyncLock
+            ShowItems(lstEntries, ExampleModule.Entries, Function() ExampleModule.Entries.ToArray())
         End Sub
 
         ' A click in the list, which stays open on the right while messages come, reads them: the alert goes.

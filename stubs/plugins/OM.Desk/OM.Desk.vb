@@ -51,14 +51,7 @@ Namespace Global.OM.Desk
         End Sub
 
         Private Sub Fill()
-            If IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New MethodInvoker(AddressOf Fill))
-                Return
-            End If
-            SyncLock DeskModule.Tickets
-                lstTickets.DataSource = DeskModule.Tickets.ToArray()
-            End SyncLock
+            ShowItems(lstTickets, DeskModule.Tickets, Function() DeskModule.Tickets.ToArray())
         End Sub
 
         Private Sub lstTickets_DoubleClick(sender As Object, e As EventArgs) Handles lstTickets.DoubleClick

@@ -198,14 +198,7 @@ Namespace Global.OM.Mail
         End Sub
 
         Private Sub Fill()
-            If IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New MethodInvoker(AddressOf Fill))
-                Return
-            End If
-            SyncLock MailModule.Items
-                lstMail.DataSource = MailModule.Items.Where(Function(i) Not i.IsAnnouncement).Reverse().ToArray()
-            End SyncLock
+            ShowItems(lstMail, MailModule.Items, Function() MailModule.Items.Where(Function(i) Not i.IsAnnouncement).Reverse().ToArray())
         End Sub
 
         Private Sub lstMail_DoubleClick(sender As Object, e As EventArgs) Handles lstMail.DoubleClick

@@ -73,14 +73,7 @@ Namespace Global.OM.Task
         End Sub
 
         Private Sub Fill()
-            If IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New MethodInvoker(AddressOf Fill))
-                Return
-            End If
-            SyncLock TaskModule.Tasks
-                lstTasks.DataSource = TaskModule.Tasks.ToArray()
-            End SyncLock
+            ShowItems(lstTasks, TaskModule.Tasks, Function() TaskModule.Tasks.ToArray())
         End Sub
 
         Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
