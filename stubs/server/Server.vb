@@ -249,7 +249,7 @@ Partial Public Class Server
         Dim f As String() = {
             "1", u.Id.ToString(), String.Format("{0}@{1}", u.Id, Domain), u.Name, u.Display, u.Dept, u.Gender, u.Email, u.Phone, u.Status, u.Show,
             Setting("company", ""), u.Role, "0", "127.0.0.1", Setting("idle", ""), "1", "1", Setting("remotedesktop", "1"), Setting("voicechat", "1"), Setting("videochat", "1"), "0",
-            "0", "1", "0", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), Setting("version", "2.0.0"), "0", "1", "0", "0", "0", "1", "0", "1", "1", "0", "0",
+            "0", "1", "0", Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), Setting("version", "2.0.0"), "0", "1", "0", Setting("serverless", "0"), "0", "1", "0", "1", "1", "0", "0",
             "0", "1", "1", "0", "1", "0", "0", WebPort.ToString(), "0"}
         Return String.Join("^", f)
     End Function

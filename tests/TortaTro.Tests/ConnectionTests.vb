@@ -10,7 +10,8 @@ Imports OM.Packet.protocol.client
 ' The connection: XMPPClient signs in over its TLS stream to the chat server stand-in (started here on a free
 ' loopback port), gets the roster and sees other clients' presence; a wrong password ends as UnAuthenticated;
 ' the message router hands an awaited reply to its callback. The sign-in form finds the stand-in by discovery and
-' test-connects a typed address; the stand-in going away and coming back; change password; the update check.
+' test-connects a typed address; the stand-in going away and coming back (also to the main window's reconnect in
+' serverless mode); change password; the update check.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -177,6 +178,30 @@ Public Class ConnectionTests
         _clients(0).Connect()
         NextState(states)
         Assert.StartsWith("Connected|", NextState(states))
+    End Sub
+
+    <Fact>
+    Public Sub InServerlessModeTheMainWindowsReconnectSignsInWhenTheStandInIsBack()
+        Dim states = SignIn("dave", "dave1")
+        NextState(states) : NextState(states)
+        Dim main As New frmMain With {._xClient = _clients(0)}
+        Dim listener As New UDPListener, before As XMPPClient = ExClient.Client(), udpPort As Integer = UDP_LOCAL_SERVER_PORT
+        GetType(frmMain).GetField("_udpListener", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, listener)
+        Using free As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)) ' the listener's port, one of this test's own
+            UDP_LOCAL_SERVER_PORT = CType(free.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
+        Try
+            ExClient.Init(_clients(0)) : SERVER_LESS_COMMUNICATION = True
+            _server.Kill()
+            Assert.StartsWith("Disconnected|", NextState(states))
+            StartServer()
+            main.lblServer.Tag = "D" ' as the lost connection leaves it, then starts the timer
+            main.StartTimer()
+            Assert.True(WaitFor(Function() _clients(0).XmppConnectionState = ConnectionState.Connected AndAlso _clients(0).Authenticated), "not signed in again")
+        Finally
+            main.EndTimer() : listener.StopUDPListen() : main.NotifyIcon1.Visible = False : main.Dispose()
+            ExClient.Init(before) : SERVER_LESS_COMMUNICATION = False : UDP_LOCAL_SERVER_PORT = udpPort
+        End Try
     End Sub
 
     <Fact>
