@@ -98,7 +98,7 @@ Public Class UDPListener
 
     Public Sub SendAmOnlineMessage(serverIP As String, serverPort As Integer)
         Try
-            Dim payload As Byte() = Encoding.UTF8.GetBytes(String.Join("|", MessageType.IAMONLINE, serverIP, serverPort))
+            Dim payload As Byte() = Encoding.UTF8.GetBytes(String.Join("|", MessageType.IAMONLINE.ToString(), serverIP, serverPort))
             Using client As New UdpClient(0) With {.EnableBroadcast = True}
                 client.Send(payload, payload.Length, New IPEndPoint(IPAddress.Parse(UDP_255), UDP_LOCAL_SERVER_PORT))
                 client.Send(payload, payload.Length, New IPEndPoint(IPAddress.Loopback, UDP_LOCAL_SERVER_PORT))
