@@ -206,6 +206,19 @@ function checkgalleryexists(key) {
         return false;
      }
 }
+function checkgallerynotfoundmessage(key) {
+  return document.getElementById('gallerynot-' + key) ? true : false;
+}
+function hidegallerynotfoundmessage(key) {
+  var ele = document.getElementById('gallerynot-' + key);
+  if (!ele) return;
+  if (ele.nextSibling && ele.nextSibling.tagName == 'BR') ele.nextSibling.remove();
+  ele.remove();
+}
+function showgallerynotfoundmessage(key, html) {
+  var gallerybody = document.getElementById('gallery_' + key);
+  if (gallerybody) gallerybody.insertAdjacentHTML('beforeend', html);
+}
 function changegallerycaption(key,headername) {
   var par = document.getElementById('galleryinfo-' + key);
    if (!par) return false;
@@ -727,6 +740,17 @@ function hidetopmenuicons(){
     }
   }
 }
+function togglecontextmenu(key, id, top) {
+  var menu = document.getElementById('au_' + id);
+  if (!menu) return;
+  if (menu.style.display == 'block') {
+    menu.style.display = 'none';
+    return;
+  }
+  hidetopmenuicons();
+  menu.style.top = top + 'px';
+  menu.style.display = 'block';
+}
 function hideremoveusermenu(){
   hidetopmenuicons();
   var removeusers = getElementsByClassName(document, 'gc-remove-user');
@@ -1213,6 +1237,17 @@ function setoverflowchatpanel(ele) {
       ele.style.overflowY = 'auto';
     }
   }
+}
+function adjustpanelbodyheight(key) {
+  var pane = document.getElementById('chat_' + key);
+  var chatbody = document.getElementById('cb_' + key);
+  if (!pane || !chatbody) return;
+  var height = pane.clientHeight;
+  for (var child = pane.firstChild; child; child = child.nextSibling) {
+    if (child.nodeType == 1 && child != chatbody) height -= child.offsetHeight;
+  }
+  chatbody.style.height = Math.max(height, 0) + 'px';
+  setoverflowchatpanel(chatbody);
 }
 function changephoto(key, path) {
   var tab = document.getElementById('tab_' + key);
@@ -1809,6 +1844,21 @@ function changetitle(key, title) {
       if (uname) uname.innerHTML = title;
     }
   }
+}
+function changetaskassignee(key, html) {
+  var assignee = getElementsByClassName(document.getElementById('chat_' + key), 'task-assignee')[0];
+  if (assignee) assignee.innerHTML = html;
+}
+function changetaskstatus(key, status, color) {
+  var ele = document.getElementById('gc_st_' + key);
+  if (!ele) {
+    var assignee = getElementsByClassName(document.getElementById('chat_' + key), 'task-assignee')[0];
+    if (!assignee) return;
+    assignee.insertAdjacentHTML('afterend', "<div id='gc_st_" + key + "' class='pull-right taskstatus-assignee show'></div>");
+    ele = document.getElementById('gc_st_' + key);
+  }
+  ele.innerText = status;
+  if (color) ele.style.color = color;
 }
 function updateplugintab(oldkey, newkey, title, html) {
   var tab = document.getElementById('tab_' + oldkey);

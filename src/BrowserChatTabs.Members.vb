@@ -182,13 +182,55 @@ Partial Public Class BrowserChatTabs
         End Try
     End Sub
 
+    ''' <summary>setScrollListener() makes each chat body (cb_key) report its scrolls: the program keeps the scroll top
+    ''' and, at the top, loads earlier messages; the top loading image goes once the view leaves the top. While a found
+    ''' message is shown (disable_scroll until instantenablescroll) scrolls are not reported. onscrollwindow() reports
+    ''' the active tab's body; checkscrollwindowatbottom(key) gives "y" at the bottom, else "n".</summary>
     Public Function GetScrollJs() As String Implements IChatTabs.GetScrollJs
-        Throw New NotImplementedException()
+        Dim r = <js><![CDATA[
+var SCROLLDISABLED = false;
+function disable_scroll() {
+  SCROLLDISABLED = true;
+}
+function instantenablescroll() {
+  SCROLLDISABLED = false;
+}
+function resetscroll(key) {
+  SCROLLDISABLED = false;
+  setoverflowchatpanel(document.getElementById('cb_' + key));
+}
+function onchatbodyscroll(key) {
+  var chatbody = document.getElementById('cb_' + key);
+  if (!chatbody || SCROLLDISABLED) return;
+  if (chatbody.scrollTop > 0) hidetoploadimage(key);
+  window.external.OnSetScrollTop(key);
+  window.external.OnWebTabScroll(key);
+}
+function setScrollListener() {
+  var bodies = getElementsByClassName(document, 'panel-body');
+  for (var i = 0; i < bodies.length; i++) {
+    if (bodies[i].id.indexOf('cb_') == 0) {
+      bodies[i].onscroll = function () { onchatbodyscroll(this.id.substring(3)); };
+    }
+  }
+}
+function onscrollwindow() {
+  var key = getactivechattabkey();
+  if (key) onchatbodyscroll(key);
+}
+function checkscrollwindowatbottom(key) {
+  var chatbody = document.getElementById('cb_' + key);
+  if (!chatbody) return 'y';
+  return chatbody.scrollHeight - chatbody.scrollTop - chatbody.clientHeight > 10 ? 'n' : 'y';
+}
+]]></js>
+        Return r.Value
     End Function
 
     ''' <summary>splitterinit(splitter, first, second, min1, min2, onmove, orientation, mode): dragging the splitter
     ''' moves the border between the two panes ('vertical': heights); mode 'fixed' sizes them in pixels, else in
-    ''' percent of their parent.</summary>
+    ''' percent of their parent. The gallery's splitter (ginfo-splitter_key) is set up on its first press
+    ''' (veetsplitterMouseDown) if its tab did not set it up yet.</summary>
     Public Function GetSplitPanelJS() As String Implements IChatTabs.GetSplitPanelJS
         Dim r = <js><![CDATA[
 function splitterinit(splitter, first, second, min1, min2, onmove, orientation, mode) {
@@ -215,12 +257,75 @@ function splitterinit(splitter, first, second, min1, min2, onmove, orientation, 
     return false;
   };
 }
+function veetsplitterMouseDown(e) {
+  e = e || window.event;
+  var splitter = e.target || e.srcElement;
+  var handler = splitter.onmousedown;
+  setsplitterinitialize(splitter.id.replace('ginfo-splitter_', ''));
+  if (splitter.onmousedown != handler) return splitter.onmousedown(e);
+}
 ]]></js>
         Return r.Value
     End Function
 
+    ''' <summary>The loaders of earlier messages: a "previous messages" link (prevmsg_ id in the tab's messages, gprevmsg_
+    ''' in its gallery, or in the View Log page when there is no key) shows its loading image instead of its dots while
+    ''' they load and hides when done; without a link the tab's top loading image (topload) shows at the top.</summary>
     Public Function GetTopLoadImageJS() As String Implements IChatTabs.GetTopLoadImageJS
-        Throw New NotImplementedException()
+        Dim r = <js><![CDATA[
+function showtoploadimage(key) {
+  var img = getelementbyquery(key, 'topload');
+  if (!img) return;
+  img.parentNode.insertBefore(img, img.parentNode.firstChild);
+  img.style.display = '';
+}
+function hidetoploadimage(key) {
+  var img = getelementbyquery(key, 'topload');
+  if (img) img.style.display = 'none';
+}
+function getprevmsglink(key, id, isgallery) {
+  if (!key) return document.getElementById(id);
+  return isgallery ? getgalleryelementbyquery(key, id) : getelementbyquery(key, id);
+}
+function showprevmsglink(link, isloading) {
+  if (!link) return;
+  link.style.display = 'block';
+  var img = link.getElementsByTagName('img')[0];
+  var dots = link.getElementsByTagName('span')[0];
+  if (img) img.style.display = isloading ? 'inline' : 'none';
+  if (dots) dots.style.display = isloading ? 'none' : 'inline';
+}
+function hideprevmsglink(link) {
+  if (link) link.style.display = 'none';
+}
+function showprevmsg(key, id) {
+  showprevmsglink(getprevmsglink(key, id, false), false);
+}
+function clickprevmsg(key, id) {
+  var link = getprevmsglink(key, id, false);
+  var dots = link ? link.getElementsByTagName('span')[0] : null;
+  if (dots) dots.click();
+}
+function showprevmsgloader(key, id) {
+  var link = getprevmsglink(key, id, false);
+  if (link) showprevmsglink(link, true);
+  else if (key) showtoploadimage(key);
+}
+function hideprevmsgloader(key, id) {
+  hideprevmsglink(getprevmsglink(key, id, false));
+  if (key) hidetoploadimage(key);
+}
+function showgalleryprevmsg(key, id) {
+  showprevmsglink(getprevmsglink(key, id, true), false);
+}
+function showgalleryprevmsgloader(key, id) {
+  showprevmsglink(getprevmsglink(key, id, true), true);
+}
+function hidegalleryprevmsgloader(key, id) {
+  hideprevmsglink(getprevmsglink(key, id, true));
+}
+]]></js>
+        Return r.Value
     End Function
 
 End Class

@@ -15,7 +15,7 @@ Public Class BubbleChatView
     End Function
 
     Public Function GetJS(Optional isViewLog As Boolean = False) As String Implements IChatView.GetJS
-        Return BubbleChatViewJS.GetMainJS()
+        Return BubbleChatViewJS.GetMainJS() & vbCrLf & PageScriptJS.GetJS(isViewLog)
     End Function
 
     Public Function GetCommonCSS() As String Implements IChatView.GetCommonCSS

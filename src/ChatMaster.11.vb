@@ -530,7 +530,7 @@ Partial Public Class ChatMaster
             Dim styleSheeet As mshtml.IHTMLStyleSheet2 = CType(CType(wBrowser.Document.DomDocument, mshtml.IHTMLDocument2).createStyleSheet("", 0), mshtml.IHTMLStyleSheet2)
 
             ' Only the browser named webchat, in any letter case, gets the emoji, tab and theme
-            ' CSS and the tab and split-panel scripts.
+            ' CSS and the tab, split-panel, scroll and top-loading scripts.
             If strBrowserName.ToLower.Equals("webchat") Then
                 styleSheeet.cssText = HtmlHelper.GetStyles() & vbCrLf & Emojicss.GetEmojiMenuCSS() & vbCrLf & ICHAT_TABS.GetChatTabsCSS & vbCrLf & ICHAT_DESIGN.GetWebTabCSS & BrowserHelper.GetThemeCSS() & vbCrLf & ICHAT_DESIGN.GetThemeCSS()
             Else
@@ -545,7 +545,7 @@ Partial Public Class ChatMaster
             Dim script_Node As HtmlElement = wBrowser.Document.CreateElement("script")
             Dim ihtml_Object As mshtml.IHTMLScriptElement = CType(script_Node.DomElement, mshtml.IHTMLScriptElement)
             If strBrowserName.ToLower.Equals("webchat") Then
-                ihtml_Object.text = HtmlHelper.GetJavascript() & vbCrLf & ICHAT_TABS.GetChatTabsJS & vbCrLf & ICHAT_TABS.GetSplitPanelJS
+                ihtml_Object.text = HtmlHelper.GetJavascript() & vbCrLf & ICHAT_TABS.GetChatTabsJS & vbCrLf & ICHAT_TABS.GetSplitPanelJS & vbCrLf & ICHAT_TABS.GetScrollJs & vbCrLf & ICHAT_TABS.GetTopLoadImageJS
             Else
                 ihtml_Object.text = HtmlHelper.GetJavascript()
             End If

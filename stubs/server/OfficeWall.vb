@@ -2,8 +2,9 @@
 ' --web P, 14125 by default). GET /oapi/plugins?uid=N gives the user's plugin token and the plugins offered
 ' ({"Token":..,"Plugins":[{"Name":"Output Wall","URL":".../wall"}]}); /wall?token=T shows the wall's posts (kept in
 ' memory, newest first) with a form and a button that asks the program for its own window (window.external), and a
-' POST of token and text adds a post. Each signed-in user gets the number of posts not yet seen as
-' <message splugin='Output Wall' count='N'/> after each post; opening the wall sees all (count 0).
+' POST of token and text adds a post; the page's onActive and onmessage, which the program calls, show the posts
+' again. Each signed-in user gets the number of posts not yet seen as <message splugin='Output Wall' count='N'/>
+' after each post; opening the wall sees all (count 0).
 Imports System.Net
 
 Partial Public Class Server
@@ -71,7 +72,7 @@ Partial Public Class Server
                 _wallSeen(u.Id) = posts.Length
             End SyncLock
             SendWallCounts(u, posted)
-            body = String.Format("<html><head><title>Wall</title></head><body><h3>Wall of {0}</h3><form method='post' action='/wall'><input type='hidden' name='token' value='{1}'/><textarea name='text'></textarea><input type='submit' value='Post'/></form><button onclick='window.external.togglewindow(""1"")'>Own window</button>{2}</body></html>",
+            body = String.Format("<html><head><title>Wall</title><script>" & WallScript & "</script></head><body><h3>Wall of {0}</h3><form method='post' action='/wall'><input type='hidden' name='token' value='{1}'/><textarea name='text'></textarea><input type='submit' value='Post'/></form><button onclick='window.external.togglewindow(""1"")'>Own window</button>{2}</body></html>",
                 WebUtility.HtmlEncode(u.Display), q("token"), String.Concat(posts.Reverse().Select(Function(p) String.Format("<div class='post'><b>{0}</b> <i>{1:yyyy-MM-dd HH:mm}</i><p>{2}</p></div>", WebUtility.HtmlEncode(p.Item1), p.Item3, WebUtility.HtmlEncode(p.Item2)))))
         Else
             c.Response.StatusCode = 404 : Return
@@ -80,6 +81,13 @@ Partial Public Class Server
         c.Response.ContentType = type
         c.Response.OutputStream.Write(b, 0, b.Length)
     End Sub
+
+    ' The wall page's functions that the program calls: onActive (the wall is shown) and onmessage(message, hidden) show the
+    ' posts again (a GET, which sees them all) unless another plugin hides the wall.
+    Private Const WallScript As String =
+        "function showwall() {{ location.replace('/wall?noheader=1&token=' + document.getElementsByName('token')[0].value); }}" &
+        "function onActive() {{ showwall(); }}" &
+        "function onmessage(message, hidden) {{ if (hidden != 'true') showwall(); }}"
 
     ' Sends each signed-in user (all of them after a post, else the viewer) the number of posts not yet seen.
     Private Sub SendWallCounts(viewer As UserRecord, posted As Boolean)

@@ -78,6 +78,6 @@ End Class
 ''' <summary>The classic design runs the same page script as the bubble design (the page functions the program invokes).</summary>
 Public NotInheritable Class DefaultChatViewJS
     Public Shared Function GetMainJS(Optional isViewLog As Boolean = False) As String
-        Return BubbleChatViewJS.GetMainJS()
+        Return BubbleChatViewJS.GetMainJS() & vbCrLf & PageScriptJS.GetJS(isViewLog)
     End Function
 End Class

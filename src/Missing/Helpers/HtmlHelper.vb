@@ -277,8 +277,9 @@ Public Module HtmlHelper
         Return ICHAT_DESIGN.GetViewlogStyles()
     End Function
 
+    ''' <summary>The design's View Log script and the loader of its "previous messages" link (the chat page's).</summary>
     Public Function GetViewlogJavascript() As String
-        Return ICHAT_DESIGN.GetJS(True)
+        Return ICHAT_DESIGN.GetJS(True) & vbCrLf & ICHAT_TABS.GetTopLoadImageJS()
     End Function
 
     Public Function GetAnimationCSS() As String
@@ -322,10 +323,16 @@ Public Module HtmlHelper
                ".userlist img { width: 20px; height: 20px; border-radius: 10px; vertical-align: middle; margin-right: 6px; }"
     End Function
 
-    ''' <summary>selectelement(id)/unselectelement(id) mark a row of the search result list.</summary>
+    ''' <summary>selectelement(id)/unselectelement(id) mark a row of the search result list; showlog(row, id) selects a
+    ''' result row and opens its message in the log (openfirstmessage the first row's); the Load More link (loadmore_ id)
+    ''' shows its loader while the next month loads and goes when it is done.</summary>
     Public Function GetViewLogUserListjs() As String
         Return "function selectelement(id) { var e = document.getElementById(id); if (e) e.className += ' selected'; }" & vbCrLf &
-               "function unselectelement(id) { var e = document.getElementById(id); if (e) e.className = e.className.replace(/\s*selected/g, ''); }"
+               "function unselectelement(id) { var e = document.getElementById(id); if (e) e.className = e.className.replace(/\s*selected/g, ''); }" & vbCrLf &
+               "function showlog(el, id) { var s = document.querySelectorAll('.selected'); for (var i = 0; i < s.length; i++) s[i].className = s[i].className.replace(/\s*selected/g, ''); el.className += ' selected'; window.external.OpenMessage(id); }" & vbCrLf &
+               "function openfirstmessage() { var row = document.querySelectorAll('.message-row')[0]; if (row) showlog(row, row.id); }" & vbCrLf &
+               "function showloadmoreloader(id) { var e = document.getElementById(id); if (!e) return; e.getElementsByTagName('img')[0].style.display = 'inline'; e.getElementsByTagName('span')[0].style.display = 'none'; }" & vbCrLf &
+               "function hideloadmoreloader(id) { var e = document.getElementById(id); if (e) e.parentNode.removeChild(e); }"
     End Function
 #End Region
 End Module
