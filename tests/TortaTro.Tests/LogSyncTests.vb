@@ -106,6 +106,22 @@ Public Class LogSyncTests
         Assert.Equal({"R first while away True", "R second while away True"}, logs.OrderBy(Function(x) x.Message).Select(Function(x) String.Join(" ", x.Type, x.Message, x.IsUnread)))
     End Sub
 
+    <Fact>
+    Public Sub MessagesKeptWhileSignedOutOpenTheirChatAfterTheSignInSyncAndTheSenderGetsTheReceipts()
+        Dim port = StartServer()
+        AliceWritesToBob(port, "first while away", "second while away")
+        Dim receipts As New BlockingCollection(Of String)
+        SignIn(port, "alice", Sub(c, m) If m.XEvent IsNot Nothing AndAlso m.XEvent.Delivered Then receipts.Add(m.XEvent.Id))
+        Dim inbox = SignInAsMe(port, "bob")
+        Modcommon.DEFAULTVIEW = False : Modcommon.ICHAT_DESIGN = Nothing : Modcommon.SetChatView()
+        Modcommon.ICHAT_TABS = New BrowserChatTabs() : BrowserChatCollection.Init()
+        Actions.RequestCentralLogOnly()
+        Pump(inbox, Function() receipts.Count > 0)
+        Assert.True(ICHAT_TABS.IsChatFormExsits("1@office"))
+        Dim ids = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 1).Select(Function(l) l.MessageID)
+        Assert.Equal(ids.OrderBy(Function(x) x), receipts.Single().Split(","c).OrderBy(Function(x) x))
+    End Sub
+
     ' The chat's tabs with what is put above the page's messages recorded.
     Private Class PageTabs
         Inherits BrowserChatTabs

@@ -467,17 +467,18 @@ Public NotInheritable Class ActivityLogHelper
         ExClient.Client.Send(m)
     End Sub
 
-    ''' <summary>The answer: rows "Type,MessageID,UserID,GroupChatKey,CreatedTime,Arg1" a line; reads of sent (S) and received (R) messages are marked, the newest row's message is where the next sync starts.</summary>
+    ''' <summary>The answer: rows "Type,MessageID,UserID,GroupChatKey,CreatedTime,Arg1" a line; reads of sent (S) and received (R) messages are marked, the newest row's message is where the next sync starts; then the chats of the synced messages not yet read open.</summary>
     Private Shared Sub ProcessActivityLog(m As OM.Packet.protocol.client.Message)
         Try
             Dim rows = If(m.Body, "").Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries).Select(Function(r) r.Split(","c)).Where(Function(r) r.Length > CsvActivityLogEnum.CreatedTime).ToList()
-            If rows.Count = 0 Then Return
             For Each type In {CsvLogMessageType.Send, CsvLogMessageType.Receive}
                 Dim t = type
                 Modcommon.OMLOGDB.UpdateUnreadMessages(rows.Where(Function(r) r(CsvActivityLogEnum.Type) = t).Select(Function(r) r(CsvActivityLogEnum.MessageID)).ToArray(), t)
             Next
-            Actions.SaveLastSyncActivityMessageID(rows.Last()(CsvActivityLogEnum.MessageID))
+            If rows.Count > 0 Then Actions.SaveLastSyncActivityMessageID(rows.Last()(CsvActivityLogEnum.MessageID))
             ToDoIntervalTask.Add("RECENTTAB", AddressOf Actions.LoadRecentTab, 5)
+            ' As the older path (rmtype R) does: the chats of the messages still unread open, and their senders get the receipts.
+            ChatLogHelper.OpenChatWindows(rows.Where(Function(r) r(CsvActivityLogEnum.Type) = CsvLogMessageType.Receive).Select(Function(r) r(CsvActivityLogEnum.MessageID)).ToArray())
         Catch ex As Exception
             Func.LogData(ex)
         End Try
