@@ -6,7 +6,7 @@ Imports OM.Packet
 Imports OM.Packet.protocol.client
 Imports OM.Packet.protocol.iq
 
-' Sync and forwarding: the offline file's log row, the read-state (activity) sync after sign-in, forwarding a message
+' Sync and forwarding: the offline file's log row, the log sync asked once the offline files are in, the read-state (activity) sync after sign-in, forwarding a message
 ' or a file to many users, the star deletion kept while signed out. What the client writes to its connection (a
 ' socket of the test) is what the server would get.
 Public Class SyncTests
@@ -81,6 +81,19 @@ Public Class SyncTests
         Assert.False(Row(2, "m1").IsUnread)
         Assert.False(Row(2, "m2").IsUnread)
         Assert.Equal("m2", Modcommon.OMDB.GetSettingsValue("LastSyncActivityMessageID ",, True))
+    End Sub
+
+    <Fact>
+    Public Sub FinishedOfflineFileDownloadAsksTheServerForTheLogSync()
+        Connect()
+        Dim route As EventHandlers.FinishedDownloadFileEventHandler = Sub(m) Actions.ProcessMessage(ExClient.Client, m)
+        AddHandler EventHandlers.FinishedDownloadFile, route
+        Try
+            DownloadOfflineFileHelper.ProcessDownloadOfflineFile(Path.Combine(_dir, "offlinefile.zip"))
+        Finally
+            RemoveHandler EventHandlers.FinishedDownloadFile, route
+        End Try
+        Assert.Matches("<message[^>]*mt=""15""", Sent("mt=""15"""))
     End Sub
 
     <Fact>
