@@ -43,8 +43,18 @@ Namespace Global.OM.File
     End Module
 
     Public Module Util
-        ' Running transfers by FileTransfer.Hash (a missing key gives Nothing).
-        Public ReadOnly FileForms As Hashtable = Hashtable.Synchronized(New Hashtable())
+        ' Running transfers by FileTransfer.Hash (a missing key gives Nothing). Keys gives a copy, so the program walks
+        ' them while a transfer it tells ends and leaves the table.
+        Public ReadOnly FileForms As Hashtable = Hashtable.Synchronized(New KeysCopyTable())
+
+        Private Class KeysCopyTable
+            Inherits Hashtable
+            Public Overrides ReadOnly Property Keys As ICollection
+                Get
+                    Return New ArrayList(MyBase.Keys)
+                End Get
+            End Property
+        End Class
         ' Files received while offline, by message hash: entries "path<D<chatKey<D<...".
         Public ReadOnly OfflineFileCollections As New Dictionary(Of String, List(Of String))
     End Module
