@@ -148,7 +148,7 @@ Public Class HistoryTests
     End Sub
 
     <Fact>
-    Public Sub GalleryFiltersKeepFilesOrLinks()
+    Public Sub GalleryFiltersKeepFilesLinksOrBoth()
         Save(Date.Today.AddHours(9), 2, "R", "plan.pdf", isFile:=True, fileName:="plan.pdf")
         Save(Date.Today.AddHours(10), 2, "R", "see https://example.org/x")
         Save(Date.Today.AddHours(11), 2, "R", "plain words")
@@ -162,6 +162,9 @@ Public Class HistoryTests
         html = f.ShowLogforDays(Date.Today, Date.Today, isAppendMessage:=True).GetLogList()
         Assert.Contains("example.org", html)
         Assert.DoesNotContain("plan.pdf", html)
+        Invoke(f, "mnuAll_Click")
+        html = f.ShowLogforDays(Date.Today, Date.Today, isAppendMessage:=True).GetLogList()
+        Assert.True(html.Contains("example.org") AndAlso html.Contains("plan.pdf") AndAlso Not html.Contains("plain words"))
     End Sub
 
     <Fact>

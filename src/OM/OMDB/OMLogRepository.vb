@@ -458,7 +458,8 @@ Namespace Global.OM.OMDB
 
         ' Rows of one month table between two dates (whole days), oldest first, filtered as the log viewer asks: the text in the
         ' message or file name, files, announcements, group chats, a message type, starred; the "only" flags keep the rows that
-        ' fit any of them (links, images, other files, starred, audio/video), and then stand in for the plain file filter.
+        ' fit any of them (links, images, other files, starred, audio/video), and then stand in for the plain file filter, which
+        ' with links keeps the files too (the gallery's "All Files").
         Private Function SearchLogs(tableName As String, startDate As Date, endDate As Date, where As String, key As Object, name As String, searchText As String, isFileSearch As Boolean, isAnnouncementSearch As Boolean, isGroupChatSearch As Boolean, msgType As String, isStarSearch As Boolean, isLinkOnly As Boolean, isMediaOnly As Boolean, isFileOnly As Boolean, isStarOnly As Boolean, isVideoOnly As Boolean) As List(Of UserViewLog)
             If Not IsMonthTable(tableName) OrElse Not _db.TableExists(tableName) Then Return New List(Of UserViewLog)
             Dim anyOnly As Boolean = isLinkOnly OrElse isMediaOnly OrElse isFileOnly OrElse isStarOnly OrElse isVideoOnly
@@ -473,7 +474,7 @@ Namespace Global.OM.OMDB
             Dim logs As List(Of UserViewLog) = _db.Query(sql.Append(" ORDER BY CreatedTime, ID").ToString(), ToDbDate(startDate.Date), ToDbDate(endDate.Date.AddDays(1)), key, name, pattern, If(msgType, "")).Select(Function(r) FromRow(Of UserViewLog)(r)).ToList()
             If Not anyOnly Then Return logs
             Dim starred As New HashSet(Of String)(If(isStarOnly, GetStarredMessageIDs(), New List(Of String)))
-            Return logs.Where(Function(l) (isLinkOnly AndAlso Not l.IsFile.GetValueOrDefault() AndAlso IsLink(l.Message)) OrElse (isStarOnly AndAlso starred.Contains(If(l.MessageID, ""))) OrElse
+            Return logs.Where(Function(l) (isLinkOnly AndAlso If(l.IsFile.GetValueOrDefault(), isFileSearch, IsLink(l.Message))) OrElse (isStarOnly AndAlso starred.Contains(If(l.MessageID, ""))) OrElse
                                   (l.IsFile.GetValueOrDefault() AndAlso ((isMediaOnly AndAlso FileKind(l) = "image") OrElse (isVideoOnly AndAlso FileKind(l) = "media") OrElse (isFileOnly AndAlso FileKind(l) = "")))).ToList()
         End Function
 
