@@ -167,6 +167,21 @@ Public Class HistoryTests
         Assert.True(html.Contains("example.org") AndAlso html.Contains("plan.pdf") AndAlso Not html.Contains("plain words"))
     End Sub
 
+    ' A month of central log whose rows leave columns blank: the words of a search and the file filters keep only the rows they fit.
+    <Fact>
+    Public Sub SearchAndFileFilterOnTheCentralLogKeepTheRowsTheyFit()
+        Dim f As frmViewLog = OpenViewLog()
+        Dim file As String = Path.Combine(_dir, "central.csv"), t As String = StringHelper.UTCFormatDate(Date.Today.AddHours(9))
+        IO.File.WriteAllText(file, "MessageID,CreatedTime,UserID,Type,Message,IsFile,FileName" & vbLf & "c1," & t & ",2,R,mango time,," & vbLf & "c2," & t & ",2,R,pear,," & vbLf & "c3," & t & ",2,R,,1,mango.pdf")
+        Dim logs = ViewCentralLog.ConvertFileToList(file, "Bob", False, Date.Today, Date.Today)
+        Dim filter = Function() CType(GetType(frmViewLog).GetMethod("ApplyFilterInServerLog", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {logs, Date.Today, Date.Today, 3, "Bob"}), List(Of OM.OMDB.DTO.UserViewLog)).Select(Function(l) l.MessageID)
+        f.AssignSearchKeyword("mango @Bob")
+        Assert.Equal({"c1", "c3"}, filter())
+        f.AssignSearchKeyword("")
+        f.IsFileSearch = True : f.IsFileOnly = True
+        Assert.Equal({"c3"}, filter())
+    End Sub
+
     <Fact>
     Public Sub ClearingHistoryOlderThanAMonthKeepsTheLastMonth()
         Save(Date.Today.AddMonths(-2), 2, "R", "two months ago")

@@ -81,11 +81,12 @@ Public Class ViewCentralLog
         End If
     End Sub
 
-    ''' <summary>The logs of a central log file between two dates (whole days); the user's own side of each row is currentUserName.</summary>
+    ''' <summary>The logs of a central log file between two dates (whole days), blank columns filled as the local log's are; the user's own side of each row is currentUserName.</summary>
     Public Shared Function ConvertFileToList(filePath As String, currentUserName As String, isSearch As Boolean, startDate As Date, endDate As Date) As List(Of UserViewLog)
         If Not IO.File.Exists(filePath) Then Return New List(Of UserViewLog)
         Dim logs As List(Of UserViewLog) = DownloadLogsHelper.ReadCsvLogs(Of UserViewLog)(IO.File.ReadAllText(filePath, Text.Encoding.UTF8))
         For Each l As UserViewLog In logs
+            Modcommon.OMLOGDB.ReplaceUserLogNullValues(l)
             l.CreatedDate = CDate(l.CreatedTime)
             l.CreatedDateOnly = l.CreatedDate.Date
             If l.Type = "S" AndAlso String.IsNullOrEmpty(l.FromName) Then l.FromName = currentUserName
