@@ -386,13 +386,15 @@ Partial Public Class frmUsers
             PrepareTabSwitch()
             InitializeUserGrid(True)
             RecentCollection.Init()
+            ' With only opened chats shown (always so without a saved log), the list is the open chats; otherwise at
+            ' sign-in it starts from the chats of the saved log.
+            If SHOWONLY_OPENEDCHATS Then RecentUsersHelper.RemoveAll()
             ICHAT_TABS.SetRecentOpenedChatUsers()
-            ' At sign-in the list starts from the chats of the saved log (without a saved log, only opened chats).
-            If Not RECENT_USERS_LOADED AndAlso CHATLOG_SAVE Then OMLOGDB.GetRecentChatKeys().ForEach(AddressOf RecentUsersHelper.AddRecentUser)
+            If Not RECENT_USERS_LOADED AndAlso CHATLOG_SAVE AndAlso Not SHOWONLY_OPENEDCHATS Then OMLOGDB.GetRecentChatKeys().ForEach(AddressOf RecentUsersHelper.AddRecentUser)
             For Each key As String In RecentUsersHelper.GetRecentUsers().ToList()
                 AddRecentKey(key, False)
             Next
-            RECENT_USERS_LOADED = True
+            If Not SHOWONLY_OPENEDCHATS Then RECENT_USERS_LOADED = True
             If SHOWONLY_OPENEDCHATS Then SortRecentOpenedChatGrid() Else SortRecentGrid()
             ModifyGridRowCount()
             If RecentCollection.GetRecentCount() = 0 Then

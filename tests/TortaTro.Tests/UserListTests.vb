@@ -15,7 +15,7 @@ Public Class UserListTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Users().Dispose()
         ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SHOW_FAVOURITE_USERS = False : SHOW_RECENT_USERS = False
-        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing
+        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing : SHOWONLY_OPENEDCHATS = False
     End Sub
 
     ' The program's own frmUsers (its default instance, which Actions fills).
@@ -298,5 +298,16 @@ Public Class UserListTests
         ClickOn(f.lblRecent)
         Assert.Equal({"Bob:U"}, Rows(f))
         Assert.Equal("lunch?", CType(f.dgvUsers(0, 0), OM.Common.TextAndImageCell).LastMessage)
+    End Sub
+
+    <Fact>
+    Public Sub WithOnlyOpenedChatsShownTheRecentTabListsTheOpenChatsOnly()
+        Dim f = LoadRoster(Staff)
+        Modcommon.OMLOGDB.InsertUserLogTable(New List(Of OM.OMDB.DTO.UserLog) From {New OM.OMDB.DTO.UserLog With {.MessageID = "m1", .CreatedTime = Now.ToString("yyyy-MM-dd HH:mm:ss"), .UserID = 3, .Type = "R", .Message = "lunch?", .FromName = "Bob"}})
+        RECENT_USERS_LOADED = False : SHOWONLY_OPENEDCHATS = True
+        RecentUsersHelper.InsertRecentUser("2")
+        Press(f, 1, MouseButtons.Left, 2)
+        ClickOn(f.lblRecent)
+        Assert.Equal({"Dee:U"}, Rows(f))
     End Sub
 End Class
