@@ -745,7 +745,7 @@ Partial Public Class frmUsers
                         If DefGrp1 Then
                             RetVal = -1
                         ElseIf UserSearch2 Then
-                            RetVal = -1
+                            RetVal = 1
                         ElseIf node1ParentId <> node2ParentId Then
                             If IsFavouriteGroup(node1ParentId) AndAlso IsFavouriteGroup(node2ParentId) = False Then
                                 RetVal = -1

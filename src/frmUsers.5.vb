@@ -204,7 +204,7 @@ Partial Public Class frmUsers
                 linkCell_1.Tag = "OU"
             End If
             linkCell_1.User = True
-            linkCell_1.IsUsersSearch = True
+            ' Not a user-search row (a name match, which sorts above the department headers): it stays under its header.
             linkCell_1.GroupName = guser.Groupname
             linkCell_1.Key = guser.JKey
             linkCell_1.UserId = guser.UserId

@@ -283,11 +283,12 @@ Public Class UserListTests
     End Sub
 
     <Fact>
-    Public Sub AMatchingDepartmentIsFoundWithItsHeaderAboveItsUsers()
+    Public Sub AMatchingDepartmentIsFoundWithItsHeaderAboveItsOnlineAndOfflineUsers()
         Dim f = LoadRoster(Staff)
         f.ShowFilterUsers()
         f.AddFilterDepartmentsToGrid("Sales")
-        Assert.Equal({"G:Sales (2)", "U:Ann", "U:Bob"}, Enumerable.Range(0, f.dgvFilterUsers.Rows.Count).Select(Function(i) f.dgvFilterUsers(0, i).Tag & ":" & CStr(f.dgvFilterUsers(0, i).Value).Split(">"c)(0).Trim()))
+        f.AddFilterDepartmentsToGrid("Admin")
+        Assert.Equal({"G:Admin (2)", "OU:Cid", "U:Dee", "G:Sales (2)", "U:Ann", "U:Bob"}, Enumerable.Range(0, f.dgvFilterUsers.Rows.Count).Select(Function(i) f.dgvFilterUsers(0, i).Tag & ":" & CStr(f.dgvFilterUsers(0, i).Value).Split(">"c)(0).Trim()))
     End Sub
 
     <Fact>
