@@ -90,24 +90,7 @@ Public Class LogSyncTests
     End Function
 
     <Fact>
-    Public Sub MessagesSentWhileSignedOutComeIntoTheLogDatabaseThroughTheSignInSync()
-        Dim port = StartServer()
-        AliceWritesToBob(port, "first while away", "second while away")
-        Dim bob = SignIn(port, "bob", Sub(c, m) Actions.ProcessMessage(c, m))
-        ExClient.Init(bob)
-        Modcommon.SERVER_VERSION = New System.Version(2, 0, 0)
-        Actions.RequestCentralLogOnly()
-        Dim logs As List(Of OM.OMDB.DTO.UserLog) = Nothing
-        Dim until = Date.Now.AddSeconds(5)
-        Do
-            Threading.Thread.Sleep(50)
-            logs = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 1)
-        Loop While logs.Count < 2 AndAlso Date.Now < until
-        Assert.Equal({"R first while away True", "R second while away True"}, logs.OrderBy(Function(x) x.Message).Select(Function(x) String.Join(" ", x.Type, x.Message, x.IsUnread)))
-    End Sub
-
-    <Fact>
-    Public Sub MessagesKeptWhileSignedOutOpenTheirChatAfterTheSignInSyncAndTheSenderGetsTheReceipts()
+    Public Sub MessagesSentWhileSignedOutComeThroughTheSignInSyncAndAreReadInTheirOpenedChatAndTheSenderGetsTheReceipts()
         Dim port = StartServer()
         AliceWritesToBob(port, "first while away", "second while away")
         Dim receipts As New BlockingCollection(Of String)
@@ -117,9 +100,10 @@ Public Class LogSyncTests
         Modcommon.ICHAT_TABS = New BrowserChatTabs() : BrowserChatCollection.Init()
         Actions.RequestCentralLogOnly()
         Pump(inbox, Function() receipts.Count > 0)
+        Dim logs = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 1)
+        Assert.Equal({"R first while away False", "R second while away False"}, logs.OrderBy(Function(x) x.Message).Select(Function(x) String.Join(" ", x.Type, x.Message, x.IsUnread)))
         Assert.True(ICHAT_TABS.IsChatFormExsits("1@office"))
-        Dim ids = Modcommon.OMLOGDB.GetLogofUser(Modcommon.OMLOGDB.CTableName(Now), 1).Select(Function(l) l.MessageID)
-        Assert.Equal(ids.OrderBy(Function(x) x), receipts.Single().Split(","c).OrderBy(Function(x) x))
+        Assert.Equal(logs.Select(Function(l) l.MessageID).OrderBy(Function(x) x), receipts.Single().Split(","c).OrderBy(Function(x) x))
     End Sub
 
     ' The chat's tabs with what is put above the page's messages recorded.
