@@ -427,6 +427,7 @@ Partial Friend NotInheritable Class Actions
                             If Not u.IsFilterUser Then
                                 If (CheckHideUser(u.UserId, u.Groupname) = False) Then
                                     ShowStatusNotification(u.UserId, String.Format("{0}{1} " & ChangeLanguageForText("Logged Off") & ".", u.Name, vbNewLine))
+                                    If IS_LOGOUT_SOUND Then IPLAY_SOUND.PlaySound(LOGOUT_SOUND)
                                 End If
                             End If
                         End If
@@ -509,6 +510,7 @@ Partial Friend NotInheritable Class Actions
                             If oldUserStatus.Equals(UserStatus.Offline) OrElse oldUserStatus.Equals(UserStatus.OfflineMobile) Then
                                 If CheckHideUser(u.UserId, u.Groupname) = False Then
                                     ShowStatusNotification(u.UserId, String.Format("{0}{1} " & ChangeLanguageForText("Logged In") & ".", u.Name, vbNewLine))
+                                    If IS_LOGIN_SOUND Then IPLAY_SOUND.PlaySound(LOGIN_SOUND)
                                     frmUsers.changegrid = False
                                 End If
                             End If

@@ -121,7 +121,7 @@ Public Class ChatTests
     End Sub
 
     ' The sound device as the program's player interface gets it: the files played.
-    Private Class HeardSound
+    Friend Class HeardSound
         Implements IPlaySound
         Public ReadOnly Played As New List(Of String)
         Public Property IsTemp As Boolean Implements IPlaySound.IsTemp

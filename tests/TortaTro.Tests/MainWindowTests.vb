@@ -84,6 +84,29 @@ Public Class MainWindowTests
         End Using
     End Sub
 
+    ' A contact signing in and out plays the sign-in and sign-out sounds where they are on, and the "Logged In."
+    ' notice follows "Show popup message when a user enters or exits", not the own-status popup setting.
+    <Fact>
+    Public Sub AContactSigningInAndOutPlaysItsSoundsAndShowsTheEnterExitNotice()
+        SignIn("2|Ann|Sales")
+        Dim heard As New ChatTests.HeardSound()
+        Dim before() As Object = {IPLAY_SOUND, LOGIN_SOUND, LOGOUT_SOUND, IS_LOGIN_SOUND, IS_LOGOUT_SOUND, SHOW_POPUP_MESSAGE, SHOW_STATUS_POPUP}
+        IPLAY_SOUND = heard : LOGIN_SOUND = "in.wav" : LOGOUT_SOUND = "out.wav"
+        IS_LOGIN_SOUND = True : IS_LOGOUT_SOUND = True : SHOW_POPUP_MESSAGE = True : SHOW_STATUS_POPUP = False
+        Try
+            Actions.ProcessPresence(ExClient.Client, New Presence With {.From = New Jid("2@chat.local/pc")})
+            Application.DoEvents()
+            Assert.Contains(Application.OpenForms.OfType(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of Label)()), Function(l) l.Text.EndsWith("Logged In."))
+            Actions.ProcessPresence(ExClient.Client, New Presence With {.From = New Jid("2@chat.local/pc"), .Type = PresenceType.unavailable})
+            Assert.Equal({"in.wav", "out.wav"}, heard.Played)
+        Finally
+            StatusNotificationHelper.Dispose()
+            Application.DoEvents()
+            IPLAY_SOUND = CType(before(0), IPlaySound) : LOGIN_SOUND = CStr(before(1)) : LOGOUT_SOUND = CStr(before(2))
+            IS_LOGIN_SOUND = CBool(before(3)) : IS_LOGOUT_SOUND = CBool(before(4)) : SHOW_POPUP_MESSAGE = CBool(before(5)) : SHOW_STATUS_POPUP = CBool(before(6))
+        End Try
+    End Sub
+
     <Fact>
     Public Sub OfflineCountLeavesOutTheSignedInUser()
         ' A new list, as at sign-in: the roster (which names me too) makes its groups.

@@ -330,7 +330,7 @@ Public NotInheritable Class StatusNotificationHelper
     Private Shared ReadOnly _open As New List(Of Form)
 
     Public Shared Sub ShowStatusNotification(userID As Long, message As String)
-        If Not SHOW_STATUS_POPUP OrElse String.IsNullOrEmpty(message) Then Exit Sub
+        If Not SHOW_POPUP_MESSAGE OrElse String.IsNullOrEmpty(message) Then Exit Sub
         Dim owner As Form = My.Forms.frmMain
         owner.BeginInvoke(New MethodInvoker(Sub() ShowPopup(message)))
     End Sub
