@@ -94,7 +94,7 @@ Partial Public Class frmUsers
             End If
             ClearSelectedUsers()
             SelIndex = e.RowIndex
-            If isDouble Then
+            If isDouble OrElse CLICK_CHAT Then
                 ShowChat(dgv, e.RowIndex)
                 If dgv Is dgvFilterUsers Then HideFilterUsers()
             End If

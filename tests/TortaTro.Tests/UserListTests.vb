@@ -15,7 +15,7 @@ Public Class UserListTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Users().Dispose()
         ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SHOW_FAVOURITE_USERS = False : SHOW_RECENT_USERS = False
-        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing
+        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing : CLICK_CHAT = False
     End Sub
 
     ' The program's own frmUsers (its default instance, which Actions fills).
@@ -203,6 +203,15 @@ Public Class UserListTests
     Public Sub DoublePressOnAUserOpensAChatWithThem()
         Dim f = LoadRoster(Staff)
         Press(f, 1, MouseButtons.Left, 2)
+        Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("5@chat.local"))
+    End Sub
+
+    ' With "Single click opens chat" on, one press on a user opens the chat.
+    <Fact>
+    Public Sub WithSingleClickChatOnePressOnAUserOpensAChat()
+        Dim f = LoadRoster(Staff)
+        CLICK_CHAT = True
+        Press(f, 1, MouseButtons.Left)
         Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("5@chat.local"))
     End Sub
 
