@@ -190,11 +190,11 @@ Partial Friend NotInheritable Class Actions
                 Return False
             End If
 
-            ' A user is hidden if either the user ID or the group name matches any entry. The two
-            ' need not be in the same entry.
+            ' A user is hidden if the user ID matches any entry, or the group name matches a department
+            ' entry (user ID 0); a user's entry also carries the department's name, which hides no one else.
             If HIDE_USER_GROUPS.Where(Function(hug) hug.UserID = userID).FirstOrDefault IsNot Nothing Then
                 Return True
-            ElseIf HIDE_USER_GROUPS.Where(Function(hug) hug.GroupName = gName).FirstOrDefault IsNot Nothing Then
+            ElseIf HIDE_USER_GROUPS.Where(Function(hug) hug.UserID = 0 AndAlso hug.GroupName = gName).FirstOrDefault IsNot Nothing Then
                 Return True
             End If
 

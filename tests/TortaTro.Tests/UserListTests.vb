@@ -215,10 +215,11 @@ Public Class UserListTests
         Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("5@chat.local"))
     End Sub
 
+    ' A hidden user's entry carries their department's name (as Settings keeps it); the department stays listed.
     <Fact>
-    Public Sub AHiddenUserIsNotListed()
+    Public Sub AHiddenUserIsNotListedButTheirDepartmentIs()
         Dim f = LoadRoster(Staff)
-        Modcommon.OMDB.AddHideUserGroup(New OM.OMDB.DTO.HideUserGroup With {.UserId = 2, .GroupName = ""})
+        Modcommon.OMDB.AddHideUserGroup(New OM.OMDB.DTO.HideUserGroup With {.UserId = 2, .GroupName = "Sales"})
         HIDE_USER_GROUPS = Nothing
         f.ShowAllUsers()
         Assert.Equal({"Admin (1):G", "Dee:U", "Sales (1):G", "Bob:U", "Offline Users (1):O"}, Rows(f))
