@@ -513,6 +513,7 @@ Partial Public Class ChatMaster : Inherits OM.Plugin.Details
             lstUserArg.Columns.Insert(0, linkColumn)
             lstUserArg.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
             xArg.ChatFormat = True
+            GetRTFHtmlHeaderStyle()
             Me.AllowDrop = True
             picVideoconference.Image = OM.Common.Modcommon.ChangeOpacity(My.Resources.video_con_n, 0.7F)
             picSmiley.Image = OM.Common.Modcommon.ChangeOpacity(My.Resources.Emotion2, 0.7F)

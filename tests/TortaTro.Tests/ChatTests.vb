@@ -464,6 +464,21 @@ Public Class ChatTests
         End Try
     End Sub
 
+    ' The saved font and colour (as the start reads them) are on the send box of a chat as it opens.
+    <Fact>
+    Public Sub SavedFontAndColourAreOnTheSendBoxOfAChatThatOpens()
+        SignIn()
+        Dim before() As String = {Modcommon.CHAT_FONT_ITALIC, Modcommon.CHAT_FONT_COLOR}
+        Try
+            Modcommon.CHAT_FONT_ITALIC = "Italic" : Modcommon.CHAT_FONT_COLOR = "#FF0000"
+            Dim chat = OpenChat(2)
+            Assert.True(chat.txtSend.Font.Italic)
+            Assert.Equal(System.Drawing.Color.Red.ToArgb(), chat.txtSend.ForeColor.ToArgb())
+        Finally
+            Modcommon.CHAT_FONT_ITALIC = before(0) : Modcommon.CHAT_FONT_COLOR = before(1)
+        End Try
+    End Sub
+
     ' The forward form as the chat's Forward fills it: the chosen user gets the message quoted, with the comment.
     <Fact>
     Public Sub ForwardFormSendsTheQuotedMessageToTheChosenUser()
