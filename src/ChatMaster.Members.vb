@@ -348,6 +348,8 @@ Partial Public Class ChatMaster
                 End If
                 ' The message that opens the chat (its default message) is as new as one to an open chat: both get the popup or sound.
                 If (isNewMessage OrElse msg Is xArg.DefaultMessage) AndAlso Not isFromNotification AndAlso xArg.IsNotification Then ShowNotification(xArg, body, xArg.Key, msg.Body, isBuzz)
+                ' A custom status's auto reply (one-to-one, once per user) is sent from the chat this window sends to (the active tab).
+                If (isNewMessage OrElse msg Is xArg.DefaultMessage) AndAlso xArg Is GetExtendsArg() Then CheckForAutoReply(True)
             End If
 
             If SHOW_RECENT_USERS Then

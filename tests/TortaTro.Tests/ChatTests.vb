@@ -157,6 +157,22 @@ Public Class ChatTests
         End Try
     End Sub
 
+    ' With a custom status that has a reply message on, a user's one-to-one messages get "Auto Reply : ..." back once.
+    <Fact>
+    Public Sub ACustomStatusWithAReplyAnswersAUsersMessagesOnce()
+        SignIn()
+        Modcommon.OMDB.AddCustomStatus(New OM.OMDB.DTO.CustomStatus With {.Status = "In a workshop", .ReplyMessage = "Back at 3 pm", .ChatWindow = "Open Normal"})
+        CustomStatusHelper.Init()
+        ExClient.Client.PersonalMessage = "In a workshop"
+        Try
+            FromAnn("Are you there?")
+            FromAnn("Hello?")
+            Assert.Single(Text.RegularExpressions.Regex.Matches(_wire.Sent(), "<message[^>]*to=""2@chat.local[^>]*><body>Auto Reply : Back at 3 pm</body>"))
+        Finally
+            Modcommon.OMDB.DeleteCustomStatus() : CustomStatusHelper.Init()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TabbedViewOpensEachChatAsATabOfTheOneChatWindow()
         SignIn(tabbed:=True)
