@@ -88,6 +88,22 @@ Public Class SettingsTests
         s.Close()
     End Sub
 
+    ' The idle minutes chosen in Settings hold at the next start where the server gives none: that long without
+    ' input sets "away".
+    <Fact>
+    Public Sub SavedIdleMinutesSetAwayAtTheNextStart()
+        UserSettings.SetGeneralOptions(New GeneralOptions With {.ShowIdle = True, .IdleMinute = "5"})
+        ExClient.Init(New OM.Client.XMPPClient() With {.UserId = 1, .UserStatus = OM.Packet.protocol.client.ShowType.Online})
+        SystemIdleTimer.StartTimer(ExClient.Client)
+        Try
+            GetType(SystemIdleTimer).GetField("_lastInput", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Date.Now.AddMinutes(-6))
+            GetType(SystemIdleTimer).GetMethod("OnTick", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {Nothing, EventArgs.Empty})
+            Assert.Equal(OM.Packet.protocol.client.ShowType.away, ExClient.Client.UserStatus)
+        Finally
+            SystemIdleTimer.StopTimer()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub NewServerAddressGoesToTheRegistryAndTheConfigFile()
         Dim path As String = ConfigHelper.GetPath()

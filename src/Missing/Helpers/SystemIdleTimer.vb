@@ -35,7 +35,9 @@ Public NotInheritable Class SystemIdleTimer
     Public Shared Sub StartTimer(client As Object)
         _client = client
         _lastInput = Date.Now
-        Short.TryParse(IDLE_MIN, _idleMinutes)
+        ' The server's idle minutes, when it gives any, override the choice saved in Settings.
+        Dim saved As GeneralOptions = UserSettings.GetGeneralOptions()
+        Short.TryParse(If(IDLE_MIN <> "" OrElse Not saved.ShowIdle, IDLE_MIN, saved.IdleMinute), _idleMinutes)
         If _filter Is Nothing Then
             _filter = New InputFilter
             Application.AddMessageFilter(_filter)
