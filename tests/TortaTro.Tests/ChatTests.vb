@@ -121,7 +121,7 @@ Public Class ChatTests
     End Sub
 
     ' The sound device as the program's player interface gets it: the files played.
-    Private Class HeardSound
+    Friend Class HeardSound
         Implements IPlaySound
         Public ReadOnly Played As New List(Of String)
         Public Property IsTemp As Boolean Implements IPlaySound.IsTemp
@@ -154,6 +154,22 @@ Public Class ChatTests
                 f.Close()
             Next
             Modcommon.IPLAY_SOUND = player : Modcommon.IS_MESSAGE_SOUND = False : Modcommon.CHAT_BOTTOM = False
+        End Try
+    End Sub
+
+    ' With a custom status that has a reply message on, a user's one-to-one messages get "Auto Reply : ..." back once.
+    <Fact>
+    Public Sub ACustomStatusWithAReplyAnswersAUsersMessagesOnce()
+        SignIn()
+        Modcommon.OMDB.AddCustomStatus(New OM.OMDB.DTO.CustomStatus With {.Status = "In a workshop", .ReplyMessage = "Back at 3 pm", .ChatWindow = "Open Normal"})
+        CustomStatusHelper.Init()
+        ExClient.Client.PersonalMessage = "In a workshop"
+        Try
+            FromAnn("Are you there?")
+            FromAnn("Hello?")
+            Assert.Single(Text.RegularExpressions.Regex.Matches(_wire.Sent(), "<message[^>]*to=""2@chat.local[^>]*><body>Auto Reply : Back at 3 pm</body>"))
+        Finally
+            Modcommon.OMDB.DeleteCustomStatus() : CustomStatusHelper.Init()
         End Try
     End Sub
 
@@ -461,6 +477,21 @@ Public Class ChatTests
             Assert.Matches("<message[^>]*ft=""[^""]*\|#ff0000\|B""", _wire.Sent())
         Finally
             Modcommon.CHAT_FONT_BOLD = before(0) : Modcommon.CHAT_FONT_COLOR = before(1)
+        End Try
+    End Sub
+
+    ' The saved font and colour (as the start reads them) are on the send box of a chat as it opens.
+    <Fact>
+    Public Sub SavedFontAndColourAreOnTheSendBoxOfAChatThatOpens()
+        SignIn()
+        Dim before() As String = {Modcommon.CHAT_FONT_ITALIC, Modcommon.CHAT_FONT_COLOR}
+        Try
+            Modcommon.CHAT_FONT_ITALIC = "Italic" : Modcommon.CHAT_FONT_COLOR = "#FF0000"
+            Dim chat = OpenChat(2)
+            Assert.True(chat.txtSend.Font.Italic)
+            Assert.Equal(System.Drawing.Color.Red.ToArgb(), chat.txtSend.ForeColor.ToArgb())
+        Finally
+            Modcommon.CHAT_FONT_ITALIC = before(0) : Modcommon.CHAT_FONT_COLOR = before(1)
         End Try
     End Sub
 

@@ -15,7 +15,7 @@ Public Class UserListTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Users().Dispose()
         ALL_USERS_TAB_SELECTED = True : RECENT_TAB_SELECTED = False : SHOW_FAVOURITE_USERS = False : SHOW_RECENT_USERS = False
-        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing : SHOWONLY_OPENEDCHATS = False
+        OFFLINEUSER_SEPARATEGROUP = False : HIDE_USER_GROUPS = Nothing : SHOWONLY_OPENEDCHATS = False : CLICK_CHAT = False
     End Sub
 
     ' The program's own frmUsers (its default instance, which Actions fills).
@@ -206,10 +206,20 @@ Public Class UserListTests
         Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("5@chat.local"))
     End Sub
 
+    ' With "Single click opens chat" on, one press on a user opens the chat.
     <Fact>
-    Public Sub AHiddenUserIsNotListed()
+    Public Sub WithSingleClickChatOnePressOnAUserOpensAChat()
         Dim f = LoadRoster(Staff)
-        Modcommon.OMDB.AddHideUserGroup(New OM.OMDB.DTO.HideUserGroup With {.UserId = 2, .GroupName = ""})
+        CLICK_CHAT = True
+        Press(f, 1, MouseButtons.Left)
+        Assert.True(Modcommon.ICHAT_TABS.IsChatFormExsits("5@chat.local"))
+    End Sub
+
+    ' A hidden user's entry carries their department's name (as Settings keeps it); the department stays listed.
+    <Fact>
+    Public Sub AHiddenUserIsNotListedButTheirDepartmentIs()
+        Dim f = LoadRoster(Staff)
+        Modcommon.OMDB.AddHideUserGroup(New OM.OMDB.DTO.HideUserGroup With {.UserId = 2, .GroupName = "Sales"})
         HIDE_USER_GROUPS = Nothing
         f.ShowAllUsers()
         Assert.Equal({"Admin (1):G", "Dee:U", "Sales (1):G", "Bob:U", "Offline Users (1):O"}, Rows(f))
