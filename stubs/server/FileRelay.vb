@@ -3,7 +3,10 @@
 ' a user with no session is answered for them ("offline") and its file kept; at their next sign-in the kept files go
 ' to them as one zip (entries "n@D@name", each with Info/n@D@name-without-extension.txt) offered silently. Profile and
 ' room photos come as offers marked "profile"/"roomprofile" and are kept; asked for (mt=5 cmd=102 with user ids; mt=16
-' cmd=1 with room keys), they go back as a zip of "uid_photokey.jpg" or "roomkey@D@photokey" entries.
+' cmd=1 with room keys), they go back as a zip of "uid_photokey.jpg" or "roomkey@D@photokey" entries. A user's photo key (the
+' photo's file name without extension) goes with their roster item ("pk"; pushed to everyone when a new photo is kept), their
+' presence (vcard-temp:x:update) and their vCard (PHOTOKEY). On "Update Now" (mt=5 cmd=41) from a client older than the
+' "clientversion" setting, the zip named by "clientpatch" (beside the users file, or a full path) is offered marked "update".
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Text
@@ -58,10 +61,48 @@ Partial Public Class Server
             SyncLock _photos
                 If Not _photos.TryGetValue(If(isUser, "u", "r") & key, k) Then Continue For
             End SyncLock
-            Dim name = Path.GetFileName(CStr(k.Offer.Descendants().First(Function(c) c.Name.LocalName = "file").Attribute("name")).Replace("\", "/"))
-            File.WriteAllBytes(Path.Combine(dir, If(isUser, String.Format("{0}_{1}.jpg", key, Path.GetFileNameWithoutExtension(name)), key & "@D@" & name)), k.Data)
+            File.WriteAllBytes(Path.Combine(dir, If(isUser, String.Format("{0}_{1}.jpg", key, Path.GetFileNameWithoutExtension(PhotoName(k))), key & "@D@" & PhotoName(k))), k.Data)
         Next
         OfferZip(s, dir, If(isUser, "profile", "roomprofile"))
+        Return True
+    End Function
+
+    Private Shared Function PhotoName(k As KeptFile) As String
+        Return Path.GetFileName(CStr(k.Offer.Descendants().First(Function(c) c.Name.LocalName = "file").Attribute("name")).Replace("\", "/"))
+    End Function
+
+    ' The user's current photo key, "" when none is kept.
+    Private Function UserPhotoKey(u As UserRecord) As String
+        Dim k As KeptFile = Nothing
+        SyncLock _photos
+            If Not _photos.TryGetValue("u" & u.Id, k) Then Return ""
+        End SyncLock
+        Return Path.GetFileNameWithoutExtension(PhotoName(k))
+    End Function
+
+    ' The photo key as a presence carries it; Nothing (no child) when the user has no photo.
+    Private Function PhotoUpdate(u As UserRecord) As XElement
+        Dim ns As XNamespace = "vcard-temp:x:update"
+        Return If(UserPhotoKey(u) = "", Nothing, New XElement(ns + "x", New XElement(ns + "photo", UserPhotoKey(u))))
+    End Function
+
+    ' A user's photo kept or cleared: every session gets the user's roster item again (a roster push) with the new key.
+    Private Sub PushPhotoKey(u As UserRecord)
+        Console.WriteLine("{0}: photo key [{1}]", u.Name, UserPhotoKey(u))
+        For Each o In Sessions()
+            o.Send(New XElement("iq", New XAttribute("type", "set"), New XAttribute("id", "pk" & Guid.NewGuid.ToString("N")), New XAttribute("to", o.Jid),
+                New XElement(XName.Get("query", "jabber:iq:roster"), RosterItem(u))))
+        Next
+    End Sub
+
+    ' "Update Now" (cmd=41) from a client whose version is older than "clientversion": the "clientpatch" zip is offered to it
+    ' marked "update". Returns False (the version answer goes back instead) when there is no newer version or no patch file.
+    Private Function OfferPatch(s As Session, askerVersion As String) As Boolean
+        Dim newest As Version = Nothing, own As Version = Nothing
+        Dim patch = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(_usersFile)), Setting("clientpatch", ""))
+        If Not Version.TryParse(Setting("clientversion", ""), newest) OrElse Not Version.TryParse(askerVersion, own) OrElse newest <= own OrElse Not File.Exists(patch) Then Return False
+        Console.WriteLine("{0}: update {1} offered", s.User.Name, Path.GetFileName(patch))
+        Offer(s, Path.GetFileName(patch), File.ReadAllBytes(patch), "update")
         Return True
     End Function
 
@@ -138,7 +179,7 @@ Partial Public Class Server
             SyncLock _photos
                 _photos(k.PhotoKey) = k
             End SyncLock
-            If k.PhotoKey.StartsWith("r") Then RoomPhotoKept(k)
+            If k.PhotoKey.StartsWith("r") Then RoomPhotoKept(k) Else PushPhotoKey(FindUser(k.FromJid))
             Return
         End If
         Dim u = FindUser(CStr(k.Offer.Attribute("to")))
@@ -186,6 +227,11 @@ Partial Public Class Server
         zf.GetMethod("CreateFromDirectory", {GetType(String), GetType(String)}).Invoke(Nothing, {dir, zip})
         Dim data = File.ReadAllBytes(zip)
         Directory.Delete(dir, True) : File.Delete(zip)
+        Offer(s, kind & ".zip", data, kind)
+    End Sub
+
+    ' Offers the bytes silently to the session under the name, from the user's own address, marked with its kind.
+    Private Sub Offer(s As Session, name As String, data As Byte(), kind As String)
         Dim sid = Guid.NewGuid.ToString("N"), own = String.Format("{0}@{1}", s.User.Id, Domain)
         Dim r = Relay(sid)
         r.Length = data.Length : r.Data.Write(data, 0, data.Length) : r.Ended = True
@@ -193,6 +239,6 @@ Partial Public Class Server
         s.Send(New XElement("iq", New XAttribute("type", "set"), New XAttribute("id", sid), New XAttribute("from", own), New XAttribute("to", s.Jid),
             New XAttribute("silent", "1"), New XAttribute(kind, "1"), New XAttribute("hash", sid),
             New XElement(siNs + "si", New XAttribute("id", sid), New XElement(XName.Get("file", "http://jabber.org/protocol/si/profile/file-transfer"),
-                New XAttribute("name", kind & ".zip"), New XAttribute("size", data.Length)))))
+                New XAttribute("name", name), New XAttribute("size", data.Length)))))
     End Sub
 End Class

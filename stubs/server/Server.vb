@@ -272,7 +272,7 @@ Partial Public Class Server
         Dim show = CStr(el.Element(ns + "show")), status = CStr(el.Element(ns + "status"))
         If type <> "PersonalMessageChanged" Then s.User.Show = If(show, "Online")
         s.User.Status = If(status, String.Empty)
-        Dim out As New XElement("presence", New XAttribute("from", s.Jid))
+        Dim out As New XElement("presence", New XAttribute("from", s.Jid), PhotoUpdate(s.User))
         If Not String.IsNullOrEmpty(s.User.Show) Then out.Add(New XElement("show", s.User.Show))
         If s.User.Status <> "" Then out.Add(New XElement("status", s.User.Status))
         Dim first As Boolean
@@ -283,7 +283,7 @@ Partial Public Class Server
         Broadcast(out)
         If Not first Then Return
         For Each o In Sessions().Where(Function(x) x.Available AndAlso x.User IsNot s.User)
-            Dim p As New XElement("presence", New XAttribute("from", o.Jid), New XElement("show", o.User.Show))
+            Dim p As New XElement("presence", New XAttribute("from", o.Jid), New XElement("show", o.User.Show), PhotoUpdate(o.User))
             If o.User.Status <> "" Then p.Add(New XElement("status", o.User.Status))
             s.Send(p)
         Next
@@ -335,7 +335,7 @@ Partial Public Class Server
             Case "53", "41"
                 ' Auto-update: the newest client version is the "clientversion" setting; without one the asker's own version is the newest.
                 Dim parts = If(body, "").Split("_"c)
-                If parts.Length < 3 Then Return
+                If parts.Length < 3 OrElse (cmd = "41" AndAlso OfferPatch(s, parts(2))) Then Return
                 Dim reply As New XElement("message", New XAttribute("to", s.Jid), New XAttribute("mt", "5"), New XAttribute("cmd", cmd),
                     New XElement("body", String.Format("{0}_wpatch_{1}{2}", parts(0), Setting("clientversion", parts(2)), If(CStr(el.Attribute("bit64")) = "1", "_x64", ""))))
                 If cmd = "41" Then reply.SetAttributeValue("manual", "1")
@@ -514,14 +514,7 @@ Partial Public Class Server
         If type = "result" OrElse type = "error" Then Return
         Dim roster = Q(el, "jabber:iq:roster"), register = Q(el, "jabber:iq:register")
         If roster IsNot Nothing Then
-            Dim rq As New XElement(roster.Name)
-            For Each u In _users
-                Dim item As New XElement(roster.Name.Namespace + "item", New XAttribute("jid", String.Format("{0}@{1}", u.Id, Domain)),
-                    New XAttribute("name", u.Display), New XAttribute("subscription", "both"), New XElement(roster.Name.Namespace + "group", u.Dept))
-                If u.Status <> "" Then item.SetAttributeValue("pmsg", u.Status)
-                rq.Add(item)
-            Next
-            Reply(s, el, "result", rq)
+            Reply(s, el, "result", New XElement(roster.Name, _users.Select(Function(u) RosterItem(u))))
         ElseIf el.Elements().Any(Function(c) c.Name.LocalName = "ping") Then
             Reply(s, el, "result")
         ElseIf register IsNot Nothing AndAlso type = "set" Then
@@ -537,6 +530,16 @@ Partial Public Class Server
             Reply(s, el, "error", New XElement("error", New XAttribute("code", "501"), New XAttribute("type", "cancel")))
         End If
     End Sub
+
+    ' A user's roster item: name, department, personal message and current photo key ("pk").
+    Private Function RosterItem(u As UserRecord) As XElement
+        Dim ns As XNamespace = "jabber:iq:roster"
+        Dim item As New XElement(ns + "item", New XAttribute("jid", String.Format("{0}@{1}", u.Id, Domain)),
+            New XAttribute("name", u.Display), New XAttribute("subscription", "both"), New XElement(ns + "group", u.Dept))
+        If u.Status <> "" Then item.SetAttributeValue("pmsg", u.Status)
+        If UserPhotoKey(u) <> "" Then item.SetAttributeValue("pk", UserPhotoKey(u))
+        Return item
+    End Function
 
     Private Shared Sub Reply(s As Session, iq As XElement, type As String, ParamArray content As Object())
         s.Send(New XElement("iq", New XAttribute("type", type), New XAttribute("id", If(CStr(iq.Attribute("id")), "")), New XAttribute("to", s.Jid), content))

@@ -1,7 +1,8 @@
 ' User details (vCard, namespace vcard-temp) of the chat server stand-in: a client's vCard set with no addressee publishes its own
 ' fields (mail and phone from Settings, its computer's details when asked), kept in memory over the users file's gender, mail
 ' and phone; a vCard get addressed to a user is answered from what that user published, only the fields its filter names, and
-' passed on to the user's open sessions so they publish their computer's details again.
+' passed on to the user's open sessions so they publish their computer's details again. PHOTOKEY is the user's current photo
+' key (FileRelay.vb); a set with an empty PHOTO clears it.
 Partial Public Class Server
     Private Shared ReadOnly VcardNs As XNamespace = "vcard-temp"
     Private ReadOnly _vcards As New Dictionary(Of Integer, Dictionary(Of String, String))
@@ -22,12 +23,19 @@ Partial Public Class Server
                     End Select
                 Next
             End SyncLock
+            ' An empty PHOTO (the photo cleared) ends the user's photo key.
+            If card.Elements().Any(Function(c) c.Name.LocalName = "PHOTO" AndAlso Not c.HasElements) Then
+                SyncLock _photos
+                    _photos.Remove("u" & s.User.Id)
+                End SyncLock
+                PushPhotoKey(s.User)
+            End If
             Console.WriteLine("{0}: vCard set [{1}]", s.User.Name, String.Join(" ", card.Elements().Select(Function(c) c.Name.LocalName)))
             Reply(s, el, "result")
             Return True
         End If
         If type <> "get" OrElse target Is Nothing Then Return False
-        Dim known As New Dictionary(Of String, String) From {{"NICKNAME", target.Display}, {"GROUPNAME", target.Dept}, {"GENDER", target.Gender}, {"EMAIL", target.Email}, {"MOBILE_PHONE", target.Phone}}
+        Dim known As New Dictionary(Of String, String) From {{"NICKNAME", target.Display}, {"GROUPNAME", target.Dept}, {"GENDER", target.Gender}, {"EMAIL", target.Email}, {"MOBILE_PHONE", target.Phone}, {"PHOTOKEY", UserPhotoKey(target)}}
         SyncLock _vcards
             If _vcards.ContainsKey(target.Id) Then
                 For Each kv In _vcards(target.Id) : known(kv.Key) = kv.Value : Next
