@@ -227,7 +227,8 @@ Partial Public Class Server
         zf.GetMethod("CreateFromDirectory", {GetType(String), GetType(String)}).Invoke(Nothing, {dir, zip})
         Dim data = File.ReadAllBytes(zip)
         Directory.Delete(dir, True) : File.Delete(zip)
-        Offer(s, kind & ".zip", data, kind)
+        ' Under a name of its own: the client unpacks it into a folder so named in its temp folder, where "profile" is its letter photos' folder.
+        Offer(s, Path.GetFileName(zip), data, kind)
     End Sub
 
     ' Offers the bytes silently to the session under the name, from the user's own address, marked with its kind.
