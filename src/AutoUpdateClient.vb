@@ -11,6 +11,12 @@ Friend NotInheritable Class AutoUpdateClient
     Public Shared Event DisposeEvent()
     Public Shared Sub Update(ByVal filename As String)
         Try
+            ' The patch comes in on the transfer's thread: the program closes down on its main window's thread.
+            Dim main = Windows.Forms.Application.OpenForms.OfType(Of frmMain)().FirstOrDefault()
+            If main IsNot Nothing AndAlso main.InvokeRequired Then
+                main.BeginInvoke(Sub() Update(filename))
+                Return
+            End If
             RaiseEvent DisposeEvent() 'FOR REMOVE FROM CRITICAL SECTION.
             Dim woking = Path.GetDirectoryName(Windows.Forms.Application.ExecutablePath)
             Dim updatePath = Path.Combine(woking, "OM.AutoUpdate.exe")
@@ -46,7 +52,7 @@ Friend NotInheritable Class AutoUpdateClient
 
     Private Shared Sub MoveFiles(ByVal sourcePath As String)
         Try
-            Dim startPath = New Uri(Path.GetDirectoryName(GetExecutingAssembly().CodeBase)).LocalPath
+            Dim startPath = Path.GetDirectoryName(New Uri(GetExecutingAssembly().CodeBase).LocalPath)
             My.Computer.FileSystem.CopyDirectory(sourcePath, startPath, True)
         Catch ex As Exception
             LogData("MoveFiles", ex)
