@@ -675,6 +675,8 @@ Partial Public Class frmMain
             ' "S" must be set before CloseConnection. The Disconnected branch checks it and then
             ' skips the grey tray icon, the timer and the offline user-list fallback.
             lblServer.Tag = "S"
+            ' Its Disconnected change must not reach this window once the exit has closed it (Mono still runs queued calls).
+            RemoveHandler _xClient.ServerStatusChange, AddressOf OnServerStatusChange
             CloseConnection()
             NotifyIcon1.Icon = Nothing
             AllDispose()
