@@ -291,6 +291,8 @@ Partial Public Class ChatMaster
                 Exit Sub
 
             End If
+            ' A group chat is left when this user is the last one in it (counted on the page before its tab goes).
+            If xArg.IsGroupChat Then Modcommon.ICHAT_TABS.GroupChatFormClosed(Me, xArg)
             If webChat.Document IsNot Nothing Then webChat.Document.InvokeScript("closechattabheader", New String() {xArg.Key})
             'For videocall take out
             If VIDEOCALL OrElse VOICECALL Then

@@ -293,6 +293,7 @@ Partial Public Class Server
         End SyncLock
         If kept IsNot Nothing Then kept.Where(Function(m) Not HeldForSync(s, m)).ToList().ForEach(Sub(m) s.Send(m))
         DeliverKeptFiles(s)
+        SendRoomList(s.User)
     End Sub
 
     ' Sends to every signed-in session of the user; returns False when none is there.
@@ -392,7 +393,7 @@ Partial Public Class Server
         Dim mine = inRoom.FirstOrDefault(Function(o) o.Key Is s).Value
         If name = "presence" Then
             If CStr(el.Attribute("type")) = "unavailable" Then
-                If el.Attribute("chatroom") IsNot Nothing Then RemoveRoomMembers(room, {s.User})
+                If el.Attribute("chatroom") IsNot Nothing AndAlso Not RoomDeleted(s, room) Then RemoveRoomMembers(room, {s.User})
                 If mine Is Nothing Then Return
                 Leave(room, s, mine, New XAttribute("leave", "1"))
             ElseIf mine IsNot Nothing Then
@@ -464,6 +465,9 @@ Partial Public Class Server
                 SendToUser(u, kept, True)
             Next
             Reply(s, el, "result")
+            RoomSet(room, el, members.Concat(gone))
+        ElseIf name = "iq" AndAlso RoomSettingsAsked(s, el, room) Then
+            Return
         ElseIf name = "iq" Then
             Dim item = el.Elements().Where(Function(c) c.Name.NamespaceName = "http://jabber.org/protocol/muc#admin").Elements().FirstOrDefault(Function(c) c.Name.LocalName = "item")
             Dim gone = inRoom.FirstOrDefault(Function(o) item IsNot Nothing AndAlso o.Value = CStr(item.Attribute("nick")))

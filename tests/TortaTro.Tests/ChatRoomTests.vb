@@ -180,6 +180,49 @@ Public Class ChatRoomTests
         End Try
     End Sub
 
+    ' Alice sets up two rooms with bob, signed in on another machine; bob's client on a new machine (the program's, a fresh
+    ' database) gets both from the stand-in's room list at sign-in, and loses the one alice, its owner, deletes.
+    <Fact>
+    Public Sub AFreshClientGetsItsRoomsAtSignInAndLosesTheOneItsOwnerDeletes()
+        SignIn()
+        Dim port = LoopbackPort(), ui As New Control, rooms = {"r1@conference.office", "r2@conference.office"}
+        Dim server = StandInServer(Path.Combine(Modcommon.CHATROOM_PHOTO_PATH, "users.txt"), port)
+        Dim alice As New OM.Client.XMPPClient With {.Username = "alice", .Password = "alice1", .MyJid = New Jid("1@office")}
+        Dim bob As New OM.Client.XMPPClient With {.Username = "bob", .Password = "bob1", .MyJid = New Jid("2@office"), .UserId = 2}
+        Dim bobElsewhere As New OM.Client.XMPPClient With {.Username = "bob", .Password = "bob1"}
+        Dim waitFor = Sub(done As Func(Of Boolean))
+                          Dim until = Now.AddSeconds(8)
+                          While Not done() AndAlso Now < until
+                              Application.DoEvents()
+                          End While
+                      End Sub
+        Try
+            ui.CreateControl()
+            AddHandler bob.OnMessage, Sub(s, m) ui.BeginInvoke(Sub() Actions.ProcessMessage(bob, m))
+            AddHandler bob.OnIq, Sub(s, iq) ui.BeginInvoke(Sub() Actions.ProcessIQ(bob, iq))
+            Dim pushed = 0
+            AddHandler bobElsewhere.OnIq, Sub(s, iq) Threading.Interlocked.Increment(pushed)
+            SignInTo(alice, port) : SignInTo(bobElsewhere, port)
+            For Each r In rooms
+                alice.Send(Packet("<iq xmlns='jabber:client' type='set' to='" & r & "' dt='2026-12-15 06:00:00'><query xmlns='http://jabber.org/protocol/muc#owner'><x xmlns='jabber:x:data' type='submit'>" &
+                    "<field var='muc#roomconfig_roomname'><value>" & r & "</value></field><field var='muc#roomconfig_roomowners'><value>1@office</value></field>" &
+                    "<field var='muc#roomconfig_roommembers'><value>2@office</value></field></x></query></iq>"))
+            Next
+            waitFor(Function() pushed = 2)
+            ExClient.Init(bob) : SignInTo(bob, port)
+            waitFor(Function() Modcommon.OMDB.GetChatRoom(rooms(1)) IsNot Nothing)
+            Assert.NotNull(Modcommon.OMDB.GetChatRoom(rooms(0)))
+            Assert.NotNull(Modcommon.OMDB.GetChatRoom(rooms(1)))
+            alice.Send(Packet("<presence xmlns='jabber:client' type='unavailable' chatroom='1' to='" & rooms(0) & "'/>"))
+            waitFor(Function() Modcommon.OMDB.GetChatRoom(rooms(0)) Is Nothing)
+            Assert.Null(Modcommon.OMDB.GetChatRoom(rooms(0)))
+            Assert.NotNull(Modcommon.OMDB.GetChatRoom(rooms(1)))
+        Finally
+            alice.Close() : bob.Close() : bobElsewhere.Close() : ui.Dispose()
+            If Not server.HasExited Then server.Kill()
+        End Try
+    End Sub
+
     ' The photo key a room's notice names is fetched only when it stays inside the room photo folder.
     <Theory>
     <InlineData("C11215060000.jpg", True)>

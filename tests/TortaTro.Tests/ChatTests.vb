@@ -335,6 +335,15 @@ Public Class ChatTests
         Assert.True(Modcommon.OMLOGDB.IsExitGroupChat(room.Bare))
     End Sub
 
+    ' The page (no engine here) counts nobody else in the group chat, so closing its tab (the page's close button) leaves the room.
+    <Fact>
+    Public Sub ClosingAGroupChatWithNobodyElseInItLeavesTheRoom()
+        SignIn()
+        Dim chat = Modcommon.ICHAT_TABS.OpenGroupChat(New Jid("g9@conference.chat.local"), UserCollection.GetUser(2).JKey, True)
+        chat.CloseWebChat("g9@conference.chat.local")
+        Assert.Matches("<presence(?=[^>]*to=""g9@conference.chat.local/Me"")(?=[^>]*type=""unavailable"")", _wire.Sent())
+    End Sub
+
     <Fact>
     Public Sub InTheTabbedViewTheNewTabIsTheActiveOneAndShowsItsPartnerTyping()
         SignIn(tabbed:=True)

@@ -82,6 +82,7 @@ Partial Friend NotInheritable Class Actions
                         Case 101 : If msg.HasAttribute("esid") Then RequestDeviceInfo(msg) Else ResponseDeviceInfo(msg)
                         Case 108 : ProcessActiveVoiceChat(msg)
                         Case 122 : ProcessVoiceCodecSettings(msg)
+                        Case CommandType.ChatRoomList : ChatRoom.RequestChatRoomLog(msg)
                         Case Else : LogData(String.Format("ProcessMessage: no handler for cmd {0}", msg.GetAttribute("cmd")))
                     End Select
                     Return
