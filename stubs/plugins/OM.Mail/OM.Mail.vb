@@ -59,7 +59,7 @@ Namespace Global.OM.Mail
                     If item.IsAnnouncement Then
                         Host.ShowDetailForm(New frmAddMail(item.Id))
                     Else
-                        Host.ShowMailAlert(item.MailDate)
+                        Host.ShowMailAlert(item.Id) ' the popup's click opens frmAddMail(Id)
                         Host.SetAlertIcon("Mail")
                     End If
                 End Sub))
