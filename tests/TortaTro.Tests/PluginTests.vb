@@ -214,6 +214,17 @@ Public Class PluginTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub APluginsAlertShowsItsAlertImageWithoutAHover()
+        Dim normal As New Drawing.Bitmap(20, 20), alert As New Drawing.Bitmap(20, 20)
+        Dim img As New PluginImage(normal, normal, alert, alert, "Sample"), tools As New Windows.Forms.Panel()
+        tools.Controls.Add(img)
+        Dim trayIcon As Drawing.Icon = Nothing
+        OM.Common.SysTray.SetPluginAlertIcon(tools, True, "Sample", Nothing, "", trayIcon, New List(Of String))
+        Assert.True(img.IsAlertNotification())
+        Assert.Same(alert, img.picPlugin.Image)
+    End Sub
+
     Public Class ModuleWithoutHandler
         Implements IModule
         Public Sub OnReceived(text As String)
