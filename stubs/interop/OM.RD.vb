@@ -269,7 +269,7 @@ Namespace Global.OM.RD
         End Sub
 
         Public Sub ChangeVoicechatPopup(muteTag As String, voiceChatTag As String)
-            IsMuted = String.Equals(muteTag, "M", StringComparison.OrdinalIgnoreCase)
+            IsMuted = muteTag = "S" ' the chat's mute tag (ChatMaster.ChangeMuteImage): "S" muted, "" live
             RaiseEvent OnMuteMic(IsMuted)
         End Sub
 
