@@ -56,7 +56,10 @@ Partial Public Class Server
                 If token Is Nothing Then token = Guid.NewGuid().ToString("N") : _wallTokens(token) = u
             End SyncLock
             type = "application/json"
-            body = String.Format("{{""Token"":""{0}"",""Plugins"":[{{""Name"":""Output Wall"",""URL"":""http://127.0.0.1:{1}/wall""}}]}}", token, WebPort)
+            ' Desk and Task as the client names them ("Output Desk" is OutputDesk, "Output Task" has local name Task); their
+            ' lists and modules are the client's plugins, which ask no page of the server.
+            body = String.Format("{{""Token"":""{0}"",""Plugins"":[{{""Name"":""Output Wall"",""URL"":""http://127.0.0.1:{1}/wall""}}," &
+                                 "{{""Name"":""Output Desk""}},{{""Name"":""Output Task"",""LocalName"":""Task""}}]}}", token, WebPort)
         ElseIf path = "/wall" Then
             Dim u As UserRecord = Nothing
             SyncLock _wallTokens
