@@ -272,7 +272,8 @@ Partial Public Class Server
         Dim show = CStr(el.Element(ns + "show")), status = CStr(el.Element(ns + "status"))
         If type <> "PersonalMessageChanged" Then s.User.Show = If(show, "Online")
         s.User.Status = If(status, String.Empty)
-        Dim out As New XElement("presence", New XAttribute("from", s.Jid))
+        ' nsid: the sending session's id (its resource), by which that client knows the echo as its own and not another device's
+        Dim out As New XElement("presence", New XAttribute("from", s.Jid), New XAttribute("nsid", s.Resource))
         If Not String.IsNullOrEmpty(s.User.Show) Then out.Add(New XElement("show", s.User.Show))
         If s.User.Status <> "" Then out.Add(New XElement("status", s.User.Status))
         Dim first As Boolean
