@@ -3,12 +3,14 @@ Partial Public Class PluginImage
 
     Public Sub ShowTopNotification()
         ShowNotification()
+        picPlugin.Image = GetImage() ' the alert image at once, not at the next hover
     End Sub
 
     ''' <summary>Hides the top alert mark and forgets its count.</summary>
     Public Sub HideTopNotification()
         _totTopCount = 0
         HideNotification()
+        picPlugin.Image = GetImage()
     End Sub
 
     Public Sub ShowBottomNotification()

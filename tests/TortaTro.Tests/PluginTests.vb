@@ -215,7 +215,7 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub APluginsAlertShowsItsAlertImageWithoutAHover()
+    Public Sub APluginsAlertShowsAndClearsItsAlertImageWithoutAHover()
         Dim normal As New Drawing.Bitmap(20, 20), alert As New Drawing.Bitmap(20, 20)
         Dim img As New PluginImage(normal, normal, alert, alert, "Sample"), tools As New Windows.Forms.Panel()
         tools.Controls.Add(img)
@@ -223,6 +223,8 @@ Public Class PluginTests
         OM.Common.SysTray.SetPluginAlertIcon(tools, True, "Sample", Nothing, "", trayIcon, New List(Of String))
         Assert.True(img.IsAlertNotification())
         Assert.Same(alert, img.picPlugin.Image)
+        img.HideTopNotification() ' as RemovePluginAlertIcon does
+        Assert.Same(normal, img.picPlugin.Image)
     End Sub
 
     Public Class ModuleWithoutHandler

@@ -19,10 +19,7 @@ Namespace Global.OM.Common.SysTray
         Public Sub SetPluginAlertIcon(tools As Control, withoutAttention As Boolean, pluginName As String, client As OM.Client.XMPPClient, maxTag As String, ByRef alertIcon As Icon, alertList As List(Of String))
             If Not alertList.Contains(pluginName) Then alertList.Add(pluginName)
             Dim img = FindPluginImage(tools, pluginName)
-            If img IsNot Nothing Then
-                img.ShowTopNotification()
-                img.SetAlertImage() ' the icon's own alert image, shown at once rather than at the next hover
-            End If
+            If img IsNot Nothing Then img.ShowTopNotification()
             alertIcon = Global.TortaTro.My.Resources.om_mail
             If Not withoutAttention Then Global.TortaTro.My.MyProject.Forms.frmMain.SetSystemTrayIcon(alertIcon)
         End Sub
