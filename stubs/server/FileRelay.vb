@@ -82,8 +82,8 @@ Partial Public Class Server
 
     ' The photo key as a presence carries it; Nothing (no child) when the user has no photo.
     Private Function PhotoUpdate(u As UserRecord) As XElement
-        Dim ns As XNamespace = "vcard-temp:x:update"
-        Return If(UserPhotoKey(u) = "", Nothing, New XElement(ns + "x", New XElement(ns + "photo", UserPhotoKey(u))))
+        Dim ns As XNamespace = "vcard-temp:x:update", key = UserPhotoKey(u)
+        Return If(key = "", Nothing, New XElement(ns + "x", New XElement(ns + "photo", key)))
     End Function
 
     ' A user's photo kept or cleared: every session gets the user's roster item again (a roster push) with the new key.

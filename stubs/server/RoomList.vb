@@ -16,13 +16,13 @@ Partial Public Class Server
         Next
     End Sub
 
-    ' The user's rooms, to each of the user's sessions (RoomPhotoKey given settings without "pkey" only reads the key).
+    ' The user's rooms, to each of the user's sessions.
     Private Sub SendRoomList(u As UserRecord)
         Dim rooms As String()
         SyncLock _roomMembers
             rooms = _roomMembers.Where(Function(r) r.Value.Contains(u)).Select(Function(r) r.Key).ToArray()
         End SyncLock
-        Dim entries = rooms.Select(Function(r) String.Join("|", r, If(CStr(RoomSettings(r)?.Attribute("dt")), ""), RoomPhotoKey(r, New XElement("x"))))
+        Dim entries = rooms.Select(Function(r) String.Join("|", r, If(CStr(RoomSettings(r)?.Attribute("dt")), ""), RoomPhotoKey(r)))
         SendToUser(u, New XElement("message", New XAttribute("mt", "5"), New XAttribute("cmd", "141"), New XElement("body", String.Join(",", entries))), False)
     End Sub
 
@@ -41,7 +41,7 @@ Partial Public Class Server
             Reply(s, el, "error", New XElement("error", New XAttribute("code", "404"), New XAttribute("type", "cancel")))
             Return True
         End If
-        Reply(s, el, "result", New XAttribute("from", room), New XAttribute("pkey", RoomPhotoKey(room, New XElement("x"))), x.Attributes().Where(Function(a) a.Name = "dt" OrElse a.Name = "notify"), x.Elements())
+        Reply(s, el, "result", New XAttribute("from", room), New XAttribute("pkey", RoomPhotoKey(room)), x.Attributes().Where(Function(a) a.Name = "dt" OrElse a.Name = "notify"), x.Elements())
         Return True
     End Function
 

@@ -20,11 +20,11 @@ Partial Public Class Server
         Next
     End Sub
 
-    ' The room's photo key for its settings as handed on; settings with an empty "pkey" (photo taken away) clear it first.
-    Private Function RoomPhotoKey(room As String, settings As XElement) As String
+    ' The room's photo key; settings handed on with an empty "pkey" (photo taken away) clear it first.
+    Private Function RoomPhotoKey(room As String, Optional settings As XElement = Nothing) As String
         Dim key As String = ""
         SyncLock _roomPhotoKeys
-            If settings.Attribute("pkey") IsNot Nothing AndAlso CStr(settings.Attribute("pkey")) = "" Then _roomPhotoKeys.Remove(room)
+            If settings?.Attribute("pkey") IsNot Nothing AndAlso CStr(settings.Attribute("pkey")) = "" Then _roomPhotoKeys.Remove(room)
             _roomPhotoKeys.TryGetValue(room, key)
         End SyncLock
         Return If(key, "")

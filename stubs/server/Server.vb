@@ -542,7 +542,8 @@ Partial Public Class Server
         Dim item As New XElement(ns + "item", New XAttribute("jid", String.Format("{0}@{1}", u.Id, Domain)),
             New XAttribute("name", u.Display), New XAttribute("subscription", "both"), New XElement(ns + "group", u.Dept))
         If u.Status <> "" Then item.SetAttributeValue("pmsg", u.Status)
-        If UserPhotoKey(u) <> "" Then item.SetAttributeValue("pk", UserPhotoKey(u))
+        Dim key = UserPhotoKey(u)
+        If key <> "" Then item.SetAttributeValue("pk", key)
         Return item
     End Function
 
