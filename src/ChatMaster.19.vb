@@ -232,6 +232,8 @@ Partial Public Class ChatMaster
                 DisplayChatToolMoreIcons(xarg)
             Else
                 pnlChatToolContainer.Controls.Remove(picMicMute)
+                ' The mute state ends with the call: the next call starts unmuted.
+                ChangeMuteImage(xarg, "")
             End If
         Catch ex As Exception
             LogData("AddMuteMIcIcon", ex)

@@ -18,7 +18,7 @@ Public Class ChatRoomTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Modcommon.ICHAT_TABS IsNot Nothing AndAlso Modcommon.ICHAT_TABS.IsGroupChatFormExsits(RoomKey) Then Modcommon.ICHAT_TABS.GetGroupChatForm(RoomKey).Dispose()
-        OM.Common.ToDoIntervalTask.RemoveTask("REQUESTNEWCHATROOMMESSAGE")
+        OM.Common.ToDoIntervalTask.RemoveTask("REQUESTNEWCHATROOMMESSAGE") : OM.Common.ToDoIntervalTask.RemoveTask("DOWNLOADROOMPROFILE") : RoomProfileHelper.ClearRooms()
         Dim f = Global.TortaTro.My.MyProject.Forms.frmUsers
         If f.FrmCusgroup IsNot Nothing Then CType(f.FrmCusgroup, Form).Dispose()
         f.Dispose()
@@ -62,8 +62,8 @@ Public Class ChatRoomTests
     End Function
 
     ' The room's settings as the server hands them to a member (ProcessIQ passes them on): name, owner 1 (me), member 3.
-    Private Shared Sub ServerSendsRoom()
-        Global.TortaTro.ChatRoom.CreateChatRoom(CType(Packet("<iq xmlns='jabber:client' type='set' from='" & RoomKey & "' id='cr1' dt='2026-12-15 05:00:00'><query xmlns='http://jabber.org/protocol/muc#owner'><x xmlns='jabber:x:data' type='submit'>" &
+    Private Shared Sub ServerSendsRoom(Optional attributes As String = "")
+        Global.TortaTro.ChatRoom.CreateChatRoom(CType(Packet("<iq xmlns='jabber:client' type='set' from='" & RoomKey & "' id='cr1' dt='2026-12-15 05:00:00'" & attributes & "><query xmlns='http://jabber.org/protocol/muc#owner'><x xmlns='jabber:x:data' type='submit'>" &
             "<field var='muc#roomconfig_roomname'><value>Room1</value></field><field var='muc#roomconfig_roomowners'><value>1@chat.local</value></field>" &
             "<field var='muc#roomconfig_roommembers'><value>3@chat.local</value></field></x></query></iq>"), IQ))
     End Sub
@@ -94,6 +94,18 @@ Public Class ChatRoomTests
         Assert.Equal({"Chat Rooms (1):C", "Room1:CU"}, shown.Skip(shown.Length - 2))
         Press(f, shown.Length - 1, MouseButtons.Left, 2)
         Assert.True(Modcommon.ICHAT_TABS.IsGroupChatFormExsits(RoomKey))
+    End Sub
+
+    ' On a client with no rooms yet whose list is not drawn since sign-in (its groups made anew), a room the server
+    ' hands over gets its header and row, and its photo is asked for.
+    <Fact>
+    Public Sub ARoomOnAClientWithNoRoomsYetGetsItsRowAndAsksForItsPhoto()
+        Dim f = SignIn()
+        GroupCollection.Init()
+        ServerSendsRoom(" pkey='C11215050000.jpg'")
+        Dim shown = Rows(f)
+        Assert.Equal({"Chat Rooms (1):C", "Room1:CU"}, shown.Skip(shown.Length - 2))
+        Assert.True(RoomProfileHelper.CheckRoomExists(RoomKey))
     End Sub
 
     <Fact>

@@ -130,7 +130,8 @@ Public Class SettingsTests
                               Raise(f.lblFilter, "OnClick", EventArgs.Empty)
                               Raise(f.lblHideGroupAdd, "OnClick", EventArgs.Empty)
                               Dim h As HideUsers = Application.OpenForms.OfType(Of HideUsers)().Single()
-                              Find(Of OM.Common.FlatDropDown)(h, "cboHideGroups").CBox.SelectedIndex = 0
+                              Dim box = Find(Of OM.Common.FlatDropDown)(h, "cboHideGroups").CBox
+                              box.SelectedIndex = box.FindStringExact("Support")
                               Raise(Find(Of Label)(h, "lblOkHideGroup"), "OnClick", EventArgs.Empty)
                           End Sub)
         Modcommon.HIDE_USER_GROUPS = Nothing

@@ -327,8 +327,7 @@ Public Module HtmlHelper
     ''' result row and opens its message in the log (openfirstmessage the first row's); the Load More link (loadmore_ id)
     ''' shows its loader while the next month loads and goes when it is done.</summary>
     Public Function GetViewLogUserListjs() As String
-        Return "function selectelement(id) { var e = document.getElementById(id); if (e) e.className += ' selected'; }" & vbCrLf &
-               "function unselectelement(id) { var e = document.getElementById(id); if (e) e.className = e.className.replace(/\s*selected/g, ''); }" & vbCrLf &
+        Return PageScriptJS.GetSelectJS() & vbCrLf &
                "function showlog(el, id) { var s = document.querySelectorAll('.selected'); for (var i = 0; i < s.length; i++) s[i].className = s[i].className.replace(/\s*selected/g, ''); el.className += ' selected'; window.external.OpenMessage(id); }" & vbCrLf &
                "function openfirstmessage() { var row = document.querySelectorAll('.message-row')[0]; if (row) showlog(row, row.id); }" & vbCrLf &
                "function showloadmoreloader(id) { var e = document.getElementById(id); if (!e) return; e.getElementsByTagName('img')[0].style.display = 'inline'; e.getElementsByTagName('span')[0].style.display = 'none'; }" & vbCrLf &

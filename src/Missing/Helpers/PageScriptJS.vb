@@ -1,12 +1,19 @@
 ''' <summary>
 ''' Page functions that the program calls by name in the chat page and in the View Log page (Document.InvokeScript and
 ''' the on... handlers of the file, acknowledgement and seal markup it builds). Both designs' GetJS add them: the shared
-''' part (file boxes, search highlighting) to both pages, then the chat page's or the View Log's own part.
+''' part (file boxes, search highlighting, marking a message) to both pages, then the chat page's or the View Log's own part.
 ''' </summary>
 Public NotInheritable Class PageScriptJS
 
     Public Shared Function GetJS(Optional isViewLog As Boolean = False) As String
-        Return GetFileJS() & vbCrLf & GetSearchJS() & vbCrLf & If(isViewLog, GetViewLogJS(), GetChatJS())
+        Return GetFileJS() & vbCrLf & GetSearchJS() & vbCrLf & GetSelectJS() & vbCrLf & If(isViewLog, GetViewLogJS(), GetChatJS())
+    End Function
+
+    ''' <summary>selectelement(id)/unselectelement(id) mark and unmark the element (class selected): the message being
+    ''' forwarded in the chat page or the View Log, a row of the View Log's search result list.</summary>
+    Public Shared Function GetSelectJS() As String
+        Return "function selectelement(id) { var e = document.getElementById(id); if (e) e.className += ' selected'; }" & vbCrLf &
+               "function unselectelement(id) { var e = document.getElementById(id); if (e) e.className = e.className.replace(/\s*selected/g, ''); }"
     End Function
 
     ''' <summary>A file box is the element whose id is the file's hash: its parts are found by class (status, sending,

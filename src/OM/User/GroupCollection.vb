@@ -20,6 +20,8 @@ Namespace Global.OM.User
         Public Shared Sub Init()
             SyncLock _lock
                 _groups.Clear()
+                ' The "Chat Rooms" group is always there: with a count of 0 until the list draws a room.
+                _groups(ConstGroupChatRooms) = New UserGroup With {.Groupname = ConstGroupChatRooms}
             End SyncLock
         End Sub
 
