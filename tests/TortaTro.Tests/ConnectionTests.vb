@@ -72,9 +72,9 @@ Public Class ConnectionTests
         Return s
     End Function
 
-    ' Lets the forms' queued calls run until the condition holds (10 s at most).
-    Private Shared Function WaitFor(cond As Func(Of Boolean)) As Boolean
-        Dim deadline As Date = Now.AddSeconds(10)
+    ' Lets the forms' queued calls run until the condition holds (10 s at most, or the seconds given).
+    Private Shared Function WaitFor(cond As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
+        Dim deadline As Date = Now.AddSeconds(seconds)
         While Not cond() AndAlso Now < deadline
             System.Windows.Forms.Application.DoEvents() : Threading.Thread.Sleep(20)
         End While
@@ -197,7 +197,8 @@ Public Class ConnectionTests
             StartServer()
             main.lblServer.Tag = "D" ' as the lost connection leaves it, then starts the timer
             main.StartTimer()
-            Assert.True(WaitFor(Function() _clients(0).XmppConnectionState = ConnectionState.Connected AndAlso _clients(0).Authenticated), "not signed in again")
+            ' The reconnect's rounds come about 3 s after StartTimer and every 10 s after: a round that fails is followed by the next.
+            Assert.True(WaitFor(Function() _clients(0).XmppConnectionState = ConnectionState.Connected AndAlso _clients(0).Authenticated, 25), "not signed in again")
         Finally
             main.EndTimer() : listener.StopUDPListen() : main.NotifyIcon1.Visible = False : main.Dispose()
             ExClient.Init(before) : SERVER_LESS_COMMUNICATION = False : UDP_LOCAL_SERVER_PORT = udpPort
