@@ -17,7 +17,7 @@ Public NotInheritable Class BubbleChatViewCSS
                ".reply_container { display: block; padding: 4px 8px; margin-bottom: 4px; border-radius: 4px; cursor: pointer; } .reply_name { font-weight: bold; }" & vbCrLf &
                ".dateheader, .todaydateheader { text-align: center; margin: 10px 0; color: " & OM.Common.Modcommon.FromColor(DATE_HEADER_COLOR) & "; }" & vbCrLf &
                ".msg_alertstatus_main { text-align: center; margin: 6px 0; } .radius_box { display: inline-block; padding: 3px 10px; border-radius: 10px; background: #f1f1f1; }" & vbCrLf &
-               ".subject { text-align: center; font-weight: bold; margin: 6px 0; } .sep { height: 6px; }"
+               ".subject { text-align: center; font-weight: bold; margin: 6px 0; } .sep { height: 6px; } .selected { background-color: #d5ebfc; }"
     End Function
 
     Public Shared Function GetFileCSS() As String
@@ -54,7 +54,7 @@ Public NotInheritable Class DefaultChatViewCSS
                ".reply_container { display: block; padding: 4px 8px; margin: 2px 0 4px 14px; cursor: pointer; } .reply_name { font-weight: bold; }" & vbCrLf &
                ".datebox, .todaydatebox, .yesterdaydatebox { text-align: center; margin: 10px 0; color: " & OM.Common.Modcommon.FromColor(DATE_HEADER_COLOR) & "; } .dashedline { border-top: 1px dashed #ccc; }" & vbCrLf &
                ".msg_alertstatus_main { text-align: center; margin: 6px 0; } .radius_box { display: inline-block; padding: 3px 10px; border-radius: 10px; background: #f1f1f1; }" & vbCrLf &
-               ".starred { cursor: pointer; margin-left: 4px; } .sep { height: 4px; } .single_inline_block { display: inline-block; } .single_inline { display: inline; }"
+               ".starred { cursor: pointer; margin-left: 4px; } .sep { height: 4px; } .single_inline_block { display: inline-block; } .single_inline { display: inline; } .selected { background-color: #d5ebfc; }"
     End Function
 
     Public Shared Function GetFileCSS() As String
