@@ -43,7 +43,7 @@ Partial Public Class frmUsers
             Dim originalImg As Image = GetUserPhoto(guser.UserId, guser.UserStatus, True, False, True)
             If UserHelper.IsOnlineUser(guser.UserStatus) Then
                 If Not IsFilterGroupExists("Online Users", grpcushat) Then
-                    Dim str_1() As String = {" Online Users (1)"}
+                    Dim str_1() As String = {"Online Users (1)"}
                     dgvFilterUsers.Rows.Add(str_1)
                     Dim gfont As Font = USER_GROUP_FONT
                     dgvFilterUsers.Rows(rwcushat).Height = 20
@@ -110,7 +110,7 @@ Partial Public Class frmUsers
                 Me.dgvFilterUsers.Invalidate()
             Else
                 If Not IsFilterGroupExists("Offline Users", grpcushat) Then
-                    Dim str_1() As String = {" Offline Users (1)"}
+                    Dim str_1() As String = {"Offline Users (1)"}
                     dgvFilterUsers.Rows.Add(str_1)
                     Dim gfont As Font = USER_GROUP_FONT
                     dgvFilterUsers.Rows(rwcushat).Height = 20

@@ -466,7 +466,7 @@ Partial Public Class frmUsers
             Dim index As Integer = 0
             Dim row = (From r As DataGridViewRow In dgvFilterUsers.Rows.Cast(Of DataGridViewRow)()
                         Where r.Cells(0).Value IsNot Nothing AndAlso
-                              r.Cells(0).Value.ToString.Equals(group & " (" & "") OrElse
+                              r.Cells(0).Value.ToString.StartsWith(group & " (") OrElse
                              r.Cells(0).Value.ToString.Equals(group)).FirstOrDefault()
 
             If row IsNot Nothing Then

@@ -387,14 +387,14 @@ Partial Public Class frmUsers
             InitializeUserGrid(True)
             RecentCollection.Init()
             ' With only opened chats shown (always so without a saved log), the list is the open chats; otherwise at
-            ' sign-in it starts from the chats of the saved log.
+            ' sign-in, and again once the option is off, it starts from the chats of the saved log.
             If SHOWONLY_OPENEDCHATS Then RecentUsersHelper.RemoveAll()
             ICHAT_TABS.SetRecentOpenedChatUsers()
             If Not RECENT_USERS_LOADED AndAlso CHATLOG_SAVE AndAlso Not SHOWONLY_OPENEDCHATS Then OMLOGDB.GetRecentChatKeys().ForEach(AddressOf RecentUsersHelper.AddRecentUser)
             For Each key As String In RecentUsersHelper.GetRecentUsers().ToList()
                 AddRecentKey(key, False)
             Next
-            If Not SHOWONLY_OPENEDCHATS Then RECENT_USERS_LOADED = True
+            RECENT_USERS_LOADED = Not SHOWONLY_OPENEDCHATS
             If SHOWONLY_OPENEDCHATS Then SortRecentOpenedChatGrid() Else SortRecentGrid()
             ModifyGridRowCount()
             If RecentCollection.GetRecentCount() = 0 Then

@@ -4,7 +4,7 @@
 ' to them as one zip (entries "n@D@name", each with Info/n@D@name-without-extension.txt) offered silently. Profile and
 ' room photos come as offers marked "profile"/"roomprofile" and are kept; asked for (mt=5 cmd=102 with user ids; mt=16
 ' cmd=1 with room keys), they go back as a zip of "uid_photokey.jpg" or "roomkey@D@photokey" entries. A user's photo key (the
-' photo's file name without extension) goes with their roster item ("pk"; pushed to everyone when a new photo is kept), their
+' photo's file name without extension) goes with their roster item ("pk"; pushed to everyone else when a new photo is kept), their
 ' presence (vcard-temp:x:update) and their vCard (PHOTOKEY). On "Update Now" (mt=5 cmd=41) from a client older than the
 ' "clientversion" setting, the zip named by "clientpatch" (beside the users file, or a full path) is offered marked "update".
 Imports System.IO
@@ -86,10 +86,10 @@ Partial Public Class Server
         Return If(key = "", Nothing, New XElement(ns + "x", New XElement(ns + "photo", key)))
     End Function
 
-    ' A user's photo kept or cleared: every session gets the user's roster item again (a roster push) with the new key.
+    ' A user's photo kept or cleared: every other user's session gets the user's roster item again (a roster push) with the new key.
     Private Sub PushPhotoKey(u As UserRecord)
         Console.WriteLine("{0}: photo key [{1}]", u.Name, UserPhotoKey(u))
-        For Each o In Sessions()
+        For Each o In Sessions().Where(Function(x) x.User IsNot u)
             o.Send(New XElement("iq", New XAttribute("type", "set"), New XAttribute("id", "pk" & Guid.NewGuid.ToString("N")), New XAttribute("to", o.Jid),
                 New XElement(XName.Get("query", "jabber:iq:roster"), RosterItem(u))))
         Next

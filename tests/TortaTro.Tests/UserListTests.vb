@@ -298,14 +298,34 @@ Public Class UserListTests
         f.ShowFilterUsers()
         f.AddFilterDepartmentsToGrid("Sales")
         f.AddFilterDepartmentsToGrid("Admin")
-        Assert.Equal({"G:Admin (2)", "OU:Cid", "U:Dee", "G:Sales (2)", "U:Ann", "U:Bob"}, Enumerable.Range(0, f.dgvFilterUsers.Rows.Count).Select(Function(i) f.dgvFilterUsers(0, i).Tag & ":" & CStr(f.dgvFilterUsers(0, i).Value).Split(">"c)(0).Trim()))
+        Assert.Equal({"G:Admin (2)", "OU:Cid", "U:Dee", "G:Sales (2)", "U:Ann", "U:Bob"}, FilterRows(f))
     End Sub
 
     <Fact>
-    Public Sub AfterARestartTheRecentTabListsTheChatsOfTheSavedLog()
+    Public Sub ASearchFindingTwoOnlineUsersShowsOneHeaderCountingBoth()
+        Dim f = LoadRoster(Staff)
+        f.ShowFilterUsers()
+        f.AddFilterUsersToGrid(UserCollection.GetUser(2))
+        f.AddFilterUsersToGrid(UserCollection.GetUser(5))
+        Assert.Equal({"G:Online Users (2)", "U:Ann", "U:Dee"}, FilterRows(f))
+    End Sub
+
+    ' "kind:text" of each row of the search's grid (the text up to the first field separator).
+    Private Shared Function FilterRows(f As frmUsers) As String()
+        Return Enumerable.Range(0, f.dgvFilterUsers.Rows.Count).Select(Function(i) CStr(f.dgvFilterUsers(0, i).Tag) & ":" & CStr(f.dgvFilterUsers(0, i).Value).Split(">"c)(0).Trim()).ToArray()
+    End Function
+
+    ' The roster, and a chat with Bob in the saved log that this session has not read yet (as after a restart).
+    Private Shared Function LoadRosterWithSavedChat() As frmUsers
         Dim f = LoadRoster(Staff)
         Modcommon.OMLOGDB.InsertUserLogTable(New List(Of OM.OMDB.DTO.UserLog) From {New OM.OMDB.DTO.UserLog With {.MessageID = "m1", .CreatedTime = Now.ToString("yyyy-MM-dd HH:mm:ss"), .UserID = 3, .Type = "R", .Message = "lunch?", .FromName = "Bob"}})
         RECENT_USERS_LOADED = False
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub AfterARestartTheRecentTabListsTheChatsOfTheSavedLog()
+        Dim f = LoadRosterWithSavedChat()
         ClickOn(f.lblRecent)
         Assert.Equal({"Bob:U"}, Rows(f))
         Assert.Equal("lunch?", CType(f.dgvUsers(0, 0), OM.Common.TextAndImageCell).LastMessage)
@@ -313,12 +333,21 @@ Public Class UserListTests
 
     <Fact>
     Public Sub WithOnlyOpenedChatsShownTheRecentTabListsTheOpenChatsOnly()
-        Dim f = LoadRoster(Staff)
-        Modcommon.OMLOGDB.InsertUserLogTable(New List(Of OM.OMDB.DTO.UserLog) From {New OM.OMDB.DTO.UserLog With {.MessageID = "m1", .CreatedTime = Now.ToString("yyyy-MM-dd HH:mm:ss"), .UserID = 3, .Type = "R", .Message = "lunch?", .FromName = "Bob"}})
-        RECENT_USERS_LOADED = False : SHOWONLY_OPENEDCHATS = True
+        Dim f = LoadRosterWithSavedChat()
+        SHOWONLY_OPENEDCHATS = True
         RecentUsersHelper.InsertRecentUser("2")
         Press(f, 1, MouseButtons.Left, 2)
         ClickOn(f.lblRecent)
         Assert.Equal({"Dee:U"}, Rows(f))
+    End Sub
+
+    <Fact>
+    Public Sub RecentTabListsTheSavedChatsAgainWhenOnlyOpenedChatsIsTurnedOff()
+        Dim f = LoadRosterWithSavedChat()
+        ClickOn(f.lblRecent)
+        f.mnuShowOnlyOpenedChats.PerformClick()
+        Assert.Empty(Rows(f))
+        f.mnuShowOnlyOpenedChats.PerformClick()
+        Assert.Equal({"Bob:U"}, Rows(f))
     End Sub
 End Class
