@@ -196,7 +196,8 @@ Public Class ConnectionTests
             Assert.StartsWith("Disconnected|", NextState(states))
             StartServer()
             main.lblServer.Tag = "D" ' as the lost connection leaves it, then starts the timer
-            main.StartTimer()
+            ' The reconnect timer is shared by all main windows: one left running by another test's window would tick for that window.
+            main.EndTimer() : main.StartTimer()
             ' The reconnect's rounds come about 3 s after StartTimer and every 10 s after: a round that fails is followed by the next.
             Assert.True(WaitFor(Function() _clients(0).XmppConnectionState = ConnectionState.Connected AndAlso _clients(0).Authenticated, 25), "not signed in again")
         Finally
