@@ -14,6 +14,7 @@ Public Class DeviceTests
     ' Signs "Me" (id 1) in with Ann (id 2) in the roster, with the program's chat views.
     Private Shared Sub SignIn()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If TypeOf f Is Notification Then f.Close() ' as the program ends its popups: their close timer stops
             f.Dispose()
         Next
         Util.ChatForms.Clear()

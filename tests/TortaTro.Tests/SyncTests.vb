@@ -23,6 +23,7 @@ Public Class SyncTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        System.Windows.Forms.Application.DoEvents() ' what a main window queued from this class' events runs while this client is signed in
         For Each ft In OM.File.Util.FileForms.Values.OfType(Of OM.File.FileTransfer)().ToList()
             ft.CloseFile(False)
         Next
