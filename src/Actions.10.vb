@@ -240,6 +240,7 @@ Partial Friend NotInheritable Class Actions
                     Dim tableName As String
                     For Each m In offlinereadmessageids
                         Dim isChatRoom As Boolean = False
+                        tojid = Nothing
                         ' Null flags are set to False so the tests below compare real Booleans.
                         If m.IsAcknowledge Is Nothing Then
                             m.IsAcknowledge = False
@@ -271,7 +272,9 @@ Partial Friend NotInheritable Class Actions
                                 End If
 
 
-                                MessageAcknowledgement.SendAcknowledgeReport(tojid, m.MessageID, m.TableName, False, isChatRoom, m.IsChatRoom)
+                                If tojid IsNot Nothing Then
+                                    MessageAcknowledgement.SendAcknowledgeReport(tojid, m.MessageID, m.TableName, False, isChatRoom, m.IsChatRoom)
+                                End If
 
                             ElseIf m.IsAcknowledged Then
 
@@ -285,7 +288,9 @@ Partial Friend NotInheritable Class Actions
                                     isChatRoom = Not m.IsChatRoom
                                 End If
 
-                                MessageAcknowledgement.SendAcknowledgedReport(tojid, m.MessageID, m.TableName, False, False, m.IsChatRoom)
+                                If tojid IsNot Nothing Then
+                                    MessageAcknowledgement.SendAcknowledgedReport(tojid, m.MessageID, m.TableName, False, False, m.IsChatRoom)
+                                End If
 
                             Else
 
