@@ -269,7 +269,7 @@ Partial Friend NotInheritable Class Actions
                                 Else
                                     '/* Message Declined Voicecall
                                     recexargs = ICHAT_TABS.GetExtendsArg(key)
-                                    If recexargs Is Nothing Then Exit Sub
+                                    If recexargs Is Nothing OrElse cf Is Nothing Then Exit Sub
                                     cf.CloseRD(recexargs, "V")
                                     cf.ChangeVoicechatImage(recexargs, "")
                                     cf.HideVoiceVideoRequestPanel(recexargs)
@@ -283,7 +283,7 @@ Partial Friend NotInheritable Class Actions
                                     cf = ICHAT_TABS.GetChatForm(key)
                                 End If
                                 recexargs = ICHAT_TABS.GetExtendsArg(key)
-                                If recexargs Is Nothing Then Exit Sub
+                                If recexargs Is Nothing OrElse cf Is Nothing Then Exit Sub
                                 If CALLREQUEST = False Then
                                     If recexargs.VoiceChatTag Is Nothing OrElse recexargs.VoiceChatTag = "" Then
                                         Exit Sub
@@ -369,7 +369,7 @@ Partial Friend NotInheritable Class Actions
                 Case OM.Packet.protocol.client.MessageType.groupchat 'group chat messages
 
                     '/* Step 4:     Message If Message Is From Own Skip
-                    If CType(msg, XMPPMessage).From.Resource.Equals(ExClient.Client.Displayname) Then
+                    If CType(msg, XMPPMessage).From.Resource IsNot Nothing AndAlso CType(msg, XMPPMessage).From.Resource.Equals(ExClient.Client.Displayname) Then
                         Exit Sub
                     End If
                     '/* Step 5:     Message Open RD Response
@@ -490,7 +490,7 @@ Partial Friend NotInheritable Class Actions
                                 End If
                                 remotexargs = ICHAT_TABS.GetExtendsArg(key)
                                 '/* Step 20:      If No RD
-                                If ExClient.Client.Displayname.Equals(UserCollection.GetUser(UserID(CType(CType(msg, XMPPMessage).From, Jid).Bare)).Name) Then
+                                If chatGroupForm IsNot Nothing AndAlso ExClient.Client.Displayname.Equals(UserCollection.GetUser(UserID(CType(CType(msg, XMPPMessage).From, Jid).Bare)).Name) Then
                                     chatGroupForm.CloseRD(remotexargs, "RD")
                                     If remotexargs.remotedesktopTag.Equals("G") Then
                                         If remotexargs.RD Is Nothing Then
