@@ -468,6 +468,8 @@ Partial Friend NotInheritable Class Actions
                             End If
                             CheckProfileImageAndResize(photoClient)
                         Catch exs As Exception
+                            LogData(exs)
+                            photoFileKey = String.Empty
                         End Try
                         AddPhotoToDB(contactId, photoFileKey, fm.ToString)
                         Dim PhotoUser As Image = GetUserPhotofromkey(photoFileKey, contactId)
