@@ -568,7 +568,8 @@ Partial Friend NotInheritable Class Actions
 
             ExClient.Client.Send(iq)
 
-        Catch
+        Catch ex As Exception
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
