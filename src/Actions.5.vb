@@ -188,7 +188,7 @@ Partial Friend NotInheritable Class Actions
             Dim fileDescription As String = String.Empty
 
             Dim isUnread As Boolean = False
-            Dim isSendAsUnread As Boolean = True
+            Dim isSendAsUnread As Boolean = False
             Dim isVoiceCall As Boolean = False
             Dim isPluginFile As Boolean = False
             Dim isAck As Boolean = False
