@@ -295,10 +295,10 @@ Partial Friend NotInheritable Class Actions
 	Public Shared Sub UpdateAcknowledgementMessage(toUserID As Long, messageID As String, Optional ByVal tableName As String = "", Optional ByVal isAcknowledge As Boolean = False, Optional ByVal isAcknowledged As Boolean = False, Optional ByVal needToSaveOfflineDB As Boolean = True, Optional ByVal isUnread As Boolean = True)
 		Try
 			If String.IsNullOrEmpty(tableName) Then tableName = OMLOGDB.CTableName(Date.Now)
-			' The user lookup runs on every call, not only for acknowledgements, so an unknown
-			' toUserID skips both the update and the offline queue.
+			' The user lookup runs on every call, not only for acknowledgements. An unknown
+			' toUserID only skips the tab lookup; the update and the offline queue still run.
 			Dim user As LUser = UserCollection.GetUser(toUserID)
-			ICHAT_TABS.GetExtendsArg(user.Key)
+			If user IsNot Nothing Then ICHAT_TABS.GetExtendsArg(user.Key)
 			OMLOGDB.UpdateAcknowledgementMessage(tableName, toUserID, messageID, isUnread, isAcknowledged)
 			If needToSaveOfflineDB Then
 				' The id is queued for later sending only while the client is not authenticated
