@@ -110,8 +110,7 @@ Partial Friend NotInheritable Class Actions
     End Function
 
     ''' <summary>
-    ''' Send failures are swallowed without logging, so callers get no sign that the list was not
-    ''' delivered.
+    ''' Send failures are logged, but callers get no sign that the list was not delivered.
     ''' </summary>
     Public Shared Sub SendGroupChatUsersToServer(gKey As Jid, users As String)
         Try
@@ -124,6 +123,7 @@ Partial Friend NotInheritable Class Actions
             m.Body = users
             ExClient.Client.Send(m)
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
     End Sub
 
@@ -138,6 +138,7 @@ Partial Friend NotInheritable Class Actions
             m.Body = users
             ExClient.Client.Send(m)
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
     End Sub
 
