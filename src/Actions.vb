@@ -56,6 +56,7 @@ Partial Friend NotInheritable Class Actions
             ' This is cleared after the write so that later calls take the incremental path above.
             Client.IsFullRefresh = False
         Catch ex As Exception
+            LogData("AddUsersToDB", ex)
         End Try
     End Sub
 
