@@ -70,7 +70,7 @@ Partial Friend NotInheritable Class Actions
             If Not String.IsNullOrEmpty(mId) Then
                 currentLst = New List(Of UserLog)
 
-                For i As Int16 = lst.Count - 1 To 0 Step -1
+                For i As Integer = lst.Count - 1 To 0 Step -1
                     Dim u = lst(i)
                     If u.MessageID.Equals(mId) Then
                         Exit For
