@@ -38,6 +38,8 @@ Public Class Advanced_Search
 
     Private _isLoaded As Boolean
 
+    Private ReadOnly _rowFont As New Font("Segoe UI", 11.0F, FontStyle.Regular)
+
     Private Sub Advanced_Search_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
             Me.ToolTip1.SetToolTip(Me.lblAnnouncement, ChangeLanguageForText("Announcement"))
@@ -148,7 +150,7 @@ Public Class Advanced_Search
             Dim _textLen As Integer = model.Length
             ' The text starts 30 pixels in, past the 24-pixel image drawn at X+2.
             Dim textPoint As New Point(e.CellBounds.X + 30, e.CellBounds.Y + 9)
-            Dim modelfont As New Font("Segoe UI", 9.0F, FontStyle.Regular)
+            Using modelfont As New Font("Segoe UI", 9.0F, FontStyle.Regular)
             Dim TextWidth As Integer = TextRenderer.MeasureText(dgv(e.ColumnIndex, e.RowIndex).Value, modelfont).Width
             ' Room rows (tag containing "conference") get an 18x18 icon lowered to Y+8. User
             ' photos get 24x24 at Y+2 inside the 30-pixel row.
@@ -163,6 +165,7 @@ Public Class Advanced_Search
             Else
                 TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), modelfont, textPoint, Color.Black)
             End If
+            End Using
 
         Catch ex As Exception
             LogData(ex)
@@ -222,7 +225,7 @@ Public Class Advanced_Search
             ' 58, 42 and 30 are the label widths for From/To, From and To. The same widths are
             ' used by the menu handlers. Type "R" shows From and "S" shows To.
             lblFrom.Width = 58
-            If Not String.IsNullOrEmpty(attrib.Type) Then
+            If attrib IsNot Nothing AndAlso Not String.IsNullOrEmpty(attrib.Type) Then
                 If attrib.Type.Equals("R") Then
                     lblFrom.Text = ChangeLanguageForText("From")
                     lblFrom.Width = 42
@@ -234,7 +237,7 @@ Public Class Advanced_Search
             If _isassign Then
                 AppendNameToTextbox(txtUsers.TBox.Text, True)
             End If
-            txtkeyword.TBox.Text = attrib.Message
+            If attrib IsNot Nothing Then txtkeyword.TBox.Text = attrib.Message
 
 
         Catch ex As Exception
@@ -423,7 +426,7 @@ Public Class Advanced_Search
 
 
             ' Entry 0 of the days list is an empty string, so selecting it adds no days token.
-            If Not String.IsNullOrEmpty(cboMonth.CBox.SelectedItem.ToString()) Then
+            If cboMonth.CBox.SelectedItem IsNot Nothing AndAlso Not String.IsNullOrEmpty(cboMonth.CBox.SelectedItem.ToString()) Then
                 ' Days
                 searchBuilder.AppendFormat(" days:{0}", ReplaceTextToDays(ChangeEnglishText(cboMonth.CBox.SelectedItem.ToString())))
             End If
@@ -457,6 +460,7 @@ Public Class Advanced_Search
             ' The form is disposed, not just hidden, so a new instance is needed to show the panel
             ' again.
             Me.Dispose(True)
+            _rowFont.Dispose()
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -500,14 +504,14 @@ Public Class Advanced_Search
                     End If
 
                     If dgvusers.CurrentRow.Index - 1 > -1 Then
-                        CType(dgvusers(0, dgvusers.CurrentCell.RowIndex - 1), PlainTextAndImageCell).Selected = True
+                        dgvusers.CurrentCell = dgvusers(0, dgvusers.CurrentCell.RowIndex - 1)
                         dgvusers.Focus()
                     End If
 
                     e.SuppressKeyPress = True
                 Case Keys.Down
                     If dgvusers.CurrentCell.RowIndex + 1 < dgvusers.RowCount Then
-                        CType(dgvusers(0, dgvusers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                        dgvusers.CurrentCell = dgvusers(0, dgvusers.CurrentCell.RowIndex + 1)
                         dgvusers.Focus()
                     End If
 
@@ -558,7 +562,7 @@ Public Class Advanced_Search
             For Each g As Person In groups
 
                 dgvUsers.Rows.Add(New String() {g.Name})
-                Dim _newfont = New Font("Segoe UI", 11.0F, FontStyle.Regular)
+                Dim _newfont = _rowFont
                 dgvUsers.Rows(lngLoop).Height = 30
 
                 dgvUsers(0, lngLoop).ReadOnly = True
@@ -598,7 +602,9 @@ Public Class Advanced_Search
     End Sub
 
     Private Sub pnlsearch_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles pnlsearch.Paint
-        e.Graphics.DrawRectangle(New Pen(Color.LightGray, 1), New Rectangle(pnlsearch.Left, 0, pnlsearch.Width - 1, pnlsearch.Height - 1))
+        Using p As New Pen(Color.LightGray, 1)
+            e.Graphics.DrawRectangle(p, New Rectangle(pnlsearch.Left, 0, pnlsearch.Width - 1, pnlsearch.Height - 1))
+        End Using
     End Sub
     Private Sub pnlsearch_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pnlsearch.MouseMove
         _currentPos = e.Location
@@ -673,11 +679,11 @@ Public Class Advanced_Search
                 Case Else
                     If days.Contains("(") AndAlso days.Contains(")") Then
                         displayText = "Custom"
-                        ShowCustomRange(displayText)
+                        ShowCustomRange(ChangeLanguageForText(displayText))
                         SetCustomDate(days)
                     End If
             End Select
-            daysText = displayText
+            daysText = ChangeLanguageForText(displayText)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -923,14 +929,14 @@ Public Class Advanced_Search
                         Exit Sub
                     End If
                     If dgvusers.CurrentRow.Index - 1 > -1 Then
-                        CType(dgvusers(0, dgvusers.CurrentCell.RowIndex - 1), PlainTextAndImageCell).Selected = True
+                        dgvusers.CurrentCell = dgvusers(0, dgvusers.CurrentCell.RowIndex - 1)
                         dgvusers.Focus()
                     End If
 
                     e.SuppressKeyPress = True
                 Case Keys.Down
                     If dgvusers.CurrentCell.RowIndex + 1 < dgvusers.RowCount Then
-                        CType(dgvusers(0, dgvusers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                        dgvusers.CurrentCell = dgvusers(0, dgvusers.CurrentCell.RowIndex + 1)
                         dgvusers.Focus()
                     End If
 
