@@ -24,7 +24,7 @@ Public Class ApiNotification
         End If
 
         Return $"<div {dvID} class='notify_container notify-context' {GetTmArg(displayDate)} {GetUnArg(displayName)}><div class='notify notify-context' style='{backgroundColor}'>" &
-                            $"{IIf(String.IsNullOrEmpty(displayName), "", $"<span class='nickname notify-context'>{displayName}: </span>")}" &
+                            $"{IIf(String.IsNullOrEmpty(displayName), "", $"<span class='nickname notify-context'>{WebUtility.HtmlEncode(displayName)}: </span>")}" &
                             $"<div class='msg_time'>{IIf(displayTime, displayDate.ToString("hh:mm tt", CultureInfo.InvariantCulture), "")}</div>" &
                             $"<div class='sep'></div><div id='c_{messageID}' class='msg_body msg_notify notify-context' style='clear: both'>{message}" &
                             $"</div></div></div>{starredHtmlCode}" & "<div class='sep'></div>"
