@@ -24,7 +24,10 @@ Public Class AutoSendMessage
         For i As Integer = 1 To 1
             Console.WriteLine(Now & ": " & Idlecount)
             Dim users = UserCollection.GetUsers()
-            Dim user As LUser = users.OrderBy(Function(r) r.Name).ToArray()(_iCnt)
+            Dim sortedUsers As LUser() = users.OrderBy(Function(r) r.Name).ToArray()
+            If sortedUsers.Length = 0 Then Exit Sub
+            If _iCnt >= sortedUsers.Length Then _iCnt = 0
+            Dim user As LUser = sortedUsers(_iCnt)
             _iCnt += 1
             If _iCnt >= UserCollection.GetUsersCount() Then
                 _iCnt = Nothing
