@@ -1190,7 +1190,7 @@ function scrolltobottombody(id) {
 function galleryscrolltoelement(id,key) {
  var ele = document.getElementById('gallery_' + key);
   ele.scrollIntoView({ behavior: "smooth", block: "end"});
-  ele = document.getElementById('cb_' + id);
+  ele = document.getElementById('cb_' + key);
   if(ele){
     setoverflowchatpanel(ele);
   }
@@ -1885,7 +1885,7 @@ function getfiledescription(key) {
 }
 function changeloadicon(classname, newpath){
   var imgs = getElementsByClassName(document, classname);
-  for (var i=0 ; i<imgs.length-1; i++){
+  for (var i=0 ; i<imgs.length; i++){
     imgs[i].src = newpath;
   }
 }
