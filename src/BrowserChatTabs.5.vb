@@ -606,6 +606,7 @@ Partial Public Class BrowserChatTabs
                 ExtendsGroupChat.InviteUser(masterWin, xArg, toU, False)
             Next
             ExClient.Client().Send(msg)
+            Return masterWin
         Catch ex As Exception
             LogData(ex)
         End Try
