@@ -595,8 +595,8 @@ Partial Public Class BrowserChatTabs
                         cForm.VoiceVideoTerminate()
                         RemoveVoiceChatIcon(cForm, xArg)
                     End If
-                ElseIf xArg.VideoChatTag.Equals("R") OrElse xArg.VideoChatTag.Equals("G") Then
-                    If Not xArg.RDV.CheckUsersInChannel(False) Then
+                ElseIf xArg.VoiceChatTag.Equals("R") OrElse xArg.VoiceChatTag.Equals("G") Then
+                    If Not xArg.RDVC.CheckUsersInChannel(False) Then
                         cForm.VoiceVideoTerminate()
                         RemoveVoiceChatIcon(cForm, xArg)
                     End If
