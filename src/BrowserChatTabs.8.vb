@@ -572,8 +572,11 @@ Partial Public Class BrowserChatTabs
                 frmMain.pnlChatDetail.Controls.Add(fDetail)
                 frmMain.pnlChatDetail.BringToFront()
                 fMain.stcMain.Panel2.Controls.Add(frmMain.pnlChatDetail)
-                ' Each call made while maximized shifts the splitter a further 2 pixels.
-                If fMain.WindowState = FormWindowState.Maximized Then fMain.stcMain.SplitterDistance += 2
+                ' While maximized the splitter is nudged 2 pixels and moved back, forcing a relayout.
+                If fMain.WindowState = FormWindowState.Maximized Then
+                    fMain.stcMain.SplitterDistance += 2
+                    fMain.stcMain.SplitterDistance -= 2
+                End If
             End If
 
         Catch ex As Exception
