@@ -267,7 +267,7 @@ Public Class BrowserHelper
             html.Append("</span>")
             html.Append("</div>")
             html.Append("</div>")
-            html.AppendFormat("<h6 class='user-name'>{0}</h6>", StringHelper.ReplaceRegisteredSign(frm.Text))
+            html.AppendFormat("<h6 class='user-name'>{0}</h6>", StringHelper.ReplaceRegisteredSign(HttpUtility.HtmlEncode(frm.Text)))
             html.Append("<div class='tab-badge'><div class='tab-badge-num'></div></div>")
             html.Append("</a>")
             html.AppendFormat("<span class='close' onclick='javascript:closechattab(""{0}"", 1)'>&times</span>", xArg.Key)
@@ -834,9 +834,9 @@ cursor:pointer;
             Dim gcTitle As String = String.Empty
             Dim isCurrUser As Boolean = False
             Dim idx As Integer = 0
-            ' The count is lowered only when the list has fewer than 4 entries. A larger count
-            ' must not exceed the list length, or the indexing fails and the result is Nothing.
-            If gcusers.Count < 4 Then count = gcusers.Count
+            ' The count is lowered only when the list has fewer entries than count, so it never
+            ' exceeds the list length and the indexing stays within the list.
+            If gcusers.Count < count Then count = gcusers.Count
             If count > 0 Then
                 For idx = 0 To (count - 1)
                     If gcusers(idx).ToString.Trim.Equals(ExClient.Client.Displayname) = False Then
