@@ -169,7 +169,7 @@ Public Class BubbleChatView
 
             If imagemode Then
 
-                If xArg.GalleryView Then
+                If xArg IsNot Nothing AndAlso xArg.GalleryView Then
                     maxWidth = 250
                     maxHeight = 250
                 End If
@@ -189,11 +189,9 @@ Public Class BubbleChatView
                     filePathEx = filePath
                 End If
 
-                If filePath.Contains("&#8217;") Then
-                    filePathEx = filePath.Replace("&#8217;", "’")
+                If filePathEx.Contains("&#8217;") Then
+                    filePathEx = filePathEx.Replace("&#8217;", "’")
                     imagemode = False
-                Else
-                    filePathEx = filePath
                 End If
 
                 If String.IsNullOrEmpty(filePath) Then
@@ -323,7 +321,7 @@ Public Class BubbleChatView
                             sb.Append("</div>").Append(vbCrLf)
                         Else
                             sb.Append("<div class='retryfile' style='display:inline;'>")
-                            sb.Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & targetid & """,""" & ToStandardDateString(createdTime) & """, """ & fileHash & """, """ & fileUri & """) '>").Append(ChangeLanguageForText("Retry")).Append("</span>")
+                            sb.Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & targetid & """,""" & ToStandardDateString(createdTime) & """, """ & fileHash & """, """ & Replace(fileUri, "'", "&#39;") & """) '>").Append(ChangeLanguageForText("Retry")).Append("</span>")
                             sb.Append("</div>")
                         End If
                         sb.Append("</div>")
@@ -370,7 +368,7 @@ Public Class BubbleChatView
                         sb.Append("</div>")
 
                         sb.Append("<div class='retryfile' style='display:none;white-space: nowrap;overflow: visible'>").Append(vbCrLf)
-                        sb.Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" + targetid + """,""" + ToStandardDateString(createdTime) + """, """ & fileForm.SaveHash & """, """ & fileUri & """) '>").Append(ChangeLanguageForText("Retry")).Append("</span>").Append(vbCrLf)
+                        sb.Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" + targetid + """,""" + ToStandardDateString(createdTime) + """, """ & fileForm.SaveHash & """, """ & Replace(fileUri, "'", "&#39;") & """) '>").Append(ChangeLanguageForText("Retry")).Append("</span>").Append(vbCrLf)
                         sb.Append("</div>")
                         sb.Append("</div>")
 
@@ -1192,7 +1190,6 @@ Public Class BubbleChatView
                             msgDetails.MessageTime,
                             msgDetails.DisplayName,
                             msgDetails.ReadClassName, , isGroupSystemMsg)
-                chatForm.ShowEditMessageMenu(msgDetails.MessageId, msgDetails.MessageTime, msgDetails.DisplayName, msgDetails.ReadClassName, , isGroupSystemMsg)
             Else
                 If cssName IsNot Nothing AndAlso (ClassContains(cssName.ToString()) OrElse cssName.ToString().Contains("icon-emoji")) Then
                     If element.innerText Is Nothing Then
@@ -1411,15 +1408,19 @@ Public Class BubbleChatView
                         isFile = True
                         messageID = element.parentElement.parentElement.getAttribute("id")
                         If String.IsNullOrEmpty(messageID) Then Return False
+                        msgDetails = Actions.GetViewlogMessageDetails(vlog, element.parentElement.parentElement)
                         messageID = messageID.Replace("c_", "")
                     ElseIf type = "small_file" Then
                         isFile = True
-                        messageID = element.parentElement.parentElement.parentElement.parentElement.parentElement.getAttribute("id")
+                        Dim msgElement As IHTMLElement = element.parentElement.parentElement.parentElement.parentElement.parentElement
+                        messageID = msgElement.getAttribute("id")
 
                         If String.IsNullOrEmpty(messageID) Then
-                            messageID = element.parentElement.parentElement.getAttribute("id")
+                            msgElement = element.parentElement.parentElement
+                            messageID = msgElement.getAttribute("id")
                         End If
 
+                        msgDetails = Actions.GetViewlogMessageDetails(vlog, msgElement)
                         messageID = messageID.Replace("c_", "")
                     ElseIf type = "notify_container" Then
                         messageID = element.getAttribute("id")
@@ -2198,6 +2199,7 @@ Public Class BubbleChatView
 
             Return sb.ToString()
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Function
 
