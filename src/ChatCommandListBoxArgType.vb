@@ -69,7 +69,7 @@ Public Class ChatCommandListBoxArgType : Implements IChatCommandArgType
 
             ' Preselects the first row so Space, Enter or Tab commits something right away.
             If dgvAutoComplete.RowCount > 0 Then
-                dgvAutoComplete(0, 0).Selected = True
+                dgvAutoComplete.CurrentCell = dgvAutoComplete(0, 0)
             End If
 
             dgvAutoComplete.Show()
@@ -398,7 +398,7 @@ Public Class ChatCommandListBoxArgType : Implements IChatCommandArgType
                 If dgvAutoComplete(0, i).Value.ToString.ToLower.StartsWith(text) Then
                     dgvAutoComplete.Rows(i).Visible = True
                     If Not hasSelected Then
-                        dgvAutoComplete(0, i).Selected = True
+                        dgvAutoComplete.CurrentCell = dgvAutoComplete(0, i)
                         hasSelected = True
                     End If
                 End If
@@ -583,14 +583,14 @@ Public Class ChatCommandListBoxArgType : Implements IChatCommandArgType
                     ' Moves only to an adjacent visible row, so the selection stops at a
                     ' filtered-out row instead of skipping over it.
                     If dgvAutoComplete.CurrentRow.Index > 0 AndAlso dgvAutoComplete.Rows(dgvAutoComplete.CurrentRow.Index - 1).Visible Then
-                        dgvAutoComplete(0, dgvAutoComplete.CurrentRow.Index - 1).Selected = True
+                        dgvAutoComplete.CurrentCell = dgvAutoComplete(0, dgvAutoComplete.CurrentRow.Index - 1)
                     End If
                     retVal = False
                 End If
             ElseIf e.KeyCode = Keys.Down Then
                 If dgvAutoComplete.Visible AndAlso dgvAutoComplete.CurrentRow IsNot Nothing Then
                     If dgvAutoComplete.CurrentRow.Index < dgvAutoComplete.Rows.Count - 1 AndAlso dgvAutoComplete.Rows(dgvAutoComplete.CurrentRow.Index + 1).Visible Then
-                        dgvAutoComplete(0, dgvAutoComplete.CurrentRow.Index + 1).Selected = True
+                        dgvAutoComplete.CurrentCell = dgvAutoComplete(0, dgvAutoComplete.CurrentRow.Index + 1)
                     End If
                     retVal = False
                 End If
@@ -600,8 +600,8 @@ Public Class ChatCommandListBoxArgType : Implements IChatCommandArgType
                 'Preent ctrl+spacebar to be perform listbox shake action.
             ElseIf (keyCode < Keys.D0 OrElse _
                     (keyCode >= Keys.D0 + 10 AndAlso keyCode <= Keys.D0 + 16) OrElse _
-                    (keyCode >= Keys.D0 + 43 AndAlso keyCode <= Keys.D0 + 48) OrElse _
-                    keyCode > Keys.D0 + 74) Then
+                    (keyCode >= Keys.D0 + 43 AndAlso keyCode < Keys.NumPad0) OrElse _
+                    keyCode > Keys.NumPad9) Then
 
                 If dgvAutoComplete.Visible Then
                     If keyCode = 13 OrElse (keyCode = 9) OrElse keyCode = 32 Then 'newline or Tab or space
@@ -615,7 +615,7 @@ Public Class ChatCommandListBoxArgType : Implements IChatCommandArgType
                 If dgvAutoComplete.Visible OrElse dgvAutoComplete.Tag = "1" Then
                     ' Letter keys give uppercase characters here. SelectList lowercases both
                     ' sides, so matching ignores case.
-                    forStr = ChrW(keyCode)
+                    forStr = If(keyCode >= Keys.NumPad0 AndAlso keyCode <= Keys.NumPad9, ChrW(keyCode - Keys.NumPad0 + Keys.D0), ChrW(keyCode))
                     _typed += forStr
                     If StringHelper.IsValidAtCommand(ChatCommandStringHelper.GetTextUntilCurPosition(_tBox)) = True Then
                         ' The new key is not in Text yet, so inside a mention the filter is the
