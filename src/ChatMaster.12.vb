@@ -531,7 +531,7 @@ Partial Public Class ChatMaster
             End If
 
             xArg.PrevName = displayName
-            xArg.PrevDate = Now
+            xArg.PrevDate = createdTime
 
             Return str
         Catch ex As Exception
