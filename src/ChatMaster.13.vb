@@ -76,8 +76,10 @@ Partial Public Class ChatMaster
                 Dim myrange = DirectCast(select1.createRange(), mshtml.IHTMLTxtRange)
                 myrange.moveToElementText(dom)
 
-                myrange.moveStart(webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText, 0)
-                myrange.moveEnd(webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText, webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText.Length)
+                If webChat.Document.GetElementById("b_" & msgid) IsNot Nothing Then
+                    myrange.moveStart(webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText, 0)
+                    myrange.moveEnd(webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText, webChat.Document.GetElementById("b_" & msgid).NextSibling.InnerText.Length)
+                End If
                 myrange.select()
             End If
         Catch ex As Exception
@@ -198,6 +200,7 @@ Partial Public Class ChatMaster
             txtSearchLog.Tag = Nothing
 
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
     End Function
 #End Region
