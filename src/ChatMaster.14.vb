@@ -42,6 +42,7 @@ Partial Public Class ChatMaster : Inherits OM.Plugin.Details
                 If lblChatStatus.Visible = True Then
                     HideChatStatus(True)
                 End If
+                Exit Sub
             End If
 
             Dim _lblStatus As String = lblChatStatus.Text
@@ -552,7 +553,7 @@ Partial Public Class ChatMaster : Inherits OM.Plugin.Details
                     xArg.IsSeal = False
                 Else
                     If Not IsAcknowledgmentMsg Then xArg.IsSeal = True
-                    xArg.IsOTRStarter = SealHelper.IsOTRUser(xArg.ToUser.UserId)
+                    If xArg.ToUser IsNot Nothing Then xArg.IsOTRStarter = SealHelper.IsOTRUser(xArg.ToUser.UserId)
                     ChangeSealImage(xArg)
                 End If
             End If
