@@ -133,7 +133,7 @@ Partial Public Class ChatMaster
             'Remove new lines since they are not visible in HTML
             HTMLCode = HTMLCode.Replace(ControlChars.Cr, "")
             HTMLCode = HTMLCode.Replace(ControlChars.Lf, "")
-            HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\\s+", "  ")
+            HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\s+", " ")
             ' Singleline lets the lazy match span lines, so each head or script block is removed
             ' up to its own closing tag.
             HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "<head.*?</head>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
@@ -390,9 +390,9 @@ Partial Public Class ChatMaster
     Private Function GetAudioFileName() As String
         Dim filename As String
         Try
-            ' hh is the 12-hour clock. A clip saved at 14:05:09 ends in _020509.wav. The invariant
+            ' HH is the 24-hour clock. A clip saved at 14:05:09 ends in _140509.wav. The invariant
             ' culture keeps ':' as the separator that Replace removes.
-            filename = "Audio_" & Now.ToString("yyyyMM", System.Globalization.CultureInfo.InvariantCulture) & "_" & Now.ToString("hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture).Replace(":", "") & ".wav"
+            filename = "Audio_" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "_" & Now.ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture).Replace(":", "") & ".wav"
         Catch ex As Exception
             LogData("GetAudioFileName", ex)
         End Try
@@ -584,7 +584,7 @@ Partial Public Class ChatMaster
             If Modcommon.CHAT_POPUP.ToUpper() = "Non-Disturb Display".ToUpper() AndAlso Not DEFAULTVIEW Then
                 Exit Sub
             End If
-            If Not Me._txtSend.Equals("") AndAlso Me.webChat.Document.BackColor = ColorTranslator.FromHtml("#fdfafa") Then
+            If Not Me._txtSend.Text.Equals("") AndAlso Me.webChat.Document.BackColor = ColorTranslator.FromHtml("#fdfafa") Then
                 Me._txtSend.BackColor = ColorTranslator.FromHtml(String.Format("#{0:x2}{1:x2}{2:x2}", _chatBackColor.R, _chatBackColor.G, _chatBackColor.B))
             End If
 
