@@ -442,7 +442,7 @@ Partial Public Class ChatMaster
             AddHandler xArg.RDVC.UserLeftVoicechat, AddressOf OnUserLeftVoicechat
             AddHandler xArg.RDVC.rdclose, AddressOf OnRemoteDesktopClose
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Sub
     Private Sub RemoveRDVChandler(ByVal xArg As ExtendsChatArgs)
@@ -450,6 +450,7 @@ Partial Public Class ChatMaster
             ' With no RDVC object there is nothing to unsubscribe from.
             If xArg.RDVC Is Nothing Then Exit Sub
             RemoveHandler xArg.RDVC.OnMuteMic, AddressOf OnMuteMicIcon
+            RemoveHandler xArg.RDVC.OnVoiceChatCall, AddressOf OnVoiceChatcall
             RemoveHandler xArg.RDVC.VoiceOrVideoTerminate, AddressOf OnVoiceVideoTerminate
             RemoveHandler xArg.RDVC.UserJoinVoicechat, AddressOf OnUserJoinedVoiceChat
             RemoveHandler xArg.RDVC.UserLeftVoicechat, AddressOf OnUserLeftVoicechat
