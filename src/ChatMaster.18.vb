@@ -361,6 +361,8 @@ Partial Public Class ChatMaster
     Private Sub RemoveRDVhandler(ByVal xArg As ExtendsChatArgs)
         Try
             If xArg.RDV Is Nothing Then Return
+            RemoveHandler xArg.RDV.OnCloseVideoPopup, New RemoteDesktop.OnCloseVideoPopupEventHandler(AddressOf OnCloseVideoPopup)
+            RemoveHandler xArg.RDV.OnMuteMic, New RemoteDesktop.OnMuteMicEventHandler(AddressOf OnMuteMicIcon)
             RemoveHandler xArg.RDV.VideoDetach, New RemoteDesktop.VideoDetachEventHandler(AddressOf OnVideoDetach)
             RemoveHandler xArg.RDV.VideodlgShow, New RemoteDesktop.VideodlgShowEventHandler(AddressOf OnVideodlgShow)
             RemoveHandler xArg.RDV.VoiceOrVideoTerminate, New RemoteDesktop.VoiceOrVideoTerminateEventHandler(AddressOf OnVoiceVideoTerminate)
@@ -522,6 +524,7 @@ Partial Public Class ChatMaster
     Private Sub RemoveRDhandler(ByVal xArg As ExtendsChatArgs)
         If Not xArg.RD Is Nothing Then
             RemoveHandler xArg.RD.rdclose, New RemoteDesktop.rdcloseEventHandler(AddressOf OnRemoteDesktopClose)
+            RemoveHandler xArg.RD.OnVoiceChatCall, New RemoteDesktop.OnVoiceChatCallEventHandler(AddressOf OnVoiceChatcall)
             RemoveHandler xArg.RD.updateRDIcon, New RemoteDesktop.updateRDIconEventHandler(AddressOf OnUpdateRemoteDesktopIcon)
             RemoveHandler xArg.RD.VoiceOrVideoTerminate, New RemoteDesktop.VoiceOrVideoTerminateEventHandler(AddressOf OnVoiceVideoTerminate)
             RemoveHandler xArg.RD.OnMuteMic, New RemoteDesktop.OnMuteMicEventHandler(AddressOf OnMuteMicIcon)
