@@ -300,7 +300,6 @@ Partial Public Class ChatMaster
                         If xArg.VoiceChatTag.Equals("G") Then
                             If xArg.IsGroupChat OrElse xArg.IsChatRoom Then
                                 'DISPLAY AUDIO CHAT STRIP IMAGES
-                                If xArg.RDVC IsNot Nothing Then
                                     'AUDIO CHAT ON
                                     If xArg.RDVC Is Nothing Then
                                         Me.ChangeVoicechatImage(xArg, "", False)
@@ -316,7 +315,6 @@ Partial Public Class ChatMaster
                                     ' This return skips the DisplayChatToolIcons refresh at the
                                     ' end of the method.
                                     Return
-                                End If
                             End If
                         End If
 
@@ -458,6 +456,7 @@ Partial Public Class ChatMaster
             End If
             ' System.Timers.Timer raises Elapsed on a thread-pool thread, so the handler marshals
             ' back to the UI thread.
+            EndScrollTimer()
             _tmrScroll = New Timers.Timer
             _tmrScroll.Enabled = True
             ' EndScrollTimer disables the timer on its first tick, so in practice it fires once
@@ -508,6 +507,7 @@ Partial Public Class ChatMaster
                 Return
             End If
             _tmrScroll.Enabled = False
+            _tmrScroll.Dispose()
             ' The reference is dropped so the next start builds a fresh timer. The Nothing check
             ' above makes repeated end calls harmless.
             _tmrScroll = Nothing
@@ -692,6 +692,9 @@ Partial Public Class ChatMaster
                 End If
 
                 txtSend.ScrollToCaret()
+                g.Dispose()
+                stringFormat.Dispose()
+                stringFormat2.Dispose()
             End With
             lm = False
         Catch ex As Exception
@@ -761,7 +764,7 @@ Partial Public Class ChatMaster
                         e.IsInputKey = True
                     Case Keys.Delete
                         If xArg._editmsgid.Equals("") = False Then
-                            If txtSend.Text Is Nothing Then
+                            If txtSend.Text = "" Then
                                 Me.CancelEditMessage()
                             End If
                         End If
