@@ -112,14 +112,14 @@ Partial Public Class ChatMaster : Inherits Details
                 End Try
                 msg = url
             End If
-            xArg.replymessageID = replyMessageID
-            xArg.replydisplayName = displayName
-            xArg.replymessageDate = messageDate
-            xArg.replyisFile = isFile
-            xArg.isreply = True
-            xArg.replycontent = msg
-
             If (cm IsNot Nothing) Then
+                xArg.replymessageID = replyMessageID
+                xArg.replydisplayName = displayName
+                xArg.replymessageDate = messageDate
+                xArg.replyisFile = isFile
+                xArg.isreply = True
+                xArg.replycontent = msg
+
                 cm.ShowReplyMessage(replyMessageID, displayName, msg, messageDate, isFile, True, replyTitle, replyprivatekey)
                 cm.SetSendFocus(False)
             End If
@@ -596,7 +596,11 @@ Partial Public Class ChatMaster : Inherits Details
         Try
             Dim qCmd As Message = WriteQueuePull(xArg)
             If qCmd IsNot Nothing Then
-                RaiseEvent PMessage(qCmd)
+                Try
+                    RaiseEvent PMessage(qCmd)
+                Catch ex As Exception
+                    LogData(ex)
+                End Try
                 ' Each call dequeues one message and recurses, so stack depth grows with the
                 ' number of queued messages. Messages are raised in FIFO order.
                 ProcessMessageFromQueue(xArg)
@@ -715,7 +719,7 @@ Partial Public Class ChatMaster : Inherits Details
 
             Dim acknowledgedMessage = webChat.Document.GetElementById(String.Format("b_" + element.OrgMessageID))
             Dim xArg As ExtendsChatArgs = GetExtendsArg()
-            Dim classname As String
+            Dim classname As String = String.Empty
             If acknowledgedMessage IsNot Nothing Then
                 classname = acknowledgedMessage.GetElementsByTagName("img")(0).GetAttribute("className").ToLower
             End If
