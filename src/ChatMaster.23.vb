@@ -250,14 +250,15 @@ Partial Public Class ChatMaster
             Dim rect As RectangleF = New RectangleF(6, 1, lblSearchStatus.Width, lblSearchStatus.Height)
             ' Alpha 75 of 255 gives a faint light-grey fill, so the chat behind the badge stays
             ' visible.
-            Dim brush As SolidBrush = New SolidBrush(Color.FromArgb(75, 215, 215, 215))
-            Dim sBrush As SolidBrush = New SolidBrush(Color.FromArgb(255, 170, 170, 170))
-            Dim format As New StringFormat
-            format.Alignment = StringAlignment.Near
-            Dim smallerFont As New Font(lblSearchStatus.Font.Name, lblSearchStatus.Font.Size, FontStyle.Regular)
-            Using myPen As New Pen(Color.LightYellow, 1)
-                GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(lblSearchStatus.ClientRectangle.X, lblSearchStatus.ClientRectangle.Y, lblSearchStatus.Width, lblSearchStatus.ClientRectangle.Height), brush, 10)
-                e.Graphics.DrawString(lblSearchStatus.Text, lblSearchStatus.Font, sBrush, rect, format)
+            Using brush As SolidBrush = New SolidBrush(Color.FromArgb(75, 215, 215, 215)),
+                  sBrush As SolidBrush = New SolidBrush(Color.FromArgb(255, 170, 170, 170)),
+                  format As New StringFormat,
+                  smallerFont As New Font(lblSearchStatus.Font.Name, lblSearchStatus.Font.Size, FontStyle.Regular)
+                format.Alignment = StringAlignment.Near
+                Using myPen As New Pen(Color.LightYellow, 1)
+                    GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(lblSearchStatus.ClientRectangle.X, lblSearchStatus.ClientRectangle.Y, lblSearchStatus.Width, lblSearchStatus.ClientRectangle.Height), brush, 10)
+                    e.Graphics.DrawString(lblSearchStatus.Text, lblSearchStatus.Font, sBrush, rect, format)
+                End Using
             End Using
         Catch ex As Exception
             LogData(ex)
