@@ -580,7 +580,7 @@ Partial Public Class ChatMaster
                 dgrRow = lstUserArg.Rows(i)
 
                 ' When the tag does not parse, uid is 0.
-                Long.TryParse((CType(dgrRow.Tag, String)), uid)
+                Long.TryParse((CType(dgrRow.Cells(0).Tag, String)), uid)
 
                 userData = UserCollection.GetUser(uid)
                 If userData IsNot Nothing Then
