@@ -288,7 +288,14 @@ Partial Public Class ChatMaster
             req.Timeout = 30000
             req.ServicePoint.ConnectionLeaseTimeout = 5000
             req.ServicePoint.MaxIdleTime = 5000
-            img = Image.FromStream(req.GetResponse.GetResponseStream())
+            Using resp As WebResponse = req.GetResponse()
+                Using respStream As Stream = resp.GetResponseStream()
+                    Dim ms As New MemoryStream()
+                    respStream.CopyTo(ms)
+                    ms.Position = 0
+                    img = Image.FromStream(ms)
+                End Using
+            End Using
             req.ServicePoint.CloseConnectionGroup(req.ConnectionGroupName)
             req = Nothing
         Catch ex As Exception
@@ -482,7 +489,7 @@ Partial Public Class ChatMaster
                     webChat.Document.InvokeScript("scrolltoelement", New String() {messageID, chatKey, CStr(times)})
                     isScrolled = True
                 ElseIf xArg.ChatHistoryType <> Modcommon.ChatHistoryType.All Then
-                    LoadSmoothChatLogs(xArg, xArg.HistoryFirstMessageDate, xArg.HistoryFirstMessageID, False, False)
+                    LoadSmoothChatLogs(xArg, xArg.HistoryFromDate, xArg.HistoryFirstMessageID, False, False)
                     webChat.Document.InvokeScript("scrolltoelement", New String() {messageID, chatKey, CStr(times)})
                     isScrolled = True
                 End If
