@@ -433,8 +433,9 @@ Partial Public Class ChatMaster
 
     Private Sub ShowVoipNotification(ByVal key As String, ByVal name As String, ByVal channel As String, ByVal isVoice As Boolean, ByVal isVisible As Boolean)
         Try
-            ' A new notification replaces the stored reference. Any earlier one is not hidden
-            ' here.
+            ' A new notification replaces the stored reference. Any earlier one is hidden
+            ' first.
+            If _voipNotification IsNot Nothing Then _voipNotification.HideVoipNotification()
             _voipNotification = New VoipNotification
             _voipNotification.Show()
             _voipNotification.ShowVoipNotification(key, name, channel, isVoice)
