@@ -170,13 +170,13 @@ Partial Public Class ChatMaster
                 End If
             End If
 
-            ' Clearing the default message means a later call finds nothing left to show or send
-            ' again.
-            xArg.DefaultMessage = Nothing
-
             If xArg.DefaultMessage IsNot Nothing AndAlso Not xArg.IsNotes Then
                 xArg.NewChat = True
             End If
+
+            ' Clearing the default message means a later call finds nothing left to show or send
+            ' again.
+            xArg.DefaultMessage = Nothing
             ' One-to-one chats register their tab controls here, after the first message. Group
             ' chats do it in their constructor.
             ICHAT_TABS.AddControlsHandler(Me, xArg)
