@@ -530,6 +530,7 @@ Partial Public Class ChatMaster : Inherits Details
                     xArg.GalleryHistoryFirstMessageDate = firstMessageCreatedTime
                     InsertGalleryHtml(xArg.Key, sbGalleryChatContent.ToString())
                     GalleryScrollMessage(xArg, galleryHistoryFirstMessageId)
+                    sbGalleryChatContent.Clear()
                 End If
                 ' Fewer than 10 items so far. What was found is shown now, and the next older
                 ' month table is requested while the index is still inside the list of month
