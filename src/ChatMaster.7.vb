@@ -43,9 +43,9 @@ Partial Public Class ChatMaster
             Dim prevlinkid As String = String.Format("prevmsg_{0}", lastMessageID)
             If Not CBool(ICHAT_TABS.HasElement(Me, xArg, prevlinkid)) Then
                 Dim loadImage = HtmlHelper.EmbedImageToSourcePath(GetResourceImage("load_20", "load_20_2"), GetTemplateValue("load_20.gif", "load_20_2.gif"))
-                Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & lastMessageID & "','" & xArg.ChatHistoryType & "','false')"
+                Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & EscapeScriptArg(lastMessageID) & "','" & xArg.ChatHistoryType & "','false')"
                 Dim message = ChangeLanguageForText("Show Previous Messages")
-                Dim str As String = "<div id='" & prevlinkid & "' class='previous_message'>" & _
+                Dim str As String = "<div id='" & System.Net.WebUtility.HtmlEncode(prevlinkid) & "' class='previous_message'>" & _
                                   "<img class='load' src=""" & loadImage & """ />" & _
                                   "<span class='info' onclick=""" & script & """ title='" & message & "'>. . .</span>" & _
                                   "</div><div class='sep'></div>"
@@ -60,6 +60,11 @@ Partial Public Class ChatMaster
         End Try
     End Sub
 
+    Private Shared Function EscapeScriptArg(ByVal value As String) As String
+        If value Is Nothing Then Return String.Empty
+        Return System.Net.WebUtility.HtmlEncode(value.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n"))
+    End Function
+
     Private Sub DisplayGalleryShowPreviousMessageLink(ByVal xArg As ExtendsChatArgs, ByVal monthCnt As Int16, ByVal lastMessageID As String)
         Try
             If IsWebBrowserDisposed(True) Then Return
@@ -67,9 +72,9 @@ Partial Public Class ChatMaster
             Dim prevlinkid As String = String.Format("gprevmsg_{0}", lastMessageID)
             If Not CBool(ICHAT_TABS.HasGalleryElement(Me, xArg, prevlinkid)) Then
                 Dim loadImage = HtmlHelper.EmbedImageToSourcePath(GetResourceImage("load_20", "load_20_2"), GetTemplateValue("load_20.gif", "load_20_2.gif"))
-                Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & lastMessageID & "','" & xArg.GalleryChatHistoryType & "','true')"
+                Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & EscapeScriptArg(lastMessageID) & "','" & xArg.GalleryChatHistoryType & "','true')"
                 Dim message = ChangeLanguageForText("Show Previous Messages")
-                Dim str As String = "<div id='" & prevlinkid & "' class='galleryprevious_message'>" & _
+                Dim str As String = "<div id='" & System.Net.WebUtility.HtmlEncode(prevlinkid) & "' class='galleryprevious_message'>" & _
                                     "<img class='load' src=""" & loadImage & """ />" & _
                                     "<span class='info'   onmouseover='javascript:mouseoveroutprevcolor(this,""T"");' onmouseout ='javascript:mouseoveroutprevcolor(this,""F"");' " & _
                                     " onclick=""" & script & """ title='" & message & "'>. . .</span>" & _
@@ -106,9 +111,9 @@ Partial Public Class ChatMaster
             Dim prevlinkid As String = String.Format("prevmsg_{0}", lastMessageID)
             Dim loadImage = HtmlHelper.EmbedImageToSourcePath(GetResourceImage("load_20", "load_20_2"), GetTemplateValue("load_20.gif", "load_20_2.gif"))
 
-            Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & lastMessageID & "','" & xArg.ChatHistoryType & "','false')"
+            Dim script As String = "window.external.ShowMorelog('" & xArg.Key & "', " & monthCnt & ",'" & EscapeScriptArg(lastMessageID) & "','" & xArg.ChatHistoryType & "','false')"
 
-            Dim str As String = "<div id='" & prevlinkid & "' class='previous_message'>" & _
+            Dim str As String = "<div id='" & System.Net.WebUtility.HtmlEncode(prevlinkid) & "' class='previous_message'>" & _
                                "<img class='load' src=""" & loadImage & """ />" & _
                                "<span class='info' onclick=""" & script & """ title='Show Previous Messages'>. . .</span>" & _
                                "</div><div class='sep'></div>"
@@ -255,7 +260,7 @@ Partial Public Class ChatMaster
             Dim dbuserlogs = OMLOGDB.GetEarlierChatLog(IIf(xArg.Key.Contains("conference."), xArg.Key, UserID(xArg.Key)), fromDate, lastMessageID, _noOfMessage)
 
             Dim containsGroupChatSubject = False
-            If xArg.IsPluginGroupChat AndAlso Not String.IsNullOrEmpty(xArg.GroupChatSubject) Then
+            If dbuserlogs IsNot Nothing AndAlso dbuserlogs.Count > 0 AndAlso xArg.IsPluginGroupChat AndAlso Not String.IsNullOrEmpty(xArg.GroupChatSubject) Then
                 dbuserlogs.Insert(0, New UserLog With {.IsGroupchatSubject = True, .Message = xArg.GroupChatSubject})
                 xArg.GroupChatSubject = Nothing
                 containsGroupChatSubject = True
@@ -369,7 +374,7 @@ Partial Public Class ChatMaster
     End Sub
 
     Public Function LoadChatRoomHistoryLogs(ByVal xArg As ExtendsChatArgs, Optional ByVal isInitialLoad As Boolean = False) As Boolean
-        Return LoadChatRoomLogs(xArg, xArg.HistoryFirstMessageDate, xArg.HistoryFirstMessageID, isInitialLoad)
+        Return LoadChatRoomLogs(xArg, xArg.HistoryFromDate, xArg.HistoryFirstMessageID, isInitialLoad)
     End Function
 
     Public Function LoadChatRoomLogs(ByVal xArg As ExtendsChatArgs, ByVal fromDate As DateTime, ByVal lastMessageID As String, Optional ByVal isInitialLoad As Boolean = False) As Boolean
@@ -403,9 +408,8 @@ Partial Public Class ChatMaster
 
                 Dim element As HtmlElement = webChat.Document.GetElementById(String.Format("c_{0}", messageId))
                 If element IsNot Nothing Then
-                    ' The gallery scripts receive only the gallery container ID. The element
-                    ' lookup only chooses between them.
-                    webChat.Document.InvokeScript("galleryscrolltoelement", New String() {"gallery_" & xArg.Key})
+                    ' The element lookup only chooses between the two gallery scripts.
+                    webChat.Document.InvokeScript("galleryscrolltoelement", New String() {"gallery_" & xArg.Key, xArg.Key})
                 Else
                     webChat.Document.InvokeScript("galleryscrolltotop", New String() {"gallery_" & xArg.Key})
                 End If
@@ -556,9 +560,8 @@ Partial Public Class ChatMaster
 
                     Dim timeDiff As TimeSpan = Now - _doubleClickTime
                     ' The whole element's text is selected only when this click comes less than
-                    ' 600 ms after the double-click (Seconds must be 0) at the exact same client
-                    ' point.
-                    If timeDiff.Seconds = 0 AndAlso timeDiff.Milliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then SelectElemntText(pEvtObj)
+                    ' 600 ms after the double-click at the exact same client point.
+                    If timeDiff.TotalMilliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then SelectElemntText(pEvtObj)
 
                 End If
                 ' The double-click flag is cleared after any click of this kind, so only the first
