@@ -169,13 +169,13 @@ Partial Public Class ChatMaster
 
                 Dim status As Boolean
                 If xArg.IsChatRoom OrElse xArg.IsPluginGroupChat Then
-                    status = LoadSmoothChatLogs(xArg, xArg.HistoryFirstMessageDate, xArg.HistoryFirstMessageID, False, isFromSearch)
+                    status = LoadSmoothChatLogs(xArg, xArg.HistoryFromDate, xArg.HistoryFirstMessageID, False, isFromSearch)
                 ElseIf xArg.ChatHistoryType = ChatHistoryType.All Then
                     ' This path leaves status False, so the search loop below never recurses for
                     ' ChatHistoryType.All.
                     ClickPrevMessageLink(xArg, xArg.HistoryFirstMessageID)
                 Else
-                    status = LoadSmoothChatLogs(xArg, xArg.HistoryFirstMessageDate, xArg.HistoryFirstMessageID, False, isFromSearch)
+                    status = LoadSmoothChatLogs(xArg, xArg.HistoryFromDate, xArg.HistoryFirstMessageID, False, isFromSearch)
                 End If
 
                 ' While a text search is active and the page script reports the highlight count
@@ -459,9 +459,10 @@ Partial Public Class ChatMaster
         Try
 
             Dim xArg As ExtendsChatArgs = GetExtendsArg()
+            Dim isWhite As Boolean = (clr = Color.White)
             ' White is swapped for #F8F7FD before it is applied, and this chat's key is stored in
             ' CHAT_KEY.
-            If clr = Color.White Then
+            If isWhite Then
                 clr = ColorTranslator.FromHtml("#F8F7FD")
                 CHAT_KEY = xArg.Key
 
@@ -521,7 +522,7 @@ Partial Public Class ChatMaster
                 txtSend.BackColor = clr
             End If
 
-            If clr = Color.White Then
+            If isWhite Then
                 If WinMod.IsActiveWindow(Handle) AndAlso frmMain.GetActiveTabText().Contains("Chat") Then
                     SetSendFocus(False)
                 Else
@@ -580,7 +581,7 @@ Partial Public Class ChatMaster
         End Try
 
         Try
-            If xArg.VoiceChatTag.Equals("R") AndAlso xArg.reqPanel Then CancelVideoVoiceRequest(xArg, "video", "")
+            If xArg.VoiceChatTag.Equals("R") AndAlso xArg.VideoChatTag.Equals("R") AndAlso xArg.reqPanel Then CancelVideoVoiceRequest(xArg, "video", "")
         Catch ex As Exception
         End Try
 
