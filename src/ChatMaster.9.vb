@@ -205,7 +205,7 @@ Partial Public Class ChatMaster
     Public Sub ChangeEmojiMsgToCodeIntab(xArg As ExtendsChatArgs, msg As protocol.client.Message, Optional isFile As Boolean = False)
         Try
             msg.Body = ReplaceEmojiToCode(msg.Body)
-            ICHAT_TABS.AlertNewMessage(Me, xArg, msg, xArg.Key, isFile = isFile)
+            ICHAT_TABS.AlertNewMessage(Me, xArg, msg, xArg.Key, isFile)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -451,7 +451,7 @@ Partial Public Class ChatMaster
             If msg.SelectSingleElement(GetType(protocol.iq.Photo)) IsNot Nothing Then
                 Application.DoEvents()
                 Dim photo As protocol.iq.Photo = CType(msg.SelectSingleElement(GetType(protocol.iq.Photo)), protocol.iq.Photo)
-                temppath = IO.Path.Combine(TEMP_PATH, imagename)
+                temppath = IO.Path.Combine(TEMP_PATH, IO.Path.GetFileName(imagename))
                 DeleteFile(temppath)
                 photo.Image.Save(temppath, Imaging.ImageFormat.Png)
                 frmUsers.ChangeImageInRecentTab(xArg.Key, temppath)
@@ -518,7 +518,7 @@ Partial Public Class ChatMaster
     Public Function ReplaceEmojiSymbolTounicode(ByVal htm As String) As String
         Dim tempMsg As String = htm
         Try
-            If webChat.Document IsNot Nothing Then
+            If frmMain.WBrowser.Document IsNot Nothing Then
                 htm = frmMain.WBrowser.Document.InvokeScript("emounicode", New String() {htm})
                 If String.IsNullOrEmpty(htm) Then
                     htm = tempMsg
