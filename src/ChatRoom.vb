@@ -79,6 +79,8 @@ Public Class ChatRoom
                     'Clear InMemory chat rooms when a chat room updated name or photo
                     ClearChatRoomsInMemory()
                 End If
+            Else
+                ClearChatRoomsInMemory()
             End If
 
             ' notify is always True here. A "notify" attribute, when present, is applied
@@ -111,7 +113,7 @@ Public Class ChatRoom
                 _newRooms.Add(roomKey)
                 ToDoIntervalTask.Add("REQUESTNEWCHATROOMMESSAGE", AddressOf RequestNewChatRoomMessage, 5)
             Else
-                frmUsers.EditChatRoomsInGrid(croom.GetRoomKey, croom.GetRoomName, roomName, owner, sbRoles.ToString.Split(";").Count, croom.ChatRoomNotification.Value, leaveRoom, photoKey)
+                frmUsers.EditChatRoomsInGrid(croom.GetRoomKey, croom.GetRoomName, roomName, owner, sbRoles.ToString.Split(";").Count, If(iq.HasAttribute("notify"), notify, croom.ChatRoomNotification.Value), leaveRoom, photoKey)
                 UpdateChatRoomWindow(roomKey)
             End If
             ' Photo handling runs for a changed photo key, or for a new room that has one. The old
@@ -246,6 +248,7 @@ Public Class ChatRoom
             If uid.Equals(ExClient.Client.UserId) Then
                 '--Check if user is removed from chat room in user'side
                 OMDB.DeleteChatRoom(croom.ChatRoomID)
+                ClearChatRoomsInMemory()
                 Actions.DeleteRoomPhoto(croom.PhotoKey)
                 frmUsers.InvodeDeleteChatRoomInGrid(croom.GetRoomName, roomKey)
                 ShowChatRoomNotification(String.Format("{0} {1}", "You are removed from", croom.GetRoomName))
@@ -413,7 +416,7 @@ Public Class ChatRoom
                 For i As Int16 = 0 To chatRooms.Count - 1
                     Try
                         Dim oldRoom As OM.OMDB.DTO.ChatRoom = chatRooms(i)
-                        If String.IsNullOrEmpty(oldRoom.GetRoomKey) OrElse Not allRoomKeys.Contains(oldRoom.GetRoomKey) Then
+                        If String.IsNullOrEmpty(oldRoom.GetRoomKey) OrElse Not allRoomKeys.Split(","c).Contains(oldRoom.GetRoomKey) Then
                             Actions.DeleteRoomPhoto(oldRoom.PhotoKey)
                             frmUsers.InvodeDeleteChatRoomInGrid(oldRoom.GetRoomName, oldRoom.GetRoomKey)
                             '-Delete room
