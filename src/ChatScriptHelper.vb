@@ -161,7 +161,7 @@ Public NotInheritable Class ChatScriptHelper
                 If chatForm IsNot Nothing AndAlso Not isGallery Then
                     chatForm.LoadChatRoomHistoryLogs(e, False)
                 End If
-                If isGallery Then
+                If isGallery AndAlso chatForm IsNot Nothing Then
                     Dim newHistoryType As GalleryType = CInt(historyType)
 
                     If e.GalleryChatHistoryType > newHistoryType Then
@@ -179,7 +179,7 @@ Public NotInheritable Class ChatScriptHelper
                         chatForm.AllLog(chatKey, CShort(monthCnt), firstMessageID)
 
                     Else
-                        chatForm.LoadSmoothChatLogs(e, e.HistoryFirstMessageDate, e.HistoryFirstMessageID, False, False)
+                        chatForm.LoadSmoothChatLogs(e, e.HistoryFromDate, e.HistoryFirstMessageID, False, False)
                     End If
 
                 Else
@@ -445,7 +445,7 @@ Public NotInheritable Class ChatScriptHelper
             MessageAcknowledgement.SendAcknowledgedReport(earg.Key, messageID, tableName, False, earg.IsChatRoom)
             MessageAcknowledgement.UpdateAcknowledgement(_chatMaster, earg, messageID, tableName, True)
         Catch ex As Exception
-
+            OM.Common.Func.LogData(ex)
         End Try
     End Sub
     Public Sub SetScrollPosition(key As String)
@@ -656,6 +656,7 @@ Public NotInheritable Class ChatScriptHelper
         Try
             _chatMaster.CloseWebChat(chatKey, False, nextKey)
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
 
     End Sub
