@@ -17,7 +17,7 @@ Friend NotInheritable Class ConfigHelper
         Dim opt As New ConfigOpt
         Dim svr As String = String.Empty
         Dim ip As String = String.Empty
-        Dim port As Short = 14121
+        Dim port As Integer = 14121
         Try
             If System.IO.File.Exists(GetPath) Then
                 Dim doc = CreateObject("Msxml2.DOMDocument")
@@ -66,16 +66,16 @@ Friend NotInheritable Class ConfigHelper
             ' For example, "host:14117;host" gives ip "host" and port 14117, and a bare "host"
             ' keeps port 14121.
             If arrIP.Length = 2 Then
-                ' CShort throws on a non-numeric port or one above 32767. The Catch then
-                ' returns opt without any address fields set.
-                port = CShort(arrIP(1))
+                ' CInt throws on a non-numeric port. The Catch then returns opt without any
+                ' address fields set.
+                port = CInt(arrIP(1))
             ElseIf arrIP.Length > 2 Then
                 ' This handles a bracketed IPv6 entry. For example, "[::1]:14117" splits into
                 ' four parts, giving port 14117 and ip "[::1]". Without a "]", the whole entry
                 ' becomes the ip and the port stays 14121. The "]" check looks at the whole
                 ' string, not just the first entry.
                 If svr.Contains("]") Then
-                    port = CShort(arrIP(arrIP.Length - 1))
+                    port = CInt(arrIP(arrIP.Length - 1))
                     ip = String.Join(":", arrIP, 0, arrIP.Length - 1)
                 Else
                     ip = arrSvr(0)
@@ -242,7 +242,7 @@ Friend NotInheritable Class ConfigHelper
                 doc.Save(path)
             End If
         Catch ex As Exception
-
+            LogData("ConfigHelper-DeleteNodes", ex)
         End Try
     End Sub
 
