@@ -922,7 +922,7 @@ Public Class DefaultChatView
                                 .Append("</div>").Append(vbCrLf)
                             Else
                                 .Append("<div class='retryfile' style='display:inline;'>")
-                                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & chatKey & """,""" & ToStandardDateString(createdTime) & """, """ & fileHash & """, """ & fileUri & """) '>" & ChangeLanguageForText("Retry") & "</span>")
+                                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & chatKey & """,""" & ToStandardDateString(createdTime) & """, """ & fileHash & """, """ & Replace(fileUri, "'", "&#39;") & """) '>" & ChangeLanguageForText("Retry") & "</span>")
                                 .Append("</div>")
                             End If
                             .Append("</div>")
@@ -964,7 +964,7 @@ Public Class DefaultChatView
                             .Append("</div>")
                             ' Retry link for failed files
                             .Append("<div class='retryfile' style='display:none;white-space: nowrap;overflow: visible'>").Append(vbCrLf)
-                            .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & chatKey & """,""" & ToStandardDateString(createdTime) & """, """ & sf.SaveHash & """, """ & fileUri & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(vbCrLf)
+                            .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & chatKey & """,""" & ToStandardDateString(createdTime) & """, """ & sf.SaveHash & """, """ & Replace(fileUri, "'", "&#39;") & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(vbCrLf)
                             .Append("</div>")
                             .Append("</div>")
                             .Append("</div>").Append(vbCrLf)
@@ -1307,6 +1307,7 @@ Public Class DefaultChatView
                         End If
                         messageDetail = Actions.GetViewlogMessageDetails(vlog, vlog.GetIHtmlDocument(el.outerHTML))
                         messageID = messageDetail.MessageId
+                        messageTime = messageDetail.MessageTime
                         If messageDetail.MessageTime Is Nothing Then
                             messageTime = Actions.GetViewlogMessageDetails(vlog, el.parentElement).MessageTime
                         End If
@@ -1317,6 +1318,7 @@ Public Class DefaultChatView
                         End If
                         messageDetail = Actions.GetViewlogMessageDetails(vlog, el)
                         messageID = messageDetail.MessageId
+                        messageTime = messageDetail.MessageTime
                         If messageDetail.MessageTime Is Nothing Then
                             messageTime = Actions.GetViewlogMessageDetails(vlog, el.parentElement).MessageTime
                         End If
@@ -1947,6 +1949,7 @@ NoAction:
 
             Return html.ToString
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
     End Function
 
