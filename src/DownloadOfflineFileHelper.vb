@@ -33,6 +33,7 @@ Public Class DownloadOfflineFileHelper
                 Return
             End If
 
+            Dim hasFailed As Boolean = False
             For Each ff As FileInfo In allFiles
                 Try
                     If Not File.Exists(ff.FullName) Then
@@ -87,15 +88,18 @@ Public Class DownloadOfflineFileHelper
                         End If
                     End Using
                 Catch ex As Exception
+                    hasFailed = True
                     Func.LogData(ex)
                 End Try
             Next
 
-            'Xoá thư mục sau khi di chuyển file
-            Directory.Delete(outfolder, True)
+            If Not hasFailed Then
+                'Xoá thư mục sau khi di chuyển file
+                Directory.Delete(outfolder, True)
 
-            'Xoá file download
-            File.Delete(downloadFile)
+                'Xoá file download
+                File.Delete(downloadFile)
+            End If
         Catch ex As Exception
             Func.LogData(ex)
         Finally
@@ -166,8 +170,13 @@ Public Class DownloadOfflineFileHelper
                 If toUser IsNot Nothing Then
                     toName = toUser.Name
                 End If
+                Dim fromUser As UserInfo = UserServices.GetUser(fromJid.User)
+                Dim fromName As String = String.Empty
+                If fromUser IsNot Nothing Then
+                    fromName = fromUser.Name
+                End If
                 DBHelper.SaveFileLog(createdTime, angleFriendServerUserId, msgType, toName, _
-                                     UserServices.GetUser(fromJid.User).Name, _
+                                     fromName, _
                                      Path.GetFileName(fullPath), fullPath, fileLength, _
                                      message, saveHash, msgState, _
                                      imageWidth, imageHeight, isUnread, refID, fileDescription)
@@ -207,7 +216,9 @@ Public Class DownloadOfflineFileHelper
 
             If infos.Length > 8 Then
                 tmp.OrginalHash = infos(8)
-                tmp.IsRetryFile = CBool(infos(9))
+                If infos.Length > 9 Then
+                    tmp.IsRetryFile = CBool(infos(9))
+                End If
                 If infos.Length > 10 Then
                     tmp.CreatedTime = infos(10)
                     If infos.Length > 11 Then
