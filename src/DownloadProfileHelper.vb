@@ -142,10 +142,14 @@ Public Class DownloadProfileHelper
                     System.IO.File.Copy(tmpFile.FullName, s)
                     'bo sung resize file profile nho hon 100kb
                     Modcommon.CheckProfileImageAndResize(s)
-                Catch
+                Catch ex As Exception
+                    LogData(ex)
+                    Continue For
                 End Try
 
-                savedPhotos.Add(Actions.GetDTOPhoto(u, u.UserId, u.PhotoKey, ""))
+                If u IsNot Nothing Then
+                    savedPhotos.Add(Actions.GetDTOPhoto(u, u.UserId, u.PhotoKey, ""))
+                End If
 
                 Dim pImage As Image = Modcommon.GetUserPhotofromkey(pk, uid)
                 RaiseSetUserPhoto(uid, pImage)
