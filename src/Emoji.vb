@@ -133,9 +133,13 @@ Public Class Emoji
     
     Private Sub Panel1_Paint(sender As Object, e As PaintEventArgs) Handles Panel1.Paint
         ' DRAWS ROUND-EDGED BORDER FOR MAIN POPUP
-        GraphicsHelper.DrawRoundedRectangle(e.Graphics, New Pen(Color.LightBlue, 1.0F), Me.Panel1.ClientRectangle, 2)
+        Using borderPen As New Pen(Color.LightBlue, 1.0F)
+            GraphicsHelper.DrawRoundedRectangle(e.Graphics, borderPen, Me.Panel1.ClientRectangle, 2)
+        End Using
         ' DRAWS ROUND-EDGED BORDER FOR HIGHLIGHTER
-        GraphicsHelper.DrawRoundedRectangleByAddArc(e.Graphics, New Pen(Color.LightBlue, 1.0F), GetRectangle, 5)
+        Using highlightPen As New Pen(Color.LightBlue, 1.0F)
+            GraphicsHelper.DrawRoundedRectangleByAddArc(e.Graphics, highlightPen, GetRectangle, 5)
+        End Using
     End Sub
 
     Private Sub Panel1_MouseMove(sender As Object, e As MouseEventArgs) Handles Panel1.MouseMove
