@@ -140,7 +140,8 @@ Friend NotInheritable Class FileWorker
                     _filechat.CloseFile(True)
                     Return
                 End If
-            Catch
+            Catch ex As Exception
+                LogData(ex)
             End Try
             If st = "R" AndAlso Not isPendingFile AndAlso Not _filechat.UserOfflineFile Then
                 If ExClient.Client.IsActive OrElse (_fchat IsNot Nothing AndAlso (xArg.IsChatRoom OrElse xArg.IsGroupChat)) Then
@@ -476,7 +477,7 @@ Friend NotInheritable Class FileWorker
                 .Append("</div>").Append(vbCrLf)
                 .Append("</div>")
                 .Append("<div class='retryfile' style='display:none;white-space: nowrap;overflow: visible'>").Append(vbCrLf)
-                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & ChatKey & """,""" & ToStandardDateString(createdTime) & """, """ & _filechat.SaveHash & """, """ & imgc & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(vbCrLf)
+                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(""" & ChatKey & """,""" & ToStandardDateString(createdTime) & """, """ & _filechat.SaveHash & """, """ & imgc.Replace("'", "&#39;") & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(vbCrLf)
                 .Append("</div>")
                 .Append("</div>") 'single_inline_block
                 .Append("</div>") 'file
@@ -512,7 +513,8 @@ Friend NotInheritable Class FileWorker
                 End If
             End With
             Return s.ToString()
-        Catch
+        Catch ex As Exception
+            LogData(ex)
         End Try
     End Function
 
@@ -727,7 +729,8 @@ Friend NotInheritable Class FileWorker
             End With
 
             Return s.ToString()
-        Catch
+        Catch ex As Exception
+            LogData(ex)
         End Try
     End Function
 
@@ -745,7 +748,7 @@ Friend NotInheritable Class FileWorker
         Return String.Format(" tm='{0}' ", Func.ToStandardDateString(dt))
     End Function
     Private Function GetUnArg(ByVal name As String) As String
-        Return String.Format(" un=""{0}"" ", StringHelper.EscapeSingleQuotes(name))
+        Return String.Format(" un=""{0}"" ", System.Net.WebUtility.HtmlEncode(StringHelper.EscapeSingleQuotes(name)))
     End Function
     Private Function GetOrgHashArg(orgHash As String) As String
         Return String.Format(" orghash=""{0}"" ", StringHelper.EscapeSingleQuotes(orgHash))
