@@ -57,6 +57,7 @@ Partial Public Class frmUsers
                     row.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
                     ' Delete only marks the rows. They leave userstable at AcceptChanges.
                     row.ToList().ForEach(Sub(r) r.Delete())
+                    userstable.AcceptChanges()
                 End If
                 Dim GroupInfoList As List(Of CustomGroup) = OMDB.GetCustomGroups
                 If GroupInfoList.Count > 0 Then
@@ -68,6 +69,7 @@ Partial Public Class frmUsers
                         If row1.Length > 0 Then
                             row1.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
                             row1.ToList().ForEach(Sub(r) r.Delete())
+                            userstable.AcceptChanges()
                         End If
                     Next
                 End If
@@ -84,6 +86,7 @@ Partial Public Class frmUsers
                     If row.Length > 0 Then
                         row.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
                         row.ToList().ForEach(Sub(r) r.Delete())
+                        userstable.AcceptChanges()
                     End If
                 Next
                 _hideofflineusers = True
@@ -92,6 +95,7 @@ Partial Public Class frmUsers
                 If offLineRow.Length > 0 Then
                     offLineRow.CopyToDataTable(Hideuserstable, LoadOption.PreserveChanges)
                     offLineRow.ToList().ForEach(Sub(r) r.Delete())
+                    userstable.AcceptChanges()
                 End If
                 'Chat Rooms
                 HideGroupHelper.AddGroup("Chat Rooms")
