@@ -137,6 +137,7 @@ Public Class HideUsers : Inherits OM.Plugin.frmBorder
                 End If
             Next
         Catch ex As Exception
+            Func.LogData(ex)
 
         End Try
 
