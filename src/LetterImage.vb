@@ -41,10 +41,10 @@ Public Class LetterImage
 
   Public Shared Function GetLetterName(ByVal name As String) As String
     Try
-      ' The first letter comes from the raw name, and only the first two words count. "Anna Maria
+      ' The first letter comes from the cleaned name, and only the first two words count. "Anna Maria
       ' Lopez" gives "AM", and "mary-jane" gives "MJ".
-      Dim nm As String = Left(name, 1).ToUpper()
       name = name.Replace("-", " ").Replace("_", " ").Replace("""", "").Replace("'", "").Trim
+      Dim nm As String = Left(name, 1).ToUpper()
       Dim sname As String() = name.Split(" ")
       If sname.Length > 1 Then
         Dim sn As String = Left(sname(1).Trim(), 1).ToUpper()
@@ -102,7 +102,12 @@ Public Class LetterImage
 
       Dim myBrush As Brush = New SolidBrush(ColorTranslator.FromHtml(_userLetterColor(arr(2))))
       g.FillRectangle(myBrush, 0, 0, bSize, bSize)
-      g.DrawString(name.ToUpper, font, New SolidBrush(Drawing.Color.White), rect, stringFormat)
+      Using whiteBrush As New SolidBrush(Drawing.Color.White)
+        g.DrawString(name.ToUpper, font, whiteBrush, rect, stringFormat)
+      End Using
+      myBrush.Dispose()
+      font.Dispose()
+      g.Dispose()
       letterImg.Save(letterPath)
       Return letterImg
     Catch ex As Exception
@@ -130,13 +135,19 @@ Public Class LetterImage
       Dim rect As New Rectangle(0, PROFILE_SIZE / 2 - font.Height / 2, PROFILE_SIZE, PROFILE_SIZE)
       Dim myBrush As Brush = New SolidBrush(ColorTranslator.FromHtml(_userLetterColor(arr(2))))
       g.FillRectangle(myBrush, 0, 0, PROFILE_SIZE, PROFILE_SIZE)
-      g.DrawString(name.ToUpper, font, New SolidBrush(Drawing.Color.White), rect, stringFormat)
+      Using whiteBrush As New SolidBrush(Drawing.Color.White)
+        g.DrawString(name.ToUpper, font, whiteBrush, rect, stringFormat)
+      End Using
+      myBrush.Dispose()
+      font.Dispose()
+      g.Dispose()
       If saveImage Then
         letterImg.Save(letterPath)
       End If
 
       Return letterImg
     Catch ex As Exception
+      LogData(ex)
     End Try
   End Function
 
@@ -198,12 +209,14 @@ Public Class LetterImage
           letterKey = GetLetterImageName(userID, user.Name, isBig)
           letterPath = IO.Path.Combine(TEMP_LETTER_PROFILE_PATH, letterKey)
           If Not IO.File.Exists(letterPath) Then
-            CreateBigLetterImage(letterPath, True)
+            Using createdImg As Bitmap = CreateBigLetterImage(letterPath, True)
+            End Using
           End If
         Else
           letterPath = IO.Path.Combine(TEMP_LETTER_PROFILE_PATH, letterKey)
           If Not IO.File.Exists(letterPath) Then
-            CreateLetterImage(letterPath)
+            Using createdImg As Bitmap = CreateLetterImage(letterPath)
+            End Using
           End If
         End If
 
@@ -223,9 +236,11 @@ Public Class LetterImage
       Dim letterPath As String = IO.Path.Combine(TEMP_LETTER_PROFILE_PATH, letterKey)
       If (Not IO.File.Exists(letterPath)) Then
         If (isBig) Then
-          CreateBigLetterImage(letterPath, True)
+          Using createdImg As Bitmap = CreateBigLetterImage(letterPath, True)
+          End Using
         Else
-          CreateLetterImage(letterPath)
+          Using createdImg As Bitmap = CreateLetterImage(letterPath)
+          End Using
         End If
       End If
       Return letterPath
