@@ -184,6 +184,7 @@ Public Class MessageAcknowledgement
                                      .IsAcknowledge = isAcknowledge, .IsAcknowledged = isAcknowledged, .GroupChatKey = groupChatKey,
                                      .IsChatRoom = isChatRoom, .Type = type})
     Catch ex As Exception
+      LogData(ex)
     End Try
   End Sub
 
