@@ -10,15 +10,16 @@ Friend NotInheritable Class MessageGrabber
 
   Public Shared Sub Add(ByVal key As String, ByVal funDelegate As ElementDelegate)
 
-    SyncLock m_grabbing
+    Dim table As Hashtable = m_grabbing
+    If table Is Nothing Then
+      Return
+    End If
+    SyncLock table
       ' On a duplicate key, the first registration wins and later calls are ignored.
-      If m_grabbing.ContainsKey(key) Then
+      If table.ContainsKey(key) Then
         Return
       End If
-    End SyncLock
-
-    SyncLock m_grabbing
-      m_grabbing.Add(key, funDelegate)
+      table.Add(key, funDelegate)
     End SyncLock
   End Sub
 
@@ -36,22 +37,23 @@ Friend NotInheritable Class MessageGrabber
     If m_grabbing IsNot Nothing Then
       SyncLock m_grabbing
         m_grabbing.Clear()
-        ' After this, Remove and OnElement do nothing.
+        ' After this, Add, Remove and OnElement do nothing.
         m_grabbing = Nothing
       End SyncLock
     End If
   End Sub
 
   Public Shared Sub OnElement(ByVal msg As Element)
-    If msg Is Nothing OrElse m_grabbing Is Nothing Then
+    Dim table As Hashtable = m_grabbing
+    If msg Is Nothing OrElse table Is Nothing Then
       Return
     End If
     ' Handlers run while the lock is held, so other threads calling Add or Remove wait until the
     ' handler returns.
-    SyncLock m_grabbing
+    SyncLock table
       If msg.HasAttribute("pluginid") Then
         ' An unregistered plugin id yields Nothing and the element is ignored.
-        Dim m_delegate As ElementDelegate = CType(m_grabbing(msg.GetAttribute("pluginid")), ElementDelegate)
+        Dim m_delegate As ElementDelegate = CType(table(msg.GetAttribute("pluginid")), ElementDelegate)
         If m_delegate IsNot Nothing Then
           m_delegate.Invoke(msg)
         End If
