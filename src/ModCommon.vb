@@ -1638,7 +1638,9 @@ Public Module Modcommon
 
     Public Function GetTextSize(ByVal text As String) As SizeF
 
-        Return OM.Common.Modcommon.GetTextSize(text, New Font("Segoe UI", 9, System.Drawing.FontStyle.Regular))
+        Using textFont As New Font("Segoe UI", 9, System.Drawing.FontStyle.Regular)
+            Return OM.Common.Modcommon.GetTextSize(text, textFont)
+        End Using
 
     End Function
 
@@ -1707,7 +1709,7 @@ Public Module Modcommon
 
         Try
             If String.IsNullOrEmpty(name) Then Return ""
-            Return String.Format(" un=""{0}"" ", StringHelper.EscapeSingleQuotes(name))
+            Return String.Format(" un=""{0}"" ", StringHelper.EscapeSingleQuotes(name).Replace("""", "&quot;"))
         Catch ex As Exception
 
         End Try
