@@ -107,6 +107,7 @@ Public Class NewMessageChatroomHelper
         Try
             If _elementQueue Is Nothing Then Exit Sub
             Dim dtoUserLogs As New List(Of UserLog)
+            Dim savedTexts As New List(Of Tuple(Of UserLog, String))
 
             If _elementQueue.Count > 0 Then
                 Do While (_elementQueue.Count > 0)
@@ -121,7 +122,8 @@ Public Class NewMessageChatroomHelper
                     If dto.IsEdit = True OrElse dtoUserLogs.Where(Function(log) log.MessageID = dto.MessageID).Count = 0 AndAlso _
                             (Modcommon.OFFLINE_FILE_LIST.Contains(dto.MessageID) = False OrElse dto.IsFile = True) Then
                         ' With chat-log saving off, the row is still stored, but without its text.
-                        If CHATLOG_SAVE = False Then dto.Message = String.Empty
+                        ' The text is put back after the insert so the windows can show it.
+                        If CHATLOG_SAVE = False Then savedTexts.Add(Tuple.Create(dto, dto.Message)) : dto.Message = String.Empty
                         dtoUserLogs.Add(dto)
                     End If
                 Loop
@@ -130,6 +132,9 @@ Public Class NewMessageChatroomHelper
                     ' Drops entries the database already holds. A Nothing result skips the insert.
                     dtoUserLogs = TrimUserLogs(dtoUserLogs)
                     If dtoUserLogs IsNot Nothing AndAlso dtoUserLogs.Count > 0 Then OMLOGDB.InsertUserLogTable(dtoUserLogs)
+                    For Each saved In savedTexts
+                        saved.Item1.Message = saved.Item2
+                    Next
 
                     ' Replaces the previous batch rather than adding to it. OpenChatroom reads it.
                     _userLogs = dtoUserLogs
