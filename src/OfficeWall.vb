@@ -111,6 +111,7 @@ Public Class OfficeWall
             ' request.
             Modcommon.OMDB.SaveSettingstoDB(ServerPluginServices.TrimPluginName(sPlugin.Name), String.Empty)
 
+            _isLoaded = False
             Me.LoadWall(True)
         Catch ex As Exception
 
