@@ -83,7 +83,7 @@ Partial Public Class ChatMaster
                             frmMain.SendToBack()
                             frmMain.WindowState = FormWindowState.Minimized
                         End If
-                        FlashBeginChat(xArg, CLng(Handle), Message)
+                        FlashBeginChat(xArg, CLng(frmMain.Handle), Message)
                         Exit Sub
                     End If
 
@@ -319,8 +319,13 @@ Partial Public Class ChatMaster
 
     End Sub
     Public Sub CheckForTodayBox()
-        Dim xArg = GetExtendsArg()
-        CheckForTodayBox(xArg.Key, webChat.Document.Body.OuterHtml)
+        Try
+            If IsWebBrowserDisposed(True) Then Exit Sub
+            Dim xArg = GetExtendsArg()
+            CheckForTodayBox(xArg.Key, webChat.Document.Body.OuterHtml)
+        Catch ex As Exception
+            LogData(ex)
+        End Try
     End Sub
 
     ''' <summary>
