@@ -8,6 +8,7 @@ Public Class PluginImage
     Dim _totTopCount As Short
     Dim _pluginName As String
     Dim Tooltip1 As ToolTip
+    Dim _fadedImage As Image
 
     Public Title, ToolTipText, PluginName As String
 
@@ -247,7 +248,10 @@ Public Class PluginImage
 
     Private Sub picPlugin_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picPlugin.MouseDown
         Try
-            picPlugin.Image = ChangeOpacity(GetImage(), 0.7)
+            Dim oldFaded As Image = _fadedImage
+            _fadedImage = ChangeOpacity(GetImage(), 0.7)
+            picPlugin.Image = _fadedImage
+            If oldFaded IsNot Nothing Then oldFaded.Dispose()
         Catch ex As Exception
             OM.Common.Func.LogData(ex)
         End Try
@@ -258,6 +262,10 @@ Public Class PluginImage
     Private Sub picPlugin_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picPlugin.MouseUp
         Try
             picPlugin.Image = GetImage()
+            If _fadedImage IsNot Nothing Then
+                _fadedImage.Dispose()
+                _fadedImage = Nothing
+            End If
         Catch ex As Exception
             OM.Common.Func.LogData(ex)
         End Try
