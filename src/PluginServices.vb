@@ -504,7 +504,9 @@ Friend NotInheritable Class PluginServices
     Public Shared Sub ClearPlugins()
         Try
             Do While Util.PluginForms.Keys.Count > 0
-                ClosePlugin(CStr(Util.PluginForms.Keys(0)))
+                Dim key As String = CStr(Util.PluginForms.Keys(0))
+                ClosePlugin(key)
+                RemovePlugin(key)
             Loop
         Catch ex As Exception
 
