@@ -157,7 +157,9 @@ Public Class RoomProfileHelper
                 Try
                     IO.File.Copy(f.FullName, profilePath)
                     Call CheckProfileImageAndResize(profilePath)
-                Catch
+                Catch ex As Exception
+                    LogData(ex)
+                    Continue For
                 End Try
 
                 updatedRooms.Add(New OM.OMDB.DTO.ChatRoom With {.ChatRoomKey = tmp(0), .PhotoKey = photoKey})
