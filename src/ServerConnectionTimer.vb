@@ -22,8 +22,11 @@ Public Class ServerConnectionTimer
     Public Sub EndTimer()
         If _timer IsNot Nothing Then
             _timer.Enabled = False
+            RemoveHandler _timer.Tick, AddressOf Me.TimerElapsed
+            _timer.Dispose()
             _timer = Nothing
         End If
+        CloseConnection()
     End Sub
 
     Private Sub TimerElapsed()
@@ -54,6 +57,7 @@ Public Class ServerConnectionTimer
     Private Sub CloseConnection()
         Try
             If _textXmppCon IsNot Nothing Then
+                RemoveHandler _textXmppCon.ServerStatusChange, AddressOf Me.OnServerStatusChange
                 _textXmppCon.CloseConnection()
                 _textXmppCon = Nothing
             End If
