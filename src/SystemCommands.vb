@@ -87,7 +87,7 @@ NotInheritable Class SystemCommands
 
     ''' <summary>
     ''' Public so the task commands can be brought in line with the plugin state after Init. When
-    ''' the plugin is off, only the /task entry is removed.
+    ''' the plugin is off, the /task and /stask entries are removed.
     ''' </summary>
     Public Shared Sub AddTaskCmd()
         Try
@@ -99,6 +99,7 @@ NotInheritable Class SystemCommands
                                    New ChatCommandArgs With {.Name = "Task Name", .Type = ChatCommandArgsType.String})
             Else
                 CommandFactory.Remove(CommandType.Task)
+                CommandFactory.Remove(CommandType.SingleChatTask)
 
             End If
         Catch ex As Exception
@@ -436,7 +437,7 @@ NotInheritable Class SystemCommands
     End Function
 
     ''' <summary>
-    ''' Token 1 is the target and token 2 the reminder text. Three to five more tokens are appended
+    ''' Token 1 is the target and token 2 the reminder text. One to four more tokens are appended
     ''' with single spaces; any other count appends nothing. {"/remind","me","call","in","5","mins"}
     ''' gives "call in 5 mins", with "call" kept apart as the buzz text. Always returns True.
     ''' </summary>
@@ -447,9 +448,11 @@ NotInheritable Class SystemCommands
             Dim buzzRequest As String = String.Empty
             If Enumerable.Count(Of String)(message) >= 2 Then
                 username = Convert.ToString(message(1)).Replace("""", "")
-                message1 = Convert.ToString(message(2)).Replace("""", "")
+                If Enumerable.Count(Of String)(message) >= 3 Then message1 = Convert.ToString(message(2)).Replace("""", "")
                 buzzRequest = message1
-                If Enumerable.Count(Of String)(message) = 5 Then
+                If Enumerable.Count(Of String)(message) = 4 Then
+                    message1 += " " & message(3).Trim
+                ElseIf Enumerable.Count(Of String)(message) = 5 Then
                     message1 += " " & message(3).Trim & " " & message(4).Trim
                 ElseIf Enumerable.Count(Of String)(message) = 6 Then
                     message1 += " " & message(3).Trim & " " & message(4).Trim & " " & message(5).Trim
@@ -491,7 +494,8 @@ NotInheritable Class SystemCommands
     End Function
 
     ''' <summary>
-    ''' Token 1 is the assignee and token 2 the task name. A given assignee replaces chatKey with
+    ''' With one token it is the task name; with more, token 1 is the assignee and token 2 the task
+    ''' name. A given assignee replaces chatKey with
     ''' that user's key, or with an empty string when no user has that name. Always returns True, so
     ''' failures show only in the log.
     ''' </summary>
@@ -513,12 +517,11 @@ NotInheritable Class SystemCommands
                 sJid = chatKey
             End If
 
-            If count > 1 Then
+            If count > 2 Then
                 assignee = Convert.ToString(message(1)).Replace("""", "")
-
-                If count > 2 Then
-                    taskName = Convert.ToString(message(2)).Replace("""", "")
-                End If
+                taskName = Convert.ToString(message(2)).Replace("""", "")
+            ElseIf count > 1 Then
+                taskName = Convert.ToString(message(1)).Replace("""", "")
             End If
 
             If String.IsNullOrEmpty(assignee) = False Then
