@@ -288,7 +288,7 @@ Public Class ViewLog
 
 
                     Dim CDateTime As DateTime = ToDateTime(Log.CreatedTime)
-                    If _prevDate.Day <> CDateTime.Day OrElse _prevDate.Year = 1900 Then
+                    If _prevDate.Date <> CDateTime.Date OrElse _prevDate.Year = 1900 Then
                         _prevName = String.Empty
                         _startChat = True
                         If Not search Then
@@ -956,7 +956,8 @@ Public Class ViewLog
                     bottomsep = "<div class='bottom_sep'></div>"
                 End If
             Catch ex As Exception
-
+                LogData(ex)
+                Exit Sub
             End Try
 
 
