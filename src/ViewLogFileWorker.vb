@@ -403,7 +403,7 @@ Friend NotInheritable Class ViewLogFileWorker
                 .Append("</div>")
 
                 .Append("<div class='retryfile' style='display:none;white-space: nowrap;overflow: visible'>").Append(ControlChars.NewLine)
-                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(" & """" & ChatKey & """" & "," & """" & ToStandardDateString(createdTime) & """" & ", """ & _filechat.SaveHash & """, """ & highURL & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(ControlChars.NewLine)
+                .Append("<span class='retryfilespan' onmouseover=""this.style.textDecoration='underline'"" onmouseout=""this.style.textDecoration='none'"" onclick='window.external.RetryFile(" & """" & ChatKey & """" & "," & """" & ToStandardDateString(createdTime) & """" & ", """ & _filechat.SaveHash & """, """ & highURL.Replace("'", "&#39;") & """) '>" & ChangeLanguageForText("Retry") & "</span>").Append(ControlChars.NewLine)
                 .Append("</div>")
 
                 .Append("</div>")
@@ -430,7 +430,7 @@ Friend NotInheritable Class ViewLogFileWorker
             End With
             Return sb.ToString
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Function
 
@@ -587,7 +587,7 @@ Friend NotInheritable Class ViewLogFileWorker
 
             Return sb.ToString
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Function
 #End Region
@@ -595,7 +595,7 @@ Friend NotInheritable Class ViewLogFileWorker
         Return String.Format(" tm='{0}' ", OM.Common.Func.ToStandardDateString(dt))
     End Function
     Private Function GetUnArg(ByVal name As String) As String
-        Return String.Format(" un=""{0}"" ", StringHelper.EscapeSingleQuotes(name))
+        Return String.Format(" un=""{0}"" ", System.Net.WebUtility.HtmlEncode(StringHelper.EscapeSingleQuotes(name)))
     End Function
 
     Private Function GetOrgHashArg(ByVal orgHash As String) As String
