@@ -51,8 +51,8 @@ Public Class VoipNotification
         Try
             If Me.webNotification.Document Is Nothing Then
                 Dim htmlText = String.Format("<html><body>{0}</body></html>", GetVoipNotificationHtml())
-                Me.webNotification.DocumentText = htmlText
-                Me.webNotification.Document.Write(htmlText)
+                Me.webNotification.Navigate("about:blank")
+                Me.webNotification.Document.OpenNew(True).Write(htmlText)
             End If
             AssignStyleSheet()
             ' Assigned once. An existing scripting object is kept.
