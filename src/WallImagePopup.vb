@@ -233,9 +233,15 @@ if (totImages > 1) { document.body.appendChild(next); }
             If String.IsNullOrEmpty(imgPath) Then Exit Sub
 
             Dim tmpImage = DownloadImage(imgPath)
-
-            ' The image is downloaded to a temp file first and loaded from there.
-            Clipboard.SetImage(OM.Common.Modcommon.ImageFromFile(tmpImage))
+            Try
+                ' The image is downloaded to a temp file first and loaded from there.
+                Using img As Image = OM.Common.Modcommon.ImageFromFile(tmpImage)
+                    Clipboard.SetImage(img)
+                End Using
+            Finally
+                'delete temp file
+                DeleteFile(tmpImage)
+            End Try
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -246,22 +252,25 @@ if (totImages > 1) { document.body.appendChild(next); }
             If String.IsNullOrEmpty(imgPath) Then Exit Sub
 
             Dim tmpImage = DownloadImage(imgPath)
-            'Set up the save image dialog
+            Try
+                'Set up the save image dialog
 
-            saveImageDialog.Filter = "PNG Files|*.png"
-            saveImageDialog.FilterIndex = 2
-            saveImageDialog.DefaultExt = "*.png"
-            saveImageDialog.RestoreDirectory = True
-            ' Handle the file save
-            If saveImageDialog.ShowDialog() = DialogResult.OK Then
-                ' The image is disposed before the temp file is deleted, so any handle it holds on
-                ' that file is released first.
-                Using bmp As Image = OM.Common.Modcommon.ImageFromFile(tmpImage)
-                    bmp.Save(saveImageDialog.FileName, Imaging.ImageFormat.Png)
-                End Using
+                saveImageDialog.Filter = "PNG Files|*.png"
+                saveImageDialog.FilterIndex = 2
+                saveImageDialog.DefaultExt = "*.png"
+                saveImageDialog.RestoreDirectory = True
+                ' Handle the file save
+                If saveImageDialog.ShowDialog() = DialogResult.OK Then
+                    ' The image is disposed before the temp file is deleted, so any handle it holds on
+                    ' that file is released first.
+                    Using bmp As Image = OM.Common.Modcommon.ImageFromFile(tmpImage)
+                        bmp.Save(saveImageDialog.FileName, Imaging.ImageFormat.Png)
+                    End Using
+                End If
+            Finally
                 'delete temp file
                 DeleteFile(tmpImage)
-            End If
+            End Try
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -295,7 +304,8 @@ if (totImages > 1) { document.body.appendChild(next); }
     Private Function DownloadImage(ByVal srcPath As String) As String
         Try
             Dim resultFullpath As String
-            resultFullpath = Path.Combine(Path.Combine(Modcommon.TEMP_PATH, "Received Files"), String.Format("{0}_{1}{2}", Path.GetFileNameWithoutExtension(srcPath), Now.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture), Path.GetExtension(srcPath)))
+            Dim namePath As String = srcPath.Split(New Char() {"?"c, "#"c})(0)
+            resultFullpath = Path.Combine(Path.Combine(Modcommon.TEMP_PATH, "Received Files"), String.Format("{0}_{1}{2}", Path.GetFileNameWithoutExtension(namePath), Now.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture), Path.GetExtension(namePath)))
             Dim dl As New WebClient
             DeleteFile(resultFullpath)
             dl.DownloadFile(srcPath, resultFullpath)
