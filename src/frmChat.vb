@@ -78,7 +78,7 @@ Public Class frmChat
         Me.ImageKey = "ChatRoom"
         Me.Text = String.Format("{0} - Chat Room", roomTitle)
         Me.Icon = My.Resources.chat_bubble1
-        Me.lblTitle.Text = Me.Text.Replace("Chat Rooms", Modcommon.ChangeLanguageForText("Chat Rooms"))
+        Me.lblTitle.Text = Me.Text.Replace("Chat Room", Modcommon.ChangeLanguageForText("Chat Room"))
         ' GroupChatInit is given ExtendsArgs, so every field above must be filled before this
         ' call.
         ExtendsGroupChat.GroupChatInit(Me, ExtendsArgs)
