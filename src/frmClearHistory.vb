@@ -25,6 +25,7 @@ Public Class frmClearHistory
 
         Catch ex As Exception
             LogData(ex)
+            Throw
         End Try
 
     End Sub
@@ -38,12 +39,12 @@ Public Class frmClearHistory
                 Modcommon.OMLOGDB.DeleteLogbetweenDates(logTable.MonthTableName, fromdate)
 
             Next
-            ' Group chat users are removed for the range fromdate to Now, not per month table.
-            Modcommon.OMLOGDB.DeleteGroupChatUsers(fromdate, Now)
+            ' Group chat users are removed for the range before fromdate, not per month table.
+            Modcommon.OMLOGDB.DeleteGroupChatUsers(DateTime.MinValue, fromdate)
         Catch ex As Exception
-            ' Errors are only logged, so the caller still closes the dialog and the user sees no
-            ' failure.
+            ' Errors are logged and passed on, so the caller does not close the dialog.
             LogData(ex)
+            Throw
         End Try
     End Sub
 #End Region
@@ -99,25 +100,25 @@ Public Class frmClearHistory
                 If result = System.Windows.Forms.DialogResult.Yes Then
                     Dim d As DateTime = Nothing
 
-                    ' Matches on the displayed item text, so these labels must equal the text
-                    ' added in Load. Text that matches no case deletes nothing, and the dialog
-                    ' still closes.
-                    Select Case cboMonths.CBox.Text
-                        Case "1 month"
+                    ' Matches on the selected item position, so these cases must follow the
+                    ' order of the items added in Load. An index that matches no case deletes
+                    ' nothing, and the dialog still closes.
+                    Select Case cboMonths.CBox.SelectedIndex
+                        Case 0
                             ' AddMonths clamps to the end of a shorter month, so on 31 March the
                             ' cutoff is midnight on 28 or 29 February.
                             d = DateTime.Today.AddMonths(-1)
                             DeleteLog(d)
 
-                        Case "3 months"
+                        Case 1
                             d = DateTime.Today.AddMonths(-3)
                             DeleteLog(d)
 
-                        Case "6 months"
+                        Case 2
                             d = DateTime.Today.AddMonths(-6)
                             DeleteLog(d)
 
-                        Case "1 Year"
+                        Case 3
                             d = DateTime.Today.AddMonths(-12)
                             DeleteLog(d)
 
