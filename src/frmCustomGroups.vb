@@ -173,7 +173,7 @@ Public Class frmCustomGroups
             ' that language.
             If OM_LANGUAGE.Equals("English") Then Return
 
-            Me.lblTitle.Text = ChangeLanguageForText("Groups") & " - LANVELIN Live Help"
+            If _cgroups Then Me.lblTitle.Text = ChangeLanguageForText("Groups") & " - LANVELIN Live Help"
             Me.Label1.Text = ChangeLanguageForText("Available Users")
             Me.Label2.Text = ChangeLanguageForText("Selected Users")
             Me.lblSaveSettings.Text = ChangeLanguageForText("Save")
@@ -297,7 +297,7 @@ Public Class frmCustomGroups
             dgvGUsers.Columns.Insert(0, imgCol)
             dgvGroupusers.CellBorderStyle = DataGridViewCellBorderStyle.None
             dgvGroupusers.ShowCellToolTips = False
-            MouseWheelRedirector.Attach(dgvGUsers)
+            MouseWheelRedirector.Attach(dgvGroupusers)
             dgvGroupusers.AllowUserToAddRows = False
             Dim imgCol2 As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.Left)
             imgCol2.Image = My.Resources.arrow_new_down2
@@ -664,7 +664,7 @@ Public Class frmCustomGroups
             CreateRoom()
 
         Catch ex As Exception
-
+            OM.Common.LogData(ex)
         End Try
     End Sub
 
@@ -693,7 +693,7 @@ Public Class frmCustomGroups
 
             If pctPhoto.Tag = "1" Then
                 DeleteFile(srcio)
-                If pctPhoto.Width > PROFILE_SIZE And pctPhoto.Height > PROFILE_SIZE Then
+                If pctPhoto.Image.Width > PROFILE_SIZE And pctPhoto.Image.Height > PROFILE_SIZE Then
                     ImageHelper.Resize(New Bitmap(pctPhoto.Image),
                                                 PROFILE_SIZE,
                                                 PROFILE_SIZE, srcio)
@@ -809,8 +809,8 @@ Public Class frmCustomGroups
 
                 Dim rm As OMDB.DTO.ChatRoom = Modcommon.OMDB.GetChatRoom(_chatroomid)
                 If rm IsNot Nothing Then
-                    notification = rm.ChatRoomNotification
-                    leaveroom = rm.LeaveRoom
+                    notification = rm.ChatRoomNotification.GetValueOrDefault(notification)
+                    leaveroom = rm.LeaveRoom.GetValueOrDefault(leaveroom)
                     roomPhoto = rm.PhotoKey
                 End If
                 Dim ro As OMDB.DTO.ChatRoomUser = Modcommon.OMDB.GetChatRoomUser(_chatroomid, _currentUser.UserId)
@@ -1476,7 +1476,7 @@ Public Class frmCustomGroups
             Dim fcolor As System.Drawing.Color = System.Drawing.Color.Black
 
             Try
-                Dim fntB As System.Drawing.Font = New System.Drawing.Font(dgvGUsers.Font, Drawing.FontStyle.Bold)
+                Using fntB As System.Drawing.Font = New System.Drawing.Font(dgvGUsers.Font, Drawing.FontStyle.Bold)
                 Dim img As GroupsTextAndImageCell = dgv.Item(e.ColumnIndex, e.RowIndex)
 
                 If img.Selected Then fcolor = System.Drawing.Color.White
@@ -1521,6 +1521,7 @@ Public Class frmCustomGroups
                     System.Windows.Forms.TextRenderer.DrawText(e.Graphics, cellText, dgvGUsers.Font, p, fcolor)
 
                 End If
+                End Using
             Catch ex As Exception
                 LogData("RenderCellText1", ex)
             End Try
@@ -1749,9 +1750,8 @@ Public Class frmCustomGroups
                 .Title = "Select Photo"
                 .RestoreDirectory = True
                 Dim result As DialogResult = .ShowDialog()
-                ' Any earlier change or clear is reset here, and only OK marks the photo as
-                ' changed.
-                pctPhoto.Tag = String.Empty
+                ' An untouched Tag becomes empty. A cancel keeps an earlier pick or clear.
+                If pctPhoto.Tag Is Nothing Then pctPhoto.Tag = String.Empty
                 If result = DialogResult.OK Then
                     pctPhoto.Tag = "1"
                     ' This is the size of the frame the picked image is fitted into for cropping
