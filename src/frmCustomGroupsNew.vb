@@ -335,9 +335,7 @@ Public Class frmCustomGroupsNew
                     ' Save original photo.
                     DeleteFile(ChatroomPhotoPath)
 
-                    ' This tests the picture box size, which Load fixes at 120 by 120, not the
-                    ' pixel size of the chosen image.
-                    If pctPhoto.Width > PROFILE_SIZE And pctPhoto.Height > PROFILE_SIZE Then
+                    If pctPhoto.Image.Width > PROFILE_SIZE And pctPhoto.Image.Height > PROFILE_SIZE Then
                         Dim bmap As New Bitmap(pctPhoto.Image)
                         ImageHelper.Resize(bmap, CInt(PROFILE_SIZE), CInt(PROFILE_SIZE), ChatroomPhotoPath)
                     Else
@@ -462,8 +460,8 @@ Public Class frmCustomGroupsNew
                 Dim c As OM.OMDB.DTO.ChatRoom = OMDB.GetChatRoom(Me._chatroomid)
 
                 If c IsNot Nothing Then
-                    chatroomnotification = c.ChatRoomNotification.Value
-                    leaveroom = c.LeaveRoom.Value
+                    chatroomnotification = c.ChatRoomNotification.GetValueOrDefault(chatroomnotification)
+                    leaveroom = c.LeaveRoom.GetValueOrDefault(leaveroom)
                     photokey = c.PhotoKey
                 End If
 
@@ -1082,9 +1080,8 @@ Public Class frmCustomGroupsNew
                 .Title = "Select Photo"
                 .RestoreDirectory = True
                 Dim result As DialogResult = .ShowDialog()
-                ' Tag is reset before the result is checked. A cancel therefore leaves it empty,
-                ' which also undoes an earlier clear.
-                pctPhoto.Tag = String.Empty
+                ' An untouched Tag becomes empty. A cancel keeps an earlier pick or clear.
+                If pctPhoto.Tag Is Nothing Then pctPhoto.Tag = String.Empty
                 If result = DialogResult.OK Then
                     pctPhoto.Tag = "1"
                     Dim pictureWidth As Integer = 413
