@@ -5,6 +5,8 @@ Imports OM.Common
 
 Public Class frmLogin
 
+    Private toolLink As New ToolTip
+
     Public Sub New()
 
         ' This call is required by the designer.
@@ -45,8 +47,9 @@ Public Class frmLogin
         End If
     End Sub
 
-    Private Sub frmLogin_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frmLogin_FormClosed(sender As Object, e As EventArgs) Handles Me.FormClosed, Me.Disposed
         RemoveHandlers()
+        toolLink.Dispose()
     End Sub
 
     Private Sub frmLogin_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -303,7 +306,7 @@ Public Class frmLogin
             picTestHelp.Visible = False
             Dim serverIP As String = stxtServerIP.TBox.Text
             Dim serverWOPort As String = String.Empty
-            Dim serverPort As Short = 14121
+            Dim serverPort As Integer = 14121
             Dim items As String() = serverIP.Split(":"c)
             serverWOPort = items(0)
             If items.Length = 2 Then
@@ -429,7 +432,6 @@ Public Class frmLogin
 
     Private Sub picHelp_MouseMove(sender As Object, e As MouseEventArgs) Handles picHelp.MouseMove, picTestHelp.MouseMove, picTestServerHelp.MouseMove
         Try
-            Dim toolLink As New ToolTip
             toolLink.SetToolTip(sender, ChangeLanguageForText("Help"))
         Catch ex As Exception
             Func.LogData(ex)
