@@ -458,7 +458,7 @@ Partial Public Class frmMain
             Else
                 Modcommon.DEFAULTVIEW = True
                 stcMain.Dock = DockStyle.Fill
-                If Modcommon.ICHAT_TABS.GetTabPagesCount = 0 Then
+                If Modcommon.ICHAT_TABS Is Nothing OrElse Modcommon.ICHAT_TABS.GetTabPagesCount = 0 Then
                     HideChatPanelWithMinSize(True)
                 Else
                     stcMain.Panel2Collapsed = False
