@@ -49,12 +49,6 @@ Partial Public Class frmMain
     Sub ChangeLanguage() Implements IPluginHost.ChangeLanguage
 
         Try
-            ' The keys passed below are the English texts themselves, so for English there is
-            ' nothing to translate.
-            If Modcommon.OM_LANGUAGE.Equals("English") Then
-                Return
-            End If
-
             SetLanguageToPluginsToolTip()
 
             lblPersonalmsg.Text = Modcommon.ChangeLanguageForText("Enter Personal Message")
@@ -627,12 +621,13 @@ Partial Public Class frmMain
             If Not _plugins Is Nothing Then
 
 
-                For Each pInfo As PluginInfo In _plugins
-                    Dim plugin As OM.Plugin.IModule = TryCast(PluginServices.CreateInstance(pInfo.AssemblyPath, pInfo.IModuleClassName), OM.Plugin.IModule)
-                    If Not plugin Is Nothing Then
-                        plugin.Close()
-                    End If
-                Next
+                If Not PLUGIN_MODULES Is Nothing Then
+                    For Each plugin As OM.Plugin.IModule In PLUGIN_MODULES
+                        If Not plugin Is Nothing Then
+                            plugin.Close()
+                        End If
+                    Next
+                End If
 
                 'Empty the list.
                 _plugins.Clear()
