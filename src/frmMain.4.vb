@@ -517,8 +517,8 @@ Partial Public Class frmMain : Inherits frmResize : Implements IPluginHost
 
             RemovePluginDetailHandler()
             Dim dtl As OM.Plugin.Details = TryCast(frm, OM.Plugin.Details)
-            frm.Text = dtl.Text
             If dtl Is Nothing Then Exit Sub
+            frm.Text = dtl.Text
             dtl.Dock = DockStyle.Fill
 
             If Not String.IsNullOrEmpty(tag) Then dtl.Tag = tag
