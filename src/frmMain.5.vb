@@ -568,10 +568,15 @@ Partial Public Class frmMain
                 ' entry is itself marked as a group chat.
                 Dim isGrpChatBare As Boolean = user.Key.Contains("conference.")
                 If isGrpChatBare AndAlso user.IsGroupchat Then isGrpChatBare = False
-                frmUsers.ChangeRecentTabUserGrid(user.Key, False, msgid, user.IsGroupchat, isGrpChatBare, False, False, "", True, "", False, "", False, False, Nothing)
+                Try
+                    frmUsers.ChangeRecentTabUserGrid(user.Key, False, msgid, user.IsGroupchat, isGrpChatBare, False, False, "", True, "", False, "", False, False, Nothing)
+                Catch ex As Exception
+                    LogData("ResetOTRUsersInRecentTab", ex)
+                End Try
 
             Next
         Catch ex As Exception
+            LogData("ResetOTRUsersInRecentTab", ex)
         End Try
     End Sub
     Sub ShowDetailForm(frm As Details, Optional isTryToChat As Boolean = False, Optional isBlink As Boolean = False) Implements OM.Plugin.IPluginHost.ShowDetailForm
