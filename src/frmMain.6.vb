@@ -231,12 +231,13 @@ Partial Public Class frmMain
             Next
 
             ' Drops the trailing separator, so "3;7;" becomes "3;7". With no hidden users the
-            ' result is an empty string. After an exception it is Nothing.
+            ' result is an empty string. After an exception it is also an empty string.
             If userids.Length > 0 Then userids.Remove(userids.Length - 1, 1)
             Return userids.ToString
 
         Catch ex As Exception
-
+            LogData(ex)
+            Return String.Empty
         End Try
     End Function
 
@@ -561,7 +562,7 @@ Partial Public Class frmMain
 
             Next
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Sub
 
@@ -639,7 +640,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Sub
 
@@ -722,7 +723,7 @@ Partial Public Class frmMain
             ' Only line feeds become <BR>, so "a\r\nb" becomes "a\r<BR>b".
             message = message.Replace(vbLf, "<BR>")
             ' The Int16 counter limits this to 32767 keys. More keys overflow it, and the error is
-            ' swallowed.
+            ' logged.
             For i As Int16 = 0 To toUserKeys.Length - 1
                 userjids(i) = New Jid(toUserKeys(i))
             Next
@@ -752,7 +753,7 @@ Partial Public Class frmMain
             ICHAT_TABS.OpenGroupChat(gkey, userjids, msgg)
 
         Catch ex As Exception
-
+            LogData(ex)
         End Try
     End Sub
 
