@@ -150,9 +150,9 @@ Partial Public Class frmMain
         Dim ret As Boolean
 
         Try
-            Me.BeginInvoke(Sub()
-                               Dim isActive As Boolean = IsActiveWindow(hwnd)
-                           End Sub)
+            Me.Invoke(Sub()
+                          ret = IsActiveWindow(hwnd)
+                      End Sub)
         Catch ex As Exception
             LogData(ex)
         End Try
