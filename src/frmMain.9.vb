@@ -450,14 +450,14 @@ Partial Public Class frmMain
                 Exit Sub
             End If
             Dim txt As String = GetBrowserDocumentText()
-            WBrowser.DocumentText = txt
-            WBrowser.Document.Write(txt)
+            WBrowser.Navigate("about:blank")
+            WBrowser.Document.OpenNew(True).Write(txt)
             WBrowser.ScriptErrorsSuppressed = True
             CType(WBrowser.Document.DomDocument, mshtml.IHTMLDocument2).createStyleSheet("", 0).cssText = HtmlHelper.GetStyles() + vbCrLf + Emojicss.GetEmojiMenuCSS()
             Dim head As HtmlElement = WBrowser.Document.GetElementsByTagName("head")(0)
             Dim scriptEl As HtmlElement = WBrowser.Document.CreateElement("script")
             Dim element As mshtml.IHTMLScriptElement = scriptEl.DomElement
-            element.text = HtmlHelper.GetJavascript() + vbCrLf + EmojiMenu.Getemojijs() + vbCrLf + EmojiMenu.ShowEmoji()
+            element.text = HtmlHelper.GetJavascript() + vbCrLf + EmojiMenu.GetJavascript() + vbCrLf + EmojiMenu.ShowEmoji()
             head.AppendChild(scriptEl)
             ' A scripting object already set is kept, so script callbacks keep the same instance.
             If WBrowser.ObjectForScripting Is Nothing Then WBrowser.ObjectForScripting = New ChatScriptHelper()
@@ -520,8 +520,10 @@ Partial Public Class frmMain
                 Case FrmType.Login
                     ResetToDefault()
                     ' A new login form is created on every switch, while the users form is reused.
+                    Dim oldLogin As Form = _frmlogin
                     _frmlogin = New frmLogin
                     ChangeMainForm(_frmlogin)
+                    If oldLogin IsNot Nothing AndAlso oldLogin IsNot _frmlogin Then oldLogin.Dispose()
                 Case FrmType.Game
                 Case FrmType.Games
                 Case FrmType.CannedMessage
@@ -561,14 +563,17 @@ Partial Public Class frmMain
                 AndAlso Not frm.TopLevel AndAlso Not rightside AndAlso _activePluginName Is Nothing AndAlso frm.Visible Then
                 Exit Sub
             End If
+            Dim previousForm As Form = CURRENTMAIN_FORM
             CURRENTMAIN_FORM = frm
             frm.TopLevel = False
             frm.Dock = DockStyle.Fill
             frm.Visible = True
             ' Clear removes the previous form without disposing it, so reused instances such as
-            ' frmUsers and Information can be shown again later.
+            ' frmUsers and Information can be shown again later. A replaced loading screen is
+            ' disposed, since it is never shown again.
             pnlRightfrm.Controls.Clear()
             pnlRightfrm.Controls.Add(frm)
+            If TypeOf previousForm Is LoadingScreen AndAlso previousForm IsNot frm Then previousForm.Dispose()
         Catch ex As Exception
             OM.Common.Func.LogData(ex)
         End Try
