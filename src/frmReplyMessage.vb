@@ -184,10 +184,6 @@ Public Class frmReplyMessage
                     End If
                 End If
             End If
-            ' This overwrites the displayName that Init put on the quoted message. An unresolved
-            ' key leaves the name empty.
-            parentMessageCtrl.lblName.Text = fromName
-
             ' The sender header needs both a name and an image. Private room and group replies
             ' never set an image, so their header is always hidden.
             If Not String.IsNullOrEmpty(fromName) AndAlso fromImage IsNot Nothing Then
@@ -226,7 +222,7 @@ Public Class frmReplyMessage
             End If
             ' The emptiness check is on the typed text, before the JSON wrapping, so a blank reply
             ' is dropped even when a reply id is present.
-            If String.IsNullOrEmpty(newMessage) Then Exit Sub
+            If String.IsNullOrWhiteSpace(newMessage) Then Exit Sub
 
             ' From here newMessage holds the final body, which is the JSON reply when a reply id
             ' exists. Trimming and the escaping below apply to that whole body.
@@ -318,7 +314,7 @@ Public Class frmReplyMessage
         Catch ex As Exception
             LogData(ex)
         End Try
-        Me.Cursor = Cursors.WaitCursor
+        Me.Cursor = Cursors.Default
         picSend.Enabled = True
         CloseForm()
     End Sub
