@@ -127,7 +127,7 @@ Partial Public Class frmSettings
     Private Sub frmSettings_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then 'Close
             SHOWLOGIN = False
-            Dispose(True)
+            Me.Close()
         End If
         ' Every key is marked handled, not only Escape.
         e.Handled = True
@@ -402,7 +402,7 @@ Partial Public Class frmSettings
                 txtEmail.ReadOnly = False
             Else
                 txtPhone.ReadOnly = True
-                txtEmail.ReadOnly = False
+                txtEmail.ReadOnly = True
             End If
 
             Me.DoubleBuffered = True
