@@ -23,6 +23,7 @@ Partial Public Class frmSettings
             myChatRooms = Modcommon.OMDB.GetChatRooms()
 
             For Each ChatRoom In myChatRooms
+                myRole = "M"
                 myChatRoomUsers = Modcommon.OMDB.GetChatRoomUsers(ChatRoom.ChatRoomID)
                 For Each ChatRoomUser In myChatRoomUsers
                     ' Both ids are compared as strings, so the match does not depend on their
