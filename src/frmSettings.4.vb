@@ -194,7 +194,20 @@ Partial Public Class frmSettings
         ' address can still be changed.
         If SHOWLOGIN = True AndAlso lbl.Name.Equals("lblnetwork") = False Then Exit Sub
         ' The grey 217 backcolor marks the open category. Clicking it again does nothing.
-        If lbl.BackColor = Color.FromArgb(217, 217, 217) Then Exit Sub
+        If lbl.BackColor = Color.FromArgb(217, 217, 217) Then
+            If lbl.Equals(lblOther) AndAlso _video Then
+                _video = False
+                showpanel(pnlVideochat, lblVideochat)
+                lblVideochat.Image = My.Resources.video_unsel_blue
+                _selectedlabelimg = My.Resources.video_unsel
+            ElseIf lbl.Equals(lblOther) AndAlso _voice Then
+                _voice = False
+                showpanel(pnlVoiceChat, lblvoicechat)
+                lblvoicechat.Image = My.Resources.voice_chat1_blue
+                _selectedlabelimg = My.Resources.voice_chat1
+            End If
+            Exit Sub
+        End If
         lbl.Image = My.Resources.minus
         lbl.BackColor = Color.FromArgb(217, 217, 217)
         _selectedlabelname = lbl.Name
@@ -394,7 +407,8 @@ Partial Public Class frmSettings
     End Sub
 
     Public Sub ShowvidPanel()
-        ButtonClick(lblVideochat, Nothing)
+        _video = True
+        ButtonClick(lblOther, Nothing)
         _selectedlabelimg = My.Resources.video_unsel
     End Sub
     Public Sub ShowPresetMessagePanel()
