@@ -176,7 +176,8 @@ Partial Public Class frmSettings
 
             Template.SetChatToolbarColor()
         Catch ex As Exception
-
+            pnldisplayoptions.Tag = "1"
+            LogData(ex)
         End Try
     End Sub
 
@@ -292,7 +293,6 @@ Partial Public Class frmSettings
     Private Function DirectoryCopy(ByVal sourceDirName As String, ByVal destDirName As String, ByVal copySubDirs As Boolean) As Boolean
 
         Dim dir As DirectoryInfo = New DirectoryInfo(sourceDirName)
-        Dim dirs() As DirectoryInfo = dir.GetDirectories()
 
         Try
             ' If the source directory does not exist, throw an exception.
@@ -301,6 +301,7 @@ Partial Public Class frmSettings
                     (Convert.ToString("Source directory does not exist or could not be found: ") _
                     & sourceDirName)
             End If
+            Dim dirs() As DirectoryInfo = dir.GetDirectories()
 
             Dim isCopy As Boolean = True
             ' If the destination directory does not exist, create it.
@@ -365,7 +366,7 @@ Partial Public Class frmSettings
             If ex.StackTrace IsNot Nothing Then
                 sb.Append(vbNewLine).Append(ex.StackTrace)
             End If
-            MsgBox(sb)
+            MsgBox(sb.ToString())
             LogData(ex)
         End Try
     End Function
