@@ -46,10 +46,10 @@ Partial Public Class frmUsers
             End If
 
 
-            Dim usernamefont As Font = New Font("Segoe UI", 10, FontStyle.Regular)
-            Dim userfont As Font = New Font("Segoe UI", 10, FontStyle.Regular)
-            Dim addgroupfont As Font = New Font("Segoe UI", 10, FontStyle.Bold)
-            Dim lastmessagefont As Font = New Font("Segoe UI", 8, FontStyle.Regular)
+            Using usernamefont As Font = New Font("Segoe UI", 10, FontStyle.Regular),
+                  userfont As Font = New Font("Segoe UI", 10, FontStyle.Regular),
+                  addgroupfont As Font = New Font("Segoe UI", 10, FontStyle.Bold),
+                  lastmessagefont As Font = New Font("Segoe UI", 8, FontStyle.Regular)
 
             Dim clr As Color
             Dim ctrlheight As Integer = 0
@@ -748,6 +748,7 @@ end_bubble:
 
                                                 e.Graphics.DrawImage(bubbleimage, e.CellBounds.X + bubx, e.CellBounds.Y + 30, bubbleimage.Width, bubbleimage.Height)
                                             Else
+                                                bubx = If(IS_ENABLED_IP_RANGE AndAlso textcell.DeviceImage IsNot Nothing AndAlso Not isAway, 86, 72)
                                                 e.Graphics.DrawImage(bubbleimage, e.CellBounds.X + bubx, e.CellBounds.Y + 31, 5, 5)
 
                                             End If
@@ -851,10 +852,14 @@ end_bubble:
 
                         If tip.Active Then
 
-                            e.Graphics.DrawImageUnscaled(OM.Common.Modcommon.ChangeOpacity(My.Resources.add2_blue, opacityvalue), e.CellBounds.Left + e.CellBounds.Width - 25, e.CellBounds.Top + 1, 16, 16)
+                            Using src As Bitmap = My.Resources.add2_blue, img As Image = OM.Common.Modcommon.ChangeOpacity(src, opacityvalue)
+                                e.Graphics.DrawImageUnscaled(img, e.CellBounds.Left + e.CellBounds.Width - 25, e.CellBounds.Top + 1, 16, 16)
+                            End Using
                         Else
 
-                            e.Graphics.DrawImageUnscaled(OM.Common.Modcommon.ChangeOpacity(My.Resources.add2, opacityvalue), e.CellBounds.Left + e.CellBounds.Width - 25, e.CellBounds.Top + 1, 16, 16)
+                            Using src As Bitmap = My.Resources.add2, img As Image = OM.Common.Modcommon.ChangeOpacity(src, opacityvalue)
+                                e.Graphics.DrawImageUnscaled(img, e.CellBounds.Left + e.CellBounds.Width - 25, e.CellBounds.Top + 1, 16, 16)
+                            End Using
 
 
                         End If
@@ -881,6 +886,7 @@ end_bubble:
                 End If
               
             End If
+            End Using
 
 
         Catch ex As Exception
