@@ -267,7 +267,7 @@ Partial Public Class frmUsers
             dt = CType(dgv(0, rowindexx), TextAndImageCell)
             If dt Is Nothing Then Return
 
-            ' Unlike ShowChat, this method has no guard for a null tag before the Equals calls.
+            ' As in ShowChat, a null tag returns before the Equals calls.
             Ucell_tag = CType(dt, DataGridViewCell).Tag
 
             If (dt.Recentcount) Then
@@ -275,7 +275,7 @@ Partial Public Class frmUsers
                 SetMessageCountforRecentTab()
             End If
 
-            If Ucell_tag.Equals("G") OrElse Ucell_tag.Equals("O") OrElse Ucell_tag.Equals("C") Then
+            If Ucell_tag Is Nothing OrElse Ucell_tag.Equals("G") OrElse Ucell_tag.Equals("O") OrElse Ucell_tag.Equals("C") Then
                 Return
             End If
             ' Single click on a CU row only creates the room form. It does not add the row to the
@@ -323,7 +323,7 @@ Partial Public Class frmUsers
             Func.LogData(ex)
         Finally
             ' Rows tagged G or O skip the search cleanup. Rows tagged C do not.
-            If Not Ucell_tag.Equals("G") AndAlso Not Ucell_tag.Equals("O") Then
+            If Ucell_tag IsNot Nothing AndAlso Not Ucell_tag.Equals("G") AndAlso Not Ucell_tag.Equals("O") Then
                 If dgvFilterUsers.Visible Then
                     frmMain.HideSearch(False, True, False, False)
                     If Not dt Is Nothing Then
@@ -564,7 +564,7 @@ Partial Public Class frmUsers
     Public Sub HideFilterUsers()
         Try
             HideFilterGrid()
-            If (frmMain.txtSearch.Focus = False) Then
+            If (frmMain.txtSearch.Focused = False) Then
                 frmMain.HideSearch(False, True, False, False)
                 dgvUsers.Focus()
             End If
