@@ -371,7 +371,7 @@ Partial Public Class frmUsers
 
     Private Sub mnuFavouriteGroup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFavoriteGroup.Click
         Try
-            If SelIndex <> -1 AndAlso SelIndex <= dgvUsers.Rows.Count Then
+            If SelIndex <> -1 AndAlso SelIndex < dgvUsers.Rows.Count Then
                 Dim gname As String = CType(dgvUsers(0, SelIndex), TextAndImageCell).GroupName
                 If FavouriteHelper.CheckFavouriteGroupsExists(gname) = True Then
                     FavouriteHelper.RemoveFavouriteGroups(gname)
