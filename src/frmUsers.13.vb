@@ -45,9 +45,9 @@ Partial Public Class frmUsers
                 Dim MyFiles() As String = e.Data.GetData(DataFormats.FileDrop) 'FILE DROP FROM WINDOWS   
 
                 For Each f As String In MyFiles
-                    ' Only an entry whose attributes are exactly Directory is skipped; every other
+                    ' Only an entry whose attributes include Directory is skipped; every other
                     ' dropped path gets its own FileWorker and recent-tab update.
-                    If (File.GetAttributes(f) <> FileAttributes.Directory) Then
+                    If ((File.GetAttributes(f) And FileAttributes.Directory) <> FileAttributes.Directory) Then
                         ChatForm = ICHAT_TABS.GetGroupChatForm(Room.GetRoomKey)
                         Dim ExtendsChatArg As ExtendsChatArgs = ICHAT_TABS.GetExtendsArg(ChatForm, Room.GetRoomKey)
 
@@ -120,7 +120,7 @@ Partial Public Class frmUsers
                     If Not FILE_BLOCK Then 'ONLINECHAT
                         Dim MyFiles() As String = e.Data.GetData(DataFormats.FileDrop) 'FILE DROP FROM WINDOWS
                         For Each f As String In MyFiles
-                            If (File.GetAttributes(f) <> FileAttributes.Directory) Then
+                            If ((File.GetAttributes(f) And FileAttributes.Directory) <> FileAttributes.Directory) Then
                                 ' A newly opened window always sends with the secure flag False.
                                 ' An existing window takes the flag from IsSecureChat and is then
                                 ' made active.
