@@ -141,9 +141,9 @@ Partial Public Class frmUsers
 
                 Dim xData = ICHAT_TABS.GetExtendsArg(xChar)
                 Dim yData = ICHAT_TABS.GetExtendsArg(yChar)
-                If xRecent.istop Then
+                If xRecent.istop AndAlso Not yRecent.istop Then
                     Return -1
-                ElseIf yRecent.istop Then
+                ElseIf yRecent.istop AndAlso Not xRecent.istop Then
                     Return 1
                 ElseIf xData IsNot Nothing AndAlso yData IsNot Nothing Then
                     If xData.ChatTime > yData.ChatTime Then
@@ -209,9 +209,9 @@ Partial Public Class frmUsers
                 End If
                 Dim xRecent = RecentCollection.GetRecent(xChar)
                 Dim yRecent = RecentCollection.GetRecent(yChar)
-                If xRecent.istop Then
+                If xRecent.istop AndAlso Not yRecent.istop Then
                     Return -1
-                ElseIf yRecent.istop Then
+                ElseIf yRecent.istop AndAlso Not xRecent.istop Then
                     Return 1
                 Else
                     If xIndex > yIndex Then
