@@ -757,7 +757,7 @@ Partial Public Class frmUsers
                         ElseIf node1Rank > node2Rank Then
                             RetVal = -1
                         ElseIf node1Rank < node2Rank Then
-                            RetVal = 1
+                            RetVal = -1
                         Else
                             RetVal = -1
                         End If
@@ -828,10 +828,10 @@ Partial Public Class frmUsers
                     RetVal = String.Compare(Node1, Node2)
 
                 ElseIf node1Type = "G" AndAlso node2Type = "O" Then
-                    If DefGrp1 Then
-                        RetVal = -1
-                    Else
+                    If DefGrp2 AndAlso DefGrp1 = False Then
                         RetVal = 1
+                    Else
+                        RetVal = -1
                     End If
 
                     '*******************************************************************'
@@ -1021,7 +1021,7 @@ Partial Public Class frmUsers
                         RetVal = 1
                     End If
                 ElseIf node1Type = "C" AndAlso node2Type = "G" Then
-                    If DefGrp1 Then
+                    If DefGrp2 Then
                         RetVal = 1
                     Else
                         RetVal = -1
@@ -1116,8 +1116,10 @@ Partial Public Class frmUsers
                     Else
                         RetVal = 1
                     End If
-                ElseIf node1Type = "OU" AndAlso node2Type = "G" Then
-                    If UserSearch1 Then
+                ElseIf (OFFLINEUSER_SEPARATEGROUP OrElse filter OrElse SORT_VIEW = SortType.Nick) AndAlso node1Type = "OU" AndAlso node2Type = "G" Then
+                    If DefGrp2 Then
+                        RetVal = 1
+                    ElseIf UserSearch1 Then
                         RetVal = -1
                     ElseIf node1ParentId <> node2ParentId Then
                         If IsFavouriteGroup(node1ParentId) AndAlso IsFavouriteGroup(node2ParentId) = False Then
@@ -1165,6 +1167,12 @@ Partial Public Class frmUsers
                 ElseIf node1Type = "OU" AndAlso node2Type = "CGU" Then
                     If UserSearch1 Then
                         RetVal = -1
+                    Else
+                        RetVal = 1
+                    End If
+                ElseIf node1Type = "CGU" AndAlso (node2Type = "OU" OrElse node2Type = "U") Then
+                    If UserSearch2 Then
+                        RetVal = 1
                     Else
                         RetVal = -1
                     End If
@@ -1285,9 +1293,14 @@ Partial Public Class frmUsers
                             RetVal = 1
                         End If
                     Else
-                        ' Two search hits in the same group compare by display name only. Rank is
-                        ' not used here.
-                        RetVal = String.Compare(Mid(Node1, 1, InStr(Node1, ">") - 1), Mid(Node2, 1, InStr(Node2, ">") - 1))
+                        ' Two search hits in the same group order by rank and then display name.
+                        If node1Rank > node2Rank Then
+                            RetVal = -1
+                        ElseIf node1Rank < node2Rank Then
+                            RetVal = 1
+                        Else
+                            RetVal = String.Compare(Mid(Node1, 1, InStr(Node1, ">") - 1), Mid(Node2, 1, InStr(Node2, ">") - 1))
+                        End If
                     End If
 
                     '***********************************************************************
