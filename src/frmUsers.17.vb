@@ -53,10 +53,10 @@ Partial Public Class frmUsers
                     ' the outer Catch turns the whole comparison into 0.
                     xGroupOrder = xArr(5)
 
-                    xUserOrder = xArr(0)
+                    xUserOrder = xArr(6)
                     If xType = "G" Then
                         If (Not xGroupOrder.Equals("")) Then
-                            xUserOrder = xArr(0)
+                            xUserOrder = xArr(4)
                         End If
                     End If
                     xIsFav = Func.CBoolean(xArr(7))
@@ -186,9 +186,11 @@ Partial Public Class frmUsers
                                     Return 1
                                 Else
                                     ' When the favourite-group check cannot separate the two,
-                                    ' a set flag in field 7 of x puts x first.
-                                    If xIsFav Then
+                                    ' a flag in field 7 set on only one side puts that side first.
+                                    If xIsFav AndAlso (Not yIsFav) Then
                                         Return -1
+                                    ElseIf yIsFav AndAlso (Not xIsFav) Then
+                                        Return 1
                                     Else
                                         Return String.Compare(xNickName, yNickName)
                                     End If
@@ -332,9 +334,9 @@ Partial Public Class frmUsers
                                         End If
                                     ElseIf (SHOW_FAVOURITE_USERS AndAlso (Not RECENT_TAB_SELECTED AndAlso Not ALL_USERS_TAB_SELECTED)) Then
                                         If (xUserOrder <> yUserOrder) Then
-                                            If xIsFav Then
+                                            If xIsFav AndAlso Not yIsFav Then
                                                 Return -1
-                                            ElseIf yIsFav Then
+                                            ElseIf yIsFav AndAlso Not xIsFav Then
                                                 Return 1
                                             Else
                                                 Return String.Compare(xUserOrder, yUserOrder)
@@ -348,9 +350,9 @@ Partial Public Class frmUsers
                                 ElseIf (Not String.IsNullOrEmpty(xGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (xIsFav) Then
+                                    ElseIf (xIsFav AndAlso Not yIsFav) Then
                                         Return -1
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -358,7 +360,7 @@ Partial Public Class frmUsers
                                 ElseIf (Not String.IsNullOrEmpty(yGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -437,9 +439,9 @@ Partial Public Class frmUsers
                                 If (Not String.IsNullOrEmpty(xGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (xIsFav) Then
+                                    ElseIf (xIsFav AndAlso Not yIsFav) Then
                                         Return -1
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -447,7 +449,7 @@ Partial Public Class frmUsers
                                 ElseIf (Not String.IsNullOrEmpty(yGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -554,9 +556,9 @@ Partial Public Class frmUsers
                                 If (Not String.IsNullOrEmpty(xGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (xIsFav) Then
+                                    ElseIf (xIsFav AndAlso Not yIsFav) Then
                                         Return -1
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -564,7 +566,7 @@ Partial Public Class frmUsers
                                 ElseIf (Not String.IsNullOrEmpty(yGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -574,9 +576,9 @@ Partial Public Class frmUsers
                                 If (Not String.IsNullOrEmpty(xGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (xIsFav) Then
+                                    ElseIf (xIsFav AndAlso Not yIsFav) Then
                                         Return -1
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -584,7 +586,7 @@ Partial Public Class frmUsers
                                 ElseIf (Not String.IsNullOrEmpty(yGroupOrder)) Then
                                     If (xUserOrder.Equals(yUserOrder)) Then
                                         Return String.Compare(xNickName, yNickName)
-                                    ElseIf (yIsFav) Then
+                                    ElseIf (yIsFav AndAlso Not xIsFav) Then
                                         Return 1
                                     Else
                                         Return String.Compare(xUserOrder, yUserOrder)
@@ -610,13 +612,14 @@ Partial Public Class frmUsers
                                     Return -1
                                 End If
                         End Select
-                    ' "CGU" rows come after the header types listed here and are ordered among
-                    ' themselves by nickname. Against "U" or "OU" there is no Case, so the
-                    ' result is 0.
+                    ' "CGU" rows come after the other types listed here and are ordered among
+                    ' themselves by nickname. They also come after "U" and "OU" rows.
                     Case "CGU"
                         Select Case yType
                             Case "CGU"
                                 Return String.Compare(xNickName, yNickName)
+                            Case "U", "OU"
+                                Return 1
                             Case "G"
                                 Return 1
                             Case "O"
