@@ -99,7 +99,7 @@ Partial Public Class frmUsers
                 linkCell_1.Image = CropToCircle(originalImg, 21)
                 linkCell_1.Tag = "U"
                 linkCell_1.User = True
-                linkCell_1.GroupName = "Online Users"
+                linkCell_1.GroupName = "Online UsersF"
                 linkCell_1.Key = guser.JKey
                 linkCell_1.UserId = guser.UserId
                 linkCell_1.Rank = guser.Rank
@@ -535,7 +535,7 @@ Partial Public Class frmUsers
                         OMDB.DeleteChatRoomUser(extendsChatArg.ChatRoomID, ruser.UserId)
                         ' The room's grid entry is redrawn with the member count and the signed-in
                         ' user's role.
-                        If chatusers IsNot Nothing Then EditChatRoomsInGrid(chatroom.GetRoomKey, chatroom.GetRoomName, chatroom.GetRoomName, chatuser.Role, chatusers.Count, True, chatroom.LeaveRoom, chatroom.PhotoKey)
+                        If chatusers IsNot Nothing Then EditChatRoomsInGrid(chatroom.GetRoomKey, chatroom.GetRoomName, chatroom.GetRoomName, chatuser.Role, chatusers.Count - 1, True, chatroom.LeaveRoom, chatroom.PhotoKey)
                         chartwindow.webChat.Document.InvokeScript("removeuserchatroom", {extendsChatArg.Key, ruser.Name})
                     ElseIf chat.ExtendsArgs.IsGroupChat Then
                         chartwindow = ICHAT_TABS.GetGroupChatForm(c.Key)
