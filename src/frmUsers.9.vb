@@ -500,6 +500,7 @@ Partial Public Class frmUsers
                 ' With mobile status shown as online the device icon keeps X+25 and the mobile
                 ' icon moves to X+39; otherwise the mobile icon takes the device slot.
                 If DISPLAY_MOBILE_STATUS_ONLINE Then
+                    topLeft.X = topLeft.X + 12
                     If (Not textImageCell.DeviceImage Is Nothing) Then
                         e.Graphics.DrawImage(textImageCell.DeviceImage, e.CellBounds.X + 25, e.CellBounds.Y + 3, 10, 10)
                     End If
