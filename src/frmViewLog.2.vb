@@ -191,7 +191,7 @@ Partial Public Class frmViewLog
 
     '#####################################################
     Public Sub ChangeIsTodayLogLoad(ByVal st As Boolean)
-        IsTodayLog = False
+        IsTodayLog = st
     End Sub
 
     Private Sub HideFooter()
@@ -436,16 +436,17 @@ Partial Public Class frmViewLog
                 Dim r As New RectangleF(6, 1, lblnotifyRemind.Width, lblnotifyRemind.Height)
 
                 ' Alpha 75 of 255 gives a faint grey box over whatever lies behind the label.
-                Dim flakBrush As New SolidBrush(Color.FromArgb(75, 215, 215, 215))
-                Dim textBrush As New SolidBrush(Color.FromArgb(255, 170, 170, 170))
+                Using flakBrush As New SolidBrush(Color.FromArgb(75, 215, 215, 215)),
+                      textBrush As New SolidBrush(Color.FromArgb(255, 170, 170, 170)),
+                      stringFormat As New StringFormat,
+                      flakFont As New Font(lblnotifyRemind.Font.Name, lblnotifyRemind.Font.Size, FontStyle.Regular)
 
-                Dim stringFormat As New StringFormat
                 stringFormat.Alignment = StringAlignment.Near
-                Dim flakFont = New Font(lblnotifyRemind.Font.Name, lblnotifyRemind.Font.Size, FontStyle.Regular)
 
                 Using flakPen As New Pen(Color.LightYellow, 1)
                     GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(lblnotifyRemind.ClientRectangle.X, lblnotifyRemind.ClientRectangle.Y, lblnotifyRemind.ClientRectangle.Width, lblnotifyRemind.ClientRectangle.Height), flakBrush, 10)
                     e.Graphics.DrawString(lblnotifyRemind.Text, lblnotifyRemind.Font, textBrush, r, stringFormat)
+                End Using
                 End Using
             End If
 
