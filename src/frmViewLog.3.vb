@@ -197,7 +197,7 @@ Partial Public Class frmViewLog
                 ' Treated as a triple click only when this click comes within 600 ms of the double
                 ' click, at the same client position. The whole text of the clicked element is
                 ' then selected.
-                If sec.Seconds = 0 AndAlso sec.Milliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
+                If sec.TotalMilliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
                     SelectElemntText(pEvtObj)
                 End If
             End If
@@ -424,9 +424,9 @@ Partial Public Class frmViewLog
 
                 If line IsNot Nothing Then
                     value = line.ToString()
+                    Short.TryParse(value, place)
                 End If
                 _currentrow = rowindex
-                Short.TryParse(value, place)
             Else
                 webViewLog.Document.InvokeScript("unhighlight")
                 Return False
