@@ -19,9 +19,9 @@ Partial Public Class frmViewLog
         Try
             Dim currentlogs As IEnumerable(Of UserViewLog) = Nothing
             Dim strSearch As String = SearchMsg.Trim
-            ' The time part of endDate is dropped and the bound becomes 23:59 of that day. For
-            ' example, an end date of 5 March 14:00 becomes 5 March 23:59.
-            endDate = DateAdd(DateInterval.Minute, -1, DateAdd(DateInterval.Day, 1, endDate.Date))
+            ' The time part of endDate is dropped and the bound becomes the last instant of that day. For
+            ' example, an end date of 5 March 14:00 becomes the end of 5 March.
+            endDate = DateAdd(DateInterval.Day, 1, endDate.Date).AddTicks(-1)
             currentlogs = logs.Where(Function(log) log.CreatedDate >= startDate AndAlso log.CreatedDate <= endDate)
             If Not String.IsNullOrEmpty(strSearch) Then
                 ' The search is ordinal and case-insensitive, and it matches either the message
@@ -100,13 +100,11 @@ Partial Public Class frmViewLog
 
     Public Sub ThreadShowCentralLogforDays(ByVal logs As List(Of UserViewLog), ByVal startDate As DateTime, ByVal endDate As DateTime, Optional userID As Integer = 0, Optional isInsertMessage As Boolean = False, Optional ByVal chatRoomKey As String = "", Optional ByVal isAppendMessage As Boolean = False, Optional ByVal isUnlimitSearch As Boolean = False)
         Try
-            ' Returns at once. The load is queued on the UI message loop and then started as a
-            ' task, so this Try only catches failures to queue it. Exceptions inside
+            ' Returns at once. The load is queued on the UI message loop and runs there, so this
+            ' Try only catches failures to queue it. Exceptions inside
             ' ShowCentralLogforDays are handled by its own Try.
             Me.BeginInvoke(New MethodInvoker(Sub()
-                                                 Dim t1 = Task.Factory.StartNew(Sub()
-                                                                                    ShowCentralLogforDays(logs, startDate, endDate, userID, isInsertMessage, chatRoomKey, isAppendMessage, isUnlimitSearch)
-                                                                                End Sub)
+                                                 ShowCentralLogforDays(logs, startDate, endDate, userID, isInsertMessage, chatRoomKey, isAppendMessage, isUnlimitSearch)
                                              End Sub))
         Catch ex As Exception
             LogData(ex)
@@ -151,8 +149,8 @@ Partial Public Class frmViewLog
             End If
 
             If searchByText AndAlso Not WebFilterText.IsDisposed Then
-                ' Append mode stops here. It does not touch the main view, does not dispose
-                ' showLog, and skips the cursor reset and ToggleLoadingLabel below.
+                ' Append mode stops here. It does not touch the main view; the Finally block
+                ' still disposes showLog and resets the cursor and loading label.
                 If isAppendMessage Then
                     AppendHtml(showLog.GetSearchLogList)
                     Exit Sub
@@ -163,7 +161,7 @@ Partial Public Class frmViewLog
             End If
 
             If isInsertMessage Then
-                ' Insert mode returns here and skips the same closing steps as append mode.
+                ' Insert mode returns here; the Finally block still runs the closing steps.
                 InsertHtml(showLog.GetLogList)
                 Exit Sub
             End If
@@ -189,11 +187,16 @@ Partial Public Class frmViewLog
             DisplayNoMessageHistory()
         Catch ex As Exception
             LogData(ex)
+        Finally
+            ' This runs after the Catch and on the early Exit Sub paths as well, so the cursor
+            ' is always restored.
+            If showLog IsNot Nothing Then
+                showLog.Dispose()
+                showLog = Nothing
+            End If
+            Windows.Forms.Cursor.Current = Cursors.Default
+            ToggleLoadingLabel(False)
         End Try
-        ' This runs after the Catch as well, so an exception still restores the cursor. The early
-        ' Exit Sub paths do not reach it.
-        Windows.Forms.Cursor.Current = Cursors.Default
-        ToggleLoadingLabel(False)
     End Sub
 
 #End Region
