@@ -59,7 +59,7 @@ Partial Public Class frmViewLog
                 Case "30"
                     ShowLogforDays(Date.Today.AddMonths(-1), Date.Today, _suid, False, _roomkey, False, False, 0, "")
                 Case "90"
-                    ShowLogforDays(Date.Today.AddMonths(-2), Date.Today, _suid, False, _roomkey, False, False, 0, "")
+                    ShowLogforDays(Date.Today.AddMonths(-3), Date.Today, _suid, False, _roomkey, False, False, 0, "")
                 Case "all", ""
                     ShowLogforAllDays(_suid, _roomkey, 0, "")
                 Case Else
@@ -595,7 +595,7 @@ Partial Public Class frmViewLog
             ' empty or "Keyword...". Otherwise the open panel is closed, so the same action
             ' toggles it.
             If _ads Is Nothing OrElse _ads.Visible = False OrElse
-                txtFilterSearch.TBox.Text.Trim.Equals("") OrElse txtFilterSearch.TBox.Text.Trim.Equals("Keyword...") Then
+                txtFilterSearch.TBox.Text.Trim.Equals("") OrElse txtFilterSearch.TBox.Text.Trim.Equals(ChangeLanguageForText("Keyword...")) Then
                 _ads = New Advanced_Search(Me)
                 _ads.Size = New Point(pnlTop3.Width, _ads.Height)
 
