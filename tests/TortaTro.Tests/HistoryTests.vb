@@ -187,12 +187,17 @@ Public Class HistoryTests
         Save(Date.Today.AddMonths(-2), 2, "R", "two months ago")
         Save(Date.Today.AddMonths(-1).AddDays(1), 2, "R", "within the month")
         Save(Date.Today, 2, "R", "today")
+        For Each d As Date In {Date.Today.AddMonths(-2), Date.Now}
+            Modcommon.OMLOGDB.AddGroupChatUser(New OM.OMDB.DTO.GroupChatUser With {.GroupChatKey = "g@conference.chat.local", .DisplayName = d.ToString("s"), .CreatedDate = d})
+        Next
         Dim f As New frmClearHistory()
         _forms.Add(f)
         f.Show()
         f.rdbClearMonth.Checked = True
         AnswerYes(Sub() f.GetType().GetMethod("OkClearHistory", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing))
         Assert.Equal({"today", "within the month"}, Logs().OrderBy(Function(m) m).ToArray())
+        ' The group chat's users from the last month stay with its messages.
+        Assert.Equal(Date.Now.Date, Modcommon.OMLOGDB.GetGroupChatUsers("g@conference.chat.local").Single().CreatedDate.Value.Date)
     End Sub
 
     <Fact>
