@@ -63,9 +63,8 @@ Partial Public Class frmSettings
                 Select Case pctPhoto.Tag
                     Case "1"
                         OM.Common.Func.DeleteFile(lpath)
-                        ' The test reads the picture box's size, not the image's, and resizes only
-                        ' when both sides exceed PROFILE_SIZE.
-                        If (pctPhoto.Width > PROFILE_SIZE And pctPhoto.Height > PROFILE_SIZE) Then
+                        ' Resizes only when both sides of the image exceed PROFILE_SIZE.
+                        If (pctPhoto.Image.Width > PROFILE_SIZE And pctPhoto.Image.Height > PROFILE_SIZE) Then
                             Dim bmp As New Bitmap(pctPhoto.Image)
                             ImageHelper.Resize(bmp, CInt(PROFILE_SIZE), CInt(PROFILE_SIZE), lpath)
                         Else
@@ -227,9 +226,8 @@ Partial Public Class frmSettings
 
 
                 Dim result As DialogResult = .ShowDialog()
-                ' The tag is cleared before the result is checked, so cancelling the dialog also
-                ' drops an earlier "1" or "2".
-                pctPhoto.Tag = String.Empty
+                ' An untouched Tag becomes empty. A cancel keeps an earlier "1" or "2".
+                If pctPhoto.Tag Is Nothing Then pctPhoto.Tag = String.Empty
                 If result = System.Windows.Forms.DialogResult.OK Then
                     pctPhoto.Tag = "1"
                     Dim width As Integer = 413
