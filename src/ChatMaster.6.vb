@@ -562,12 +562,12 @@ Partial Public Class ChatMaster
                 Dim defaultMessageList As List(Of String) = New List(Of String)()
 
                 ' At most the last 10 entries are compared. Shorter lists start at 0.
-                Dim startCnt As Short = userLogLst.Count - 10
+                Dim startCnt As Integer = userLogLst.Count - 10
                 If startCnt < 0 Then
                     startCnt = 0
                 End If
                 Dim cmsg As OMDB.DTO.UserLog
-                For i As Short = startCnt To userLogLst.Count - 1
+                For i As Integer = startCnt To userLogLst.Count - 1
                     cmsg = userLogLst(i)
                     If webChat.Document.GetElementById(String.Format("c_{0}", cmsg.MessageID)) IsNot Nothing Then
                         defaultMessageList.Add(cmsg.MessageID)
