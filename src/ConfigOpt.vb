@@ -7,10 +7,9 @@ NotInheritable Friend Class ConfigOpt
     Public Property LinkserverIPs As String = String.Empty
     Public Property LinkserverIP As String = String.Empty
     ''' <summary>
-    ''' This is the only member that is not a string, and it starts at 0 until set. Short holds at
-    ''' most 32767, so a larger port number cannot be stored here.
+    ''' This is the only member that is not a string, and it starts at 0 until set.
     ''' </summary>
-    Public Property LinkserverPort As Short
+    Public Property LinkserverPort As Integer
     Public Property UserName As String = String.Empty
     ''' <summary>
     ''' This is stored under the key ConfigOptTypes.Passw, and IsDebug under ConfigOptTypes.Debug.
