@@ -29,5 +29,8 @@ Public Class ConfigTests
         opt = ConfigHelper.Read("", "", "localhost")
         Assert.Equal("localhost", opt.LinkserverIP)
         Assert.Equal(CShort(14121), opt.LinkserverPort)
+        ' A port above the 16-bit range is read as it is.
+        opt = ConfigHelper.Read("", "", "localhost:40000")
+        Assert.Equal(40000, opt.LinkserverPort)
     End Sub
 End Class
