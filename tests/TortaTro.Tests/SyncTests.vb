@@ -134,9 +134,16 @@ Public Class SyncTests
         OM.Common.ToDoIntervalTask.RemoveTask("RECENTTAB")
         StarredMessagesHelper.SendDeleteStarredMessage("s1", 2, "", New Date(2026, 1, 1, 9, 0, 0))
         Assert.Equal("SR", Modcommon.OMLOGDB.GetOfflineReadMessageIds().Single().Type)
+        ' Acknowledgements kept while signed out; user 9 is no longer in the roster.
+        For Each a In {"2|a1", "9|a2", "3|a3"}
+            MessageAcknowledgement.SaveOfflineMessageIDs(a.Split("|"c)(0), a.Split("|"c)(1), "", isAcknowledge:=True)
+        Next
         Connect()
         Actions.SendOfflineMsgFromDB(1)
         Assert.Matches("<message[^>]*rmtype=""SR""[^>]*mid=""s1""[^>]*uid=""2""", Sent("rmtype=""SR"""))
+        Dim wire As String = Sent("a3")
+        Assert.Matches("to=""2@chat.local[^>]*>.*a1", wire)
+        Assert.DoesNotContain("a2", wire)
     End Sub
 
 End Class
