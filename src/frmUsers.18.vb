@@ -6,58 +6,58 @@ Imports System.Resources
 Partial Public Class frmUsers
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class jj
+    Partial Friend NotInheritable Class ChatKeysClosure
 
-        Public bat As List(Of String)
-        Public bau As Integer
-        Public bav As OM.OMDB.DTO.ChatRoom
-        Public baw As String 'msgid
+        Public Keys As List(Of String)
+        Public KeyIndex As Integer
+        Public ChatRoom As OM.OMDB.DTO.ChatRoom
+        Public MessageId As String
 
         ''' <summary>
-        ''' Fields are copied by reference, so the new instance shares the same bat list and
+        ''' Fields are copied by reference, so the new instance shares the same Keys list and
         ''' ChatRoom object with other.
         ''' </summary>
-        Public Sub New(other As jj)
+        Public Sub New(other As ChatKeysClosure)
             If other IsNot Nothing Then
-                bat = other.bat
-                bau = other.bau
-                bav = other.bav
-                baw = other.baw
+                Keys = other.Keys
+                KeyIndex = other.KeyIndex
+                ChatRoom = other.ChatRoom
+                MessageId = other.MessageId
             End If
         End Sub
 
         Friend Function IsNotInList(k As String) As Boolean
-            Return Not bat.Contains(k)
+            Return Not Keys.Contains(k)
         End Function
 
         ''' <summary>
-        ''' bau must be a valid index into bat, or this throws ArgumentOutOfRangeException.
+        ''' KeyIndex must be a valid index into Keys, or this throws ArgumentOutOfRangeException.
         ''' </summary>
         Friend Function IsRecentLogOfCurrentKey(log As OM.OMDB.DTO.RecentLog) As Boolean
-            Return log.GroupChatKey = bat(bau)
+            Return log.GroupChatKey = Keys(KeyIndex)
         End Function
 
         Friend Function IsChatRoomOfCurrentKey(c As OM.OMDB.DTO.ChatRoom) As Boolean
-            Return c.ChatRoomKey = bat(bau)
+            Return c.ChatRoomKey = Keys(KeyIndex)
         End Function
 
         ''' <summary>
-        ''' bav must be set before this filter runs.
+        ''' ChatRoom must be set before this filter runs.
         ''' </summary>
         Friend Function IsUserOfChatRoom(c As OM.OMDB.DTO.ChatRoomUser) As Boolean
-            Return c.ChatRoomID = bav.ChatRoomID
+            Return c.ChatRoomID = ChatRoom.ChatRoomID
         End Function
 
         Friend Function IsGroupChatUserOfCurrentKey(g As OM.OMDB.DTO.GroupChatUser) As Boolean
-            Return g.GroupChatKey = bat(bau)
+            Return g.GroupChatKey = Keys(KeyIndex)
         End Function
 
         Friend Function IsUserLogOfCurrentKey(g As OM.OMDB.DTO.UserLog) As Boolean
-            Return g.GroupChatKey = bat(bau)
+            Return g.GroupChatKey = Keys(KeyIndex)
         End Function
 
         Friend Function IsRecentLogOfMessage(log As OM.OMDB.DTO.RecentLog) As Boolean
-            Return log.MessageID = baw
+            Return log.MessageID = MessageId
         End Function
     End Class
 
