@@ -657,7 +657,7 @@ end_bubble:
                             End If
                             rect = New Rectangle(point.X, point.Y, e.CellBounds.Width, 40)
 
-                            extend = GetRect2(userstatus, point, dgv, mesruser, lastmessagefont)
+                            extend = GetStatusPadding(userstatus, point, dgv, mesruser, lastmessagefont)
 
 
                             If Not RECENT_TAB_SELECTED OrElse search Then

@@ -404,7 +404,7 @@ Partial Public Class frmUsers
     ''' Returns a string of spaces at least as long as status and strictly wider than sz.Width in
     ''' font fp, e.g. wide enough to reserve space for text drawn over it.
     ''' </summary>
-    Private Function GetRect2(ByVal status As String, ByVal p As Point, ByVal dgv As DataGridView, ByVal sz As SizeF, ByVal fp As Font) As String
+    Private Function GetStatusPadding(ByVal status As String, ByVal p As Point, ByVal dgv As DataGridView, ByVal sz As SizeF, ByVal fp As Font) As String
         Dim rText As New Rectangle(p.X, p.Y, (dgv.Width - 40), 40)
         Dim s As String = StrDup(status.Length, " ")
         ' Widen one space at a time until the measured width passes sz.Width (measured before a bar: trailing spaces may not count).

@@ -172,7 +172,7 @@ Public Class UserListTests
         Dim f = Users()
         Dim font As New System.Drawing.Font("Segoe UI", 8)
         Dim status As System.Drawing.Size = TextRenderer.MeasureText("Busy | 09:15 ", font)
-        Dim pad = Threading.Tasks.Task.Run(Of String)(Function() CStr(GetType(frmUsers).GetMethod("GetRect2", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {"Busy | 09:15 ", System.Drawing.Point.Empty, f.dgvUsers, New System.Drawing.SizeF(status.Width, status.Height), font})))
+        Dim pad = Threading.Tasks.Task.Run(Of String)(Function() CStr(GetType(frmUsers).GetMethod("GetStatusPadding", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {"Busy | 09:15 ", System.Drawing.Point.Empty, f.dgvUsers, New System.Drawing.SizeF(status.Width, status.Height), font})))
         Assert.True(pad.Wait(5000), "no padding within 5 s")
         Assert.True(TextRenderer.MeasureText(pad.Result & "|", font).Width - TextRenderer.MeasureText("|", font).Width > status.Width)
     End Sub
