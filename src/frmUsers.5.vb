@@ -430,8 +430,7 @@ Partial Public Class frmUsers
     End Sub
     Public Function GetGroupUsersCountinTable(ByVal group As String, celltype As String) As Integer
         Try
-            Dim res As Integer = (From r As DataRow In userstable Where CellField(r, "type") = celltype AndAlso CellField(r, "groupName") = group).ToList.Count
-            Return res
+            Return (From r As DataRow In userstable Where CellField(r, "type") = celltype AndAlso CellField(r, "groupName") = group).ToList.Count
         Catch ex As Exception
             LogData(ex)
         End Try
