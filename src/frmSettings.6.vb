@@ -121,7 +121,7 @@ Partial Public Class frmSettings
         Try
             ' BeginInvoke runs Show on the form's UI thread, whichever thread the reply arrives
             ' on.
-            BeginInvoke(New MethodInvoker(Sub() CType(Me, Form).Show()))
+            BeginInvoke(New MethodInvoker(Sub() Show()))
 
         Catch ex As Exception
             Func.LogData(ex)
