@@ -289,19 +289,19 @@ Partial Public Class frmSettings
         For Each pnl As Panel In TableLayoutPanel1.Controls
             If pnl.Equals(pane1) Then
                 If pnl.Height = 415 Then
-                    ' _pp is the panel the timers act on. It must be set before the timer is
-                    ' enabled.
-                    _pp = pnl
+                    ' _animatedPanel is the panel the timers act on. It must be set before the
+                    ' timer is enabled.
+                    _animatedPanel = pnl
                     tmrIncrease.Enabled = False
                     tmrDecrease.Enabled = True
                 Else
-                    _pp = pnl
+                    _animatedPanel = pnl
                     tmrDecrease.Enabled = False
                     tmrIncrease.Enabled = True
                     flag = lbl
                 End If
             ElseIf pnl.Height = 25 AndAlso lbl.Equals(lblnetwork) Then
-                _pp = pane1
+                _animatedPanel = pane1
                 tmrDecrease.Enabled = False
                 tmrIncrease.Enabled = True
             Else
@@ -336,10 +336,10 @@ Partial Public Class frmSettings
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub increaseheight()
-        Dim actualheight As Int16 = GetTotChildControlsHeight(_pp)
+        Dim actualheight As Int16 = GetTotChildControlsHeight(_animatedPanel)
 
         ' A panel with exactly two controls gets 5 extra pixels.
-        If _pp.Controls.Count = 2 Then
+        If _animatedPanel.Controls.Count = 2 Then
             actualheight += 5
         End If
 
@@ -347,12 +347,12 @@ Partial Public Class frmSettings
         ' The panel grows by 25 pixels per tick until the next step would pass the content height.
         ' Then it snaps to that height and stops. Example: content 108 and height 100 gives 125 >
         ' 108, so the height becomes 108.
-        Dim incheight As Int16 = _pp.Height + 25
+        Dim incheight As Int16 = _animatedPanel.Height + 25
         If incheight > actualheight Then
-            _pp.Height = actualheight
+            _animatedPanel.Height = actualheight
             tmrIncrease.Enabled = False
         Else
-            _pp.Height = incheight
+            _animatedPanel.Height = incheight
         End If
         ' The surrounding layout is refreshed on every step so the other panels follow the growing
         ' one.
@@ -364,19 +364,19 @@ Partial Public Class frmSettings
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub decreaseheight()
-        Dim actualheight As Int16 = GetTotChildControlsHeight(_pp)
+        Dim actualheight As Int16 = GetTotChildControlsHeight(_animatedPanel)
 
-        If _pp.Controls.Count = 2 Then
+        If _animatedPanel.Controls.Count = 2 Then
             actualheight += 5
         End If
 
         ' The panel shrinks by 25 pixels per tick and never goes below the 25 pixel header height.
-        Dim decheight As Int16 = _pp.Height - 25
+        Dim decheight As Int16 = _animatedPanel.Height - 25
         If decheight < 25 Then
-            _pp.Height = 25
+            _animatedPanel.Height = 25
             tmrDecrease.Enabled = False
         Else
-            _pp.Height = decheight
+            _animatedPanel.Height = decheight
         End If
 
     End Sub
@@ -477,11 +477,11 @@ Partial Public Class frmSettings
             ' _selectedlabelimg still holds the plain icon of the previous page, because every
             ' caller assigns it only after showpanel returns. Callers must keep that order or the
             ' old label gets the new page's icon.
-            If _slbl IsNot Nothing Then
-                _slbl.ForeColor = Color.FromArgb(85, 85, 85)
-                _slbl.Image = _selectedlabelimg
+            If _selectedLabel IsNot Nothing Then
+                _selectedLabel.ForeColor = Color.FromArgb(85, 85, 85)
+                _selectedLabel.Image = _selectedlabelimg
             End If
-            _slbl = lbl
+            _selectedLabel = lbl
         Catch ex As Exception
             LogData(ex)
         End Try

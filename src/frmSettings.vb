@@ -21,8 +21,8 @@ Partial Class frmSettings
     ''' Dim at class level makes a field Private, yet every other part of this partial class can
     ''' read and write it, so changing a field's meaning here affects code in those parts too.
     ''' </summary>
-    Dim _slbl As Label
-    Dim _pp As Panel
+    Dim _selectedLabel As Label
+    Dim _animatedPanel As Panel
 
     ''' <summary>
     ''' Nothing until assigned, so reading a member through it before then throws
