@@ -325,7 +325,7 @@ Partial Public Class frmSettings
                     ' Create the path to the new copy of the file.
                     Dim temppath As String = Path.Combine(destDirName, file.Name)
 
-                    'Bug 1638 CHINA VERSION FIX: OnClick Change application file to a shared drive with runas account with chat history
+                    ' OnClick Change application file to a shared drive with runas account with chat history
                     ' Copy the file.
 
                     Try
@@ -355,7 +355,7 @@ Partial Public Class frmSettings
             ' trace. In that case the function returns False.
             Dim flag As Boolean = DirectoryCopy(FILE_PATH, txtReceivedFolderPath.TBox.Text, True)
             ' Copy the files and overwrite destination files if they already exist.
-            'Bug 1638 CHINA VERSION FIX: OnClick Change application file to a shared drive with runas account with chat history
+            ' OnClick Change application file to a shared drive with runas account with chat history
             Return flag
         Catch ex As Exception
             Dim sb As New StringBuilder()
@@ -388,7 +388,7 @@ Partial Public Class frmSettings
             option_.NetworkPath = chkPath.Checked
             option_.ChatCloseMinute = cbochatclose.CBox.Text
 
-            'Bug 2251 - Implement Download history Through Path in Desktop version 2016 Oct
+            ' Download history through a path in the desktop version
             CHATLOG_SAVE = option_.SaveLog
             ' CHATLOG_SAVE is assigned before SetChatLogSaveRelatedSettings runs.
             Actions.SetChatLogSaveRelatedSettings()
