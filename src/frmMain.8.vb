@@ -48,15 +48,15 @@ Partial Public Class frmMain
             Dim updatedDatesAttributes As UpdatedDatesAttributes
             If Not String.IsNullOrEmpty(details) Then
                 aMsg = details.Split("^"c)
-                _xClient.UserId = CInt(aMsg(1))
+                _xClient.UserId = CInt(aMsg(SuccessMessageDetail.UserID))
 
-                _xClient.UserKey = aMsg(2)
+                _xClient.UserKey = aMsg(SuccessMessageDetail.UserKey)
                 _xClient.MyJid = New Jid(_xClient.UserKey)
 
-                _xClient.Displayname = aMsg(4)
-                _xClient.Groupname = aMsg(5).Trim
-                _xClient.Role = aMsg(12)  'A - Admin, M - Manager, S - Staff, U - User 
-                Dim cRole As String = aMsg(12)
+                _xClient.Displayname = aMsg(SuccessMessageDetail.DisplayName)
+                _xClient.Groupname = aMsg(SuccessMessageDetail.GroupName).Trim
+                _xClient.Role = aMsg(SuccessMessageDetail.Role)  'A - Admin, M - Manager, S - Staff, U - User 
+                Dim cRole As String = aMsg(SuccessMessageDetail.Role)
                 Select Case cRole
                     Case "A", "M" 'Admin
                         _xClient.IsManager = True
@@ -64,16 +64,16 @@ Partial Public Class frmMain
                         _xClient.IsManager = False
                 End Select
                 _xClient.LoggedInTime = Now
-                FILE_BLOCK = aMsg(13).Equals("1")
-                VOICE_SERVERIP = aMsg(14)
-                IDLE_MIN = aMsg(15)
-                ENABLE_REMOTE_DESKTOP = aMsg(18).Equals("1")
-                ENABLE_VOICE_CHAT = aMsg(19).Equals("1")
-                ENABLE_VIDEO_CHAT = aMsg(20).Equals("1")
-                ENABLE_CONFIDENTICAL_MESSAGE = aMsg(21).Equals("1")
-                CHANGE_PASSWORD = aMsg(16).Equals("1")
+                FILE_BLOCK = aMsg(SuccessMessageDetail.BlockFile).Equals("1")
+                VOICE_SERVERIP = aMsg(SuccessMessageDetail.VoiceServerIP)
+                IDLE_MIN = aMsg(SuccessMessageDetail.IdleMinutes)
+                ENABLE_REMOTE_DESKTOP = aMsg(SuccessMessageDetail.RemoteDesktop).Equals("1")
+                ENABLE_VOICE_CHAT = aMsg(SuccessMessageDetail.VoiceChat).Equals("1")
+                ENABLE_VIDEO_CHAT = aMsg(SuccessMessageDetail.VideoChat).Equals("1")
+                ENABLE_CONFIDENTICAL_MESSAGE = aMsg(SuccessMessageDetail.ConfidenticalMessage).Equals("1")
+                CHANGE_PASSWORD = aMsg(SuccessMessageDetail.ChangePassword).Equals("1")
                 RegistryHelper.SaveShowForgotPassword(CHANGE_PASSWORD)
-                CHANGE_EMAIL_AND_PHONE = aMsg(17).Equals("1")
+                CHANGE_EMAIL_AND_PHONE = aMsg(SuccessMessageDetail.ChangePhone).Equals("1")
                 ENABLED_CREATE_CHATROOM = True
                 ENABLED_EDIT_DELETE_MESSAGES = True
                 HIDE_USER_PROFILE = False
@@ -89,71 +89,71 @@ Partial Public Class frmMain
                 ' 30 fields sets values up to index 29, and WEB_API_PORT stays 14125.
                 Dim length As Int16 = aMsg.Length
                 If length > 22 Then
-                    DISPLAY_MOBILE_STATUS_ONLINE = aMsg(22).Equals("1")
+                    DISPLAY_MOBILE_STATUS_ONLINE = aMsg(SuccessMessageDetail.DisplayMobileStatusOnline).Equals("1")
                     If length > 23 Then
-                        CHANGE_PROFILE_PICTURE = aMsg(23).Equals("1")
+                        CHANGE_PROFILE_PICTURE = aMsg(SuccessMessageDetail.ChangeProfilePicture).Equals("1")
                         If length > 24 Then
-                            DISABLE_SIGNOUT = aMsg(24).Equals("1")
+                            DISABLE_SIGNOUT = aMsg(SuccessMessageDetail.DisableSignout).Equals("1")
                             ' DISABLE_EXIT follows DISABLE_SIGNOUT unless field 43 is present,
                             ' which then sets it on its own.
                             DISABLE_EXIT = DISABLE_SIGNOUT
                             If length > 26 Then
-                                If Not String.IsNullOrEmpty(aMsg(26)) Then
-                                    SERVER_VERSION = ToVersion(aMsg(26))
+                                If Not String.IsNullOrEmpty(aMsg(SuccessMessageDetail.ServerVersion)) Then
+                                    SERVER_VERSION = ToVersion(aMsg(SuccessMessageDetail.ServerVersion))
                                 End If
                                 If length > 27 Then
-                                    SAVE_FILE_ON_SERVER = aMsg(27).Equals("1")
+                                    SAVE_FILE_ON_SERVER = aMsg(SuccessMessageDetail.SaveFile).Equals("1")
                                     If length > 28 Then
-                                        ENABLE_BUZZ = aMsg(28).Equals("1")
+                                        ENABLE_BUZZ = aMsg(SuccessMessageDetail.Buzz).Equals("1")
                                         If length > 29 Then
-                                            PREVIOUS_GROUP_CHAT_MESSAGE = aMsg(29).Equals("1")
+                                            PREVIOUS_GROUP_CHAT_MESSAGE = aMsg(SuccessMessageDetail.PreviousGroupChatMessage).Equals("1")
                                             If length > 30 Then
-                                                SERVER_LESS_COMMUNICATION = aMsg(30).Equals("1")
+                                                SERVER_LESS_COMMUNICATION = aMsg(SuccessMessageDetail.ServerLessCommunication).Equals("1")
                                                 If length > 31 Then
-                                                    SAVE_LOG_ON_SERVER = aMsg(31).Equals("1")
+                                                    SAVE_LOG_ON_SERVER = aMsg(SuccessMessageDetail.SaveLog).Equals("1")
                                                     If length > 32 Then
-                                                        ENABLED_ACKNOWLEDGEMENT_MESSAGE = aMsg(32).Equals("1")
+                                                        ENABLED_ACKNOWLEDGEMENT_MESSAGE = aMsg(SuccessMessageDetail.AcknowledgementMessage).Equals("1")
                                                         If length > 33 Then
-                                                            DISALLOW_PASTE = aMsg(33).Equals("1")
+                                                            DISALLOW_PASTE = aMsg(SuccessMessageDetail.CopyPasteMessage).Equals("1")
                                                             If length > 34 Then
                                                                 ' Admins and managers ("A" or "M") always keep chat
                                                                 ' room creation enabled, whatever the server sends.
                                                                 If _xClient.IsManager = False Then
-                                                                    ENABLED_CREATE_CHATROOM = aMsg(34).Equals("1")
+                                                                    ENABLED_CREATE_CHATROOM = aMsg(SuccessMessageDetail.CreateChatRoom).Equals("1")
                                                                 End If
                                                                 If length > 35 Then
-                                                                    ENABLED_EDIT_DELETE_MESSAGES = aMsg(35).Equals("1")
+                                                                    ENABLED_EDIT_DELETE_MESSAGES = aMsg(SuccessMessageDetail.EditDeleteMessage).Equals("1")
                                                                     If length > 36 Then
-                                                                        IS_ENABLED_IP_RANGE = aMsg(36).Equals("1")
+                                                                        IS_ENABLED_IP_RANGE = aMsg(SuccessMessageDetail.IPRange).Equals("1")
                                                                         If length > 37 Then
                                                                             ' CShort throws on a non-numeric or out-of-range
                                                                             ' field. That aborts all later fields and the
                                                                             ' InitiateClasses and registry steps below.
-                                                                            _xClient.NetworkID = CShort(aMsg(37))
+                                                                            _xClient.NetworkID = CShort(aMsg(SuccessMessageDetail.NetworkID))
                                                                             If length > 38 Then
                                                                                 ' Admins and managers never have user profiles
                                                                                 ' hidden by this field.
                                                                                 If _xClient.IsManager = False Then
-                                                                                    HIDE_USER_PROFILE = aMsg(38).Equals("1")
+                                                                                    HIDE_USER_PROFILE = aMsg(SuccessMessageDetail.HideUserProfile).Equals("1")
                                                                                 End If
                                                                                 If length > 39 Then
-                                                                                    DISPLAY_ALL_USERS_TAB = aMsg(39).Equals("1")
+                                                                                    DISPLAY_ALL_USERS_TAB = aMsg(SuccessMessageDetail.DisplayAllUsersTab).Equals("1")
                                                                                     If length > 40 Then
-                                                                                        CAN_CHANGE_CHAT_BACKGROUND = aMsg(40).Equals("1")
+                                                                                        CAN_CHANGE_CHAT_BACKGROUND = aMsg(SuccessMessageDetail.ChatWindowBackground).Equals("1")
                                                                                         If length > 41 Then
-                                                                                            IS_SSL_VOIP_SERVER = aMsg(41).Equals("1")
+                                                                                            IS_SSL_VOIP_SERVER = aMsg(SuccessMessageDetail.SSLVoipServer).Equals("1")
                                                                                             If length > 42 Then
-                                                                                                ENABLE_AUDIO_RECORD = aMsg(42).Equals("1")
+                                                                                                ENABLE_AUDIO_RECORD = aMsg(SuccessMessageDetail.AudioRecord).Equals("1")
                                                                                                 If length > 43 Then
-                                                                                                    DISABLE_EXIT = aMsg(43).Equals("1")
+                                                                                                    DISABLE_EXIT = aMsg(SuccessMessageDetail.DisableExit).Equals("1")
                                                                                                     If length > 44 Then
-                                                                                                        IS_SSL_WEB_API = aMsg(44).Equals("1")
+                                                                                                        IS_SSL_WEB_API = aMsg(SuccessMessageDetail.IsSSLWebApi).Equals("1")
                                                                                                         If length > 45 Then
                                                                                                             ' A failed parse sets WEB_API_PORT to 0. The check
                                                                                                             ' below then restores 14125, so "abc" ends as 14125.
-                                                                                                            Integer.TryParse(aMsg(45), WEB_API_PORT)
+                                                                                                            Integer.TryParse(aMsg(SuccessMessageDetail.WebApiPort), WEB_API_PORT)
                                                                                                             If length > 46 Then
-                                                                                                                IS_ALL_USERS_CENTRAL_LOG = aMsg(46).Equals("1")
+                                                                                                                IS_ALL_USERS_CENTRAL_LOG = aMsg(SuccessMessageDetail.CentralLogAllUsers).Equals("1")
                                                                                                             End If
                                                                                                         End If
                                                                                                     End If
@@ -353,8 +353,8 @@ Partial Public Class frmMain
                         ResetPeer()
                         aContact = details.Split("^"c)
                         If HaveProductName() Then
-                            If Not String.IsNullOrEmpty(aContact(11)) Then
-                                COMPANY_NAME = aContact(11)
+                            If Not String.IsNullOrEmpty(aContact(SuccessMessageDetail.CompanyName)) Then
+                                COMPANY_NAME = aContact(SuccessMessageDetail.CompanyName)
                                 ' "&" is doubled so the label shows it literally instead of
                                 ' treating it as a mnemonic prefix.
                                 lblCmpname.Text = String.Format("{0} - {1}", COMPANY_NAME.Replace("&", "&&"), PRODUCT_NAME)
@@ -621,9 +621,9 @@ Partial Public Class frmMain
             cUser.Name = _xClient.Displayname
             cUser.Groupname = _xClient.Groupname.Trim
             cUser.UserStatus = UserStatus.Offline
-            cUser.Gender = aMsg(6)
-            cUser.Email = aMsg(7)
-            cUser.Phone = aMsg(8)
+            cUser.Gender = aMsg(SuccessMessageDetail.Gender)
+            cUser.Email = aMsg(SuccessMessageDetail.Email)
+            cUser.Phone = aMsg(SuccessMessageDetail.MobilePhone)
             AddCurrentUserToCollection(cUser)
         Catch ex As Exception
             LogData(ex)
