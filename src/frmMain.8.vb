@@ -81,7 +81,7 @@ Partial Public Class frmMain
                 IS_SSL_VOIP_SERVER = False
                 ENABLE_AUDIO_RECORD = True
                 IS_SSL_WEB_API = False
-                WEB_API_PORT = 14125
+                WEB_API_PORT = Constants.WEB_API_PORT
                 IS_ALL_USERS_CENTRAL_LOG = False
 
                 ' Fields from index 22 on are optional and nested by length. A shorter list keeps
@@ -181,7 +181,7 @@ Partial Public Class frmMain
             End If
 
             If WEB_API_PORT = 0 Then
-                WEB_API_PORT = 14125
+                WEB_API_PORT = Constants.WEB_API_PORT
             End If
 
             ' Peer clients skip the per-user collections, folder and database setup.
