@@ -51,7 +51,7 @@ Partial Public Class frmMain
         Try
             SetLanguageToPluginsToolTip()
 
-            lblPersonalmsg.Text = Modcommon.ChangeLanguageForText("Enter Personal Message")
+            lblPersonalmsg.Text = Modcommon.ChangeLanguageForText(Constants.PERSONAL_MESSAGE)
             lblSearch.Text = Modcommon.ChangeLanguageForText("Search People")
             mnuExit.Text = Modcommon.ChangeLanguageForText("Exit")
             mnuHideWhenMinimized.Text = Modcommon.ChangeLanguageForText("Hide When Minimized")

@@ -294,7 +294,7 @@ Partial Public Class frmMain
             lblPersonalmsg.Text = lblPersonalmsg.Text.Replace("&", "&&")
             ' An empty message shows the placeholder text. The text box and its Tag below keep the
             ' raw, unescaped message.
-            If String.IsNullOrEmpty(lblPersonalmsg.Text) Then lblPersonalmsg.Text = ChangeLanguageForText("Enter Personal Message")
+            If String.IsNullOrEmpty(lblPersonalmsg.Text) Then lblPersonalmsg.Text = ChangeLanguageForText(Constants.PERSONAL_MESSAGE)
             txtPersonalmsg.Text = _xClient.PersonalMessage
             txtPersonalmsg.Tag = _xClient.PersonalMessage
             ShowPopupStatus()
