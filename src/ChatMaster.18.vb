@@ -84,9 +84,9 @@ Partial Public Class ChatMaster
             ' Voice tags use cmd 56 and video tags use cmd 55. With neither tag "R" or "G", no cmd
             ' attribute is set.
             If xArg.VoiceChatTag.Equals("R") OrElse xArg.VoiceChatTag.Equals("G") Then
-                msgs.SetAttribute("cmd", 56)
+                msgs.SetAttribute("cmd", Commands.CAD.StartVoiceCall)
             ElseIf xArg.VideoChatTag.Equals("R") OrElse xArg.VideoChatTag.Equals("G") Then
-                msgs.SetAttribute("cmd", 55)
+                msgs.SetAttribute("cmd", Commands.CAD.StartVideoChatcmd)
             End If
             msgs.SetAttribute("sname", Client.Displayname)
             If usersession Then msgs.SetAttribute("N", "1")
@@ -299,7 +299,7 @@ Partial Public Class ChatMaster
                         msg.SetAttribute("gkey", xArg.SendKey.Bare)
                         msg.To = UserCollection.GetUserByName(xArg.Dsender).JKey
                     End If
-                    msg.SetAttribute("cmd", 54)
+                    msg.SetAttribute("cmd", Commands.CAD.desktopshare)
                     msg.SetAttribute("C", "1")
                     If xArg.IsChatRoom Then msg.SetAttribute("chatroom", "1")
 
@@ -309,7 +309,7 @@ Partial Public Class ChatMaster
                 msg.Type = MessageType.chat
                 msg.To = xArg.SendKey
                 msg.SetAttribute("mt", 2)
-                msg.SetAttribute("cmd", 54)
+                msg.SetAttribute("cmd", Commands.CAD.desktopshare)
                 msg.SetAttribute("C", "1")
                 If rdbsender Then
                     msg.SetAttribute("B", "1")
@@ -491,7 +491,7 @@ Partial Public Class ChatMaster
 
             msg.Type = MessageType.chat
             msg.To = UserCollection.GetUserByName(str).JKey
-            msg.SetAttribute("cmd", 55)
+            msg.SetAttribute("cmd", Commands.CAD.StartVideoChatcmd)
             msg.SetAttribute("gkey", _sendKey.Bare)
             If arg.IsChatRoom Then msg.SetAttribute("chatroom", "1")
             msg.SetAttribute("C", "1")

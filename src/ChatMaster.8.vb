@@ -548,9 +548,9 @@ Partial Public Class ChatMaster
             m.To = UserCollection.GetUser(ukey).JKey
 
             If str.Equals("voice") Then
-                m.SetAttribute("cmd", 56)
+                m.SetAttribute("cmd", Commands.CAD.StartVoiceCall)
             Else
-                m.SetAttribute("cmd", 55)
+                m.SetAttribute("cmd", Commands.CAD.StartVideoChatcmd)
             End If
 
             m.SetAttribute("sname", ExClient.Client.Displayname)
@@ -608,7 +608,7 @@ Partial Public Class ChatMaster
                         If xArg.IsChatRoom Then
                             m.SetAttribute("chatroom", "1")
                         End If
-                        m.SetAttribute("cmd", 54)
+                        m.SetAttribute("cmd", Commands.CAD.desktopshare)
                         m.SetAttribute("C", "1")
                         ExClient.Client.Send(m)
                         CloseRD(xArg, "RD", "", False, False)
@@ -633,7 +633,7 @@ Partial Public Class ChatMaster
             ' voice.
             Try
                 If xArg.RD.RemoteDesktop Then
-                    m.SetAttribute("cmd", 54)
+                    m.SetAttribute("cmd", Commands.CAD.desktopshare)
                     m.SetAttribute("C", "1")
                     ExClient.Client.Send(m)
                 End If
@@ -642,7 +642,7 @@ Partial Public Class ChatMaster
 
             Try
                 If xArg.RDV.Videochat Then
-                    m.SetAttribute("cmd", 55)
+                    m.SetAttribute("cmd", Commands.CAD.StartVideoChatcmd)
                     m.SetAttribute("C", "1")
                     ExClient.Client.Send(m)
                     CloseRD(xArg, "E", "", False, False)
@@ -652,7 +652,7 @@ Partial Public Class ChatMaster
 
             Try
                 If xArg.RDVC.Voicechat Then
-                    m.SetAttribute("cmd", 56)
+                    m.SetAttribute("cmd", Commands.CAD.StartVoiceCall)
                     m.SetAttribute("C", "1")
                     ExClient.Client.Send(m)
                     CloseRD(xArg, "V", "", False, False)
