@@ -245,7 +245,7 @@ Partial Public Class ChatMaster
 
     Private Sub SetNondeliveredMessage(ByVal xArg As ExtendsChatArgs, ByVal id As String)
         Try
-            webChat.Document.Body.Document.GetElementById("b_" & id).InnerHtml = GetBulletImage("Not delivered yet!", "non-delivered")
+            webChat.Document.Body.Document.GetElementById("b_" & id).InnerHtml = GetBulletImage(Constants.NOT_DELIVERED_YET, "non-delivered")
         Catch
         End Try
     End Sub
