@@ -643,13 +643,13 @@ Partial Public Class ChatMaster
     End Sub
 
 #Region "Check Length"
-    Private lm As Boolean
+    Private isCheckingLength As Boolean
     Public Sub CheckLength2()
-        lm = False
-        If lm Then
+        isCheckingLength = False
+        If isCheckingLength Then
             Return
         End If
-        lm = True
+        isCheckingLength = True
         Try
             If txtSend.Text = "" Then
                 txtSend.ScrollBars = ScrollBars.None
@@ -696,7 +696,7 @@ Partial Public Class ChatMaster
                 stringFormat.Dispose()
                 stringFormat2.Dispose()
             End With
-            lm = False
+            isCheckingLength = False
         Catch ex As Exception
             LogData("CheckLength", ex)
         End Try
