@@ -300,21 +300,21 @@ Partial Public Class ChatMaster
                         If xArg.VoiceChatTag.Equals("G") Then
                             If xArg.IsGroupChat OrElse xArg.IsChatRoom Then
                                 'DISPLAY AUDIO CHAT STRIP IMAGES
-                                    'AUDIO CHAT ON
-                                    If xArg.RDVC Is Nothing Then
-                                        Me.ChangeVoicechatImage(xArg, "", False)
-                                        VIDEOCALL = False
+                                'AUDIO CHAT ON
+                                If xArg.RDVC Is Nothing Then
+                                    Me.ChangeVoicechatImage(xArg, "", False)
+                                    VIDEOCALL = False
 
+                                Else
+                                    If xArg.VoiceChatTag.Equals("RE") Then
+                                        Me.ChangeVoicechatImage(xArg, "RE", True)
                                     Else
-                                        If xArg.VoiceChatTag.Equals("RE") Then
-                                            Me.ChangeVoicechatImage(xArg, "RE", True)
-                                        Else
-                                            Me.ChangeVoicechatImage(xArg, "R", False)
-                                        End If
+                                        Me.ChangeVoicechatImage(xArg, "R", False)
                                     End If
-                                    ' This return skips the DisplayChatToolIcons refresh at the
-                                    ' end of the method.
-                                    Return
+                                End If
+                                ' This return skips the DisplayChatToolIcons refresh at the
+                                ' end of the method.
+                                Return
                             End If
                         End If
 
