@@ -35,7 +35,6 @@ Partial Public Class frmMain
                 Dim extChatArgs = ICHAT_TABS.GetExtendsArg(fchat.Key)
                 msgFormKey = extChatArgs.Key
                 isSeal = extChatArgs.IsSeal
-                '#2290
                 If frm.CheckAutoReplyMsg(extChatArgs) Then
                     frm.CheckForAutoReply(False)
                     Return
@@ -47,7 +46,7 @@ Partial Public Class frmMain
                 ' only when the main form was hidden on entry.
                 Dim isMainFormVisibl = Visible
                 If Not Me.Visible Then
-                    ' Move the window back on screen if poosible #2766
+                    ' Move the window back on screen if poosible
                     If Me.Location.X < 0 OrElse Me.Location.Y < 0 Then SetWindowSize()
                 ElseIf Not WinMod.IsActiveMainWindow Then
                     ActiveChatHelper.SetActiveKey(msgFormKey, True)
@@ -62,7 +61,7 @@ Partial Public Class frmMain
                     Me.Visible = True
                     Exit Sub
                 Else
-                    '#137: As a LANVELIN, not be interrupted when I am replying to a chat and another appears
+                    ' As a LANVELIN, not be interrupted when I am replying to a chat and another appears
                     If (Not isSeal) Then
                         ' Both sides are upper-cased, so the setting matches regardless of case.
                         Select Case CHAT_POPUP.ToUpper
@@ -205,7 +204,7 @@ Partial Public Class frmMain
             Dim userKey As String
             ' Popup view uses the passed key or CHAT_KEY; tab view ignores the passed key and uses
             ' the active tab; with neither, the key is empty.
-            If (WINDOW_VIEW = WindowViewType.Popup) Then '#1772
+            If (WINDOW_VIEW = WindowViewType.Popup) Then
                 If (Not String.IsNullOrEmpty(cckey)) Then
                     userKey = cckey
                 Else
@@ -214,7 +213,7 @@ Partial Public Class frmMain
             ElseIf ICHAT_TABS.IsTabExists Then
                 userKey = ICHAT_TABS.GetActiveChatKey
             End If
-            If userKey Is Nothing OrElse userKey = "" Then '#1772
+            If userKey Is Nothing OrElse userKey = "" Then
                 userKey = String.Empty
             End If
             Dim frm As ChatMaster = Nothing
@@ -282,14 +281,13 @@ Partial Public Class frmMain
                     End If
                     Exit Sub
                 End If
-                '   #1461 do not pop up
+                ' do not pop up
                 If (isGrpChat AndAlso Not isNotifyChat) Then
                     Exit Sub
                 End If
                 ' True when the active tab is a chat.
                 Dim isNotActiveTabIsChat = Not IsActiveTabIsNotChat()
                 If (Not isSeal) Then
-                    '   #2308
 
                     Select Case CHAT_POPUP.ToUpper
                         Case ("Always on Top").ToUpper
@@ -308,7 +306,6 @@ Partial Public Class frmMain
                                 If (frm IsNot Nothing) Then frm.SetSendFocus(False)
                             End If
                         Case ("Non-Disturb Display").ToUpper
-                            '#1208
                             If (Not IsDND) Then
                                 If Not WinMod.IsActiveMainWindow Then
                                     ActiveChatHelper.SetActiveKey(key, True)
@@ -350,7 +347,6 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
                 If (Not isSeal) Then
-                    '   #2308
 
                     Select Case CHAT_POPUP.ToUpper
                         Case ("Always on Top").ToUpper
@@ -615,7 +611,7 @@ Partial Public Class frmMain
                 ' Keys are copied first so the loop does not walk the live collection while
                 ' notifications close.
                 Dim keys(ChatBottomForms.Count - 1) As String
-                ChatBottomForms.Keys.CopyTo(keys, 0) '#1181
+                ChatBottomForms.Keys.CopyTo(keys, 0)
                 For Each key As String In keys
                     Dim msgNotif As Object = Util.ChatBottomForms(key)
                     If msgNotif IsNot Nothing Then
