@@ -300,21 +300,21 @@ Partial Public Class ChatMaster
                         If xArg.VoiceChatTag.Equals("G") Then
                             If xArg.IsGroupChat OrElse xArg.IsChatRoom Then
                                 'DISPLAY AUDIO CHAT STRIP IMAGES
-                                    'AUDIO CHAT ON
-                                    If xArg.RDVC Is Nothing Then
-                                        Me.ChangeVoicechatImage(xArg, "", False)
-                                        VIDEOCALL = False
+                                'AUDIO CHAT ON
+                                If xArg.RDVC Is Nothing Then
+                                    Me.ChangeVoicechatImage(xArg, "", False)
+                                    VIDEOCALL = False
 
+                                Else
+                                    If xArg.VoiceChatTag.Equals("RE") Then
+                                        Me.ChangeVoicechatImage(xArg, "RE", True)
                                     Else
-                                        If xArg.VoiceChatTag.Equals("RE") Then
-                                            Me.ChangeVoicechatImage(xArg, "RE", True)
-                                        Else
-                                            Me.ChangeVoicechatImage(xArg, "R", False)
-                                        End If
+                                        Me.ChangeVoicechatImage(xArg, "R", False)
                                     End If
-                                    ' This return skips the DisplayChatToolIcons refresh at the
-                                    ' end of the method.
-                                    Return
+                                End If
+                                ' This return skips the DisplayChatToolIcons refresh at the
+                                ' end of the method.
+                                Return
                             End If
                         End If
 
@@ -643,13 +643,13 @@ Partial Public Class ChatMaster
     End Sub
 
 #Region "Check Length"
-    Private lm As Boolean
+    Private isCheckingLength As Boolean
     Public Sub CheckLength2()
-        lm = False
-        If lm Then
+        isCheckingLength = False
+        If isCheckingLength Then
             Return
         End If
-        lm = True
+        isCheckingLength = True
         Try
             If txtSend.Text = "" Then
                 txtSend.ScrollBars = ScrollBars.None
@@ -696,7 +696,7 @@ Partial Public Class ChatMaster
                 stringFormat.Dispose()
                 stringFormat2.Dispose()
             End With
-            lm = False
+            isCheckingLength = False
         Catch ex As Exception
             LogData("CheckLength", ex)
         End Try
