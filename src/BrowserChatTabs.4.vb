@@ -727,7 +727,7 @@ Partial Public Class BrowserChatTabs
         Dim vImg As String
         Dim hImg As String
 
-        'Bug #882 - chat window header - user list item user icon - images and text use the new list item style.
+        'Chat window header - user list item user icon - images and text use the new list item style.
         Call GetGroupUserStatusImageHtml(U, vImg, hImg)
 
         ' When wantVUsers is False, vHtml is never assigned and keeps whatever value the caller
@@ -737,7 +737,7 @@ Partial Public Class BrowserChatTabs
                 'v tab html
                 If isNeedLI Then .Append("<li class='list'>")
                 .Append(vImg)
-                .AppendFormat("<span class='dname'>{0}</span>", System.Net.WebUtility.HtmlEncode(name))   'bug #882--- updated the users list label style in header ---Issue number 892 - chat windows view- user list item - removed the hyperlink from user name,
+                .AppendFormat("<span class='dname'>{0}</span>", System.Net.WebUtility.HtmlEncode(name))   'Updated the users list label style in header - chat windows view - user list item - removed the hyperlink from user name.
                 If isNeedLI Then .Append("</li>")
 
             End With
@@ -753,7 +753,7 @@ Partial Public Class BrowserChatTabs
             ' supplies its own li.
             If isNeedLI Then .Append("<li>")
             .Append(hImg)
-            .AppendFormat("<span class='dname'>{0}</span>", System.Net.WebUtility.HtmlEncode(name))  'bug #893--- updated the users list label style in header ---Issue number 892 - chat windows view- user list item - removed the hyperlink from user name,
+            .AppendFormat("<span class='dname'>{0}</span>", System.Net.WebUtility.HtmlEncode(name))  'Updated the users list label style in header - chat windows view - user list item - removed the hyperlink from user name.
             If isNeedLI Then .Append("</li>")
         End With
         hHtml = sbData.ToString()

@@ -468,7 +468,7 @@ Public Class ViewLog
             Next
             If chknolog = False Then
                 Dim logstrstr As String = _logs.ToString
-                'CR8727 Only show the last group chat log record date in pri slot
+                'Only show the last group chat log record date in pri slot
                 logstrstr = logstrstr.Replace("<div class='sep'></div><div class=""todaydatebox""> <span class=""todaydatefont"">Today</span></div></div>", "")
                 logstrstr = logstrstr.Replace("<div class=""yesterdaydatebox""> <span class=""todaydatefont"">Yesterday</span></div></div>", "")
                 logstrstr = logstrstr.Replace("<div class=""logdateorange"">" & ToDateTime(gmsgLogLst.Item(0).CreatedTime).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "</div><div class=""logdate""><div class=""logdateheader""><div class=""datebox""><span class=""datefont"">" & ToDateTime(gmsgLogLst.Item(0).CreatedTime).ToString("dd", Globalization.CultureInfo.InvariantCulture) & "<br></span><span class=""monthfont"">" & ToDateTime(gmsgLogLst.Item(0).CreatedTime).ToString("MMM", Globalization.CultureInfo.InvariantCulture) & "</span></div></div></div><div class='sep'></div>", "")
