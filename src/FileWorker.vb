@@ -81,7 +81,7 @@ Friend NotInheritable Class FileWorker
                     If _filechat.IsDownloadFile OrElse _filechat.IsRetryFile OrElse _filechat.IsServerDownFile OrElse _filechat.UserOfflineFile Then
                         If _fchat IsNot Nothing Then
                             Dim _filedes = String.Empty
-                            _filedes = CType(_fchat.webChat.Document.InvokeScript("getfiledescription", New String() {CType(_filechat.SaveHash, String)}), String)
+                            _filedes = CType(_fchat.webChat.Document.InvokeScript("getfiledescription", New String() {_filechat.SaveHash}), String)
                             If Not String.IsNullOrEmpty(_filedes) Then
                                 ct &= ICHAT_DESIGN.GetFileDescriptionHtml(_filedes)
                             End If
@@ -135,7 +135,7 @@ Friend NotInheritable Class FileWorker
                     If xArg.IsChatRoom Then
                         frmMain.Saveofflinemsg(Now, ExClient.Client.UserId, chatform.chatRoomID1, xArg.Key, UserCollection.GetUser(CInt(UserID(_filechat._from))).Name, _filechat.SaveHash, "", "", "", "", "", False, False, False, True, "", Path.GetFileName(_filechat.FileName), _filechat.FileName, _filechat.GetFileSize(), CStr(_filechat.SilentMode), 0L, "", True, "", "", "", xArg.IsChatRoom, _filechat.SID, _filechat.IsRetryFile, "", False, False)
                     Else
-                        frmMain.Saveofflinemsg(Now, ExClient.Client.UserId, UserID(_filechat._to), UserCollection.GetUser(CInt(UserID(_filechat._to))).Name, UserCollection.GetUser(CInt(UserID(_filechat._from))).Name, CType(_filechat.SaveHash, String), "", "", "", "", "", False, False, False, True, "", Path.GetFileName(_filechat.FileName), _filechat.FileName, _filechat.GetFileSize(), CStr(_filechat.SilentMode), 0L, "", True, "", "", "", xArg.IsChatRoom, _filechat.SID, _filechat.IsRetryFile, "", False, False)
+                        frmMain.Saveofflinemsg(Now, ExClient.Client.UserId, UserID(_filechat._to), UserCollection.GetUser(CInt(UserID(_filechat._to))).Name, UserCollection.GetUser(CInt(UserID(_filechat._from))).Name, _filechat.SaveHash, "", "", "", "", "", False, False, False, True, "", Path.GetFileName(_filechat.FileName), _filechat.FileName, _filechat.GetFileSize(), CStr(_filechat.SilentMode), 0L, "", True, "", "", "", xArg.IsChatRoom, _filechat.SID, _filechat.IsRetryFile, "", False, False)
                     End If
                     _filechat.CloseFile(True)
                     Return
@@ -172,7 +172,7 @@ Friend NotInheritable Class FileWorker
                     RemoveFileHandler()
                     Return
                 End If
-                _fchat.webChat.Document.InvokeScript("fileprogress", New String() {CType(_filechat.Hash, String), CType(_filechat.PProgress, String)})
+                _fchat.webChat.Document.InvokeScript("fileprogress", New String() {_filechat.Hash, CType(_filechat.PProgress, String)})
             End If
         Catch ex As Exception
             If ex.Message.Contains("Cannot access a disposed object") Then
@@ -191,7 +191,7 @@ Friend NotInheritable Class FileWorker
                 Dim d As New InvokeStatusChangeCallback(AddressOf OnFileStatusChange)
                 _fchat.webChat.Invoke(d, New Object() {status})
             Else
-                _fchat.webChat.Document.InvokeScript("filestatus", New String() {CType(_filechat.Hash, String), status})
+                _fchat.webChat.Document.InvokeScript("filestatus", New String() {_filechat.Hash, status})
             End If
         Catch ex As Exception
             LogData(ex)
@@ -209,7 +209,7 @@ Friend NotInheritable Class FileWorker
                 _fchat.webChat.Invoke(d, New Object() {size})
             Else
                 Dim sizeText As String = HRSize(size)
-                _fchat.webChat.Document.InvokeScript("updatefilesize", New String() {CType(_filechat.Hash, String), sizeText})
+                _fchat.webChat.Document.InvokeScript("updatefilesize", New String() {_filechat.Hash, sizeText})
             End If
         Catch ex As Exception
             LogData(ex)
@@ -240,18 +240,18 @@ Friend NotInheritable Class FileWorker
                 If _filechat.FType = OM.File.FileType.Send Then
                     Dim rv = UserID(_filechat._to)
                     If _filechat.TimeOut Then
-                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {CType(_filechat.Hash, String), "Timeout", CType(CBit(Not _filechat.IsRetryFile), String)})
+                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {_filechat.Hash, "Timeout", CType(CBit(Not _filechat.IsRetryFile), String)})
                     ElseIf _filechat.NoDevicesFound Then
-                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {CType(_filechat.Hash, String), "No Device Found", CType(CBit(Not _filechat.IsRetryFile), String)})
+                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {_filechat.Hash, "No Device Found", CType(CBit(Not _filechat.IsRetryFile), String)})
                     ElseIf _filechat.Failed Then
-                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {CType(_filechat.Hash, String), "Failed", CType(0, String)})
+                        _fchat.webChat.Document.InvokeScript("timeoutsendingfile", New String() {_filechat.Hash, "Failed", CType(0, String)})
                     ElseIf _filechat.Cancelled Then
-                        _fchat.webChat.Document.InvokeScript("cancelsendingfile", New String() {CType(_filechat.Hash, String)})
+                        _fchat.webChat.Document.InvokeScript("cancelsendingfile", New String() {_filechat.Hash})
                     Else
-                        _fchat.webChat.Document.InvokeScript("sentfile", New String() {CType(_filechat.Hash, String), CType(_filechat.SaveHash, String)})
+                        _fchat.webChat.Document.InvokeScript("sentfile", New String() {_filechat.Hash, _filechat.SaveHash})
                         If _isAudioFile Then
                             Dim audioHTML = HtmlHelper.GetAudioHTML(New Uri(_filechat.GetFullPath()).AbsoluteUri)
-                            _fchat.webChat.Document.InvokeScript("showaudiofile", New String() {CType(_filechat.Hash, String), audioHTML})
+                            _fchat.webChat.Document.InvokeScript("showaudiofile", New String() {_filechat.Hash, audioHTML})
                             _fchat.ScrollToBottom(xArg, True)
                         End If
                         OpenFile(_filechat.GetFullPath())
@@ -271,19 +271,19 @@ Friend NotInheritable Class FileWorker
                     Dim rv = UserID(_filechat._from)
                     _fileReceived = True
                     If _filechat.TimeOut Then
-                        _fchat.webChat.Document.InvokeScript("timeoutreceivingfile", New String() {CType(_filechat.Hash, String), "Timeout", CType(CBit(Not _filechat.IsDownloadFile), String)})
+                        _fchat.webChat.Document.InvokeScript("timeoutreceivingfile", New String() {_filechat.Hash, "Timeout", CType(CBit(Not _filechat.IsDownloadFile), String)})
                     ElseIf _filechat.Failed Then
-                        _fchat.webChat.Document.InvokeScript("timeoutreceivingfile", New String() {CType(_filechat.Hash, String), "Failed", CType(0, String)})
+                        _fchat.webChat.Document.InvokeScript("timeoutreceivingfile", New String() {_filechat.Hash, "Failed", CType(0, String)})
                     ElseIf _filechat.Cancelled Then
-                        _fchat.webChat.Document.InvokeScript("cancelreceivingfile", New String() {CType(_filechat.Hash, String)})
+                        _fchat.webChat.Document.InvokeScript("cancelreceivingfile", New String() {_filechat.Hash})
                     Else
-                        _fchat.webChat.Document.InvokeScript("filereceived", New String() {CType(_filechat.Hash, String), CType(_filechat.SaveHash, String)})
+                        _fchat.webChat.Document.InvokeScript("filereceived", New String() {_filechat.Hash, _filechat.SaveHash})
                         If _isImageFile Then
                             Dim w As Integer = 200, h As Integer = 200
                             Dim imgPath As String = _filechat.GetFullPath()
                             ImageHelper.GetAvgSize(imgPath, w, h)
                             Dim pL = BrowserHelper.GetOpenFileLeftTop(w, h)
-                            _fchat.webChat.Document.InvokeScript("showsmallimage", New String() {CType(_filechat.Hash, String), imgPath, CType(w, String), CType(h, String), CType(IIf(_fromDisplayname = ExClient.Client.Displayname, 1, 0), String), CType(pL.X, String), CType(pL.Y, String), CType(_filechat.SaveHash, String)})
+                            _fchat.webChat.Document.InvokeScript("showsmallimage", New String() {_filechat.Hash, imgPath, CType(w, String), CType(h, String), CType(IIf(_fromDisplayname = ExClient.Client.Displayname, 1, 0), String), CType(pL.X, String), CType(pL.Y, String), _filechat.SaveHash})
                             If Not _filechat.IsDownloadFile Then
                                 _fchat.ScrollToBottom(xArg, True)
                             Else
@@ -295,7 +295,7 @@ Friend NotInheritable Class FileWorker
                             End If
                         ElseIf _isAudioFile Then
                             Dim audioHTML = HtmlHelper.GetAudioHTML(New Uri(_filechat.GetFullPath()).AbsoluteUri)
-                            _fchat.webChat.Document.InvokeScript("receivershowaudiofile", New String() {CType(_filechat.Hash, String), audioHTML})
+                            _fchat.webChat.Document.InvokeScript("receivershowaudiofile", New String() {_filechat.Hash, audioHTML})
                             If Not _filechat.IsDownloadFile Then
                                 _fchat.ScrollToBottom(xArg, True)
                             Else
@@ -611,7 +611,7 @@ Friend NotInheritable Class FileWorker
                 Else
                     classEx = GetTmArg(createdTime) & GetUnArg(_fromDisplayname)
                     If _filechat.Hash <> _filechat.SaveHash AndAlso Not String.IsNullOrEmpty(_filechat.SaveHash) Then
-                        classEx &= GetOrgHashArg(CType(_filechat.SaveHash, String))
+                        classEx &= GetOrgHashArg(_filechat.SaveHash)
                     End If
                 End If
                 .Append("<div id='" & _filechat.Hash & "' class='single_inline' onmouseover='showopenfolder(this)' onmouseout='hideopenfolder(this)' " & classEx & ">").Append(vbCrLf)
