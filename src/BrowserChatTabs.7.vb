@@ -75,8 +75,7 @@ Partial Public Class BrowserChatTabs
     Public Function CreateTitle(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs, ByVal count As Integer) As String Implements IChatTabs.CreateTitle
         Try
             Dim gUsers As String() = GetGroupChatUsers(cForm, xArg)
-            Dim title As String = BrowserHelper.CreateTitle(gUsers, count)
-            Return title
+            Return BrowserHelper.CreateTitle(gUsers, count)
         Catch ex As Exception
             LogData(ex)
         End Try
