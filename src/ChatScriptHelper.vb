@@ -300,7 +300,7 @@ Public NotInheritable Class ChatScriptHelper
             Dim isChatroom As Boolean
             If key.Contains("conference.") Then
                 isGroupChat = True
-            ElseIf key.Contains("@groupfile.") Then
+            ElseIf key.Contains(Constants.GROUP_FILE) Then
                 isGroupChat = True
             End If
             Dim filePath As String = New Uri(fileName).LocalPath
