@@ -222,7 +222,7 @@ Partial Friend NotInheritable Class Actions
                         ' when both rid and messageid exist and the save hash otherwise. If that
                         ' gives nothing, the contact name is used.
                         If ViewLogDownloadFileHelper.CheckFileExists(orgHash) Then
-                            Dim realHash = CStr(sv.SaveHash)
+                            Dim realHash = sv.SaveHash
                             If iq.HasAttribute("rid") AndAlso iq.HasAttribute("messageid") Then
                                 realHash = iq.GetAttribute("messageid")
                             End If
@@ -302,7 +302,7 @@ Partial Friend NotInheritable Class Actions
                                 _xtab = ICHAT_TABS.GetChatForm(fromBare)
                                 If DEFAULTVIEW Then frmMain.ExpandChatPanel()
                                 fsarg = ICHAT_TABS.GetExtendsArg(_xtab, fromBare)
-                                Dim realHash = CStr(sv.SaveHash)
+                                Dim realHash = sv.SaveHash
                                 If iq.HasAttribute("rid") = True AndAlso iq.HasAttribute("messageid") Then
                                     realHash = iq.GetAttribute("messageid")
                                 End If

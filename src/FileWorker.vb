@@ -289,7 +289,7 @@ Friend NotInheritable Class FileWorker
                             Else
                                 If _filechat.IsForwardMessage = False Then
                                     ScrollElement(String.Format("c_{0}", _filechat.SaveHash))
-                                ElseIf CBool(_filechat.IsForwardMessage) Then
+                                ElseIf _filechat.IsForwardMessage Then
                                     ScrollElement(String.Format("c_{0}", _filechat.MessageID), 300)
                                 End If
                             End If
@@ -301,7 +301,7 @@ Friend NotInheritable Class FileWorker
                             Else
                                 If _filechat.IsForwardMessage = False Then
                                     ScrollElement(String.Format("c_{0}", _filechat.SaveHash))
-                                ElseIf CBool(_filechat.IsForwardMessage) Then
+                                ElseIf _filechat.IsForwardMessage Then
                                     ScrollElement(String.Format("c_{0}", _filechat.MessageID))
                                 End If
                             End If

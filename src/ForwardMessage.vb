@@ -408,7 +408,7 @@ Public Class ForwardMessage
                     If userInfo.IsGroup Then
                         AddGroupToCollection(serverslist, users, ConvertToGroupName(userInfo.Name), toServerKey)
                     Else
-                        Dim toUserKey As String = CType(userInfo.UserKey, String)
+                        Dim toUserKey As String = userInfo.UserKey
                         AddUserToCollection(serverslist, toUserKey, toServerKey)
                     End If
                 End If

@@ -242,7 +242,7 @@ Friend NotInheritable Class ViewLogFileWorker
                             If _filechat.IsDownloadFile Then
                                 If _filechat.IsForwardMessage = False Then
                                     ScrollElement(String.Format("c_{0}", _filechat.SaveHash))
-                                ElseIf CBool(_filechat.IsForwardMessage) Then
+                                ElseIf _filechat.IsForwardMessage Then
                                     ScrollElement(String.Format("c_{0}", _filechat.MessageID), 300)
                                 End If
                             End If
@@ -252,7 +252,7 @@ Friend NotInheritable Class ViewLogFileWorker
                             If _filechat.IsDownloadFile Then
                                 If _filechat.IsForwardMessage = False Then
                                     ScrollElement(String.Format("c_{0}", _filechat.SaveHash))
-                                ElseIf CBool(_filechat.IsForwardMessage) Then
+                                ElseIf _filechat.IsForwardMessage Then
                                     ScrollElement(String.Format("c_{0}", _filechat.MessageID))
                                 End If
                             End If

@@ -282,7 +282,7 @@ Partial Public Class frmViewLog
             ' The CSV is chosen by the start month alone, in the form yyyyMM with invariant
             ' digits. A March start date gives a name ending in 03.csv, under a folder named by
             ' the user id.
-            Dim logPath As String = System.IO.Path.Combine(System.IO.Path.Combine(CStr(ViewCentralLog.CentralRootPath), CStr(logUserId)), $"{startDate.ToString("yyyyMM", System.Globalization.CultureInfo.InvariantCulture)}.csv")
+            Dim logPath As String = System.IO.Path.Combine(System.IO.Path.Combine(ViewCentralLog.CentralRootPath, CStr(logUserId)), $"{startDate.ToString("yyyyMM", System.Globalization.CultureInfo.InvariantCulture)}.csv")
             ' hien thi logo loading
             _htmlDocument.body.innerHTML = GetLoadHtml()
             Windows.Forms.Application.DoEvents()

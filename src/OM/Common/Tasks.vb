@@ -45,7 +45,7 @@ Namespace Global.OM.Common
         End Sub
 
         Public Shared Sub Add(ByVal client As XMPPClient, ByVal key As Object, ByVal packet As Element, Optional ByVal waitForUser As Boolean = False, Optional ByVal sendToServer As Boolean = False, Optional ByVal delay As Short = 0)
-            Dim task As New TaskInfo With {.Key = CStr(key.ToString), .Client = client, .Packet = packet, .WaitForUser = waitForUser, .SendToServer = sendToServer, .Delay = delay}
+            Dim task As New TaskInfo With {.Key = key.ToString, .Client = client, .Packet = packet, .WaitForUser = waitForUser, .SendToServer = sendToServer, .Delay = delay}
             SyncLock _lock
                 _tasks.Add(task)
                 If delay > 0 Then
