@@ -1,7 +1,7 @@
 Imports OM.Common
 
 ' The IChatTabs members that BrowserChatTabs lacked: each runs the page's own script function
-' (BrowserChatTabs.2.vb) or hands on to the window view, like the members beside it.
+' (BrowserChatTabs.Script.vb) or hands on to the window view, like the members beside it.
 Partial Public Class BrowserChatTabs
 
     Public Function GetActiveChatKey() As String Implements IChatTabs.GetActiveChatKey
