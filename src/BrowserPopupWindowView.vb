@@ -17,8 +17,6 @@ Imports System.Drawing
 Public Class BrowserPopupWindowView
     Implements IBrowserWindowView
 
-    Private ReadOnly _orangeTicks As New Dictionary(Of String, Integer)
-
     Public ReadOnly Property GroupChatAddUserMenuExtraHeight As Short Implements IBrowserWindowView.GroupChatAddUserMenuExtraHeight
         Get
             Return 15
@@ -445,13 +443,9 @@ function setexternalscrolltop(id){
     Public Sub EndOrangeTimer(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IBrowserWindowView.EndOrangeTimer
         Try
             If cForm._tmrOrange Is Nothing Then Exit Sub
-            Dim orangeTicks As Integer = 0
-            SyncLock _orangeTicks
-                _orangeTicks.TryGetValue(xArg.Key, orangeTicks)
-                orangeTicks += 1
-                If orangeTicks >= 2 Then _orangeTicks.Remove(xArg.Key) Else _orangeTicks(xArg.Key) = orangeTicks
-            End SyncLock
-            If orangeTicks >= 2 Then
+            xArg.OrangeInterval += 1
+            If xArg.OrangeInterval >= 2 Then
+                xArg.OrangeInterval = 0
                 cForm.StopOrangeTimer()
                 If Not cForm.Created OrElse Not WinMod.IsActiveWindow(cForm.Handle) Then
                     xArg.NewMessageExists = True

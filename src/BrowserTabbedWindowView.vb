@@ -318,9 +318,9 @@ function setexternalscrolltop(id){
     Public Sub EndOrangeTimer(ByVal cForm As ChatMaster, ByVal xArg As ExtendsChatArgs) Implements IBrowserWindowView.EndOrangeTimer
         Try
             If cForm._tmrOrange Is Nothing Then Exit Sub
-            xArg.ChatCloseInterval += 1
-            If xArg.ChatCloseInterval >= 2 Then
-                xArg.ChatCloseInterval = 0
+            xArg.OrangeInterval += 1
+            If xArg.OrangeInterval >= 2 Then
+                xArg.OrangeInterval = 0
                 cForm.StopOrangeTimer()
                 ' A tab behind others keeps its orange times until it is shown.
                 If Not cForm.Created OrElse Not IsActiveChatKey(cForm, xArg) Then
