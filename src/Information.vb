@@ -65,7 +65,7 @@ Public Class Information
     Private Sub Information_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ChangeLanguage()
 
-        lblVersion.Text = PRODUCT_NAME + " V" + My.Application.Info.Version.ToString(3)
+        lblVersion.Text = PRODUCT_NAME + " V" + ToVersionString(My.Application.Info.Version)
         lblCompanyName.Text = COMPANY_NAME
         ' An empty company name hides the whole registration block.
         If String.IsNullOrEmpty(COMPANY_NAME) Then pnlRegis.Visible = False
