@@ -193,19 +193,10 @@ Partial Public Class frmSettings
         ' While the login screen is showing, only the network category responds, so the server
         ' address can still be changed.
         If SHOWLOGIN = True AndAlso lbl.Name.Equals("lblnetwork") = False Then Exit Sub
-        ' The grey 217 backcolor marks the open category. Clicking it again does nothing.
+        ' The grey 217 backcolor marks the open category. Clicking it again only opens a voice or
+        ' video page that was asked for.
         If lbl.BackColor = Color.FromArgb(217, 217, 217) Then
-            If lbl.Equals(lblOther) AndAlso _video Then
-                _video = False
-                showpanel(pnlVideochat, lblVideochat)
-                lblVideochat.Image = My.Resources.video_unsel_blue
-                _selectedlabelimg = My.Resources.video_unsel
-            ElseIf lbl.Equals(lblOther) AndAlso _voice Then
-                _voice = False
-                showpanel(pnlVoiceChat, lblvoicechat)
-                lblvoicechat.Image = My.Resources.voice_chat1_blue
-                _selectedlabelimg = My.Resources.voice_chat1
-            End If
+            If lbl.Equals(lblOther) Then ShowRequestedCallPanel()
             Exit Sub
         End If
         lbl.Image = My.Resources.minus
@@ -261,19 +252,7 @@ Partial Public Class frmSettings
             _selectedlabelimg = My.Resources.video_unsel
             LoadRDInit(False)
         ElseIf lbl.Equals(lblOther) Then
-            ' _video and _voice are one-shot requests from ShowvideoPanel and ShowvoicePanel. They
-            ' are cleared here so a later plain click opens General.
-            If _video Then
-                _video = False
-                showpanel(pnlVideochat, lblVideochat)
-                lblVideochat.Image = My.Resources.video_unsel_blue
-                _selectedlabelimg = My.Resources.video_unsel
-            ElseIf _voice Then
-                _voice = False
-                showpanel(pnlVoiceChat, lblvoicechat)
-                lblvoicechat.Image = My.Resources.voice_chat1_blue
-                _selectedlabelimg = My.Resources.voice_chat1
-            Else
+            If Not ShowRequestedCallPanel() Then
                 showpanel(pnlGeneral, lblGeneral)
                 _selectedlabelimg = My.Resources.General
                 lblGeneral.Image = My.Resources.General_blue_1_
@@ -407,8 +386,7 @@ Partial Public Class frmSettings
     End Sub
 
     Public Sub ShowvidPanel()
-        _video = True
-        ButtonClick(lblOther, Nothing)
+        ShowvideoPanel()
         _selectedlabelimg = My.Resources.video_unsel
     End Sub
     Public Sub ShowPresetMessagePanel()
@@ -430,6 +408,28 @@ Partial Public Class frmSettings
         _voice = True
         ButtonClick(lblOther, Nothing)
     End Sub
+
+    ''' <summary>
+    ''' _video and _voice are one-shot requests from ShowvideoPanel and ShowvoicePanel: the page
+    ''' asked for is opened and the request cleared, so a later plain click on Other Options opens
+    ''' General. False when neither was asked for.
+    ''' </summary>
+    Private Function ShowRequestedCallPanel() As Boolean
+        If _video Then
+            _video = False
+            showpanel(pnlVideochat, lblVideochat)
+            lblVideochat.Image = My.Resources.video_unsel_blue
+            _selectedlabelimg = My.Resources.video_unsel
+        ElseIf _voice Then
+            _voice = False
+            showpanel(pnlVoiceChat, lblvoicechat)
+            lblvoicechat.Image = My.Resources.voice_chat1_blue
+            _selectedlabelimg = My.Resources.voice_chat1
+        Else
+            Return False
+        End If
+        Return True
+    End Function
 
     Private Sub lblCustomStatus_Click(sender As Object, e As EventArgs) Handles lblCustomStatus.Click
         showpanel(PnlCustomStatus, lblCustomStatus)
