@@ -754,10 +754,6 @@ Partial Public Class frmUsers
                             Else
                                 RetVal = String.Compare(node1ParentId, node2ParentId)
                             End If
-                        ElseIf node1Rank > node2Rank Then
-                            RetVal = -1
-                        ElseIf node1Rank < node2Rank Then
-                            RetVal = -1
                         Else
                             RetVal = -1
                         End If
