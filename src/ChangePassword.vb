@@ -121,21 +121,26 @@ Public Class ChangePassword
         pw.Value = txtNewPassword.TBox.Text
         iqPacket.Query.AddChild(pw)
         If ExClient.Client.Authenticated Then
-            ' The stored copy is replaced only when the user keeps a saved password; otherwise the
-            ' registry is untouched.
-            If CBool(RegistryHelper.GetValue("Security", RegistryKeyword.SavePassword, False)) Then
-                RegistryHelper.SetValue("Security", RegistryKeyword.LinkserverPassword,
-                                        Func.Encrypt(txtNewPassword.TBox.Text, "ENCRYPTION_KEY_PLACEHOLDER"))
-            End If
-
-            ' Set before sending and without waiting for a reply, so a reopened dialog checks
-            ' against the new value.
-            ExClient.Client.Password = txtNewPassword.TBox.Text
-            ExClient.Client.Send(iqPacket)
+            ExClient.Client.IqGrabber.SendIq(iqPacket, AddressOf ChangePasswordResult, txtNewPassword.TBox.Text)
             Me.Close()
         Else
             MsgBox(ChangeLanguageForText("Connection to Server has failed"))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The new password is kept only once the server has accepted it, so a refused change leaves
+    ''' the client and the saved copy on the old one.
+    ''' </summary>
+    Private Shared Sub ChangePasswordResult(sender As Object, resultIq As client.IQ, newPassword As Object)
+        If resultIq.Type <> OM.Packet.protocol.client.IqType.result Then Return
+        ' The stored copy is replaced only when the user keeps a saved password; otherwise the
+        ' registry is untouched.
+        If CBool(RegistryHelper.GetValue("Security", RegistryKeyword.SavePassword, False)) Then
+            RegistryHelper.SetValue("Security", RegistryKeyword.LinkserverPassword, Func.ProtectForUser(CStr(newPassword)))
+        End If
+        ' A reopened dialog checks against the new value.
+        CType(sender, OM.Client.XMPPClient).Password = CStr(newPassword)
     End Sub
 
 End Class

@@ -294,8 +294,7 @@ Partial Public Class ChatMaster
                         chatForm = ICHAT_TABS.GetChatForm(CHATDRAG)
                     End If
                     If chatForm IsNot Nothing Then
-                        xArg = ICHAT_TABS.GetExtendsArg(Me, CHATDRAG)
-                        chatForm.DisableDragControls(xArg, True)
+                        chatForm.DisableDragControls(ICHAT_TABS.GetExtendsArg(chatForm, CHATDRAG), True)
                     End If
                     CHATDRAG = String.Empty
                 Else

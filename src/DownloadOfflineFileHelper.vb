@@ -47,7 +47,7 @@ Public Class DownloadOfflineFileHelper
                         Dim info As OfflineFileInfo = GetOfflineFileInfo(ff.FullName)
 
                         If parts.Length > 1 Then
-                            Dim customFolder As String = GetPath(info.CustomFolder)
+                            Dim customFolder As String = GetPath(If(info Is Nothing, String.Empty, info.CustomFolder))
                             Dim recvFilename As String = Func.CheckFilename(Path.Combine(customFolder, parts(1)))
                             Dim saveFile As String = Path.Combine(customFolder, recvFilename)
 
@@ -56,6 +56,8 @@ Public Class DownloadOfflineFileHelper
                             End If
 
                             File.Copy(ff.FullName, saveFile)
+                            ' Without its info file the sender is unknown: the file is kept, with no log.
+                            If info Is Nothing Then Continue For
 
                             Dim fromJid As New Jid(String.Format("{0}/{1}", info.FromKey, info.FromResource))
                             Dim fromKey As String = fromJid.Bare

@@ -85,7 +85,7 @@ Public Class frmLogin
                     chkPassword.Checked = True
                     Dim password As String = RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverPassword)
                     If Not String.IsNullOrEmpty(password) Then
-                        stxtPassw.TBox.Text = Func.Decrypt(password, "ENCRYPTION_KEY_PLACEHOLDER")
+                        stxtPassw.TBox.Text = Func.UnprotectForUser(password, "ENCRYPTION_KEY_PLACEHOLDER")
                         If frmMain.lblServer.Tag = "" OrElse frmMain.lblServer.Tag = "SS" Then
                             ExClient.Client().ManualConnect = True
                             ServerConnect()

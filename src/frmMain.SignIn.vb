@@ -219,7 +219,7 @@ Partial Public Class frmMain
                 ' The password is written, encrypted, only when the user chose to save it. The
                 ' username is always stored.
                 If RegistryHelper.GetValue("Security", RegistryKeyword.SavePassword, False) Then
-                    RegistryHelper.SetValue("Security", RegistryKeyword.LinkserverPassword, Encrypt(_xClient.Password, "ENCRYPTION_KEY_PLACEHOLDER"))
+                    RegistryHelper.SetValue("Security", RegistryKeyword.LinkserverPassword, ProtectForUser(_xClient.Password))
                 End If
                 LoadDefaultMainOptions()
                 '**** First time loading
@@ -559,7 +559,7 @@ Partial Public Class frmMain
             Dim password As String = RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverPassword)
             If password Is Nothing Then password = String.Empty
             If Not String.IsNullOrEmpty(password) Then
-                password = Decrypt(password, "ENCRYPTION_KEY_PLACEHOLDER")
+                password = UnprotectForUser(password, "ENCRYPTION_KEY_PLACEHOLDER")
             End If
             ' The stored and decrypted credentials must match the ones in the client. Otherwise
             ' the login form is shown and the function returns False.

@@ -117,16 +117,16 @@ Partial Public Class frmSettings
     End Sub
 
     ''' <summary>
-    ''' Runs on a thread pool thread. Each run replaces _rd with a new RemoteDesktop. The
+    ''' Runs on a thread pool thread. Each run replaces _deviceListRd with a new RemoteDesktop. The
     ''' UpdateVideoDevice handler is attached only after Init returns, so events raised during Init
     ''' do not reach VideoDeviceRec.
     ''' </summary>
     Private Sub ThreadLoadRDInit()
         Try
-            _rd = New OM.RD.RemoteDesktop
-            _rd.Init()
+            _deviceListRd = New OM.RD.RemoteDesktop
+            _deviceListRd.Init()
 
-            AddHandler _rd.UpdateVideoDevice, AddressOf VideoDeviceRec
+            AddHandler _deviceListRd.UpdateVideoDevice, AddressOf VideoDeviceRec
             ThreadGetVideoDevice()
         Catch ex As Exception
             LogData("ThreadLoadRDInit", ex)
@@ -137,7 +137,7 @@ Partial Public Class frmSettings
         Try
             ' GetVideodevices is run on the UI thread. If the form has no handle yet, the call is
             ' skipped and no device list is requested.
-            If Me.IsHandleCreated Then Me.BeginInvoke(DirectCast(Sub() _rd.GetVideodevices(), System.Windows.Forms.MethodInvoker))
+            If Me.IsHandleCreated Then Me.BeginInvoke(DirectCast(Sub() _deviceListRd.GetVideodevices(), System.Windows.Forms.MethodInvoker))
         Catch ex As Exception
             LogData("ThreadGetVideoDevice", ex)
         End Try

@@ -561,14 +561,14 @@ Partial Public Class frmSettings
 
             ' An existing instance is reused and Init is not called again. Only a freshly created
             ' instance is initialised.
-            If _rd Is Nothing Then
-                _rd = New RemoteDesktop()
-                _rd.Init()
+            If _voiceTestRd Is Nothing Then
+                _voiceTestRd = New RemoteDesktop()
+                _voiceTestRd.Init()
             End If
 
             ' On failure, reason is filled in by the call and shown, and the button is returned to
             ' its start state.
-            If Not _rd.TestVoiceChat(sendad.id, recvad.id, chkechocancel.Checked, reason) Then
+            If Not _voiceTestRd.TestVoiceChat(sendad.id, recvad.id, chkechocancel.Checked, reason) Then
                 lblTextVoiceChatStatus.Visible = True
                 lblTextVoiceChatStatus.Text = reason
 
@@ -599,13 +599,10 @@ Partial Public Class frmSettings
                 RemoteDesktop.VideoBmp = Nothing
                 picvideo.Image = Nothing
                 If _rd IsNot Nothing Then
-                    ' _rd may already be Nothing here, since the voice test and this path both
-                    ' clear it.
+                    ' _rd may already be Nothing here, since the video test's stop clears it.
                     _rd.closeVideo()
                 End If
                 ResetTestVideoChat()
-                ' _rd is also used by the voice test, so clearing it here drops that instance too.
-                ' The next voice test then creates and initialises a fresh one.
                 _rd = Nothing
             End If
         Catch ex As Exception
@@ -624,7 +621,7 @@ Partial Public Class frmSettings
             ' between start and stop would make a running test look idle.
             If lblTestVoiceChat.Text <> ChangeLanguageForText("Stop Test Voice") Then Return False
 
-            _rd.CloseTestVoiceChat()
+            _voiceTestRd.CloseTestVoiceChat()
 
             ResetTestVoiceChat()
 

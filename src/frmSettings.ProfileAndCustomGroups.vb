@@ -226,10 +226,10 @@ Partial Public Class frmSettings
 
 
                 Dim result As DialogResult = .ShowDialog()
-                ' An untouched Tag becomes empty. A cancel keeps an earlier "1" or "2".
+                ' An untouched Tag becomes empty. A cancel, here or in the crop dialog, keeps an
+                ' earlier "1" or "2"; OnSetImage sets "1".
                 If pctPhoto.Tag Is Nothing Then pctPhoto.Tag = String.Empty
                 If result = System.Windows.Forms.DialogResult.OK Then
-                    pctPhoto.Tag = "1"
                     Dim width As Integer = 413
                     Dim height As Integer = 423
                     Dim image As Image = OM.Common.Modcommon.ImageFromFile(.FileName)

@@ -30,6 +30,10 @@ Partial Class frmSettings
     ''' </summary>
     Dim _currentUser As UserInfo
     Dim _rd As RemoteDesktop
+    ' The voice test's own instance, and the one that lists the devices, so that neither the video
+    ' test nor a device refresh replaces the instance of a running test.
+    Dim _voiceTestRd As RemoteDesktop
+    Dim _deviceListRd As RemoteDesktop
     Dim _chooseTheme As ChooseTheme
 
 #End Region

@@ -223,9 +223,9 @@ Partial Public Class frmUsers
             If SelIndex <> -1 Then dgv(0, SelIndex).Selected = True
             ' Only group rows (tags "G", "CG" and "CGU") with a custom group id qualify. An id
             ' that fails to parse stays 0 and is rejected below.
-            If (CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).Tag = "G" OrElse CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).Tag = "CG" OrElse CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).Tag = "CGU") AndAlso Not String.IsNullOrEmpty(CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).CustomGroupId) Then
+            If (CType(dgv(0, SelIndex), TextAndImageCell).Tag = "G" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CG" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CGU") AndAlso Not String.IsNullOrEmpty(CType(dgv(0, SelIndex), TextAndImageCell).CustomGroupId) Then
                 Dim intCustomGroupId As Long
-                Long.TryParse(CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).CustomGroupId, intCustomGroupId)
+                Long.TryParse(CType(dgv(0, SelIndex), TextAndImageCell).CustomGroupId, intCustomGroupId)
                 If intCustomGroupId > 0 Then
                     OpenCustomGroupPopup(intCustomGroupId)
                 End If
@@ -239,7 +239,7 @@ Partial Public Class frmUsers
         Try
             Dim dgv As DataGridView = GetDataGridVisible()
             If SelIndex <> -1 Then dgv(0, SelIndex).Selected = True
-            If (CType(dgv(0, SelIndex), TextAndImageCell).Tag = "G" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CG" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CGU") AndAlso Not String.IsNullOrEmpty(CType(dgv(0, dgv.CurrentCell.RowIndex), TextAndImageCell).CustomGroupId) Then
+            If (CType(dgv(0, SelIndex), TextAndImageCell).Tag = "G" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CG" OrElse CType(dgv(0, SelIndex), TextAndImageCell).Tag = "CGU") AndAlso Not String.IsNullOrEmpty(CType(dgv(0, SelIndex), TextAndImageCell).CustomGroupId) Then
                 Dim intCustomGroupId As Long
                 Long.TryParse(CType(dgv(0, SelIndex), TextAndImageCell).CustomGroupId, intCustomGroupId)
                 If intCustomGroupId > 0 Then

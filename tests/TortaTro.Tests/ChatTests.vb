@@ -337,6 +337,22 @@ Public Class ChatTests
         Assert.Contains("Hi all", tabs.Text)
     End Sub
 
+    ' Ann dropped on Bob's chat while a file dragged from Ann's chat is pending: a group chat with Bob invites Ann.
+    <Fact>
+    Public Sub UserDroppedOnAChatWithAFileFromAnotherChatPendingStartsAGroupChatWithThisPartner()
+        SignIn()
+        OpenChat(2)
+        Dim bob = OpenChat(3)
+        Dim file = Path.Combine(Path.GetTempPath(), "drop" & Guid.NewGuid().ToString("N") & ".txt")
+        IO.File.WriteAllText(file, "x")
+        Modcommon.FILEDRAG_PATH = file : Modcommon.CHATDRAG = "2@chat.local"
+        GetType(Form).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bob, {New DragEventArgs(New DataObject(DataFormats.StringFormat, "Ann"), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
+        Application.DoEvents()
+        Dim sent As String = _wire.Sent()
+        Assert.Contains("<invite to=""2@chat.local""", sent)
+        Assert.Contains("<invite to=""3@chat.local""", sent)
+    End Sub
+
     <Fact>
     Public Sub RemovingAMemberAndLeavingTellTheRoom()
         SignIn()

@@ -210,8 +210,6 @@ Public Class ConnectionTests
     Public Sub ChangePasswordFormStoresTheNewPasswordThatTheNextSignInNeeds()
         Dim states = SignIn("carol", "carol1")
         NextState(states) : Assert.StartsWith("Connected|", NextState(states))
-        Dim replies As New BlockingCollection(Of IQ)
-        AddHandler _clients(0).OnIq, Sub(s, iq) replies.Add(iq)
         Dim before As XMPPClient = ExClient.Client()
         Dim f As New ChangePassword
         Try
@@ -221,9 +219,8 @@ Public Class ConnectionTests
         Finally
             ExClient.Init(before) : f.Dispose()
         End Try
-        Dim reply As IQ = Nothing
-        Assert.True(replies.TryTake(reply, 15000))
-        Assert.Equal(IqType.result, reply.Type)
+        ' The client holds the new password once the server has accepted it.
+        Assert.True(Threading.SpinWait.SpinUntil(Function() _clients(0).Password = "carol2", 15000))
         Dim old = SignIn("carol", "carol1")
         NextState(old)
         Assert.StartsWith("UnAuthenticated|", NextState(old))

@@ -246,6 +246,12 @@ Public Class SettingsTests
         Raise(f.lbltestvideo, "OnClick", EventArgs.Empty)
         Pump(30)
         Assert.Equal(New Drawing.Size(320, 240), OM.RD.RemoteDesktop.VideoBmp.Size)
+        ' A device refresh while the preview runs, then Stop: the preview stops.
+        Raise(f.lblVideoRefresh, "OnClick", EventArgs.Empty)
+        Pump(50)
+        Raise(f.lbltestvideo, "OnClick", EventArgs.Empty)
+        Pump(30)
+        Assert.Null(OM.RD.RemoteDesktop.VideoBmp)
         f = SaveAndReopen(f)
         Assert.Null(OM.RD.RemoteDesktop.VideoBmp)
         Dim o As VideochatOptions = UserSettings.GetVideoChatOptions()

@@ -154,6 +154,25 @@ Public Class UserListTests
         Assert.Equal({"Favorites:G", "Dee:U"}, Rows(f))
     End Sub
 
+    ' Edit Group on the menu of a right-pressed group opens that group, not the grid's current row.
+    <Fact>
+    Public Sub EditGroupOpensTheRightPressedGroup()
+        Dim f = LoadRoster(Staff)
+        Modcommon.OMDB.SaveCustomGroups(New List(Of OM.OMDB.DTO.CustomGroup) From {New OM.OMDB.DTO.CustomGroup With {.ServerCustomGroupID = 7, .CustomGroupName = "Favorites", .IsDefault = True}, New OM.OMDB.DTO.CustomGroup With {.ServerCustomGroupID = 8, .CustomGroupName = "Team"}},
+                                        New List(Of OM.OMDB.DTO.CustomGroupUser) From {New OM.OMDB.DTO.CustomGroupUser With {.CustomGroupID = 7, .ServerUserID = 5}, New OM.OMDB.DTO.CustomGroupUser With {.CustomGroupID = 8, .ServerUserID = 2}})
+        CustomGroupHelper.SetFavoriteUsers()
+        ClickOn(f.lblFavouriteUser)
+        Press(f, 2, MouseButtons.Right)
+        f.mnuUser.Close()
+        f.mnuEditGroup.PerformClick()
+        Dim edit = Application.OpenForms.OfType(Of frmCustomGroups)().Single()
+        Try
+            Assert.Equal("Team", edit.txtCusGroup.TBox.Text)
+        Finally
+            edit.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RecentTabListsTheChatWithItsLastMessageAndCountsItUntilRead()
         Dim f = LoadRoster(Staff)

@@ -232,6 +232,21 @@ Namespace Global.OM.Common
             End Using
         End Function
 
+        ''' <summary>Protects a saved password for the signed-in user of this machine (Windows data protection); Base64 text.</summary>
+        Public Function ProtectForUser(ByVal text As String) As String
+            Return Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(If(text, String.Empty)), Nothing, DataProtectionScope.CurrentUser))
+        End Function
+
+        ''' <summary>Reads a value that ProtectForUser made; one saved before, under the old key, is still read.</summary>
+        Public Function UnprotectForUser(ByVal text As String, ByVal oldKey As String) As String
+            If String.IsNullOrEmpty(text) Then Return String.Empty
+            Try
+                Return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(text), Nothing, DataProtectionScope.CurrentUser))
+            Catch ex As CryptographicException
+                Return Decrypt(text, oldKey)
+            End Try
+        End Function
+
 #End Region
 
     End Module
