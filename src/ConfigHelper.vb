@@ -193,7 +193,7 @@ Friend NotInheritable Class ConfigHelper
         Dim passw As String = RegistryHelper.GetValue("Security", RegistryKeyword.LinkserverPassword)
         ' The stored password is decrypted only when present. Otherwise Read gets an empty
         ' password.
-        If Not String.IsNullOrEmpty(passw) Then enc = Decrypt(passw, "ENCRYPTION_KEY_PLACEHOLDER")
+        If Not String.IsNullOrEmpty(passw) Then enc = UnprotectForUser(passw, "ENCRYPTION_KEY_PLACEHOLDER")
         Return ConfigHelper.Read(uName, enc,"")
     End Function
 

@@ -212,15 +212,21 @@ Public Class ConnectionTests
         NextState(states) : Assert.StartsWith("Connected|", NextState(states))
         Dim before As XMPPClient = ExClient.Client()
         Dim f As New ChangePassword
+        Dim savePassword = RegistryHelper.GetValue("Security", RegistryKeyword.SavePassword, False)
         Try
             ExClient.Init(_clients(0))
+            RegistryHelper.SetValue("Security", RegistryKeyword.SavePassword, True)
             f.txtOldPassword.TBox.Text = "carol1" : f.txtNewPassword.TBox.Text = "carol2" : f.txtConfirmPassword.TBox.Text = "carol2"
             Click(f.lblOkPassword)
+            ' The client holds the new password once the server has accepted it, and the saved copy is the one the next
+            ' start reads.
+            Assert.True(Threading.SpinWait.SpinUntil(Function() _clients(0).Password = "carol2", 15000))
+            Assert.Equal("carol2", ConfigHelper.Read().Password)
         Finally
             ExClient.Init(before) : f.Dispose()
+            RegistryHelper.SetValue("Security", RegistryKeyword.SavePassword, savePassword)
+            RegistryHelper.DeleteValue("Security", RegistryKeyword.LinkserverPassword)
         End Try
-        ' The client holds the new password once the server has accepted it.
-        Assert.True(Threading.SpinWait.SpinUntil(Function() _clients(0).Password = "carol2", 15000))
         Dim old = SignIn("carol", "carol1")
         NextState(old)
         Assert.StartsWith("UnAuthenticated|", NextState(old))
