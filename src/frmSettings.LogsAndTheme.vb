@@ -599,7 +599,6 @@ Partial Public Class frmSettings
                 RemoteDesktop.VideoBmp = Nothing
                 picvideo.Image = Nothing
                 If _rd IsNot Nothing Then
-                    ' _rd may already be Nothing here, since the video test's stop clears it.
                     _rd.closeVideo()
                 End If
                 ResetTestVideoChat()
